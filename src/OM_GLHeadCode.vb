@@ -16,7 +16,7 @@ Public Class OM_GLHeadCode
     Dim objTxn As New DAComCon
     Dim objXMLMsg As New TTXMLMessage.clsXMLMessage
     Dim objBConfg As New CBS_Config.CBS_Config
-    Dim objSeqGen As New TTSeqCreator.clsDAL_SeqCreator
+    Dim objSeqGen As New TTSeqCreator.DAComCon_SeqCreator
     Dim objUnAuth As New TTUnAuthorized.TTUnAuthorized
     Dim objTTDepr As New TTDeveloper.StrManip
     Dim objDrafts As New TTDraft.DAL_Draft

@@ -16,7 +16,7 @@ Public Class OM_ReadyForEOD
     Dim objTxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
     Dim objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
     Dim objBConfg As New WELNONOFRW.FRW.CBS_Config.CBS_Config
-    Dim objSeqGen As New WELNONOFRW.FRW.TTSeqCreator.clsDAL_SeqCreator
+    Dim objSeqGen As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
     Dim objUnAuth As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
     Dim objTTDepr As New WELNONOFRW.FRW.TTDeveloper.StrManip
     Dim objDrafts As New WELNONOFRW.FRW.TTDraft.DAL_Draft
