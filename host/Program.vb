@@ -34,7 +34,7 @@ Public Module Program
                 arrArgs.Add(Convert.ChangeType(arrExtra(intExtra), objParam.ParameterType))
                 intExtra += 1
             Else
-                arrArgs.Add(Type.Missing)
+                arrArgs.Add(If(objParam.IsOptional, Type.Missing, Nothing))
             End If
         Next
         Return objMethod.Invoke(objScreen, BindingFlags.OptionalParamBinding, Nothing, arrArgs.ToArray(), Nothing)

@@ -42,7 +42,8 @@ Public MustInherit Class ScreenTest
         Return String.Join(" ", xmlDoc.SelectNodes("//Msgs/Msg").Cast(Of XmlElement).Select(Function(m) m.GetAttribute("Code")))
     End Function
 
-    Protected Shared Function Sql(ByVal strSql As String, ByVal ParamArray arrParams() As Object) As Object
+    ' The first field of the first row as text ("" when there is none).
+    Protected Shared Function Sql(ByVal strSql As String, ByVal ParamArray arrParams() As Object) As String
         WELNONO.Host.Program.EnsureDatabase()
         Using objConn As New SqliteConnection(New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr())
             objConn.Open()
@@ -51,7 +52,7 @@ Public MustInherit Class ScreenTest
                 For i As Integer = 0 To arrParams.Length - 1
                     objCmd.Parameters.AddWithValue("@p" & i, arrParams(i))
                 Next
-                Return objCmd.ExecuteScalar()
+                Return Convert.ToString(objCmd.ExecuteScalar())
             End Using
         End Using
     End Function
