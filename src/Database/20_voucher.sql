@@ -1,0 +1,3 @@
+CREATE TABLE INT_tMiscTxnHdr (FASTxnID TEXT, BrID TEXT, BusnDt TEXT, Approve TEXT);
+CREATE TABLE FAS_tAcctMst (BrId TEXT, AcctId TEXT, PrdId TEXT, GLHeadId TEXT, AcctName TEXT, Balance REAL);
+CREATE TABLE FAS_tGLBal (BrId TEXT, GLHeadId TEXT, CyId TEXT, Balance REAL);
