@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.FAS.BL
     ' The operation tags of the ready-for-EOD screen and the check of its key fields.
     Public Class BL_ReadyForEOD

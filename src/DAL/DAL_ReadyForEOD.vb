@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.FAS.DAL
     ' The end-of-day checks of one branch and business date, each reading its module's table,
     ' and the branch's ready status (FAS_tBrEODStatus).
