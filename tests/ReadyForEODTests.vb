@@ -22,7 +22,7 @@ Public Class ReadyForEODTests
         Assert.Equal("-1", arrRtn(0))
         Assert.Equal("P034", Codes(arrRtn(1)))
         Assert.Contains("Branch 001", Pick(arrRtn(1), "//Msg"))
-        Assert.Equal("Y", CStr(Sql("SELECT Ready FROM FAS_tBrEODStatus WHERE BrId = '001' AND BusnsDt = '15-Dec-2026' AND Freq = 'D' AND UpdBy = 'EODUSER'")))
+        Assert.Equal("Y", Sql("SELECT Ready FROM FAS_tBrEODStatus WHERE BrId = '001' AND BusnsDt = '15-Dec-2026' AND Freq = 'D' AND UpdBy = 'EODUSER'"))
     End Sub
 
     <Fact>
@@ -34,7 +34,7 @@ Public Class ReadyForEODTests
         Assert.Equal("P033 V148", Codes(arrRtn(1)))
         Assert.Contains("Count is:1", Pick(arrRtn(1), "//Msg[@Code='P033']"))
         Assert.Contains("T0001", Pick(arrRtn(1), "//Msg[@Code='V148']"))
-        Assert.Equal(0L, Sql("SELECT COUNT(*) FROM FAS_tBrEODStatus"))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FAS_tBrEODStatus"))
         Sql("UPDATE INT_tMiscTxnHdr SET Approve = 'Y'")
         Sql("UPDATE FAS_tAcctMst SET Balance = 0")
         Assert.Equal("P034", Codes(RunChecks()(1)))
@@ -55,7 +55,7 @@ Public Class ReadyForEODTests
         Dim arrRtn() As String = RunChecks("Freq", "")
         Assert.Equal("0", arrRtn(0))
         Assert.Equal("V002", Codes(arrRtn(1)))
-        Assert.Equal(0L, Sql("SELECT COUNT(*) FROM FAS_tBrEODStatus"))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FAS_tBrEODStatus"))
     End Sub
 
     ' Each check counts its module's open rows of the branch and day only: a done row, another
