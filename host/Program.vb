@@ -30,6 +30,11 @@ Public Module Program
         For Each objParam As ParameterInfo In objMethod.GetParameters()
             If objParam.Name.ToLower().Contains("xml") AndAlso objParam.ParameterType Is GetType(String) Then
                 arrArgs.Add(strRequest)
+            ElseIf objParam.ParameterType Is GetType(System.Data.DataSet) Then
+                ' A DataSet parameter (FnGetFldValues) takes the request's DataSet.
+                Dim colEnt() As Microsoft.VisualBasic.Collection, dsReq As System.Data.DataSet, strMsgs As String
+                Call New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncGetXMLString(strRequest, colEnt, dsReq, strMsgs)
+                arrArgs.Add(dsReq)
             ElseIf intExtra < arrExtra.Length Then
                 arrArgs.Add(Convert.ChangeType(arrExtra(intExtra), objParam.ParameterType))
                 intExtra += 1
