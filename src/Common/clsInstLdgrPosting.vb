@@ -24,14 +24,14 @@ Namespace Global.WELNONO.FAS.OM
                 For Each strCol As String In arrCols
                     Dim strVal As String
                     Select Case strCol
-                    Case "GLHeadID"
-                        strVal = nodDet.GetAttribute("OptnID")
-                    Case "TxnType", "Amount", "ValueDt", "Narration", "InsGrpSlNo"
-                        strVal = nodDet.GetAttribute(strCol)
-                    Case "CyId"
-                        strVal = nodHdr.GetAttribute("CyFK")
-                    Case Else
-                        strVal = nodHdr.GetAttribute(strCol)
+                        Case "GLHeadID"
+                            strVal = nodDet.GetAttribute("OptnID")
+                        Case "TxnType", "Amount", "ValueDt", "Narration", "InsGrpSlNo"
+                            strVal = nodDet.GetAttribute(strCol)
+                        Case "CyId"
+                            strVal = nodHdr.GetAttribute("CyFK")
+                        Case Else
+                            strVal = nodHdr.GetAttribute(strCol)
                     End Select
                     arrVals.Add(If(strVal = "", Nothing, strVal))
                 Next
@@ -44,9 +44,9 @@ Namespace Global.WELNONO.FAS.OM
             Return New String() {"-1", StrErrMsg, "0"}
         End Function
 
-        ' Removes a voucher's ledger entries (those of one line when strTxnID is given).
+        ' Removes a voucher's ledger entries.
         Public Function FnDeleteInstLdgrEntry(ByVal strUnqID As String, ByVal strOprBrID As String, ByVal strBusnsDt As String, ByVal strFASTxnID As String, ByVal strTxnID As String, ByVal strFlag As String) As String()
-            DataSvc.ExecuteNonQuery(strUnqID, "DELETE FROM INT_tInstLdgr WHERE FASTxnID = @p0 AND (@p1 = '' OR TxnID = @p1)", strFASTxnID, strTxnID)
+            DataSvc.ExecuteNonQuery(strUnqID, "DELETE FROM INT_tInstLdgr WHERE FASTxnID = @p0", strFASTxnID)
             Return New String() {"-1", "", "0"}
         End Function
 
