@@ -27,7 +27,7 @@ Public Class ReadyForEODTests
 
     <Fact>
     Public Sub BlockersAreAllListedUntilCleared()
-        Sql("INSERT INTO INT_tMiscTxnHdr VALUES ('T0001', '001', '15-Dec-2026', 'N')")
+        Sql("INSERT INTO INT_tMiscTxnHdr (FASTxnID, BrID, BusnDt, Approve) VALUES ('T0001', '001', '15-Dec-2026', 'N')")
         Sql("INSERT INTO FAS_tAcctMst VALUES ('001', 'A1', '2100', '2100', 'Acct one', -5)")
         Dim arrRtn() As String = RunChecks()
         Assert.NotEqual("-1", arrRtn(0))
@@ -51,7 +51,7 @@ Public Class ReadyForEODTests
 
     <Fact>
     Public Sub MissingKeyFieldRunsNoCheck()
-        Sql("INSERT INTO INT_tMiscTxnHdr VALUES ('T0001', '001', '15-Dec-2026', 'N')")
+        Sql("INSERT INTO INT_tMiscTxnHdr (FASTxnID, BrID, BusnDt, Approve) VALUES ('T0001', '001', '15-Dec-2026', 'N')")
         Dim arrRtn() As String = RunChecks("Freq", "")
         Assert.Equal("0", arrRtn(0))
         Assert.Equal("V002", Codes(arrRtn(1)))
@@ -61,7 +61,7 @@ Public Class ReadyForEODTests
     ' Each check counts its module's open rows of the branch and day only: a done row, another
     ' branch's row and another day's row don't block; an open row of the branch and day does.
     <Theory>
-    <InlineData("INT_tMiscTxnHdr", "('T1', @p0, @p1, @p2)", "N", "Y", "V148")>
+    <InlineData("INT_tMiscTxnHdr (FASTxnID, BrID, BusnDt, Approve)", "(@p0 || @p1 || @p2, @p0, @p1, @p2)", "N", "Y", "V148")>
     <InlineData("CSH_tCashier", "(@p0, @p1, 'C1', @p2)", "N", "Y", "V146")>
     <InlineData("CSH_tVault", "(@p0, @p1, 'V1', @p2)", "N", "Y", "V147")>
     <InlineData("SAM_tInwardDoc", "(@p0, @p1, 'D1', @p2, 'Y')", "Y", "N", "V215")>
@@ -88,7 +88,7 @@ Public Class ReadyForEODTests
     <Fact>
     Public Sub NegativeAccountsBlockPayOrderBalancesOnlyReport()
         Sql("INSERT INTO FAS_tAcctMst VALUES ('002', 'B1', '2100', '2100', 'Other branch', -5), ('001', 'A2', '2100', '2100', 'In credit', 5)")
-        Sql("INSERT INTO FAS_tGLBal VALUES ('001', '2200', 'INR', 100), ('001', '2300', 'INR', 0), ('001', '2100', 'INR', 50)")
+        Sql("INSERT OR REPLACE INTO FAS_tGLBal VALUES ('001', '2200', 'INR', 100), ('001', '2300', 'INR', 0), ('001', '2100', 'INR', 50)")
         Dim arrRtn() As String = RunChecks()
         Assert.Equal("V574 P034", Codes(arrRtn(1)))
         Assert.EndsWith("\n2200 -- Pay Orders Payable", Pick(arrRtn(1), "//Msg[@Code='V574']"))
