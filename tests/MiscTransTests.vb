@@ -1,4 +1,3 @@
-Imports System.Xml
 Imports Xunit
 
 ' The miscellaneous transaction voucher (OM_MiscTrans): MISCTRAN needs approval, MISCTRANA
@@ -14,17 +13,6 @@ Public Class MiscTransTests
 
     Private Shared Function Screen(ByVal strEntry As String, ByVal strRequest As String, ByVal ParamArray arrExtra() As String) As String()
         Return CType(CallScreen("OM_MiscTrans", strEntry, strRequest, arrExtra), String())
-    End Function
-    ' A reply (or request) with the text of the named elements changed, to be sent again.
-    Private Shared Function Again(ByVal strXml As String, ByVal ParamArray arrPairs() As String) As String
-        Dim xmlDoc As New XmlDocument
-        xmlDoc.LoadXml(strXml)
-        For i As Integer = 0 To arrPairs.Length - 2 Step 2
-            For Each nodSet As XmlNode In xmlDoc.GetElementsByTagName(arrPairs(i))
-                nodSet.InnerText = arrPairs(i + 1)
-            Next
-        Next
-        Return xmlDoc.OuterXml
     End Function
     Private Shared Function Confirm(ByVal strMnuID As String) As String()
         Return Screen("FnSetToDB", Req("MiscTrans", "evOprtnTag", "NC", "evMnuId", strMnuID), "False")

@@ -13,8 +13,13 @@ Public MustInherit Class ScreenTest
     ' The sample request host/samples/NAME.xml, with the text of every element named by a pair's
     ' first string set to its second.
     Protected Shared Function Req(ByVal strName As String, ByVal ParamArray arrPairs() As String) As String
+        Return Again(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "Requests", strName & ".xml")), arrPairs)
+    End Function
+
+    ' A reply (or request) with the text of the named elements changed, to be sent again.
+    Protected Shared Function Again(ByVal strXml As String, ByVal ParamArray arrPairs() As String) As String
         Dim xmlDoc As New XmlDocument
-        xmlDoc.Load(IO.Path.Combine(AppContext.BaseDirectory, "Requests", strName & ".xml"))
+        xmlDoc.LoadXml(strXml)
         For i As Integer = 0 To arrPairs.Length - 2 Step 2
             For Each nodSet As XmlNode In xmlDoc.GetElementsByTagName(arrPairs(i))
                 nodSet.InnerText = arrPairs(i + 1)
