@@ -70,6 +70,13 @@ Namespace Global.WELNONO.FAS.DAL
             If DataSvc.ExecuteNonQuery(strUnqID, "DELETE FROM INT_tMiscTxnHdr WHERE FASTxnID = @p0", strFASTxnID) = 0 Then Return New String() {"0", FnMsg("", "P019"), "P019"}
             Return New String() {"-1", "", ""}
         End Function
+        ' The voucher's office-note attachment (the header's Attach) in INT_tOffiNoteAttch, approved
+        ' with the voucher (A); a voucher without one keeps none.
+        Public Sub FnInsertOffiNoteAttch(ByVal strUnqID As String, ByVal strHdrXml As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strUsrID As String, ByVal strLogDtTime As String)
+            Dim drHdr As DataRow = objTTDepr.FnXMLToDS(strHdrXml).Tables(0).Rows(0)
+            If FnValue(drHdr, "Attach") Is Nothing Then Return
+            DataSvc.ExecuteNonQuery(strUnqID, "INSERT OR REPLACE INTO INT_tOffiNoteAttch (FASTxnID, MnuId, Attach, Approve, LstBy, LstDt) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)", drHdr("FASTxnID"), strMnuID, Trim(drHdr("Attach")), If(strOprtn = "A", "Y", "N"), strUsrID, strLogDtTime)
+        End Sub
         ' "-1" while the voucher waits for approval.
         Public Function FnMiscTxnApprvdChk(ByVal strUnqID As String, ByVal strFASTxnID As String, ByVal strOprBrID As String, ByVal strBusnsDt As String) As String
             Return If(Convert.ToString(DataSvc.ExecuteScalar(strUnqID, "SELECT Approve FROM INT_tMiscTxnHdr WHERE FASTxnID = @p0", strFASTxnID)) = "N", "-1", "0")
