@@ -2,7 +2,6 @@ Imports System.Xml
 Imports System.Data
 Imports System.IO
 Imports System.Data.SqlClient
-Imports System.String
 Imports TTDataAccess.FRW.TTDataAccess
 Imports WELNONOFRW.FRW.TTXMLMessage
 
