@@ -15,7 +15,7 @@ Public Class MiscTransTests
         Return CType(CallScreen("OM_MiscTrans", strEntry, strRequest, arrExtra), String())
     End Function
     Private Shared Function Confirm(ByVal strMnuID As String) As String()
-        Return Screen("FnSetToDB", Req("MiscTrans", "evOprtnTag", "NC", "evMnuId", strMnuID), "False")
+        Return Screen("FnSetToDB", Req("MiscTrans", "evOprtnTag", "NC", "evMnuId", strMnuID, "Attach", "bill.pdf"), "False")
     End Function
     ' The checker's approval (A) or rejection (R) of the queued voucher 1.
     Private Shared Function Check(ByVal strTag As String) As String()
@@ -62,7 +62,9 @@ Public Class MiscTransTests
     Public Sub ApprovalByAnotherUserMovesTheBalancesAndClearsTheQueue()
         Confirm("MISCTRAN")
         Assert.Equal(0.0, CDbl(Sql("SELECT Balance FROM FAS_tAcctMst WHERE AcctId = 'SD0100001'")))
+        Assert.Equal("bill.pdf N", Sql("SELECT Attach || ' ' || Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '1'"))
         Dim arrRtn() As String = Check("A")
+        Assert.Equal("Y", Sql("SELECT Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '1'"))
         Assert.Equal("-1 P003", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(500.0, CDbl(Sql("SELECT Balance FROM FAS_tAcctMst WHERE AcctId = 'SD0100001'")))
         Assert.Equal("1500 500 -1000", CStr(Sql("SELECT GROUP_CONCAT(Balance, ' ') FROM (SELECT CAST(Balance AS INTEGER) AS Balance FROM FAS_tGLBal WHERE BrId = '001' AND GLHeadId IN ('4100', '1110', '2100') ORDER BY GLHeadId DESC)")))
