@@ -1,5 +1,3 @@
-Imports System.Reflection
-Imports Microsoft.Data.Sqlite
 ' The start: does the web framework's part for one request. It creates the screen class
 ' WELNONO.FAS.OM.SCREEN, calls ENTRY with the request XML (and the extra arguments in the order
 ' of the entry's other parameters) and prints each element of the answer.

@@ -1,6 +1,5 @@
 ' Stand-in for the framework's TTDataAccess.FRW.TTDataAccess (not available): one open SQLite
 ' connection, and at most one transaction, per unique ID, shared by every call of one request.
-Imports System.Collections.Generic
 Namespace TTDataAccess.FRW.TTDataAccess
     Public Class DAComCon
         Public Enum UdtTransactionLevel

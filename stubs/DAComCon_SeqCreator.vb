@@ -1,6 +1,5 @@
 ' Stand-in for the framework's WELNONOFRW.FRW.TTSeqCreator (not available): sequence numbers
 ' per purpose and branch kept in the table TTSeqNo (a row with BrId '' serves every branch).
-Imports TTDataAccess.FRW.TTDataAccess
 Namespace WELNONOFRW.FRW.TTSeqCreator
     Public Class DAComCon_SeqCreator
         Private objTTDepr As New TTDeveloper.StrManip

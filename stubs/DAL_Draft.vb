@@ -1,6 +1,5 @@
 ' Stand-in for the framework's WELNONOFRW.FRW.TTDraft (not available): drafts of a screen kept
 ' whole as XML in the table TTDraft, keyed by DraftID.
-Imports TTDataAccess.FRW.TTDataAccess
 Namespace WELNONOFRW.FRW.TTDraft
     Public Class DAL_Draft
         Private objTTDepr As New TTDeveloper.StrManip

@@ -1,6 +1,5 @@
 ' Stand-in for the framework's WELNONOFRW.FRW.TTDeveloper.StrManip (not available): DataSet and
 ' XML conversions, and the message texts read from Resources/MSG.txt of the main code.
-Imports Microsoft.VisualBasic
 Namespace WELNONOFRW.FRW.TTDeveloper
     Public Class StrManip
         Private Shared colMsg As Dictionary(Of String, String)

@@ -1,7 +1,6 @@
 ' Stand-in for the framework's WELNONOFRW.FRW.TTUnAuthorized (not available): the maker-checker
 ' queue, table TTUnAuth, one entry per menu and record key (ScrMVal); TTMenu.ApprvReqd tells
 ' whether a menu's records need approval.
-Imports TTDataAccess.FRW.TTDataAccess
 Namespace WELNONOFRW.FRW.TTUnAuthorized
     Public Class TTUnAuthorized
         Private objTTDepr As New TTDeveloper.StrManip

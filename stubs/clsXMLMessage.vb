@@ -2,7 +2,6 @@
 ' message carries the entity variables, the screen's DataSet and the messages:
 ' <WELNONO><EntVar><evScrId>..</evScrId>..</EntVar><DS><NewDataSet>..</NewDataSet></DS>
 ' <Msgs><Msg Code="P002" Type="PROCESS">text</Msg></Msgs></WELNONO>
-Imports Microsoft.VisualBasic
 Namespace WELNONOFRW.FRW.TTXMLMessage
     Public Class clsXMLMessage
         ' Each entity variable is one Collection holding "Name" and "Value".

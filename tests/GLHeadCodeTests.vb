@@ -1,4 +1,3 @@
-Imports Xunit
 
 Public Class GLHeadCodeTests
     Inherits ScreenTest

@@ -1,4 +1,3 @@
-Imports Xunit
 
 ' The miscellaneous transaction voucher (OM_MiscTrans): MISCTRAN needs approval, MISCTRANA
 ' approves at once. The sample voucher debits 4100 by 1500 and credits 1110 by 1000 and the

@@ -1,6 +1,3 @@
-Imports System.Xml
-Imports Microsoft.Data.Sqlite
-Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

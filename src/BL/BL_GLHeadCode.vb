@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.FAS.BL
     ' The key checks of a GL head. Each answers "-1" with the reply, or "0" with the reply
     ' carrying the refusing message.

@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.FAS.BL
     ' The voucher's own checks. Each answers "-1" with the reply, or "0" with the reply carrying
     ' the refusing message and its code in element 2. A BL_MiscTrans_X inherits these.

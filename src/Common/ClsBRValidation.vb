@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.BRValidation
     ' The menus' business rules, kept in TTBRRule: for a menu and operation, a field of the
     ' request (table and field) that must be given, not empty and not "0". strXML is a message or

@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.DAL_Reports
     Public Class DAL_Report
         Dim objTTDepr As New TTDeveloper.StrManip

@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.FAS.OM
     ' Instrument ledger posting: the ledger entries of a voucher's lines (INT_tInstLdgr, one per
     ' HeaderLdgr / DetailLdgr pair of the "Ledger" XML) and, once the voucher is approved, its GL

@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.DAL_WELNONO
     Public Class clsWELNONO
         Dim objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN

@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.WELNONOGEN
     ' The entity variables (ev*) of a request: each one Collection holding "Name" and "Value".
     Public Class clsWELNONOGEN

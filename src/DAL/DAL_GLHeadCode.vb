@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.FAS.DAL
     ' The chart of accounts: GL heads in FAS_tGLHead with their categories (FAS_tGLCatgMst). A
     ' head confirmed on a menu that needs approval is kept with Approve "N" until it is approved.

@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.FAS.DAL
     ' Vouchers: the header in INT_tMiscTxnHdr and the lines in INT_tMiscTxnDet, written from the
     ' attribute XML the voucher screens build (MiscTxnHdr / MiscTxnDet rows), their approve,
