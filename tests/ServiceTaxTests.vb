@@ -2,9 +2,9 @@ Imports Xunit
 
 ' The service tax vouchers: OM_ServiceTaxTxn (bank payment), OM_ServiceTaxTxnCPV (cash payment)
 ' and OM_ServiceTaxTxn_SO, each with a menu needing approval (STTXN...) and one approving at
-' once (...A). The sample pays 50000 of professional fees (head 4200: service tax 14%, GST 18%,
-' TDS 10% past 30000): 4200 Dr 45000, 1130 Dr 7000, the menu's bank/cash Cr 52000, then 4200
-' Dr 5000, 2110 (TDS) Cr 5000.
+' once (...A). The sample pays 50000 of professional fees (head 4500: service tax 14%, GST 18%,
+' TDS 10% past 30000): 4500 Dr 45000, 1130 Dr 7000, the menu's bank/cash Cr 52000, then 4500
+' Dr 5000, 2410 (TDS) Cr 5000.
 Public Class ServiceTaxTests
     Inherits ScreenTest
 
@@ -47,18 +47,18 @@ Public Class ServiceTaxTests
     <InlineData("OM_ServiceTaxTxnCPV", "STTXNCPV", "1110")>
     <InlineData("OM_ServiceTaxTxn_SO", "STTXNSO", "1120")>
     Public Sub NewWorksOutTheServiceTaxAndTDSLines(ByVal strScreen As String, ByVal strMnuID As String, ByVal strOwnHead As String)
-        Assert.Equal("ST Y7000 TDS Y5000 gross 52000: 4200 Debit 45000, 1130 Debit 7000, " & strOwnHead & " Credit 52000, 4200 Debit 5000, 2110 Credit 5000", NewLines(strScreen, "evMnuId", strMnuID))
+        Assert.Equal("ST Y7000 TDS Y5000 gross 52000: 4500 Debit 45000, 1130 Debit 7000, " & strOwnHead & " Credit 52000, 4500 Debit 5000, 2410 Credit 5000", NewLines(strScreen, "evMnuId", strMnuID))
     End Sub
 
     <Fact>
     Public Sub GSTTakesItsOwnRate()
-        Assert.StartsWith("ST Y9000 TDS Y5000 gross 54000: 4200 Debit 45000, 1130 Debit 9000, 1120 Credit 54000", NewLines("OM_ServiceTaxTxn", "GST", "Y"))
+        Assert.StartsWith("ST Y9000 TDS Y5000 gross 54000: 4500 Debit 45000, 1130 Debit 9000, 1120 Credit 54000", NewLines("OM_ServiceTaxTxn", "GST", "Y"))
     End Sub
 
     ' Below the limit no TDS is kept back, until the head's posted debits take the total past it.
     <Fact>
     Public Sub TDSStartsPastTheLimitCountingThePostedPayments()
-        Assert.Equal("ST Y2800 TDS N0 gross 22800: 4200 Debit 20000, 1130 Debit 2800, 1120 Credit 22800", NewLines("OM_ServiceTaxTxn", "cashAmt", "20000"))
+        Assert.Equal("ST Y2800 TDS N0 gross 22800: 4500 Debit 20000, 1130 Debit 2800, 1120 Credit 22800", NewLines("OM_ServiceTaxTxn", "cashAmt", "20000"))
         Confirm("OM_ServiceTaxTxn", "STTXNA")
         Assert.StartsWith("ST Y2800 TDS Y2000 gross 20800:", NewLines("OM_ServiceTaxTxn", "cashAmt", "20000"))
     End Sub
@@ -69,13 +69,13 @@ Public Class ServiceTaxTests
     <InlineData("OM_ServiceTaxTxn")>
     <InlineData("OM_ServiceTaxTxn_SO")>
     Public Sub WithoutServiceTaxThePaymentAndTDSOnly(ByVal strScreen As String)
-        Assert.Equal("ST N0 TDS Y20000 gross 180000: 4300 Debit 180000, 1120 Credit 180000, 4300 Debit 20000, 2110 Credit 20000", NewLines(strScreen, "GLHeadID1", "4300", "PrdID1", "4300", "cashAmt", "200000"))
+        Assert.Equal("ST N0 TDS Y20000 gross 180000: 4600 Debit 180000, 1120 Credit 180000, 4600 Debit 20000, 2410 Credit 20000", NewLines(strScreen, "GLHeadID1", "4600", "PrdID1", "4600", "cashAmt", "200000"))
         Assert.Equal("ST N0 TDS N0 gross 800: 4100 Debit 800, 1120 Credit 800", NewLines(strScreen, "GLHeadID1", "4100", "PrdID1", "4100", "cashAmt", "800"))
     End Sub
 
     <Fact>
     Public Sub ALocalTaxAddsItsJournalPair()
-        Assert.EndsWith("2110 Credit 5000, 4200 Debit 300, 2100 Credit 300", NewLines("OM_ServiceTaxTxn", "TXTLtaxGL", "2100", "TXTLtaxGLamt", "300"))
+        Assert.EndsWith("2410 Credit 5000, 4500 Debit 300, 2100 Credit 300", NewLines("OM_ServiceTaxTxn", "TXTLtaxGL", "2100", "TXTLtaxGLamt", "300"))
     End Sub
 
     <Theory>
@@ -90,7 +90,7 @@ Public Class ServiceTaxTests
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM FAS_tGLPosting"))
         arrRtn = Confirm(strScreen, strMnuID & "A")
         Assert.Equal("P023 2", Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))
-        Assert.Equal("5 7000 5000", Sql("SELECT COUNT(*) || ' ' || CAST(SUM(CASE GLHeadId WHEN '1130' THEN Amount END) AS INTEGER) || ' ' || CAST(SUM(CASE GLHeadId WHEN '2110' THEN Amount END) AS INTEGER) FROM FAS_tGLPosting WHERE FASTxnID = '2'"))
+        Assert.Equal("5 7000 5000", Sql("SELECT COUNT(*) || ' ' || CAST(SUM(CASE GLHeadId WHEN '1130' THEN Amount END) AS INTEGER) || ' ' || CAST(SUM(CASE GLHeadId WHEN '2410' THEN Amount END) AS INTEGER) FROM FAS_tGLPosting WHERE FASTxnID = '2'"))
     End Sub
 
     <Theory>
@@ -101,7 +101,7 @@ Public Class ServiceTaxTests
         Confirm(strScreen, strMnuID)
         Dim arrRtn() As String = Check(strScreen, strMnuID, "A")
         Assert.Equal("-1 P003", arrRtn(0) & " " & Codes(arrRtn(1)))
-        Assert.Equal("7000 5000 0", Sql("SELECT GROUP_CONCAT(CAST(Balance AS INTEGER), ' ') FROM (SELECT Balance FROM FAS_tGLBal WHERE BrId = '001' AND GLHeadId IN ('1130', '2110') ORDER BY GLHeadId)") & " " & Sql("SELECT COUNT(*) FROM TTUnAuth"))
+        Assert.Equal("7000 5000 0", Sql("SELECT GROUP_CONCAT(CAST(Balance AS INTEGER), ' ') FROM (SELECT Balance FROM FAS_tGLBal WHERE BrId = '001' AND GLHeadId IN ('1130', '2410') ORDER BY GLHeadId)") & " " & Sql("SELECT COUNT(*) FROM TTUnAuth"))
     End Sub
 
     <Theory>
@@ -121,7 +121,7 @@ Public Class ServiceTaxTests
     Public Sub ViewModifyAndFetches(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID)
         Dim arrRtn() As String = Screen(strScreen, "FnFetchFrmDB", Req("ServiceTaxTxn", "evOprtnTag", "V", "evMnuId", strMnuID, "FASTxnID", "1"))
-        Assert.Contains("GLHeadID=""2110""", Pick(arrRtn(1), "//TranDet_GrdXml"))
+        Assert.Contains("GLHeadID=""2410""", Pick(arrRtn(1), "//TranDet_GrdXml"))
         arrRtn = Screen(strScreen, "FnFetchFrmDB", Req("ServiceTaxTxn", "evOprtnTag", "M", "evMnuId", strMnuID, "FASTxnID", "1"))
         Assert.Equal("Unauthorised 7000", Pick(arrRtn(1), "//evRecStatus") & " " & Pick(arrRtn(1), "//STAmt"))
         arrRtn = Screen(strScreen, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "MC", "evDateTime", "20261215103000"), "False")

@@ -10,19 +10,19 @@ CREATE TABLE FAS_tSTRule (GLHeadId TEXT PRIMARY KEY, STRegNo TEXT, PANNo TEXT, S
 
 INSERT INTO FAS_tGLHead VALUES
  ('1130', 'Service Tax Input Credit', 'A', 'AST', '1000', 'Y', 'Y', 'N', 'INR', 'N', 'SYSTEM', '01-Apr-2026', NULL, NULL, 'SYSTEM', '01-Apr-2026', 'Y', 'N', 'N'),
- ('2110', 'TDS Payable', 'L', 'LIA', '2000', 'Y', 'Y', 'N', 'INR', 'N', 'SYSTEM', '01-Apr-2026', NULL, NULL, 'SYSTEM', '01-Apr-2026', 'Y', 'N', 'N'),
- ('4200', 'Professional Fees', 'E', 'EXP', '4000', 'Y', 'Y', 'N', 'INR', 'N', 'SYSTEM', '01-Apr-2026', NULL, NULL, 'SYSTEM', '01-Apr-2026', 'Y', 'N', 'N'),
- ('4300', 'Rent', 'E', 'EXP', '4000', 'Y', 'Y', 'N', 'INR', 'N', 'SYSTEM', '01-Apr-2026', NULL, NULL, 'SYSTEM', '01-Apr-2026', 'Y', 'N', 'N');
-INSERT INTO COM_tProduct VALUES ('1130', 'Service Tax Input Credit', 'GL', '1130', 'SYSTEM'), ('2110', 'TDS Payable', 'GL', '2110', 'SYSTEM'),
- ('4200', 'Professional Fees', 'GL', '4200', 'SYSTEM'), ('4300', 'Rent', 'GL', '4300', 'SYSTEM');
-INSERT INTO FAS_tGLBal SELECT b.BrId, h.GLHeadId, 'INR', 0 FROM COM_tBranch b, FAS_tGLHead h WHERE h.GLHeadId IN ('1130', '2110', '4200', '4300');
-INSERT INTO FAS_tSTRule VALUES ('4200', 'AAACL1234FST001', 'AAACL1234F', 14, 18, 100, 10, 30000, '1130', '2110'),
- ('4300', '', 'AABCR5678K', 0, 0, 0, 10, 180000, '1130', '2110');
+ ('2410', 'TDS on Services Payable', 'L', 'LIA', '2000', 'Y', 'Y', 'N', 'INR', 'N', 'SYSTEM', '01-Apr-2026', NULL, NULL, 'SYSTEM', '01-Apr-2026', 'Y', 'N', 'N'),
+ ('4500', 'Professional Fees', 'E', 'EXP', '4000', 'Y', 'Y', 'N', 'INR', 'N', 'SYSTEM', '01-Apr-2026', NULL, NULL, 'SYSTEM', '01-Apr-2026', 'Y', 'N', 'N'),
+ ('4600', 'Rent', 'E', 'EXP', '4000', 'Y', 'Y', 'N', 'INR', 'N', 'SYSTEM', '01-Apr-2026', NULL, NULL, 'SYSTEM', '01-Apr-2026', 'Y', 'N', 'N');
+INSERT INTO COM_tProduct VALUES ('1130', 'Service Tax Input Credit', 'GL', '1130', 'SYSTEM'), ('2410', 'TDS on Services Payable', 'GL', '2410', 'SYSTEM'),
+ ('4500', 'Professional Fees', 'GL', '4500', 'SYSTEM'), ('4600', 'Rent', 'GL', '4600', 'SYSTEM');
+INSERT INTO FAS_tGLBal SELECT b.BrId, h.GLHeadId, 'INR', 0 FROM COM_tBranch b, FAS_tGLHead h WHERE h.GLHeadId IN ('1130', '2410', '4500', '4600');
+INSERT INTO FAS_tSTRule VALUES ('4500', 'AAACL1234FST001', 'AAACL1234F', 14, 18, 100, 10, 30000, '1130', '2410'),
+ ('4600', '', 'AABCR5678K', 0, 0, 0, 10, 180000, '1130', '2410');
 
-INSERT INTO TTMenu VALUES ('STTXN', 'Service Tax Bank Payment', 'ServiceTaxTxn', 'Y'), ('STTXNA', 'Service Tax Bank Payment (no approval)', 'ServiceTaxTxn', 'N'),
+INSERT INTO TTMenu (MnuId, MnuName, ScrId, ApprvReqd) VALUES ('STTXN', 'Service Tax Bank Payment', 'ServiceTaxTxn', 'Y'), ('STTXNA', 'Service Tax Bank Payment (no approval)', 'ServiceTaxTxn', 'N'),
  ('STTXNCPV', 'Service Tax Cash Payment', 'ServiceTaxTxnCPV', 'Y'), ('STTXNCPVA', 'Service Tax Cash Payment (no approval)', 'ServiceTaxTxnCPV', 'N'),
  ('STTXNSO', 'Service Tax Payment (SO)', 'ServiceTaxTxn_SO', 'Y'), ('STTXNSOA', 'Service Tax Payment (SO, no approval)', 'ServiceTaxTxn_SO', 'N');
-INSERT INTO FAS_tMnuDefLine VALUES ('STTXN', 'Credit', '1120', '1120'), ('STTXNA', 'Credit', '1120', '1120'),
+INSERT INTO FAS_tMnuDefLine (MnuId, TxnType, PrdID, GlHeadID) VALUES ('STTXN', 'Credit', '1120', '1120'), ('STTXNA', 'Credit', '1120', '1120'),
  ('STTXNCPV', 'Credit', '1110', '1110'), ('STTXNCPVA', 'Credit', '1110', '1110'),
  ('STTXNSO', 'Credit', '1120', '1120'), ('STTXNSOA', 'Credit', '1120', '1120');
 INSERT INTO TTBRRule SELECT MnuId, 'P', 'INT_tMiscTxnHdr', 'FASTxnID', 'V002', 'Voucher number' FROM TTMenu WHERE MnuId LIKE 'STTXN%';
