@@ -10,7 +10,8 @@ Namespace Global.WELNONO.FAS.DAL
         ' service tax at the rule's rate (its GST rate where strGST is "Y") on the eligible part
         ' of the amount; TDS at the rule's rate once the head's debits posted at the branch
         ' (TCumAmt) and this amount pass the rule's limit (TLimit). Whole rupees; STGrossAmt is
-        ' the net payment (amount + service tax - TDS). A head without a rule has neither.
+        ' the net payment (amount + service tax - TDS). A head without a rule has neither. The
+        ' rule goes by the head alone (the product and account are the screen's own).
         Public Function FnGetSTDET(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strAmt As String, Optional ByVal strGST As String = "N") As String()
             Dim dsST As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE(r.STRegNo, '') AS STRegNo, COALESCE(r.PANNo, '') AS TDSPANNo, COALESCE(CASE @p2 WHEN 'Y' THEN r.GSTPercent ELSE r.STPercent END, 0) AS STPercent, " &
                 "COALESCE(r.STEligiblePercentage, 0) AS STEligiblePercentage, COALESCE(r.TDSPercent, 0) AS TDSPercent, COALESCE(r.TLimit, 0) AS TLimit, " &
@@ -35,7 +36,8 @@ Namespace Global.WELNONO.FAS.DAL
         ' menu's own line (FAS_tMnuDefLine: bank or cash) credited with the net payment strAmt),
         ' then the journal part (the expense head debited and the rule's TDS head credited with
         ' strTDSAmt; the same with a local tax head strTaxGL and its amount strTaxAmt where given).
-        ' Lines of no amount are left out.
+        ' Lines of no amount are left out; strGST does not change them. The expense lines take the
+        ' account's product where an account is given, else the head's.
         Public Function FnGetGLHead_BVP_ST(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strSTAmt As String, ByVal strCashAmt As String, ByVal strTaxGL As String, ByVal strTaxAmt As String, Optional ByVal strGST As String = "N") As String()
             Dim dsHeads As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE((SELECT PrdId FROM FAS_tAcctMst WHERE BrId = @p0 AND AcctId = @p1), (SELECT MIN(PrdId) FROM COM_tProduct WHERE GLHeadId = @p2 AND PrdType = 'GL'), @p2) AS PrdID, " &
                 "r.STGLHeadId, r.TDSGLHeadId, m.PrdID AS MnuPrdID, m.GlHeadID AS MnuGLHeadID FROM (SELECT 1) LEFT JOIN FAS_tSTRule r ON r.GLHeadId = @p2 LEFT JOIN FAS_tMnuDefLine m ON m.MnuId = @p3", strBrID, strAcctID, strGLHeadID, strMnuID)
@@ -67,7 +69,7 @@ Namespace Global.WELNONO.FAS.DAL
             If FnNum(strAmt) = 0 Then Return
             dtLines.Rows.Add("", "", "", strPrdID, strAcctID, strGLHeadID, strTxnType, If(strTxnType = "Debit", strAmt, "0"), If(strTxnType = "Debit", "0", strAmt), "", "", "", "TRF", "", "", "NI")
         End Sub
-        Protected Shared Function FnNum(ByVal strNum As String) As Decimal
+        Private Shared Function FnNum(ByVal strNum As String) As Decimal
             Return If(Trim(strNum) = "", 0D, CDec(strNum))
         End Function
     End Class
