@@ -542,7 +542,7 @@ Public Class OM_MiscTrans_CPV
                     strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "") 'Insert Into Inst Ldgr
                     objILP.ScrXmlCaption = XMLCaption
-                    RtnArr = objILP.FnInsertInstLdgrEntry(strUnqID, strApproveRejet, "", strOSApprv, strOSAuthLst, "MT", strLang, StrErrMsg, AllowOverride)
+                    RtnArr = objILP.FnInsertInstLdgrEntry(strUnqID, strApproveRejet, , strOSApprv, strOSAuthLst, "MT", strLang, StrErrMsg, AllowOverride)
 
                     If strOPRTN = "GC" And RtnArr(0) = "-1" Then
                         RtnArr = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
@@ -601,7 +601,7 @@ Public Class OM_MiscTrans_CPV
                     If RtnArr(0) = "-1" Then
                         StrErrMsg = RtnArr(1)
                         objILP.ScrXmlCaption = XMLCaption
-                        RtnArr = objILP.FnInsertInstLdgrEntry(strUnqID, strApproveRejet, "", strOSApprv, strOSAuthLst, "MT", strLang, StrErrMsg, AllowOverride)
+                        RtnArr = objILP.FnInsertInstLdgrEntry(strUnqID, strApproveRejet, , strOSApprv, strOSAuthLst, "MT", strLang, StrErrMsg, AllowOverride)
                     End If
                     If RtnArr(0) = "-1" Then
                         strMsgs = ""

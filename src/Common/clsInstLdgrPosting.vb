@@ -10,7 +10,7 @@ Namespace Global.WELNONO.FAS.OM
         ' strLdgrXML: entries written (new or changed); strDelXML: entries removed (the lines an MC
         ' edit deleted); strFASHdr (TransactionDetails rows) / strFASDet (FASDet row): the postings
         ' of an approved voucher, "" while it waits for approval.
-        Public Function FnInsertInstLdgrEntry(ByVal strUnqID As String, ByVal strLdgrXML As String, ByVal strDelXML As String, ByVal strFASHdr As String, ByVal strFASDet As String, ByVal strSrc As String, ByVal strLang As String, ByVal StrErrMsg As String, Optional ByVal AllowOverride As Boolean = False, Optional ByVal strFlag As String = "", Optional ByVal objExtra As Object = Nothing) As String()
+        Public Function FnInsertInstLdgrEntry(ByVal strUnqID As String, ByVal strLdgrXML As String, Optional ByVal strDelXML As String = "", Optional ByVal strFASHdr As String = "", Optional ByVal strFASDet As String = "", Optional ByVal strSrc As String = "", Optional ByVal strLang As String = "", Optional ByVal StrErrMsg As String = "", Optional ByVal AllowOverride As Boolean = False, Optional ByVal strFlag As String = "", Optional ByVal objExtra As Object = Nothing) As String()
             Dim strFASTxnID As String = ""
             For Each nodLdgr As XmlNode In FnLedgers(strDelXML)
                 Dim nodHdr As XmlElement = nodLdgr.SelectSingleNode("NewDataSet/HeaderLdgr")
