@@ -33,13 +33,16 @@ Public Class Issue5aTests
         Assert.Equal("-1 15-Dec-2026", arrRtn(0) & " " & Pick(arrRtn(1), strPath))
     End Sub
 
-    ' N: the menu's default line (TDS, SO); the bank-office entry starts a new group "0".
+    ' N: the menu's default line (TDS, SO) or an IBT number's lines; the bank-office entry starts
+    ' a new group "0" and keeps the screen's lines.
     <Theory>
-    <InlineData("MiscTransTDS", "//INT_tMiscTxnDet/GlHeadID", "4100")>
-    <InlineData("BOEntry", "//SAM_tBOEntity/InsGrpID", "0")>
-    <InlineData("MiscTrans_SO", "//INT_tMiscTxnDet/GlHeadID", "4100")>
-    Public Sub NewGivesTheScreensDefaults(ByVal strScreen As String, ByVal strPath As String, ByVal strValue As String)
+    <InlineData("MiscTransTDS", "//INT_tMiscTxnDet/GlHeadID", "4100", 2)>
+    <InlineData("BOEntry", "//SAM_tBOEntity/InsGrpID", "0", 3)>
+    <InlineData("MiscTrans_SO", "//INT_tMiscTxnDet/GlHeadID", "4100", 2)>
+    Public Sub NewGivesTheScreensDefaults(ByVal strScreen As String, ByVal strPath As String, ByVal strValue As String, ByVal intIBTLines As Integer)
         Assert.Equal(strValue, Pick(Screen(strScreen, "FnFetchFrmDB", Req(strScreen))(1), strPath))
+        Dim strGrid As String = Pick(Screen(strScreen, "FnFetchFrmDB", Req(strScreen, "IBTNo", "IBT7001"))(1), "//TranDet_GrdXml")
+        Assert.Equal(intIBTLines, New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strGrid).Tables(0).Rows.Count)
     End Sub
 
     <Theory>
