@@ -21,7 +21,7 @@ CREATE TABLE FAS_tGLBal (BrId TEXT, GLHeadId TEXT, CyId TEXT, Balance REAL, PRIM
 CREATE TABLE FAS_tOprtn (OprtnId TEXT PRIMARY KEY, OprtnType TEXT, PrdType TEXT, OprtnName TEXT);
 CREATE TABLE FAS_tOprtnGrp (OprtnId TEXT PRIMARY KEY, OprtnType TEXT, OprtnName TEXT);
 CREATE TABLE FAS_tBusnsOprtn (OprtnId TEXT, TxnType TEXT, OptnType TEXT, OptnName TEXT, SetlmntId TEXT, SetlmntName TEXT, PRIMARY KEY (OprtnId, TxnType));
-CREATE TABLE FAS_tMnuDefLine (MnuId TEXT PRIMARY KEY, TxnType TEXT, PrdID TEXT, GlHeadID TEXT);
+CREATE TABLE FAS_tMnuDefLine (MnuId TEXT PRIMARY KEY, TxnType TEXT, PrdID TEXT, GlHeadID TEXT, AcctID TEXT, OptiontypeId TEXT);
 CREATE TABLE INT_tIBTDet (IBTNo TEXT, SlNo INTEGER, FrmBrID TEXT, BusnDt TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, GLHeadID TEXT, TxnType TEXT,
     TxnAmt REAL, TxnCyID TEXT, Narration TEXT, PRIMARY KEY (IBTNo, SlNo));
 
@@ -42,7 +42,7 @@ INSERT INTO FAS_tBusnsOprtn VALUES ('GLMISCCR', 'C', 'TRF', 'Transfer credit', '
  ('SDMISCCR', 'C', 'TRF', 'Transfer credit', 'TRF', 'Transfer'), ('SDMISCDR', 'D', 'TRF', 'Transfer debit', 'TRF', 'Transfer');
 -- MISCTRAN needs approval by another user; MISCTRANA approves and posts at once.
 INSERT INTO TTMenu VALUES ('MISCTRAN', 'Miscellaneous Transaction', 'MiscTrans', 'Y'), ('MISCTRANA', 'Miscellaneous Transaction (no approval)', 'MiscTrans', 'N');
-INSERT INTO FAS_tMnuDefLine VALUES ('MISCTRAN', 'Debit', '4100', '4100'), ('MISCTRANA', 'Debit', '4100', '4100');
+INSERT INTO FAS_tMnuDefLine VALUES ('MISCTRAN', 'Debit', '4100', '4100', '', 'TRF'), ('MISCTRANA', 'Debit', '4100', '4100', '', 'TRF');
 INSERT INTO TTSeqNo VALUES ('IGRP', '', 1), ('GLTXN', '', 1), ('SDTXN', '', 1);
 INSERT INTO TTListItem VALUES ('TSKTY', 'TRF', 'Transfer', 1), ('TSKTY', 'CSH', 'Cash', 2);
 INSERT INTO INT_tIBTDet VALUES ('IBT7001', 1, '002', '14-Dec-2026', '001', '1120', '', '1120', 'D', 2500, 'INR', 'Funds received from City Branch'),
