@@ -69,6 +69,16 @@ Public Class BankVoucherTests
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM TTUnAuth"))
     End Sub
 
+    ' The RO screens keep the voucher's office-note attachment, approved with the voucher.
+    <Theory>
+    <InlineData("BPVRO")> <InlineData("BRVRO")>
+    Public Sub OfficeNoteIsKeptAndApprovedWithTheVoucher(ByVal strScr As String)
+        Screen(strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "NC", "Attach", "Note17.pdf"), "False")
+        Assert.Equal("Note17.pdf N", Sql("SELECT Attach || ' ' || Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '1' AND MnuId = @p0", strScr))
+        Check(strScr, "A")
+        Assert.Equal("Y", Sql("SELECT Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '1'"))
+    End Sub
+
     <Theory>
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub RejectionSendsTheVoucherBack(ByVal strScr As String)
