@@ -107,9 +107,10 @@ Namespace Global.WELNONO.FAS.DAL
                 "CASE TxnType WHEN 'D' THEN 'Debit' ELSE 'Credit' END AS TxnType, CASE TxnType WHEN 'D' THEN TxnAmt ELSE 0 END AS DrAmt, CASE TxnType WHEN 'D' THEN 0 ELSE TxnAmt END AS CrAmt, " &
                 "TxnCyID, @p1 AS ValueDt, Narration, '' AS OptnTypeID, '' AS BOID, '' AS TTNDAcctlsas, 'NI' AS GrdRecStatus FROM INT_tIBTDet WHERE IBTNo = @p0 ORDER BY SlNo", strIBTNo, strBusnDt))
         End Function
-        ' The menu's default voucher line: TxnType, PrdID, GlHeadID.
+        ' The menu's default voucher line: TxnType, PrdID, GlHeadID; a GL head's line, so no AcctID
+        ' and no OptiontypeId (the bank and cash voucher screens read them).
         Public Function FnGetGLHead_BVP(ByVal strUnqID As String, ByVal strMnuID As String) As String()
-            Return FnAnswer(DataSvc.ExecuteDataSet(strUnqID, "SELECT TxnType, PrdID, GlHeadID FROM FAS_tMnuDefLine WHERE MnuId = @p0", strMnuID))
+            Return FnAnswer(DataSvc.ExecuteDataSet(strUnqID, "SELECT TxnType, PrdID, GlHeadID, '' AS AcctID, '' AS OptiontypeId FROM FAS_tMnuDefLine WHERE MnuId = @p0", strMnuID))
         End Function
         ' The operation of a type (MISCTRANCR / MISCTRANDR) for a product: Tables(0) OprtnId,
         ' Tables(1) the product's PrdType.
