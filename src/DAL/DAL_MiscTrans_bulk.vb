@@ -10,8 +10,8 @@ Namespace Global.WELNONO.FAS.DAL
         ' Answers "-1" with "0" in element 2 when there is nothing to adjust, else the adjustment's
         ' text (the parameter of message P042); "0" with message V600 for a payment not open.
         Public Function FnPreAdvancePayement(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strOprtn As String, ByVal strPreAdvID As String) As String()
-            strPreAdvID = Trim(Convert.ToString(strPreAdvID))
-            If strOprtn <> "A" OrElse strPreAdvID = "" Then Return New String() {"-1", "", "0"}
+            strPreAdvID = Trim(strPreAdvID)
+            If strPreAdvID = "" Then Return New String() {"-1", "", "0"}
             Dim drHdr As DataRow = objTTDepr.FnXMLToDS(strHdr).Tables(0).Rows(0)
             Dim dsPay As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT Amount - AdjAmt AS Outstanding FROM FAS_tPreAdvPay WHERE PreAdvId = @p0 AND BrId = @p1 AND Status = 'O'", strPreAdvID, drHdr("OprBrID"))
             If dsPay.Tables(0).Rows.Count = 0 Then
