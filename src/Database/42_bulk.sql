@@ -5,7 +5,7 @@
 INSERT INTO TTMenu VALUES ('BULKJV', 'Bulk Journal Voucher', 'MiscTrans_bulk', 'Y'), ('BULKJVA', 'Bulk Journal Voucher (no approval)', 'MiscTrans_bulk', 'N'),
  ('BULKBRV', 'Bulk Bank Receipt Voucher', 'MiscTrans_BRV_bulk', 'Y'), ('BULKBRVA', 'Bulk Bank Receipt Voucher (no approval)', 'MiscTrans_BRV_bulk', 'N'),
  ('BULKCRV', 'Bulk Cash Receipt Voucher', 'MiscTrans_CRV_bulk', 'Y'), ('BULKCRVA', 'Bulk Cash Receipt Voucher (no approval)', 'MiscTrans_CRV_bulk', 'N');
-INSERT INTO FAS_tMnuDefLine VALUES ('BULKJV', 'Debit', '4100', '4100'), ('BULKJVA', 'Debit', '4100', '4100'),
+INSERT INTO FAS_tMnuDefLine (MnuId, TxnType, PrdID, GlHeadID) VALUES ('BULKJV', 'Debit', '4100', '4100'), ('BULKJVA', 'Debit', '4100', '4100'),
  ('BULKBRV', 'Debit', '1120', '1120'), ('BULKBRVA', 'Debit', '1120', '1120'), ('BULKCRV', 'Debit', '1110', '1110'), ('BULKCRVA', 'Debit', '1110', '1110');
 INSERT INTO TTBRRule SELECT MnuId, 'P', 'INT_tMiscTxnHdr', 'FASTxnID', 'V002', 'Voucher number' FROM TTMenu WHERE MnuId LIKE 'BULK%';
 
