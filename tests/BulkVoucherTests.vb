@@ -34,14 +34,14 @@ Public Class BulkVoucherTests
     End Function
 
     <Theory>
-    <InlineData("OM_MiscTrans_bulk", "BULKJV", "4100")>
-    <InlineData("OM_MiscTrans_BRV_bulk", "BULKBRV", "1120")>
-    <InlineData("OM_MiscTrans_CRV_bulk", "BULKCRV", "1110")>
-    Public Sub InitPageAndNewGiveTheDefaultsAndTheMenusDefaultLine(ByVal strScreen As String, ByVal strMnuID As String, ByVal strHead As String)
+    <InlineData("OM_MiscTrans_bulk", "BULKJV", "4100 ")>
+    <InlineData("OM_MiscTrans_BRV_bulk", "BULKBRV", "1120 TRF")>
+    <InlineData("OM_MiscTrans_CRV_bulk", "BULKCRV", "1110 CSH")>
+    Public Sub InitPageAndNewGiveTheDefaultsAndTheMenusDefaultLine(ByVal strScreen As String, ByVal strMnuID As String, ByVal strLine As String)
         Dim arrRtn() As String = Screen(strScreen, "FnInitPage", Bulk(strMnuID))
         Assert.Equal("-1 001 15-Dec-2026", arrRtn(0) & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/BrId") & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/ValueDt"))
         arrRtn = Screen(strScreen, "FnFetchFrmDB", Bulk(strMnuID))
-        Assert.Equal("-1 Debit " & strHead, arrRtn(0) & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/TxnType") & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/GlHeadID"))
+        Assert.Equal("-1 Debit " & strLine, arrRtn(0) & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/TxnType") & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/GlHeadID") & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/OptnTypeID"))
     End Sub
 
     <Theory>
