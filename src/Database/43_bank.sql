@@ -7,5 +7,5 @@ INSERT INTO TTMenu VALUES ('BPV', 'Bank Payment Voucher', 'MiscTrans_BPV', 'Y'),
  ('BRV', 'Bank Receipt Voucher', 'MiscTrans_BRV', 'Y'), ('BRVA', 'Bank Receipt Voucher (no approval)', 'MiscTrans_BRV', 'N'),
  ('BRVRO', 'Bank Receipt Voucher (RO)', 'MiscTrans_BRVRO', 'Y'), ('BRVROA', 'Bank Receipt Voucher (RO, no approval)', 'MiscTrans_BRVRO', 'N'),
  ('BRVSO', 'Bank Receipt Voucher (SO)', 'MiscTrans_BRVSO', 'Y'), ('BRVSOA', 'Bank Receipt Voucher (SO, no approval)', 'MiscTrans_BRVSO', 'N');
-INSERT INTO FAS_tMnuDefLine SELECT MnuId, CASE WHEN MnuId LIKE 'BPV%' THEN 'Credit' ELSE 'Debit' END, '1120', '1120', '', 'TRF' FROM TTMenu WHERE ScrId LIKE 'MiscTrans_B_V%';
-INSERT INTO TTBRRule SELECT MnuId, 'P', 'INT_tMiscTxnHdr', 'FASTxnID', 'V002', 'Voucher number' FROM TTMenu WHERE ScrId LIKE 'MiscTrans_B_V%';
+INSERT INTO FAS_tMnuDefLine SELECT MnuId, CASE WHEN MnuId LIKE 'BPV%' THEN 'Credit' ELSE 'Debit' END, '1120', '1120', '', 'TRF' FROM TTMenu WHERE MnuId LIKE 'B_V%';
+INSERT INTO TTBRRule SELECT MnuId, 'P', 'INT_tMiscTxnHdr', 'FASTxnID', 'V002', 'Voucher number' FROM TTMenu WHERE MnuId LIKE 'B_V%';
