@@ -1,4 +1,3 @@
-Imports Xunit
 
 ' The bank payment (BPV, BPVRO, BPVSO) and bank receipt (BRV, BRVRO, BRVSO) voucher screens, each
 ' run with the shared request BankVoucher.xml: menu X needs approval, XA approves at once. The

@@ -1,4 +1,3 @@
-Imports Xunit
 
 ' The cash vouchers: payment (OM_MiscTrans_CPV, _CPVSO) and receipt (_CRV, _CRVSO). Each screen's
 ' menu (CPV ...) needs approval, its ...A menu approves at once. The sample voucher pays 1000 for

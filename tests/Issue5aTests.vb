@@ -1,5 +1,3 @@
-Imports System.Xml
-Imports Xunit
 
 ' The TDS voucher (OM_MiscTransTDS), the bank-office entry (OM_BOEntry) and the standing-order
 ' voucher (OM_MiscTrans_SO), each through its sample request (three lines, one a credit to the
