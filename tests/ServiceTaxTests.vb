@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' The service tax vouchers: OM_ServiceTaxTxn (bank payment), OM_ServiceTaxTxnCPV (cash payment)
 ' and OM_ServiceTaxTxn_SO, each with a menu needing approval (STTXN...) and one approving at
 ' once (...A). The sample pays 50000 of professional fees (head 4500: service tax 14%, GST 18%,
