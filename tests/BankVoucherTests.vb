@@ -3,9 +3,8 @@
 ' run with the shared request BankVoucher.xml: menu X needs approval, XA approves at once. The
 ' voucher debits 4100 by 1000 and 2100 by 500 and credits the bank (1120) by 1500.
 Public Class BankVoucherTests
-    Inherits ScreenTest
+    Inherits VoucherTest
 
-    Private Const strKey As String = "0|1|15-Dec-2026"
     Private Const strGrid As String = "<NewDataSet><ITEMDET TxnInsGrpSlNo=""1"" TxnIDHdr=""1"" BrID=""001"" PrdID=""4100"" AcctID="""" GLHeadID=""4100"" TxnType=""Debit"" DrAmt=""1000"" CrAmt=""0"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Office rent"" OptnTypeID=""TRF"" BOID="""" TTNDAcctlsas="""" GrdRecStatus=""U"" />" &
         "<ITEMDET TxnInsGrpSlNo=""3"" TxnIDHdr=""3"" BrID=""001"" PrdID=""1120"" AcctID="""" GLHeadID=""1120"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""1000"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Cheque 000123"" OptnTypeID=""TRF"" BOID="""" TTNDAcctlsas="""" GrdRecStatus=""U"" /></NewDataSet>"
     Private Const strDelRow As String = "<ITEMDET TxnInsGrpSlNo=""2"" TxnIDHdr=""2"" BrID=""001"" PrdID=""2100"" AcctID="""" GLHeadID=""2100"" TxnType=""Debit"" DrAmt=""500"" CrAmt=""0"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration="""" OptnTypeID=""TRF"" BOID="""" TTNDAcctlsas="""" GrdRecStatus=""U"" />"
@@ -14,28 +13,14 @@ Public Class BankVoucherTests
     Private Shared Function ScrReq(ByVal strScr As String, ByVal ParamArray arrPairs() As String) As String
         Return Again(Req("BankVoucher", "evScrId", "MiscTrans_" & strScr, "evMnuId", strScr), arrPairs)
     End Function
-    Private Shared Function Screen(ByVal strScr As String, ByVal strEntry As String, ByVal strRequest As String, ByVal ParamArray arrExtra() As String) As String()
-        Return CType(CallScreen("OM_MiscTrans_" & strScr, strEntry, strRequest, arrExtra), String())
-    End Function
     Private Shared Function Confirm(ByVal strScr As String, ByVal strMnuID As String) As String()
-        Return Screen(strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "NC", "evMnuId", strMnuID), "False")
-    End Function
-    ' The checker's approval (A) or rejection (R) of the queued voucher 1.
-    Private Shared Function Check(ByVal strScr As String, ByVal strTag As String) As String()
-        Dim arrQueued() As String = Screen(strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "U", "evUsrId", "CHECKER1", "evDateTime", "20261215110000", "HDU_PK_ID", strKey))
-        Return Screen(strScr, "FnSetToDB", Again(arrQueued(1), "evOprtnTag", strTag), "False")
-    End Function
-    Private Shared Function Lines(ByVal strGridXml As String) As Integer
-        Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strGridXml).Tables(0).Rows.Count
-    End Function
-    Private Shared Function Count(ByVal strSql As String) As Long
-        Return CLng(Sql(strSql))
+        Return Screen("OM_MiscTrans_" & strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "NC", "evMnuId", strMnuID), "False")
     End Function
 
     <Theory>
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub InitPageFillsTheSessionDefaults(ByVal strScr As String)
-        Dim arrRtn() As String = Screen(strScr, "FnInitPage", ScrReq(strScr))
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnInitPage", ScrReq(strScr))
         Assert.Equal("-1 001 15-Dec-2026 001", arrRtn(0) & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/BrId") & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/ValueDt") & " " & Pick(arrRtn(1), "//OprBrID"))
     End Sub
 
@@ -43,9 +28,9 @@ Public Class BankVoucherTests
     <Theory>
     <InlineData("BPV", "Credit")> <InlineData("BPVRO", "Credit")> <InlineData("BPVSO", "Credit")> <InlineData("BRV", "Debit")> <InlineData("BRVRO", "Debit")> <InlineData("BRVSO", "Debit")>
     Public Sub NewGivesTheBankLineOrAnIBTsLines(ByVal strScr As String, ByVal strSide As String)
-        Dim arrRtn() As String = Screen(strScr, "FnFetchFrmDB", ScrReq(strScr))
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", ScrReq(strScr))
         Assert.Equal(strSide & " 1120 HideKeyFlds", Pick(arrRtn(1), "//INT_tMiscTxnDet/TxnType") & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/PrdID") & " " & Pick(arrRtn(1), "//evTASKNAME"))
-        Assert.Equal(2, Lines(Pick(Screen(strScr, "FnFetchFrmDB", ScrReq(strScr, "IBTNo", "IBT7001"))(1), "//TranDet_GrdXml")))
+        Assert.Equal(2, Lines(Pick(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", ScrReq(strScr, "IBTNo", "IBT7001"))(1), "//TranDet_GrdXml")))
     End Sub
 
     <Theory>
@@ -62,7 +47,7 @@ Public Class BankVoucherTests
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub ApprovalMovesTheBankBalanceAndClearsTheQueue(ByVal strScr As String)
         Confirm(strScr, strScr)
-        Dim arrRtn() As String = Check(strScr, "A")
+        Dim arrRtn() As String = Check("OM_MiscTrans_" & strScr, ScrReq(strScr), "A")
         Assert.Equal("-1 P003", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal("1000 -500 -1500", Sql("SELECT GROUP_CONCAT(Balance, ' ') FROM (SELECT CAST(Balance AS INTEGER) AS Balance FROM FAS_tGLBal WHERE BrId = '001' AND GLHeadId IN ('4100', '2100', '1120') ORDER BY GLHeadId DESC)"))
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM TTUnAuth"))
@@ -72,9 +57,9 @@ Public Class BankVoucherTests
     <Theory>
     <InlineData("BPVRO")> <InlineData("BRVRO")>
     Public Sub OfficeNoteIsKeptAndApprovedWithTheVoucher(ByVal strScr As String)
-        Screen(strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "NC", "Attach", "Note17.pdf"), "False")
+        Screen("OM_MiscTrans_" & strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "NC", "Attach", "Note17.pdf"), "False")
         Assert.Equal("Note17.pdf N", Sql("SELECT Attach || ' ' || Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '1' AND MnuId = @p0", strScr))
-        Check(strScr, "A")
+        Check("OM_MiscTrans_" & strScr, ScrReq(strScr), "A")
         Assert.Equal("Y", Sql("SELECT Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '1'"))
     End Sub
 
@@ -82,7 +67,7 @@ Public Class BankVoucherTests
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub RejectionSendsTheVoucherBack(ByVal strScr As String)
         Confirm(strScr, strScr)
-        Assert.Equal("P004", Codes(Check(strScr, "R")(1)))
+        Assert.Equal("P004", Codes(Check("OM_MiscTrans_" & strScr, ScrReq(strScr), "R")(1)))
         Assert.Equal("NYY", Sql("SELECT Approve || Reject || SendToEdit FROM INT_tMiscTxnHdr WHERE FASTxnID = '1'"))
     End Sub
 
@@ -90,25 +75,25 @@ Public Class BankVoucherTests
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub ViewModifyWithADeletedLineAndFetches(ByVal strScr As String)
         Confirm(strScr, strScr)
-        Assert.Equal(3, Lines(Pick(Screen(strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "V", "FASTxnID", "1"))(1), "//TranDet_GrdXml")))
-        Dim arrRtn() As String = Screen(strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "M", "FASTxnID", "1"))
+        Assert.Equal(3, Lines(Pick(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "V", "FASTxnID", "1"))(1), "//TranDet_GrdXml")))
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "M", "FASTxnID", "1"))
         Assert.Equal("Unauthorised", Pick(arrRtn(1), "//evRecStatus"))
-        arrRtn = Screen(strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "MC", "TranDet_GrdXml", strGrid, "TranDet_DelRows", strDelRow), "False")
+        arrRtn = Screen("OM_MiscTrans_" & strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "MC", "TranDet_GrdXml", strGrid, "TranDet_DelRows", strDelRow), "False")
         Assert.Equal("-1 P023", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal("4100 1120", Sql("SELECT GROUP_CONCAT(GlHeadId, ' ') FROM INT_tMiscTxnDet WHERE FASTxnID = '1'"))
         Assert.Equal("1000 1000", Sql("SELECT GROUP_CONCAT(CAST(Amount AS INTEGER), ' ') FROM INT_tInstLdgr WHERE FASTxnID = '1'"))
-        Assert.Equal("1", Pick(Screen(strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//INT_tMiscTxnHdr/FASTxnID"))
-        Assert.Equal("Err013", Codes(Screen(strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
+        Assert.Equal("1", Pick(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//INT_tMiscTxnHdr/FASTxnID"))
+        Assert.Equal("Err013", Codes(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
     End Sub
 
     <Theory>
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub DraftIsSavedFetchedSavedAgainAndConfirmed(ByVal strScr As String)
-        Assert.Equal("P005", Codes(Screen(strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "NF"), "False")(1)))
-        Dim arrRtn() As String = Screen(strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "G", "HDU_PK_ID", "1"))
+        Assert.Equal("P005", Codes(Screen("OM_MiscTrans_" & strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "NF"), "False")(1)))
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "G", "HDU_PK_ID", "1"))
         Assert.Equal("-1", arrRtn(0))
-        Assert.Equal("P005", Codes(Screen(strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GF"), "False")(1)))
-        Assert.Equal("P023", Codes(Screen(strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GC"), "False")(1)))
+        Assert.Equal("P005", Codes(Screen("OM_MiscTrans_" & strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GF"), "False")(1)))
+        Assert.Equal("P023", Codes(Screen("OM_MiscTrans_" & strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GC"), "False")(1)))
         Assert.Equal("0 1", Sql("SELECT (SELECT COUNT(*) FROM TTDraft) || ' ' || (SELECT COUNT(*) FROM TTUnAuth)"))
     End Sub
 
@@ -116,27 +101,27 @@ Public Class BankVoucherTests
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub DeleteRemovesAnUnapprovedVoucherOnly(ByVal strScr As String)
         Confirm(strScr, strScr)
-        Dim arrRtn() As String = Screen(strScr, "FnDeleteFrmDB", ScrReq(strScr, "evOprtnTag", "D", "FASTxnID", "1"))
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnDeleteFrmDB", ScrReq(strScr, "evOprtnTag", "D", "FASTxnID", "1"))
         Assert.Equal("-1 P002", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tMiscTxnDet) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
         Confirm(strScr, strScr & "A")
-        Assert.Equal("V099", Codes(Screen(strScr, "FnDeleteFrmDB", ScrReq(strScr, "evOprtnTag", "D", "FASTxnID", "2"))(1)))
+        Assert.Equal("V099", Codes(Screen("OM_MiscTrans_" & strScr, "FnDeleteFrmDB", ScrReq(strScr, "evOprtnTag", "D", "FASTxnID", "2"))(1)))
     End Sub
 
     <Theory>
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub PrintAnswersTheReportUrlAndConfirmTheReference(ByVal strScr As String)
         Confirm(strScr, strScr & "A")
-        Dim arrRtn() As String = Screen(strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "P", "FASTxnID", "1"), "False")
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "P", "FASTxnID", "1"), "False")
         Assert.Equal("http://localhost/reports/FAS/VoucherList?BrID=001&VchrDt=15-Dec-2026&VchrType=JVP&OptionType=ALL&FromNo=1&ToNo=Null&Format=PDF", Pick(arrRtn(1), "//URL"))
-        Assert.Equal("V002", Codes(Screen(strScr, "FnLSASMSG", ScrReq(strScr, "evOprtnTag", "P"), "False")(1)))
-        Assert.Equal({"001/1", "1"}, Screen(strScr, "FnLSASMSG", ScrReq(strScr, "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
+        Assert.Equal("V002", Codes(Screen("OM_MiscTrans_" & strScr, "FnLSASMSG", ScrReq(strScr, "evOprtnTag", "P"), "False")(1)))
+        Assert.Equal({"001/1", "1"}, Screen("OM_MiscTrans_" & strScr, "FnLSASMSG", ScrReq(strScr, "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
     End Sub
 
     <Theory>
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub FieldEventAndLists(ByVal strScr As String)
-        Assert.Equal("HideKeyFlds", Pick(Screen(strScr, "FnCallFrmUIEvent", ScrReq(strScr), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
+        Assert.Equal("HideKeyFlds", Pick(Screen("OM_MiscTrans_" & strScr, "FnCallFrmUIEvent", ScrReq(strScr), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
         Assert.Contains("<ItemId>TRF</ItemId>", CStr(CallScreen("OM_MiscTrans_" & strScr, "FnRtnListItem", ScrReq(strScr), "TSKTY")))
         Assert.Contains("<ItemId>INR</ItemId>", CStr(CallScreen("OM_MiscTrans_" & strScr, "FnRtnListItem", ScrReq(strScr), "CY")))
     End Sub
@@ -145,7 +130,7 @@ Public Class BankVoucherTests
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub UnbalancedVoucherIsRefusedAndNothingWritten(ByVal strScr As String)
         Dim strLines As String = Pick(ScrReq(strScr), "//TranDet_GrdXml").Replace("CrAmt=""1500""", "CrAmt=""1400""")
-        Dim arrRtn() As String = Screen(strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "NC", "TranDet_GrdXml", strLines), "False")
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "NC", "TranDet_GrdXml", strLines), "False")
         Assert.Equal("0 V006", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
     End Sub

@@ -4,33 +4,18 @@
 ' 1110 by 1000 and the sundry deposit SD0100001 by 500; its header names the pre-advance payment
 ' PA001 (2000 open; PA002: 800 open).
 Public Class BulkVoucherTests
-    Inherits ScreenTest
+    Inherits VoucherTest
 
-    Private Const strKey As String = "0|1|15-Dec-2026"
     Private Const strGrid As String = "<NewDataSet><ITEMDET TxnInsGrpSlNo=""1"" TxnIDHdr=""1"" BrID=""001"" PrdID=""4100"" AcctID="""" GLHeadID=""4100"" TxnType=""Debit"" DrAmt=""1000"" CrAmt=""0"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Stationery"" OptnTypeID=""TRF"" BOID="""" CBOEMI=""N"" TTNDAcctlsas="""" GrdRecStatus=""U"" />" &
         "<ITEMDET TxnInsGrpSlNo=""2"" TxnIDHdr=""2"" BrID=""001"" PrdID=""1110"" AcctID="""" GLHeadID=""1110"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""1000"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Paid in cash"" OptnTypeID=""TRF"" BOID="""" CBOEMI=""N"" TTNDAcctlsas="""" GrdRecStatus=""U"" /></NewDataSet>"
     Private Const strDelRow As String = "<ITEMDET TxnInsGrpSlNo=""3"" TxnIDHdr=""1"" BrID=""001"" PrdID=""SD01"" AcctID=""SD0100001"" GLHeadID=""2100"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""500"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration="""" OptnTypeID=""TRF"" BOID="""" CBOEMI=""N"" TTNDAcctlsas="""" GrdRecStatus=""U"" />"
 
-    Private Shared Function Screen(ByVal strScreen As String, ByVal strEntry As String, ByVal strRequest As String, ByVal ParamArray arrExtra() As String) As String()
-        Return CType(CallScreen(strScreen, strEntry, strRequest, arrExtra), String())
-    End Function
     ' The sample request for a menu, with the named elements changed.
     Private Shared Function Bulk(ByVal strMnuID As String, ByVal ParamArray arrPairs() As String) As String
         Return Again(Req("MiscTrans_bulk", "evMnuId", strMnuID), arrPairs)
     End Function
     Private Shared Function Confirm(ByVal strScreen As String, ByVal strMnuID As String, ByVal ParamArray arrPairs() As String) As String()
         Return Screen(strScreen, "FnSetToDB", Again(Bulk(strMnuID, "evOprtnTag", "NC"), arrPairs), "False")
-    End Function
-    ' The checker's approval (A) or rejection (R) of the queued voucher strID.
-    Private Shared Function Check(ByVal strScreen As String, ByVal strMnuID As String, ByVal strTag As String, Optional ByVal strID As String = "1") As String()
-        Dim arrQueued() As String = Screen(strScreen, "FnFetchFrmDB", Bulk(strMnuID, "evOprtnTag", "U", "evUsrId", "CHECKER1", "evDateTime", "2026121511000" & strID, "HDU_PK_ID", "0|" & strID & "|15-Dec-2026"))
-        Return Screen(strScreen, "FnSetToDB", Again(arrQueued(1), "evOprtnTag", strTag), "False")
-    End Function
-    Private Shared Function Lines(ByVal strGridXml As String) As Integer
-        Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strGridXml).Tables(0).Rows.Count
-    End Function
-    Private Shared Function Count(ByVal strSql As String) As Long
-        Return CLng(Sql(strSql))
     End Function
 
     <Theory>
@@ -63,7 +48,7 @@ Public Class BulkVoucherTests
     <InlineData("OM_MiscTrans_CRV_bulk", "BULKCRV")>
     Public Sub ApprovalPostsAdjustsThePreAdvancePaymentAndClearsTheQueue(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID)
-        Dim arrRtn() As String = Check(strScreen, strMnuID, "A")
+        Dim arrRtn() As String = Check(strScreen, Bulk(strMnuID), "A")
         Assert.Equal("-1 P003 P042", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal("Ledger posting: pre-advance payment PA001 adjusted by 1500, 500 outstanding", Pick(arrRtn(1), "//Msg[@Code='P042']"))
         Assert.Equal("3 0 Y", Sql("SELECT (SELECT COUNT(*) FROM FAS_tGLPosting) || ' ' || (SELECT COUNT(*) FROM TTUnAuth) || ' ' || (SELECT Approve FROM INT_tMiscTxnHdr)"))
@@ -75,7 +60,7 @@ Public Class BulkVoucherTests
     <InlineData("OM_MiscTrans_CRV_bulk", "BULKCRV")>
     Public Sub RejectionSendsTheVoucherBack(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID)
-        Assert.Equal("P004", Codes(Check(strScreen, strMnuID, "R")(1)))
+        Assert.Equal("P004", Codes(Check(strScreen, Bulk(strMnuID), "R")(1)))
         Assert.Equal("NYY R", Sql("SELECT Approve || Reject || SendToEdit || ' ' || (SELECT Status FROM TTUnAuth) FROM INT_tMiscTxnHdr"))
     End Sub
 
@@ -161,12 +146,12 @@ Public Class BulkVoucherTests
         Confirm("OM_MiscTrans_bulk", "BULKJV", "preadvpay", "PA002")
         Confirm("OM_MiscTrans_bulk", "BULKJV", "preadvpay", "PA002")
         Confirm("OM_MiscTrans_bulk", "BULKJV", "preadvpay", "")
-        Assert.Equal("P003 P042", Codes(Check("OM_MiscTrans_bulk", "BULKJV", "A", "1")(1)))
+        Assert.Equal("P003 P042", Codes(Check("OM_MiscTrans_bulk", Bulk("BULKJV"), "A", "1")(1)))
         Assert.Equal("800 C 800", Sql("SELECT CAST(AdjAmt AS INTEGER) || ' ' || Status || ' ' || (SELECT CAST(SUM(Amount) AS INTEGER) FROM FAS_tPreAdvAdj WHERE FASTxnID = '1') FROM FAS_tPreAdvPay WHERE PreAdvId = 'PA002'"))
-        Dim arrRtn() As String = Check("OM_MiscTrans_bulk", "BULKJV", "A", "2")
+        Dim arrRtn() As String = Check("OM_MiscTrans_bulk", Bulk("BULKJV"), "A", "2")
         Assert.Equal("0 V600", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal("N 1", Sql("SELECT Approve || ' ' || (SELECT COUNT(*) FROM TTUnAuth WHERE ScrMVal = '0|2|15-Dec-2026') FROM INT_tMiscTxnHdr WHERE FASTxnID = '2'"))
-        arrRtn = Check("OM_MiscTrans_bulk", "BULKJV", "A", "3")
+        arrRtn = Check("OM_MiscTrans_bulk", Bulk("BULKJV"), "A", "3")
         Assert.Equal("-1 P003", arrRtn(0) & " " & Codes(arrRtn(1)))
     End Sub
 

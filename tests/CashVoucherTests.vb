@@ -4,9 +4,8 @@
 ' 4100 and 500 to the sundry deposit SD0100001 (head 2100) out of cash 1110 (1500); every screen
 ' takes the same request, so each test runs over the four.
 Public Class CashVoucherTests
-    Inherits ScreenTest
+    Inherits VoucherTest
 
-    Private Const strKey As String = "0|1|15-Dec-2026"
     Private Const strGrid As String = "<NewDataSet><ITEMDET TxnInsGrpSlNo=""1"" TxnIDHdr=""1"" BrID=""001"" PrdID=""4100"" AcctID="""" GLHeadID=""4100"" TxnType=""Debit"" DrAmt=""1000"" CrAmt=""0"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Stationery"" OptnTypeID=""CSH"" BOID="""" TTNDAcctlsas="""" GrdRecStatus=""U"" />" &
         "<ITEMDET TxnInsGrpSlNo=""3"" TxnIDHdr=""2"" BrID=""001"" PrdID=""1110"" AcctID="""" GLHeadID=""1110"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""1000"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Paid in cash"" OptnTypeID=""CSH"" BOID="""" TTNDAcctlsas="""" GrdRecStatus=""U"" /></NewDataSet>"
     Private Const strDelRow As String = "<ITEMDET TxnInsGrpSlNo=""2"" TxnIDHdr=""1"" BrID=""001"" PrdID=""SD01"" AcctID=""SD0100001"" GLHeadID=""2100"" TxnType=""Debit"" DrAmt=""500"" CrAmt=""0"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration="""" OptnTypeID=""CSH"" BOID="""" TTNDAcctlsas="""" GrdRecStatus=""U"" />"
@@ -15,27 +14,13 @@ Public Class CashVoucherTests
     Private Shared Function R(ByVal strScr As String, ByVal ParamArray arrPairs() As String) As String
         Return Req("CashVoucher", {"evScrId", "MiscTrans_" & strScr, "evMnuId", strScr}.Concat(arrPairs).ToArray())
     End Function
-    Private Shared Function Screen(ByVal strScr As String, ByVal strEntry As String, ByVal strRequest As String, ByVal ParamArray arrExtra() As String) As String()
-        Return CType(CallScreen("OM_MiscTrans_" & strScr, strEntry, strRequest, arrExtra), String())
-    End Function
     Private Shared Function Confirm(ByVal strScr As String, ByVal strMnuID As String) As String()
-        Return Screen(strScr, "FnSetToDB", R(strScr, "evOprtnTag", "NC", "evMnuId", strMnuID), "False")
-    End Function
-    ' The checker's approval (A) or rejection (R) of the queued voucher 1.
-    Private Shared Function Check(ByVal strScr As String, ByVal strTag As String) As String()
-        Dim arrQueued() As String = Screen(strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "U", "evUsrId", "CHECKER1", "evDateTime", "20261215110000", "HDU_PK_ID", strKey))
-        Return Screen(strScr, "FnSetToDB", Again(arrQueued(1), "evOprtnTag", strTag), "False")
-    End Function
-    Private Shared Function Lines(ByVal strGridXml As String) As Integer
-        Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strGridXml).Tables(0).Rows.Count
-    End Function
-    Private Shared Function Count(ByVal strSql As String) As Long
-        Return CLng(Sql(strSql))
+        Return Screen("OM_MiscTrans_" & strScr, "FnSetToDB", R(strScr, "evOprtnTag", "NC", "evMnuId", strMnuID), "False")
     End Function
 
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
     Public Sub InitPageFillsTheSessionDefaults(ByVal strScr As String)
-        Dim arrRtn() As String = Screen(strScr, "FnInitPage", R(strScr))
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnInitPage", R(strScr))
         Assert.Equal("-1", arrRtn(0))
         Assert.Equal("001 INR 15-Dec-2026 001", Pick(arrRtn(1), "//INT_tMiscTxnDet/BrId") & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/TxnCyID") & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/ValueDt") & " " & Pick(arrRtn(1), "//OprBrID"))
     End Sub
@@ -44,9 +29,9 @@ Public Class CashVoucherTests
     ' cash amount goes; an inter-branch transaction's number brings its lines.
     <Theory, InlineData("CPV", "Credit 1110 CSH 1500/"), InlineData("CPVSO", "Credit 1110 CSH 1500/"), InlineData("CRV", "Debit 1110 CSH /1500"), InlineData("CRVSO", "Debit 1110 CSH /1500")>
     Public Sub NewGivesTheCashLineOrAnIBTsLines(ByVal strScr As String, ByVal strLine As String)
-        Dim arrRtn() As String = Screen(strScr, "FnFetchFrmDB", R(strScr))
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", R(strScr))
         Assert.Equal(strLine, Pick(arrRtn(1), "//INT_tMiscTxnDet/TxnType") & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/GlHeadID") & " " & Pick(arrRtn(1), "//INT_tMiscTxnDet/OptnTypeID") & " " & Pick(arrRtn(1), "//TBLCONTROL/CrAmt") & "/" & Pick(arrRtn(1), "//TBLCONTROL/DrAmt"))
-        Assert.Equal(2, Lines(Pick(Screen(strScr, "FnFetchFrmDB", R(strScr, "IBTNo", "IBT7001"))(1), "//TranDet_GrdXml")))
+        Assert.Equal(2, Lines(Pick(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", R(strScr, "IBTNo", "IBT7001"))(1), "//TranDet_GrdXml")))
     End Sub
 
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
@@ -66,7 +51,7 @@ Public Class CashVoucherTests
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
     Public Sub ApprovalPaysOutOfCashAndClearsTheQueue(ByVal strScr As String)
         Confirm(strScr, strScr)
-        Dim arrRtn() As String = Check(strScr, "A")
+        Dim arrRtn() As String = Check("OM_MiscTrans_" & strScr, R(strScr), "A")
         Assert.Equal("-1 P003", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal("1000 -500 -1500", Sql("SELECT GROUP_CONCAT(Balance, ' ') FROM (SELECT CAST(Balance AS INTEGER) AS Balance FROM FAS_tGLBal WHERE BrId = '001' AND GLHeadId IN ('4100', '2100', '1110') ORDER BY GLHeadId DESC)"))
         Assert.Equal(-500.0, CDbl(Sql("SELECT Balance FROM FAS_tAcctMst WHERE AcctId = 'SD0100001'")))
@@ -76,31 +61,31 @@ Public Class CashVoucherTests
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
     Public Sub RejectionSendsTheVoucherBack(ByVal strScr As String)
         Confirm(strScr, strScr)
-        Assert.Equal("P004", Codes(Check(strScr, "R")(1)))
+        Assert.Equal("P004", Codes(Check("OM_MiscTrans_" & strScr, R(strScr), "R")(1)))
         Assert.Equal("NYY", Sql("SELECT Approve || Reject || SendToEdit FROM INT_tMiscTxnHdr WHERE FASTxnID = '1'"))
     End Sub
 
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
     Public Sub ViewModifyWithADeletedLineAndFetches(ByVal strScr As String)
         Confirm(strScr, strScr)
-        Assert.Equal(3, Lines(Pick(Screen(strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "V", "FASTxnID", "1"))(1), "//TranDet_GrdXml")))
-        Dim arrRtn() As String = Screen(strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "M", "FASTxnID", "1"))
+        Assert.Equal(3, Lines(Pick(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "V", "FASTxnID", "1"))(1), "//TranDet_GrdXml")))
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "M", "FASTxnID", "1"))
         Assert.Equal("Unauthorised", Pick(arrRtn(1), "//evRecStatus"))
-        arrRtn = Screen(strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "MC", "TranDet_GrdXml", strGrid, "TranDet_DelRows", strDelRow), "False")
+        arrRtn = Screen("OM_MiscTrans_" & strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "MC", "TranDet_GrdXml", strGrid, "TranDet_DelRows", strDelRow), "False")
         Assert.Equal("-1 P023", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal("1:1000 3:1000", Sql("SELECT GROUP_CONCAT(TxnInsGrpSlNo || ':' || CAST(TxnAmt AS INTEGER), ' ') FROM INT_tMiscTxnDet WHERE FASTxnID = '1'"))
         Assert.Equal("GL GL", Sql("SELECT GROUP_CONCAT(Ldgr, ' ') FROM INT_tInstLdgr WHERE FASTxnID = '1'"))
-        Assert.Equal(2, Lines(Pick(Screen(strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//TranDet_GrdXml")))
-        Assert.Equal("Err013", Codes(Screen(strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
+        Assert.Equal(2, Lines(Pick(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//TranDet_GrdXml")))
+        Assert.Equal("Err013", Codes(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
     End Sub
 
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
     Public Sub DraftIsSavedFetchedSavedAgainAndConfirmed(ByVal strScr As String)
-        Assert.Equal("P005", Codes(Screen(strScr, "FnSetToDB", R(strScr, "evOprtnTag", "NF"), "False")(1)))
-        Dim arrRtn() As String = Screen(strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "G", "HDU_PK_ID", "1"))
+        Assert.Equal("P005", Codes(Screen("OM_MiscTrans_" & strScr, "FnSetToDB", R(strScr, "evOprtnTag", "NF"), "False")(1)))
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "G", "HDU_PK_ID", "1"))
         Assert.Equal(3, Lines(Pick(arrRtn(1), "//TranDet_GrdXml")))
-        Assert.Equal("P005", Codes(Screen(strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GF"), "False")(1)))
-        arrRtn = Screen(strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GC"), "False")
+        Assert.Equal("P005", Codes(Screen("OM_MiscTrans_" & strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GF"), "False")(1)))
+        arrRtn = Screen("OM_MiscTrans_" & strScr, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GC"), "False")
         Assert.Equal("-1 P023", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM TTDraft"))
         Assert.Equal(1L, Count("SELECT COUNT(*) FROM TTUnAuth"))
@@ -109,26 +94,26 @@ Public Class CashVoucherTests
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
     Public Sub DeleteRemovesAnUnapprovedVoucherOnly(ByVal strScr As String)
         Confirm(strScr, strScr)
-        Dim arrRtn() As String = Screen(strScr, "FnDeleteFrmDB", R(strScr, "evOprtnTag", "D", "FASTxnID", "1"))
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnDeleteFrmDB", R(strScr, "evOprtnTag", "D", "FASTxnID", "1"))
         Assert.Equal("-1 P002", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tMiscTxnDet) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
         Confirm(strScr, strScr & "A")
-        Assert.Equal("V099", Codes(Screen(strScr, "FnDeleteFrmDB", R(strScr, "evOprtnTag", "D", "FASTxnID", "2"))(1)))
+        Assert.Equal("V099", Codes(Screen("OM_MiscTrans_" & strScr, "FnDeleteFrmDB", R(strScr, "evOprtnTag", "D", "FASTxnID", "2"))(1)))
     End Sub
 
     ' Printing answers the voucher list's URL; FnLSASMSG (not on CRVSO) answers the reference.
     <Theory, InlineData("CPV", True), InlineData("CPVSO", True), InlineData("CRV", True), InlineData("CRVSO", False)>
     Public Sub PrintAnswersTheReportUrlAndConfirmTheReference(ByVal strScr As String, ByVal blnLSAS As Boolean)
         Confirm(strScr, strScr & "A")
-        Dim arrRtn() As String = Screen(strScr, "FnSetToDB", R(strScr, "evOprtnTag", "P", "FASTxnID", "1"), "False")
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnSetToDB", R(strScr, "evOprtnTag", "P", "FASTxnID", "1"), "False")
         Assert.Equal("http://localhost/reports/FAS/VoucherList?BrID=001&VchrDt=15-Dec-2026&VchrType=JVP&OptionType=ALL&FromNo=1&ToNo=Null&Format=PDF", Pick(arrRtn(1), "//URL"))
-        Assert.Equal("V002", Codes(Screen(strScr, "FnSetToDB", R(strScr, "evOprtnTag", "P"), "False")(1)))
-        If blnLSAS Then Assert.Equal({"001/1", "1"}, Screen(strScr, "FnLSASMSG", R(strScr, "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
+        Assert.Equal("V002", Codes(Screen("OM_MiscTrans_" & strScr, "FnSetToDB", R(strScr, "evOprtnTag", "P"), "False")(1)))
+        If blnLSAS Then Assert.Equal({"001/1", "1"}, Screen("OM_MiscTrans_" & strScr, "FnLSASMSG", R(strScr, "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
     End Sub
 
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
     Public Sub FieldEventAndLists(ByVal strScr As String)
-        Assert.Equal("HideKeyFlds", Pick(Screen(strScr, "FnCallFrmUIEvent", R(strScr), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
+        Assert.Equal("HideKeyFlds", Pick(Screen("OM_MiscTrans_" & strScr, "FnCallFrmUIEvent", R(strScr), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
         Assert.Contains("<ItemId>CSH</ItemId>", CStr(CallScreen("OM_MiscTrans_" & strScr, "FnRtnListItem", R(strScr), "TSKTY")))
         Assert.Contains("<ItemId>INR</ItemId>", CStr(CallScreen("OM_MiscTrans_" & strScr, "FnRtnListItem", R(strScr), "CY")))
     End Sub
@@ -136,7 +121,7 @@ Public Class CashVoucherTests
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
     Public Sub UnbalancedVoucherIsRefusedAndNothingWritten(ByVal strScr As String)
         Dim strLines As String = Pick(R(strScr), "//TranDet_GrdXml").Replace("CrAmt=""1500""", "CrAmt=""1400""")
-        Dim arrRtn() As String = Screen(strScr, "FnSetToDB", R(strScr, "evOprtnTag", "NC", "TranDet_GrdXml", strLines), "False")
+        Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnSetToDB", R(strScr, "evOprtnTag", "NC", "TranDet_GrdXml", strLines), "False")
         Assert.Equal("0 V006", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
     End Sub

@@ -4,20 +4,11 @@
 ' TDS 10% past 30000): 4500 Dr 45000, 1130 Dr 7000, the menu's bank/cash Cr 52000, then 4500
 ' Dr 5000, 2410 (TDS) Cr 5000.
 Public Class ServiceTaxTests
-    Inherits ScreenTest
+    Inherits VoucherTest
 
-    Private Const strKey As String = "0|1|15-Dec-2026"
 
-    Private Shared Function Screen(ByVal strScreen As String, ByVal strEntry As String, ByVal strRequest As String, ByVal ParamArray arrExtra() As String) As String()
-        Return CType(CallScreen(strScreen, strEntry, strRequest, arrExtra), String())
-    End Function
     Private Shared Function Confirm(ByVal strScreen As String, ByVal strMnuID As String) As String()
         Return Screen(strScreen, "FnSetToDB", Req("ServiceTaxTxn", "evOprtnTag", "NC", "evMnuId", strMnuID), "False")
-    End Function
-    ' The checker's approval (A) or rejection (R) of the queued voucher 1.
-    Private Shared Function Check(ByVal strScreen As String, ByVal strMnuID As String, ByVal strTag As String) As String()
-        Dim arrQueued() As String = Screen(strScreen, "FnFetchFrmDB", Req("ServiceTaxTxn", "evOprtnTag", "U", "evMnuId", strMnuID, "evUsrId", "CHECKER1", "evDateTime", "20261215110000", "HDU_PK_ID", strKey))
-        Return Screen(strScreen, "FnSetToDB", Again(arrQueued(1), "evOprtnTag", strTag), "False")
     End Function
     ' A new voucher's lines (N) as "head side amount" text, with the header's tax figures.
     Private Shared Function NewLines(ByVal strScreen As String, ByVal ParamArray arrPairs() As String) As String
@@ -25,9 +16,6 @@ Public Class ServiceTaxTests
         Dim dsLines As System.Data.DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Pick(arrRtn(1), "//TranDet_GrdXml"))
         Dim strLines As String = String.Join(", ", dsLines.Tables(0).Rows.Cast(Of System.Data.DataRow).Select(Function(r As System.Data.DataRow) r("GLHeadID") & " " & r("TxnType") & " " & If(r("TxnType") = "Debit", r("DrAmt"), r("CrAmt"))))
         Return "ST " & Pick(arrRtn(1), "//STApp") & Pick(arrRtn(1), "//STAmt") & " TDS " & Pick(arrRtn(1), "//TDSApp") & Pick(arrRtn(1), "//TDSAmt") & " gross " & Pick(arrRtn(1), "//STGrossAmt") & ": " & strLines
-    End Function
-    Private Shared Function Count(ByVal strSql As String) As Long
-        Return CLng(Sql(strSql))
     End Function
 
     <Theory>
@@ -97,7 +85,7 @@ Public Class ServiceTaxTests
     <InlineData("OM_ServiceTaxTxn_SO", "STTXNSO")>
     Public Sub ApprovalByAnotherUserPostsTheTaxLines(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID)
-        Dim arrRtn() As String = Check(strScreen, strMnuID, "A")
+        Dim arrRtn() As String = Check(strScreen, Req("ServiceTaxTxn", "evMnuId", strMnuID), "A")
         Assert.Equal("-1 P003", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal("7000 5000 0", Sql("SELECT GROUP_CONCAT(CAST(Balance AS INTEGER), ' ') FROM (SELECT Balance FROM FAS_tGLBal WHERE BrId = '001' AND GLHeadId IN ('1130', '2410') ORDER BY GLHeadId)") & " " & Sql("SELECT COUNT(*) FROM TTUnAuth"))
     End Sub
@@ -108,7 +96,7 @@ Public Class ServiceTaxTests
     <InlineData("OM_ServiceTaxTxn_SO", "STTXNSO")>
     Public Sub RejectionSendsTheVoucherBack(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID)
-        Assert.Equal("P004", Codes(Check(strScreen, strMnuID, "R")(1)))
+        Assert.Equal("P004", Codes(Check(strScreen, Req("ServiceTaxTxn", "evMnuId", strMnuID), "R")(1)))
         Assert.Equal("NYY", Sql("SELECT Approve || Reject || SendToEdit FROM INT_tMiscTxnHdr WHERE FASTxnID = '1'"))
     End Sub
 

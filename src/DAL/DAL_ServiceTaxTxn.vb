@@ -1,4 +1,3 @@
-Imports Microsoft.VisualBasic
 Namespace Global.WELNONO.FAS.DAL
     ' The service tax vouchers: a payment for a service booked to an expense head, with the service
     ' tax paid on it and the TDS kept back. The expense head's rule (FAS_tSTRule) gives the rates,

@@ -2,24 +2,12 @@
 ' The TDS voucher (OM_MiscTransTDS), the bank-office entry (OM_BOEntry) and the standing-order
 ' voucher (OM_MiscTrans_SO), each through its sample request (three lines, one a credit to the
 ' sundry deposit SD0100001). Each menu needs approval; its "A" twin posts at once.
-Public Class Issue5aTests
-    Inherits ScreenTest
+Public Class TdsBOEntrySOTests
+    Inherits VoucherTest
 
-    Private Const strKey As String = "0|1|15-Dec-2026"
 
-    Private Shared Function Screen(ByVal strScreen As String, ByVal strEntry As String, ByVal strRequest As String, ByVal ParamArray arrExtra() As String) As String()
-        Return CType(CallScreen("OM_" & strScreen, strEntry, strRequest, arrExtra), String())
-    End Function
     Private Shared Function Confirm(ByVal strScreen As String, ByVal strMnuID As String) As String()
-        Return Screen(strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "NC", "evMnuId", strMnuID), "False")
-    End Function
-    ' The checker's approval (A) or rejection (R) of the queued voucher 1.
-    Private Shared Function Check(ByVal strScreen As String, ByVal strTag As String) As String()
-        Dim arrQueued() As String = Screen(strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "U", "evUsrId", "CHECKER1", "evDateTime", "20261215110000", "HDU_PK_ID", strKey))
-        Return Screen(strScreen, "FnSetToDB", Again(arrQueued(1), "evOprtnTag", strTag), "False")
-    End Function
-    Private Shared Function Count(ByVal strSql As String) As Long
-        Return CLng(Sql(strSql))
+        Return Screen("OM_" & strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "NC", "evMnuId", strMnuID), "False")
     End Function
 
     <Theory>
@@ -27,7 +15,7 @@ Public Class Issue5aTests
     <InlineData("BOEntry", "//SAM_tBOEntity/InstrDt")>
     <InlineData("MiscTrans_SO", "//INT_tMiscTxnDet/ValueDt")>
     Public Sub InitPageFillsTheBusinessDate(ByVal strScreen As String, ByVal strPath As String)
-        Dim arrRtn() As String = Screen(strScreen, "FnInitPage", Req(strScreen))
+        Dim arrRtn() As String = Screen("OM_" & strScreen, "FnInitPage", Req(strScreen))
         Assert.Equal("-1 15-Dec-2026", arrRtn(0) & " " & Pick(arrRtn(1), strPath))
     End Sub
 
@@ -38,8 +26,8 @@ Public Class Issue5aTests
     <InlineData("BOEntry", "//SAM_tBOEntity/InsGrpID", "0", 3)>
     <InlineData("MiscTrans_SO", "//INT_tMiscTxnDet/GlHeadID", "4100", 2)>
     Public Sub NewGivesTheScreensDefaults(ByVal strScreen As String, ByVal strPath As String, ByVal strValue As String, ByVal intIBTLines As Integer)
-        Assert.Equal(strValue, Pick(Screen(strScreen, "FnFetchFrmDB", Req(strScreen))(1), strPath))
-        Dim strGrid As String = Pick(Screen(strScreen, "FnFetchFrmDB", Req(strScreen, "IBTNo", "IBT7001"))(1), "//TranDet_GrdXml")
+        Assert.Equal(strValue, Pick(Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen))(1), strPath))
+        Dim strGrid As String = Pick(Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen, "IBTNo", "IBT7001"))(1), "//TranDet_GrdXml")
         Assert.Equal(intIBTLines, New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strGrid).Tables(0).Rows.Count)
     End Sub
 
@@ -64,7 +52,7 @@ Public Class Issue5aTests
     <InlineData("MiscTrans_SO", "MISCSO", 500.0)>
     Public Sub ApprovalPostsTheVoucherAndClearsTheQueue(ByVal strScreen As String, ByVal strMnuID As String, ByVal dblBalance As Double)
         Confirm(strScreen, strMnuID)
-        Dim arrRtn() As String = Check(strScreen, "A")
+        Dim arrRtn() As String = Check("OM_" & strScreen, Req(strScreen), "A")
         Assert.Equal("-1 P003", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(dblBalance, CDbl(Sql("SELECT Balance FROM FAS_tAcctMst WHERE AcctId = 'SD0100001'")))
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM TTUnAuth"))
@@ -76,7 +64,7 @@ Public Class Issue5aTests
     <InlineData("MiscTrans_SO", "MISCSO")>
     Public Sub RejectionSendsTheVoucherBack(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID)
-        Assert.Equal("P004", Codes(Check(strScreen, "R")(1)))
+        Assert.Equal("P004", Codes(Check("OM_" & strScreen, Req(strScreen), "R")(1)))
         Assert.Equal("NYY", CStr(Sql("SELECT Approve || Reject || SendToEdit FROM INT_tMiscTxnHdr WHERE FASTxnID = '1'")))
     End Sub
 
@@ -89,21 +77,21 @@ Public Class Issue5aTests
     Public Sub ViewModifyWithADeletedLineAndFetches(ByVal strScreen As String, ByVal strMnuID As String, ByVal strModifyCode As String)
         Confirm(strScreen, strMnuID)
         Dim xmlGrid As New XmlDocument
-        xmlGrid.LoadXml(Pick(Screen(strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "V", "FASTxnID", "1"))(1), "//TranDet_GrdXml"))
+        xmlGrid.LoadXml(Pick(Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "V", "FASTxnID", "1"))(1), "//TranDet_GrdXml"))
         Dim arrLines As XmlNodeList = xmlGrid.SelectNodes("//ITEMDET")
         Assert.Equal(3, arrLines.Count)
         ' The third line is deleted; the first is cut down to the second's credit.
         Dim strDelRow As String = arrLines(2).OuterXml
         arrLines(2).ParentNode.RemoveChild(arrLines(2))
         CType(arrLines(0), XmlElement).SetAttribute("DrAmt", CType(arrLines(1), XmlElement).GetAttribute("CrAmt"))
-        Dim arrRtn() As String = Screen(strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "M", "FASTxnID", "1"))
+        Dim arrRtn() As String = Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "M", "FASTxnID", "1"))
         Assert.Equal(strModifyCode, Codes(arrRtn(1)))
-        arrRtn = Screen(strScreen, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "MC", "TranDet_GrdXml", xmlGrid.OuterXml, "TranDet_DelRows", strDelRow), "False")
+        arrRtn = Screen("OM_" & strScreen, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "MC", "TranDet_GrdXml", xmlGrid.OuterXml, "TranDet_DelRows", strDelRow), "False")
         Assert.Equal("-1", arrRtn(0))
         Assert.Equal(2L, Count("SELECT COUNT(*) FROM INT_tMiscTxnDet WHERE FASTxnID = '1'"))
         Assert.Equal(2L, Count("SELECT COUNT(*) FROM INT_tInstLdgr WHERE FASTxnID = '1'"))
-        Assert.Equal("1", Pick(Screen(strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//FASTxnID"))
-        Assert.Equal("Err013", Codes(Screen(strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
+        Assert.Equal("1", Pick(Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//FASTxnID"))
+        Assert.Equal("Err013", Codes(Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
     End Sub
 
     <Theory>
@@ -111,11 +99,11 @@ Public Class Issue5aTests
     <InlineData("BOEntry")>
     <InlineData("MiscTrans_SO")>
     Public Sub DraftIsSavedFetchedSavedAgainAndConfirmed(ByVal strScreen As String)
-        Assert.Equal("P005", Codes(Screen(strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "NF"), "False")(1)))
-        Dim arrRtn() As String = Screen(strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "G", "HDU_PK_ID", "1"))
+        Assert.Equal("P005", Codes(Screen("OM_" & strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "NF"), "False")(1)))
+        Dim arrRtn() As String = Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "G", "HDU_PK_ID", "1"))
         Assert.Equal("-1", arrRtn(0))
-        Assert.Equal("P005", Codes(Screen(strScreen, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GF"), "False")(1)))
-        arrRtn = Screen(strScreen, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GC"), "False")
+        Assert.Equal("P005", Codes(Screen("OM_" & strScreen, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GF"), "False")(1)))
+        arrRtn = Screen("OM_" & strScreen, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "GC"), "False")
         Assert.Equal("-1 P023", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM TTDraft"))
     End Sub
@@ -126,11 +114,11 @@ Public Class Issue5aTests
     <InlineData("MiscTrans_SO", "MISCSO")>
     Public Sub DeleteRemovesAnUnapprovedVoucherOnly(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID)
-        Dim arrRtn() As String = Screen(strScreen, "FnDeleteFrmDB", Req(strScreen, "evOprtnTag", "D", "FASTxnID", "1"))
+        Dim arrRtn() As String = Screen("OM_" & strScreen, "FnDeleteFrmDB", Req(strScreen, "evOprtnTag", "D", "FASTxnID", "1"))
         Assert.Equal("-1 P002", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tMiscTxnDet) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
         Confirm(strScreen, strMnuID & "A")
-        Assert.Equal("V099", Codes(Screen(strScreen, "FnDeleteFrmDB", Req(strScreen, "evOprtnTag", "D", "FASTxnID", "2"))(1)))
+        Assert.Equal("V099", Codes(Screen("OM_" & strScreen, "FnDeleteFrmDB", Req(strScreen, "evOprtnTag", "D", "FASTxnID", "2"))(1)))
     End Sub
 
     <Theory>
@@ -139,9 +127,9 @@ Public Class Issue5aTests
     <InlineData("MiscTrans_SO", "MISCSO")>
     Public Sub PrintAnswersTheReportUrlAndNeedsTheVoucherNumber(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID & "A")
-        Dim arrRtn() As String = Screen(strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "P", "FASTxnID", "1"), "False")
+        Dim arrRtn() As String = Screen("OM_" & strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "P", "FASTxnID", "1"), "False")
         Assert.Equal("http://localhost/reports/FAS/VoucherList?BrID=001&VchrDt=15-Dec-2026&VchrType=JVP&OptionType=ALL&FromNo=1&ToNo=Null&Format=PDF", Pick(arrRtn(1), "//URL"))
-        Assert.Equal("V002", Codes(Screen(strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "P"), "False")(1)))
+        Assert.Equal("V002", Codes(Screen("OM_" & strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "P"), "False")(1)))
     End Sub
 
     ' FnLSASMSG (TDS and SO only): the voucher's reference, and V002 without a voucher number.
@@ -150,8 +138,8 @@ Public Class Issue5aTests
     <InlineData("MiscTrans_SO", "MISCSOA")>
     Public Sub ReferenceMessageAnswersTheVouchersReference(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID)
-        Assert.Equal({"001/1", "1"}, Screen(strScreen, "FnLSASMSG", Req(strScreen, "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
-        Assert.Equal("V002", Codes(Screen(strScreen, "FnLSASMSG", Req(strScreen, "evOprtnTag", "P"), "False")(1)))
+        Assert.Equal({"001/1", "1"}, Screen("OM_" & strScreen, "FnLSASMSG", Req(strScreen, "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
+        Assert.Equal("V002", Codes(Screen("OM_" & strScreen, "FnLSASMSG", Req(strScreen, "evOprtnTag", "P"), "False")(1)))
     End Sub
 
     <Theory>
@@ -159,7 +147,7 @@ Public Class Issue5aTests
     <InlineData("BOEntry")>
     <InlineData("MiscTrans_SO")>
     Public Sub FieldEventAndLists(ByVal strScreen As String)
-        Assert.Equal("HideKeyFlds", Pick(Screen(strScreen, "FnCallFrmUIEvent", Req(strScreen), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
+        Assert.Equal("HideKeyFlds", Pick(Screen("OM_" & strScreen, "FnCallFrmUIEvent", Req(strScreen), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
         Assert.Contains("<ItemId>TRF</ItemId>", CStr(CallScreen("OM_" & strScreen, "FnRtnListItem", Req(strScreen), "TSKTY")))
         Assert.Contains("<ItemId>INR</ItemId>", CStr(CallScreen("OM_" & strScreen, "FnRtnListItem", Req(strScreen), "CY")))
     End Sub
@@ -170,7 +158,7 @@ Public Class Issue5aTests
     <InlineData("MiscTrans_SO")>
     Public Sub UnbalancedVoucherIsRefusedAndNothingWritten(ByVal strScreen As String)
         Dim strGrid As String = Pick(Req(strScreen), "//TranDet_GrdXml").Replace("DrAmt=""1", "DrAmt=""2")
-        Dim arrRtn() As String = Screen(strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "NC", "TranDet_GrdXml", strGrid), "False")
+        Dim arrRtn() As String = Screen("OM_" & strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "NC", "TranDet_GrdXml", strGrid), "False")
         Assert.Equal("0 V006", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
     End Sub
@@ -180,7 +168,7 @@ Public Class Issue5aTests
     <InlineData("MiscTransTDS", "MISCTDS")>
     <InlineData("MiscTrans_SO", "MISCSO")>
     Public Sub ConfirmKeepsTheOfficeNote(ByVal strScreen As String, ByVal strMnuID As String)
-        Screen(strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "NC", "Attach", "NOTE-7"), "False")
+        Screen("OM_" & strScreen, "FnSetToDB", Req(strScreen, "evOprtnTag", "NC", "Attach", "NOTE-7"), "False")
         Assert.Equal(strMnuID & " NOTE-7 N", CStr(Sql("SELECT MnuId || ' ' || Attach || ' ' || Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '1'")))
     End Sub
 
