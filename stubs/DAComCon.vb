@@ -39,7 +39,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
             Return True
         End Function
         Public Function FuncRollbackTransaction(ByVal strUnqID As String) As Boolean
-            If Not colTxn.ContainsKey(strUnqID) Then Return False
+            If strUnqID Is Nothing OrElse Not colTxn.ContainsKey(strUnqID) Then Return False
             colTxn(strUnqID).Rollback()
             colTxn.Remove(strUnqID)
             Return True
@@ -48,7 +48,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
         ' what was left uncommitted and closes the connection.
         Public Function FuncCloseConnection(ByVal strUnqID As String) As Boolean
             SyncLock colConn
-                If Not colConn.ContainsKey(strUnqID) Then Return False
+                If strUnqID Is Nothing OrElse Not colConn.ContainsKey(strUnqID) Then Return False
                 colUse(strUnqID) -= 1
                 If colUse(strUnqID) > 0 Then Return True
                 FuncRollbackTransaction(strUnqID)
