@@ -549,8 +549,8 @@ Public Class OM_GLHeadCode
                         dsOM.Tables("Fas_tGlHead").Rows(0)("HasLwLvl") = dsHead.Tables("Table").Rows(0)("HasLwLvl")
                         dsOM.Tables("FAS_tGLCatgMst").Rows(0)("CatgId") = dsHead.Tables("Table").Rows(0)("CatgId")
                         dsOM.Tables("FAS_tGLCatgMst").Rows(0)("CatgName") = dsHead.Tables("Table").Rows(0)("CatgName")
-                        dsOM.Tables("FAS_tGLCatgMst").Rows(0)("BALCATGID") = dsHDUFetch.Tables(0).Rows(0)("BALCATGID")
-                        dsOM.Tables("FAS_tGLCatgMst").Rows(0)("BALCatgName") = dsHDUFetch.Tables(0).Rows(0)("BALCatgName")
+                        dsOM.Tables("FAS_tGLCatgMst").Rows(0)("BALCATGID") = dsHead.Tables("Table").Rows(0)("BALCATGID")
+                        dsOM.Tables("FAS_tGLCatgMst").Rows(0)("BALCatgName") = dsHead.Tables("Table").Rows(0)("BALCatgName")
                         strStatus1(0) = "-1"
                     End If
                 End If

@@ -135,4 +135,12 @@ Public Class BankVoucherTests
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
     End Sub
 
+    ' The header keeps the payment's cheque (number, date, payee) through approval.
+    <Fact>
+    Public Sub BankPaymentKeepsItsChequeThroughApproval()
+        Screen("OM_MiscTrans_BPV", "FnSetToDB", ScrReq("BPV", "evOprtnTag", "NC", "TXTCHQNo", "004711", "TTDCHQDt", "14-Dec-2026", "TXTInFavour", "Metro Traders"), "False")
+        Assert.Equal("-1", Check("OM_MiscTrans_BPV", ScrReq("BPV"), "A")(0))
+        Assert.Equal("Y 004711 14-Dec-2026 Metro Traders", Sql("SELECT Approve || ' ' || TXTCHQNo || ' ' || TTDCHQDt || ' ' || TXTInFavour FROM INT_tMiscTxnHdr WHERE FASTxnID = '1'"))
+    End Sub
+
 End Class

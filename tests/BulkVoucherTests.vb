@@ -155,4 +155,14 @@ Public Class BulkVoucherTests
         Assert.Equal("-1 P003", arrRtn(0) & " " & Codes(arrRtn(1)))
     End Sub
 
+    ' An approved bank receipt keeps its instrument in the ledger entry of its debit line, and each
+    ' line its EMI flag.
+    <Fact>
+    Public Sub BankReceiptKeepsItsInstrumentAndLinesTheirEMIFlag()
+        Confirm("OM_MiscTrans_BRV_bulk", "BULKBRV", "TranDet_GrdXml", Pick(Bulk("BULKBRV"), "//TranDet_GrdXml").Replace("CBOEMI=""N""", "CBOEMI=""Y"""))
+        Check("OM_MiscTrans_BRV_bulk", Bulk("BULKBRV"), "A")
+        Assert.Equal("Y CHQ 400002 123456 14-Dec-2026 State Bank Main Road", Sql("SELECT Approve || ' ' || InstrTyp || ' ' || TXTMICRNO || ' ' || TxnChqNo || ' ' || TxnChqDt || ' ' || TxnDraweeBnk || ' ' || TxnDraweeBrn FROM INT_tInstLdgr WHERE TxnType = 'D'"))
+        Assert.Equal("Y,Y,Y", Sql("SELECT GROUP_CONCAT(EMICHG) FROM INT_tMiscTxnDet"))
+    End Sub
+
 End Class

@@ -126,4 +126,11 @@ Public Class CashVoucherTests
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
     End Sub
 
+    ' Cash lines are saved as cash, in the lines and the ledger.
+    <Fact>
+    Public Sub CashLinesAreSavedAsCash()
+        Confirm("CPV", "CPVA")
+        Assert.Equal("CSH CSH Cash credit", Sql("SELECT d.OptnType || ' ' || l.OptnType || ' ' || l.OptnName FROM INT_tMiscTxnDet d JOIN INT_tInstLdgr l ON l.TxnID = d.TxnID AND l.GLHeadID = d.GlHeadId WHERE d.GlHeadId = '1110'"))
+    End Sub
+
 End Class

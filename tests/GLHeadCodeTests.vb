@@ -83,6 +83,14 @@ Public Class GLHeadCodeTests
         Assert.Equal("Cash on Hand", Sql("SELECT HeadName FROM FAS_tGLHead WHERE GLHeadId = '1110'"))
     End Sub
 
+    ' M, on a menu without approval, of a head queued under GLHEAD reads the head as it stands.
+    <Fact>
+    Public Sub ModifyOnAnotherMenuOfAQueuedHeadReadsTheHead()
+        Run("FnSetToDB", "NC", "MAKER1")
+        Dim arrRtn() As String = Run("FnFetchFrmDB", "M", "MAKER1", "evMnuId", "GLHEADA", "HeadName", "")
+        Assert.Equal("-1 Rent Paid EXP PL Profit and Loss", arrRtn(0) & " " & Pick(arrRtn(1), "//HeadName") & " " & Pick(arrRtn(1), "//CatgId") & " " & Pick(arrRtn(1), "//BALCATGID") & " " & Pick(arrRtn(1), "//BALCatgName"))
+    End Sub
+
     <Fact>
     Public Sub DraftIsSavedFetchedUpdatedAndConfirmed()
         Assert.Equal("P005", Codes(Run("FnSetToDB", "NF", "MAKER1")(1)))

@@ -123,4 +123,11 @@ Public Class MiscTransTests
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
     End Sub
 
+    ' On a menu that approves at once, the office note is approved with the voucher.
+    <Fact>
+    Public Sub OfficeNoteIsApprovedAtOnceWithTheVoucher()
+        Confirm("MISCTRANA")
+        Assert.Equal("bill.pdf Y", Sql("SELECT Attach || ' ' || Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '1'"))
+    End Sub
+
 End Class

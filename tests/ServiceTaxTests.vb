@@ -171,4 +171,18 @@ Public Class ServiceTaxTests
         Assert.Equal("0 V006", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
     End Sub
+    ' The header keeps the voucher's service tax and TDS figures.
+    <Fact>
+    Public Sub ServiceTaxVoucherKeepsItsTaxFigures()
+        Screen("OM_ServiceTaxTxn", "FnSetToDB", Req("ServiceTaxTxn", "evOprtnTag", "NC", "evMnuId", "STTXNA", "GST", "Y", "STAmt", "9000", "STGrossAmt", "54000"), "False")
+        Assert.Equal("Y Y 9000 54000 5000 AAACL1234F 4500", Sql("SELECT Approve || ' ' || GST || ' ' || STAmt || ' ' || STGrossAmt || ' ' || TDSAmt || ' ' || TDSPanNo || ' ' || GLHeadID1 FROM INT_tMiscTxnHdr"))
+    End Sub
+
+    ' The cash payment's own line is cash (CSH).
+    <Fact>
+    Public Sub CashPaymentsOwnLineIsCash()
+        Dim strGrid As String = Pick(Screen("OM_ServiceTaxTxnCPV", "FnFetchFrmDB", Req("ServiceTaxTxn", "evMnuId", "STTXNCPV"))(1), "//TranDet_GrdXml")
+        Assert.Contains("GLHeadID=""1110"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""52000"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Audit fees for 2026"" OptnTypeID=""CSH""", strGrid)
+    End Sub
+
 End Class

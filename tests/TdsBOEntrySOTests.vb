@@ -68,13 +68,12 @@ Public Class TdsBOEntrySOTests
         Assert.Equal("NYY", CStr(Sql("SELECT Approve || Reject || SendToEdit FROM INT_tMiscTxnHdr WHERE FASTxnID = '1'")))
     End Sub
 
-    ' M of a queued voucher: the TDS and SO screens give the queued copy; the bank-office entry
-    ' refuses it (V038, as its FnFetchDetls does) and its maker confirms the change from the screen.
+    ' M of a queued voucher gives the queued copy (its lines numbered by the confirm).
     <Theory>
-    <InlineData("MiscTransTDS", "MISCTDS", "")>
-    <InlineData("BOEntry", "BOENTRY", "V038")>
-    <InlineData("MiscTrans_SO", "MISCSO", "")>
-    Public Sub ViewModifyWithADeletedLineAndFetches(ByVal strScreen As String, ByVal strMnuID As String, ByVal strModifyCode As String)
+    <InlineData("MiscTransTDS", "MISCTDS")>
+    <InlineData("BOEntry", "BOENTRY")>
+    <InlineData("MiscTrans_SO", "MISCSO")>
+    Public Sub ViewModifyWithADeletedLineAndFetches(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID)
         Dim xmlGrid As New XmlDocument
         xmlGrid.LoadXml(Pick(Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "V", "FASTxnID", "1"))(1), "//TranDet_GrdXml"))
@@ -85,7 +84,8 @@ Public Class TdsBOEntrySOTests
         arrLines(2).ParentNode.RemoveChild(arrLines(2))
         CType(arrLines(0), XmlElement).SetAttribute("DrAmt", CType(arrLines(1), XmlElement).GetAttribute("CrAmt"))
         Dim arrRtn() As String = Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "M", "FASTxnID", "1"))
-        Assert.Equal(strModifyCode, Codes(arrRtn(1)))
+        Assert.Equal("", Codes(arrRtn(1)))
+        Assert.Contains("TxnInsGrpSlNo=""3""", Pick(arrRtn(1), "//TranDet_GrdXml"))
         arrRtn = Screen("OM_" & strScreen, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "MC", "TranDet_GrdXml", xmlGrid.OuterXml, "TranDet_DelRows", strDelRow), "False")
         Assert.Equal("-1", arrRtn(0))
         Assert.Equal(2L, Count("SELECT COUNT(*) FROM INT_tMiscTxnDet WHERE FASTxnID = '1'"))
@@ -178,6 +178,26 @@ Public Class TdsBOEntrySOTests
         Confirm("MiscTransTDS", "MISCTDSA")
         Assert.Equal("4100 GLMISCDR,2100 SDTDSCR,2400 GLTDSCR", CStr(Sql("SELECT GROUP_CONCAT(GLHeadID || ' ' || OprID) FROM (SELECT GLHeadID, OprID FROM INT_tInstLdgr ORDER BY CAST(InsGrpSlNo AS INTEGER))")))
         Assert.Equal(100.0, CDbl(Sql("SELECT Balance FROM FAS_tGLBal WHERE BrId = '001' AND GLHeadId = '2400'")))
+    End Sub
+
+    ' A standing-order voucher's postings say so (JVSO).
+    <Fact>
+    Public Sub StandingOrderPostingsCarryJVSO()
+        Confirm("MiscTrans_SO", "MISCSOA")
+        Assert.Equal("JVSO JVSO 3", Sql("SELECT MAX(VchType) || ' ' || MAX(InitFrom) || ' ' || COUNT(*) FROM FAS_tGLPosting"))
+    End Sub
+
+    ' The bank-office entry keeps its entity under the voucher's number, changes it on MC and
+    ' removes it with the voucher.
+    <Fact>
+    Public Sub BankOfficeEntityIsKeptChangedAndRemovedWithTheVoucher()
+        Screen("OM_BOEntry", "FnSetToDB", Req("BOEntry", "evOprtnTag", "NC", "OppBrId", "002", "InstrDt", "12-Dec-2026"), "False")
+        Assert.Equal("1 002 12-Dec-2026", Sql("SELECT FASTxnID || ' ' || OppBrId || ' ' || InstrDt FROM SAM_tBOEntity"))
+        Dim arrRtn() As String = Screen("OM_BOEntry", "FnFetchFrmDB", Req("BOEntry", "evOprtnTag", "M", "FASTxnID", "1"))
+        Assert.Equal("-1", Screen("OM_BOEntry", "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "MC", "OppBrId", "001"), "False")(0))
+        Assert.Equal("1 001", Sql("SELECT FASTxnID || ' ' || OppBrId FROM SAM_tBOEntity"))
+        Screen("OM_BOEntry", "FnDeleteFrmDB", Req("BOEntry", "evOprtnTag", "D", "FASTxnID", "1"))
+        Assert.Equal(0L, Count("SELECT COUNT(*) FROM SAM_tBOEntity"))
     End Sub
 
 End Class

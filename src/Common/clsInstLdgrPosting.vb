@@ -5,39 +5,38 @@ Namespace Global.WELNONO.FAS.OM
     ' move. Answers "-1" with the message text and "0" in element 2 (nothing to report).
     Public Class clsInstLdgrPosting
         Public Property ScrXmlCaption As String
-        Private ReadOnly arrCols() As String = {"FASTxnID", "TxnID", "BrID", "PrdID", "AcctID", "OprBrID", "BusnsDt", "OprType", "OprID", "Ldgr", "GLHeadID", "TxnType", "Amount", "CyId", "ValueDt", "Narration", "InsGrpSlNo", "Approve", "CrtdBy", "CrtdDt", "LstApprvdBy", "LstApprvdDt"}
+        Private objTTDepr As New TTDeveloper.StrManip
 
-        ' strLdgrXML: entries written (new or changed); strDelXML: entries removed (the lines an MC
+        ' strLdgrXML: entries written (new or changed), each with every field of its HeaderLdgr and
+        ' DetailLdgr rows (the header's where both carry one), its GL head (GLHeadID, the detail's
+        ' OptnID) and currency (CyId, the header's CyFK); strDelXML: entries removed (the lines an MC
         ' edit deleted); strFASHdr (TransactionDetails rows) / strFASDet (FASDet row): the postings
         ' of an approved voucher, "" while it waits for approval.
         Public Function FnInsertInstLdgrEntry(ByVal strUnqID As String, ByVal strLdgrXML As String, Optional ByVal strDelXML As String = "", Optional ByVal strFASHdr As String = "", Optional ByVal strFASDet As String = "", Optional ByVal strSrc As String = "", Optional ByVal strLang As String = "", Optional ByVal StrErrMsg As String = "", Optional ByVal AllowOverride As Boolean = False, Optional ByVal strFlag As String = "", Optional ByVal objExtra As Object = Nothing) As String()
             Dim strFASTxnID As String = ""
             For Each nodLdgr As XmlNode In FnLedgers(strDelXML)
                 Dim nodHdr As XmlElement = nodLdgr.SelectSingleNode("NewDataSet/HeaderLdgr")
-                DataSvc.ExecuteNonQuery(strUnqID, "DELETE FROM INT_tInstLdgr WHERE FASTxnID = @p0 AND Ldgr = @p1 AND TxnID = @p2", nodHdr.GetAttribute("FASTxnID"), nodHdr.GetAttribute("Ldgr"), nodHdr.GetAttribute("TxnID"))
+                DataSvc.ExecuteNonQuery(strUnqID, "DELETE FROM INT_tInstLdgr WHERE FASTxnID = @p0 AND Ldgr = @p1 AND TxnID = @p2",
+                    nodHdr.GetAttribute("FASTxnID"), nodHdr.GetAttribute("Ldgr"), nodHdr.GetAttribute("TxnID"))
             Next
             For Each nodLdgr As XmlNode In FnLedgers(strLdgrXML)
-                Dim nodHdr As XmlElement = nodLdgr.SelectSingleNode("NewDataSet/HeaderLdgr")
-                Dim nodDet As XmlElement = nodLdgr.SelectSingleNode("NewDataSet/DetailLdgr")
-                Dim arrVals As New List(Of Object)
-                For Each strCol As String In arrCols
-                    Dim strVal As String
-                    Select Case strCol
-                        Case "GLHeadID"
-                            strVal = nodDet.GetAttribute("OptnID")
-                        Case "TxnType", "Amount", "ValueDt", "Narration", "InsGrpSlNo"
-                            strVal = nodDet.GetAttribute(strCol)
-                        Case "CyId"
-                            strVal = nodHdr.GetAttribute("CyFK")
-                        Case Else
-                            strVal = nodHdr.GetAttribute(strCol)
-                    End Select
-                    arrVals.Add(If(strVal = "", Nothing, strVal))
+                Dim dsLdgr As DataSet = objTTDepr.FnXMLToDS(nodLdgr.InnerXml)
+                Dim colFlds As Dictionary(Of String, Object) = DAL_MiscTrans.FnNewFields()
+                DAL_MiscTrans.FnAddFields(colFlds, dsLdgr.Tables("HeaderLdgr").Rows(0))
+                DAL_MiscTrans.FnAddFields(colFlds, dsLdgr.Tables("DetailLdgr").Rows(0))
+                colFlds("GLHeadID") = colFlds("OptnID")
+                colFlds("CyId") = colFlds("CyFK")
+                strFASTxnID = colFlds("FASTxnID")
+                ' A changed entry keeps its key, its maker's stamps and the fields it is not given.
+                Dim strSets As String = ""
+                For Each strCol As String In colFlds.Keys
+                    If InStr(",FASTXNID,LDGR,TXNID,CRTDBY,CRTDDT,", "," & UCase(strCol) & ",") = 0 Then
+                        If strSets <> "" Then strSets = strSets & ", "
+                        strSets = strSets & strCol & " = COALESCE(excluded." & strCol & ", " & strCol & ")"
+                    End If
                 Next
-                strFASTxnID = nodHdr.GetAttribute("FASTxnID")
-                ' A changed entry keeps its maker's stamps.
-                Dim strSets As String = String.Join(", ", arrCols.Skip(2).Where(Function(c) c <> "Ldgr" AndAlso c <> "CrtdBy" AndAlso c <> "CrtdDt").Select(Function(c) c & " = COALESCE(excluded." & c & ", " & c & ")"))
-                DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO INT_tInstLdgr (" & String.Join(", ", arrCols) & ") VALUES (" & String.Join(", ", Enumerable.Range(0, arrCols.Length).Select(Function(i) "@p" & i)) & ") ON CONFLICT (FASTxnID, Ldgr, TxnID) DO UPDATE SET " & strSets, arrVals.ToArray())
+                DataSvc.ExecuteNonQuery(strUnqID, DAL_MiscTrans.FnInsertSql("INSERT", "INT_tInstLdgr", colFlds) &
+                    " ON CONFLICT (FASTxnID, Ldgr, TxnID) DO UPDATE SET " & strSets, DAL_MiscTrans.FnValues(colFlds))
             Next
             If strFASHdr <> "" Then FnPostFAS(strUnqID, strFASHdr, strFASDet, strFASTxnID)
             Return New String() {"-1", StrErrMsg, "0"}
@@ -49,7 +48,8 @@ Namespace Global.WELNONO.FAS.OM
             Return New String() {"-1", "", "0"}
         End Function
 
-        ' One GL posting per TransactionDetails row; each moves its GL head's balance and its
+        ' One GL posting per TransactionDetails row, with its fields (BrId the account's branch AcctBrID,
+        ' Amount its DrAmt or CrAmt, ValueDt its ValDt, CyId its CyID); each moves its GL head's balance and its
         ' account's, on the head's own side (debits add to A / E heads, credits to L / I heads).
         ' The voucher number is the ledger entries' (the FASDet row's when there are none: a voucher
         ' approved at once builds FASDet before its number is given).
@@ -63,14 +63,25 @@ Namespace Global.WELNONO.FAS.OM
             For Each nodTxn As XmlElement In xmlHdr.SelectNodes("//TransactionDetails")
                 Dim strHead As String = nodTxn.GetAttribute("GLHeadID")
                 Dim strBrID As String = nodTxn.GetAttribute("AcctBrID")
-                Dim decDr As Decimal = If(nodTxn.GetAttribute("TxnType") = "D", FnAmt(nodTxn.GetAttribute("DrAmt")), 0D)
-                Dim decCr As Decimal = If(nodTxn.GetAttribute("TxnType") = "C", FnAmt(nodTxn.GetAttribute("CrAmt")), 0D)
+                Dim decDr As Decimal = 0
+                Dim decCr As Decimal = 0
+                If nodTxn.GetAttribute("TxnType") = "D" Then decDr = FnAmt(nodTxn.GetAttribute("DrAmt"))
+                If nodTxn.GetAttribute("TxnType") = "C" Then decCr = FnAmt(nodTxn.GetAttribute("CrAmt"))
                 Dim strHeadType As String = Convert.ToString(DataSvc.ExecuteScalar(strUnqID, "SELECT HeadType FROM FAS_tGLHead WHERE GLHeadId = @p0", strHead))
-                Dim decMove As Decimal = If(strHeadType = "A" OrElse strHeadType = "E", decDr - decCr, decCr - decDr)
-                DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLPosting (BrId, BusnDt, FASTxnID, PrdId, GLHeadId, AcctId, TxnType, Amount, CyId, ValueDt, Narration, CrtdBy, CrtdDt) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12)",
-                    strBrID, nodFAS.GetAttribute("BusnDt"), strFASTxnID, nodTxn.GetAttribute("PrdID"), strHead, nodTxn.GetAttribute("AcctID"), nodTxn.GetAttribute("TxnType"), decDr + decCr, nodTxn.GetAttribute("CyID"), nodTxn.GetAttribute("ValDt"), nodTxn.GetAttribute("Narration"), nodFAS.GetAttribute("CrtdBy"), nodFAS.GetAttribute("CrtdDt"))
-                DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLBal (BrId, GLHeadId, CyId, Balance) VALUES (@p0, @p1, @p2, @p3) ON CONFLICT (BrId, GLHeadId, CyId) DO UPDATE SET Balance = Balance + excluded.Balance", strBrID, strHead, nodTxn.GetAttribute("CyID"), decMove)
-                If nodTxn.GetAttribute("AcctID") <> "" Then DataSvc.ExecuteNonQuery(strUnqID, "UPDATE FAS_tAcctMst SET Balance = Balance + @p2 WHERE BrId = @p0 AND AcctId = @p1", strBrID, nodTxn.GetAttribute("AcctID"), decMove)
+                Dim decMove As Decimal = decCr - decDr
+                If strHeadType = "A" Or strHeadType = "E" Then decMove = decDr - decCr
+                DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLPosting (BrId, BusnDt, FASTxnID, PrdId, GLHeadId, AcctId, TxnType, Amount, CyId, ValueDt, Narration, " &
+                    "CrtdBy, CrtdDt, VchType, VchNo, InitFrom, AcctBrID, OprtngBrID, AvalDt, IsRvrsl) " &
+                    "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15, @p16, @p17, @p18, @p19)",
+                    strBrID, nodFAS.GetAttribute("BusnDt"), strFASTxnID, nodTxn.GetAttribute("PrdID"), strHead, nodTxn.GetAttribute("AcctID"),
+                    nodTxn.GetAttribute("TxnType"), decDr + decCr, nodTxn.GetAttribute("CyID"), nodTxn.GetAttribute("ValDt"), nodTxn.GetAttribute("Narration"),
+                    nodFAS.GetAttribute("CrtdBy"), nodFAS.GetAttribute("CrtdDt"), nodTxn.GetAttribute("VchType"), nodTxn.GetAttribute("VchNo"),
+                    nodTxn.GetAttribute("InitFrom"), strBrID, nodTxn.GetAttribute("OprtngBrID"), nodTxn.GetAttribute("AvalDt"), nodTxn.GetAttribute("IsRvrsl"))
+                DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLBal (BrId, GLHeadId, CyId, Balance) VALUES (@p0, @p1, @p2, @p3) " &
+                    "ON CONFLICT (BrId, GLHeadId, CyId) DO UPDATE SET Balance = Balance + excluded.Balance", strBrID, strHead, nodTxn.GetAttribute("CyID"), decMove)
+                If nodTxn.GetAttribute("AcctID") <> "" Then
+                    DataSvc.ExecuteNonQuery(strUnqID, "UPDATE FAS_tAcctMst SET Balance = Balance + @p2 WHERE BrId = @p0 AND AcctId = @p1", strBrID, nodTxn.GetAttribute("AcctID"), decMove)
+                End If
             Next
         End Sub
         ' The Ledger elements of a ledger XML (a run of <Ledger> elements, or "").
@@ -80,7 +91,8 @@ Namespace Global.WELNONO.FAS.OM
             Return xmlDoc.DocumentElement.SelectNodes("Ledger")
         End Function
         Private Shared Function FnAmt(ByVal strAmt As String) As Decimal
-            Return If(Trim(strAmt) = "", 0D, CDec(strAmt))
+            If Trim(strAmt) = "" Then Return 0
+            Return CDec(strAmt)
         End Function
     End Class
 End Namespace

@@ -32,14 +32,14 @@ Namespace Global.WELNONO.FAS.DAL
 
         ' The voucher's lines as grid rows: the payment part (the expense head strGLHeadID debited
         ' with the amount less TDS, strCashAmt; the rule's service tax head with strSTAmt; the
-        ' menu's own line (FAS_tMnuDefLine: bank or cash) credited with the net payment strAmt),
+        ' menu's own line (FAS_tMnuDefLine: bank or cash, its option type) credited with the net payment strAmt),
         ' then the journal part (the expense head debited and the rule's TDS head credited with
         ' strTDSAmt; the same with a local tax head strTaxGL and its amount strTaxAmt where given).
         ' Lines of no amount are left out; strGST does not change them. The expense lines take the
         ' account's product where an account is given, else the head's.
         Public Function FnGetGLHead_BVP_ST(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strSTAmt As String, ByVal strCashAmt As String, ByVal strTaxGL As String, ByVal strTaxAmt As String, Optional ByVal strGST As String = "N") As String()
             Dim dsHeads As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE((SELECT PrdId FROM FAS_tAcctMst WHERE BrId = @p0 AND AcctId = @p1), (SELECT MIN(PrdId) FROM COM_tProduct WHERE GLHeadId = @p2 AND PrdType = 'GL'), @p2) AS PrdID, " &
-                "r.STGLHeadId, r.TDSGLHeadId, m.PrdID AS MnuPrdID, m.GlHeadID AS MnuGLHeadID FROM (SELECT 1) LEFT JOIN FAS_tSTRule r ON r.GLHeadId = @p2 LEFT JOIN FAS_tMnuDefLine m ON m.MnuId = @p3", strBrID, strAcctID, strGLHeadID, strMnuID)
+                "r.STGLHeadId, r.TDSGLHeadId, m.PrdID AS MnuPrdID, m.GlHeadID AS MnuGLHeadID, m.OptiontypeId AS MnuOptnTypeID FROM (SELECT 1) LEFT JOIN FAS_tSTRule r ON r.GLHeadId = @p2 LEFT JOIN FAS_tMnuDefLine m ON m.MnuId = @p3", strBrID, strAcctID, strGLHeadID, strMnuID)
             Dim drHeads As DataRow = dsHeads.Tables(0).Rows(0)
             Dim dtLines As New DataTable("Table")
             For Each strCol As String In {"TxnInsGrpSlNo", "TxnIDHdr", "BrID", "PrdID", "AcctID", "GLHeadID", "TxnType", "DrAmt", "CrAmt", "TxnCyID", "ValueDt", "Narration", "OptnTypeID", "BOID", "TTNDAcctlsas", "GrdRecStatus"}
@@ -47,13 +47,13 @@ Namespace Global.WELNONO.FAS.DAL
             Next
             Dim strExpPrd As String = drHeads("PrdID")
             Dim strSTGL As String = Convert.ToString(drHeads("STGLHeadId")), strTDSGL As String = Convert.ToString(drHeads("TDSGLHeadId"))
-            FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strCashAmt)
-            FnLine(dtLines, strSTGL, "", strSTGL, "Debit", strSTAmt)
-            FnLine(dtLines, Convert.ToString(drHeads("MnuPrdID")), "", Convert.ToString(drHeads("MnuGLHeadID")), "Credit", strAmt)
-            FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strTDSAmt)
-            FnLine(dtLines, strTDSGL, "", strTDSGL, "Credit", strTDSAmt)
-            FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strTaxAmt)
-            FnLine(dtLines, strTaxGL, "", strTaxGL, "Credit", strTaxAmt)
+            FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strCashAmt, "TRF")
+            FnLine(dtLines, strSTGL, "", strSTGL, "Debit", strSTAmt, "TRF")
+            FnLine(dtLines, Convert.ToString(drHeads("MnuPrdID")), "", Convert.ToString(drHeads("MnuGLHeadID")), "Credit", strAmt, Convert.ToString(drHeads("MnuOptnTypeID")))
+            FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strTDSAmt, "TRF")
+            FnLine(dtLines, strTDSGL, "", strTDSGL, "Credit", strTDSAmt, "TRF")
+            FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strTaxAmt, "TRF")
+            FnLine(dtLines, strTaxGL, "", strTaxGL, "Credit", strTaxAmt, "TRF")
             Dim strCyID As String = Convert.ToString(DataSvc.ExecuteScalar(strUnqID, "SELECT BrCyId FROM COM_tBranch WHERE BrId = @p0", strBrID))
             For Each drLine As DataRow In dtLines.Rows
                 drLine("BrID") = strBrID : drLine("TxnCyID") = strCyID : drLine("ValueDt") = strValueDt : drLine("Narration") = strNarration
@@ -63,10 +63,10 @@ Namespace Global.WELNONO.FAS.DAL
             Return New String() {"-1", objTTDepr.FnDSToXML(dsLines), ""}
         End Function
 
-        ' Adds a grid line of a side and amount, where the amount is not nothing.
-        Private Shared Sub FnLine(ByVal dtLines As DataTable, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strTxnType As String, ByVal strAmt As String)
+        ' Adds a grid line of a side, amount and option type, where the amount is not nothing.
+        Private Shared Sub FnLine(ByVal dtLines As DataTable, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strTxnType As String, ByVal strAmt As String, ByVal strOptnTypeID As String)
             If FnNum(strAmt) = 0 Then Return
-            dtLines.Rows.Add("", "", "", strPrdID, strAcctID, strGLHeadID, strTxnType, If(strTxnType = "Debit", strAmt, "0"), If(strTxnType = "Debit", "0", strAmt), "", "", "", "TRF", "", "", "NI")
+            dtLines.Rows.Add("", "", "", strPrdID, strAcctID, strGLHeadID, strTxnType, If(strTxnType = "Debit", strAmt, "0"), If(strTxnType = "Debit", "0", strAmt), "", "", "", strOptnTypeID, "", "", "NI")
         End Sub
         Private Shared Function FnNum(ByVal strNum As String) As Decimal
             Return If(Trim(strNum) = "", 0D, CDec(strNum))

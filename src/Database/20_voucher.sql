@@ -1,16 +1,29 @@
 -- Vouchers (INT_tMiscTxnHdr / INT_tMiscTxnDet, one voucher per FASTxnID, a line per TxnInsGrpSlNo;
 -- Approve 'Y' approved, 'N' waiting), their office-note attachments, ledger entries (one per line, TxnID numbered per product type: Ldgr) and GL postings.
+-- A column for each field the screens' rows carry: the cheque of a bank payment (TXT*, TTDCHQDt) and
+-- the service tax and TDS figures of a service tax voucher among them.
 CREATE TABLE INT_tMiscTxnHdr (FASTxnID TEXT PRIMARY KEY, BrID TEXT, IBTNo TEXT, InsGrpID TEXT, BusnDt TEXT, IsRvrsl TEXT, JVNo TEXT, Attach TEXT,
-    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT);
+    CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT,
+    TxnID TEXT, ApprvdDt TEXT, ApprvdBy TEXT, TXTtrBrID TEXT, TXTTrnACNo TEXT, TXTCHQSlNo TEXT, TXTCHQNo TEXT, TTDCHQDt TEXT, TXTInFavour TEXT,
+    cashamt TEXT, BrID1 TEXT, PrdID1 TEXT, AcctID1 TEXT, GLHeadID1 TEXT, DBrID1 TEXT, DPrdID1 TEXT, DAcctID1 TEXT, DGLHeadID1 TEXT, Narration1 TEXT,
+    GST TEXT, STApp TEXT, STRegNo TEXT, STPercent TEXT, STEligiblePercentage TEXT, STAmt TEXT, STGrossAmt TEXT,
+    TDSApp TEXT, TDSPanNo TEXT, TDSPercent TEXT, TDSAmt TEXT, TLimit TEXT, TCumAmt TEXT);
 CREATE TABLE INT_tMiscTxnDet (FASTxnID TEXT, TxnID TEXT, TxnInsGrpSlNo INTEGER, BrId TEXT, PrdId TEXT, AcctId TEXT, GlHeadId TEXT,
     OprType TEXT, OprID TEXT, OptnType TEXT, OptnTypeID TEXT, OptnID TEXT, TxnType TEXT, TxnAmt REAL, TxnCyID TEXT, ValueDt TEXT, Narration TEXT,
-    PRIMARY KEY (FASTxnID, TxnInsGrpSlNo));
+    AvailDt TEXT, ProcessingDt TEXT, Realised TEXT, RealisedDt TEXT, EMICHG TEXT, PRIMARY KEY (FASTxnID, TxnInsGrpSlNo));
 CREATE TABLE INT_tOffiNoteAttch (FASTxnID TEXT PRIMARY KEY, MnuId TEXT, Attach TEXT, Approve TEXT, LstBy TEXT, LstDt TEXT);
 CREATE TABLE INT_tInstLdgr (FASTxnID TEXT, TxnID TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, OprBrID TEXT, BusnsDt TEXT, OprType TEXT, OprID TEXT,
     Ldgr TEXT, GLHeadID TEXT, TxnType TEXT, Amount REAL, CyId TEXT, ValueDt TEXT, Narration TEXT, InsGrpSlNo TEXT, Approve TEXT,
-    CrtdBy TEXT, CrtdDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (FASTxnID, Ldgr, TxnID));
+    CrtdBy TEXT, CrtdDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+    InsGrpID TEXT, JVNo TEXT, CyFK TEXT, LstModBy TEXT, LstModDt TEXT, Reject TEXT, SendToEdit TEXT, IsRvrsl TEXT, TxnSrc TEXT, FrmIDH TEXT, RVersion TEXT,
+    MnLdgrInsGrpID TEXT, MnLdgrInsGrpSlNo TEXT, SunRevBrId TEXT, SunRevBusnsDt TEXT, SunRevTxnId TEXT, SunReversed TEXT, TTNDAcctlsas TEXT,
+    TxnIDSubSlNo TEXT, OptnType TEXT, OptnTypeID TEXT, OptnName TEXT, OptnID TEXT, SetlmntID TEXT, SetlmntOptnName TEXT, ContraOprtnID TEXT, TokenNo TEXT,
+    BRDID TEXT, TxnBrID TEXT, TxnPrdID TEXT, TxnACNo TEXT, TxnJVNo TEXT, TxnChqNo TEXT, TxnChqDt TEXT, TxnDraweeBnk TEXT, TxnDraweeBrn TEXT, TxnInFavourof TEXT,
+    AvailDt TEXT, Realised TEXT, RealisedDt TEXT, InstrTyp TEXT, TXTMICRNO TEXT,
+    TXTtrBrID TEXT, TXTTrnACNo TEXT, TXTCHQSlNo TEXT, TXTCHQNo TEXT, TTDCHQDt TEXT, TXTInFavour TEXT, PRIMARY KEY (FASTxnID, Ldgr, TxnID));
 CREATE TABLE FAS_tGLPosting (BrId TEXT, BusnDt TEXT, FASTxnID TEXT, PrdId TEXT, GLHeadId TEXT, AcctId TEXT, TxnType TEXT, Amount REAL,
-    CyId TEXT, ValueDt TEXT, Narration TEXT, CrtdBy TEXT, CrtdDt TEXT);
+    CyId TEXT, ValueDt TEXT, Narration TEXT, CrtdBy TEXT, CrtdDt TEXT, VchType TEXT, VchNo TEXT, InitFrom TEXT, AcctBrID TEXT, OprtngBrID TEXT,
+    AvalDt TEXT, IsRvrsl TEXT);
 -- Balances on the head's own side: debit balances for asset and expense heads (HeadType A, E),
 -- credit balances for liability and income heads (L, I); accounts as their head.
 CREATE TABLE FAS_tAcctMst (BrId TEXT, AcctId TEXT, PrdId TEXT, GLHeadId TEXT, AcctName TEXT, Balance REAL, PRIMARY KEY (BrId, AcctId));
@@ -20,7 +33,7 @@ CREATE TABLE FAS_tGLBal (BrId TEXT, GLHeadId TEXT, CyId TEXT, Balance REAL, PRIM
 -- option type and settlement), the menus' default voucher line and inter-branch transactions.
 CREATE TABLE FAS_tOprtn (OprtnId TEXT PRIMARY KEY, OprtnType TEXT, PrdType TEXT, OprtnName TEXT);
 CREATE TABLE FAS_tOprtnGrp (OprtnId TEXT PRIMARY KEY, OprtnType TEXT, OprtnName TEXT);
-CREATE TABLE FAS_tBusnsOprtn (OprtnId TEXT, TxnType TEXT, OptnType TEXT, OptnName TEXT, SetlmntId TEXT, SetlmntName TEXT, PRIMARY KEY (OprtnId, TxnType));
+CREATE TABLE FAS_tBusnsOprtn (OprtnId TEXT, TxnType TEXT, OptnType TEXT, OptnName TEXT, SetlmntId TEXT, SetlmntName TEXT, PRIMARY KEY (OprtnId, TxnType, OptnType));
 CREATE TABLE FAS_tMnuDefLine (MnuId TEXT PRIMARY KEY, TxnType TEXT, PrdID TEXT, GlHeadID TEXT, AcctID TEXT DEFAULT '', OptiontypeId TEXT DEFAULT '');
 CREATE TABLE INT_tIBTDet (IBTNo TEXT, SlNo INTEGER, FrmBrID TEXT, BusnDt TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, GLHeadID TEXT, TxnType TEXT,
     TxnAmt REAL, TxnCyID TEXT, Narration TEXT, PRIMARY KEY (IBTNo, SlNo));

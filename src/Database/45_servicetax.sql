@@ -22,7 +22,7 @@ INSERT INTO FAS_tSTRule VALUES ('4500', 'AAACL1234FST001', 'AAACL1234F', 14, 18,
 INSERT INTO TTMenu (MnuId, MnuName, ScrId, ApprvReqd) VALUES ('STTXN', 'Service Tax Bank Payment', 'ServiceTaxTxn', 'Y'), ('STTXNA', 'Service Tax Bank Payment (no approval)', 'ServiceTaxTxn', 'N'),
  ('STTXNCPV', 'Service Tax Cash Payment', 'ServiceTaxTxnCPV', 'Y'), ('STTXNCPVA', 'Service Tax Cash Payment (no approval)', 'ServiceTaxTxnCPV', 'N'),
  ('STTXNSO', 'Service Tax Payment (SO)', 'ServiceTaxTxn_SO', 'Y'), ('STTXNSOA', 'Service Tax Payment (SO, no approval)', 'ServiceTaxTxn_SO', 'N');
-INSERT INTO FAS_tMnuDefLine (MnuId, TxnType, PrdID, GlHeadID) VALUES ('STTXN', 'Credit', '1120', '1120'), ('STTXNA', 'Credit', '1120', '1120'),
- ('STTXNCPV', 'Credit', '1110', '1110'), ('STTXNCPVA', 'Credit', '1110', '1110'),
- ('STTXNSO', 'Credit', '1120', '1120'), ('STTXNSOA', 'Credit', '1120', '1120');
+INSERT INTO FAS_tMnuDefLine (MnuId, TxnType, PrdID, GlHeadID, OptiontypeId) VALUES ('STTXN', 'Credit', '1120', '1120', 'TRF'), ('STTXNA', 'Credit', '1120', '1120', 'TRF'),
+ ('STTXNCPV', 'Credit', '1110', '1110', 'CSH'), ('STTXNCPVA', 'Credit', '1110', '1110', 'CSH'),
+ ('STTXNSO', 'Credit', '1120', '1120', 'TRF'), ('STTXNSOA', 'Credit', '1120', '1120', 'TRF');
 INSERT INTO TTBRRule SELECT MnuId, 'P', 'INT_tMiscTxnHdr', 'FASTxnID', 'V002', 'Voucher number' FROM TTMenu WHERE MnuId LIKE 'STTXN%';
