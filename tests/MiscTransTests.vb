@@ -32,7 +32,7 @@ Public Class MiscTransTests
     Public Sub ConfirmQueuesWhereTheMenuNeedsApprovalElsePostsAtOnce()
         Dim arrRtn() As String = Confirm("MISCTRAN")
         Assert.Equal("-1 P023 1", arrRtn(0) & " " & Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))
-        Assert.Equal(1L, Count("SELECT COUNT(*) FROM TTUnAuth WHERE ScrMVal = '" & strKey & "'"))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM TTUnAuth WHERE ScrMVal = @p0", strKey))
         Assert.Equal(3L, Count("SELECT COUNT(*) FROM INT_tInstLdgr WHERE FASTxnID = '1'"))
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM FAS_tGLPosting"))
         arrRtn = Confirm("MISCTRANA")

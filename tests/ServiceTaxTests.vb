@@ -71,7 +71,7 @@ Public Class ServiceTaxTests
     Public Sub ConfirmQueuesWhereTheMenuNeedsApprovalElsePostsAtOnce(ByVal strScreen As String, ByVal strMnuID As String)
         Dim arrRtn() As String = Confirm(strScreen, strMnuID)
         Assert.Equal("-1 P023 1", arrRtn(0) & " " & Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))
-        Assert.Equal(1L, Count("SELECT COUNT(*) FROM TTUnAuth WHERE ScrMVal = '" & strKey & "'"))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM TTUnAuth WHERE ScrMVal = @p0", strKey))
         Assert.Equal(5L, Count("SELECT COUNT(*) FROM INT_tInstLdgr WHERE FASTxnID = '1'"))
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM FAS_tGLPosting"))
         arrRtn = Confirm(strScreen, strMnuID & "A")

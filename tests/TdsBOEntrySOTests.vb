@@ -38,7 +38,7 @@ Public Class TdsBOEntrySOTests
     Public Sub ConfirmQueuesWhereTheMenuNeedsApprovalElsePostsAtOnce(ByVal strScreen As String, ByVal strMnuID As String)
         Dim arrRtn() As String = Confirm(strScreen, strMnuID)
         Assert.Equal("-1 P023 1", arrRtn(0) & " " & Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))
-        Assert.Equal(1L, Count("SELECT COUNT(*) FROM TTUnAuth WHERE ScrMVal = '" & strKey & "'"))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM TTUnAuth WHERE ScrMVal = @p0", strKey))
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM FAS_tGLPosting"))
         arrRtn = Confirm(strScreen, strMnuID & "A")
         Assert.Equal("P023 2", Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))

@@ -12,7 +12,8 @@ Namespace Global.WELNONO.FAS.OM
         ' OptnID) and currency (CyId, the header's CyFK); strDelXML: entries removed (the lines an MC
         ' edit deleted); strFASHdr (TransactionDetails rows) / strFASDet (FASDet row): the postings
         ' of an approved voucher, "" while it waits for approval.
-        Public Function FnInsertInstLdgrEntry(ByVal strUnqID As String, ByVal strLdgrXML As String, Optional ByVal strDelXML As String = "", Optional ByVal strFASHdr As String = "", Optional ByVal strFASDet As String = "", Optional ByVal strSrc As String = "", Optional ByVal strLang As String = "", Optional ByVal StrErrMsg As String = "", Optional ByVal AllowOverride As Boolean = False, Optional ByVal strFlag As String = "", Optional ByVal objExtra As Object = Nothing) As String()
+        Public Function FnInsertInstLdgrEntry(ByVal strUnqID As String, ByVal strLdgrXML As String, Optional ByVal strDelXML As String = "", Optional ByVal strFASHdr As String = "", Optional ByVal strFASDet As String = "", Optional ByVal strSrc As String = "",
+            Optional ByVal strLang As String = "", Optional ByVal StrErrMsg As String = "", Optional ByVal AllowOverride As Boolean = False, Optional ByVal strFlag As String = "", Optional ByVal objExtra As Object = Nothing) As String()
             Dim strFASTxnID As String = ""
             For Each nodLdgr As XmlNode In FnLedgers(strDelXML)
                 Dim nodHdr As XmlElement = nodLdgr.SelectSingleNode("NewDataSet/HeaderLdgr")
@@ -51,13 +52,12 @@ Namespace Global.WELNONO.FAS.OM
         ' One GL posting per TransactionDetails row, with its fields (BrId the account's branch AcctBrID,
         ' Amount its DrAmt or CrAmt, ValueDt its ValDt, CyId its CyID); each moves its GL head's balance and its
         ' account's, on the head's own side (debits add to A / E heads, credits to L / I heads).
-        ' The voucher number is the ledger entries' (the FASDet row's when there are none: a voucher
-        ' approved at once builds FASDet before its number is given).
+        ' The voucher number is the ledger entries' (a voucher approved at once builds FASDet before
+        ' its number is given).
         Private Sub FnPostFAS(ByVal strUnqID As String, ByVal strFASHdr As String, ByVal strFASDet As String, ByVal strFASTxnID As String)
             Dim xmlDet As New XmlDocument
             xmlDet.LoadXml(strFASDet)
             Dim nodFAS As XmlElement = xmlDet.SelectSingleNode("//FASDet")
-            If strFASTxnID = "" Then strFASTxnID = nodFAS.GetAttribute("FASTxnID")
             Dim xmlHdr As New XmlDocument
             xmlHdr.LoadXml(strFASHdr)
             For Each nodTxn As XmlElement In xmlHdr.SelectNodes("//TransactionDetails")

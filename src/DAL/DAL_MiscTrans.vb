@@ -213,7 +213,6 @@ Namespace Global.WELNONO.FAS.DAL
                 Next
             End If
             Dim dsDet As DataSet = objTTDepr.FnXMLToDS(strDet)
-            If dsDet.Tables.Count = 0 Then Return
             For Each drDet As DataRow In dsDet.Tables(0).Rows
                 Dim colFlds As Dictionary(Of String, Object) = FnNewFields()
                 colFlds.Add("FASTxnID", strFASTxnID)

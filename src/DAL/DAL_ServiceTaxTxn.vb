@@ -12,20 +12,22 @@ Namespace Global.WELNONO.FAS.DAL
         ' the net payment (amount + service tax - TDS). A head without a rule has neither. The
         ' rule goes by the head alone (the product and account are the screen's own).
         Public Function FnGetSTDET(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strAmt As String, Optional ByVal strGST As String = "N") As String()
-            Dim dsST As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE(r.STRegNo, '') AS STRegNo, COALESCE(r.PANNo, '') AS TDSPANNo, COALESCE(CASE @p2 WHEN 'Y' THEN r.GSTPercent ELSE r.STPercent END, 0) AS STPercent, " &
+            Dim dsST As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE(r.STRegNo, '') AS STRegNo, COALESCE(r.PANNo, '') AS TDSPANNo, " &
+                "COALESCE(CASE @p2 WHEN 'Y' THEN r.GSTPercent ELSE r.STPercent END, 0) AS STPercent, " &
                 "COALESCE(r.STEligiblePercentage, 0) AS STEligiblePercentage, COALESCE(r.TDSPercent, 0) AS TDSPercent, COALESCE(r.TLimit, 0) AS TLimit, " &
                 "(SELECT COALESCE(SUM(Amount), 0) FROM FAS_tGLPosting WHERE BrId = @p0 AND GLHeadId = @p1 AND TxnType = 'D') AS TCumAmt " &
                 "FROM (SELECT 1) LEFT JOIN FAS_tSTRule r ON r.GLHeadId = @p1", strBrID, strGLHeadID, strGST)
             Dim drST As DataRow = dsST.Tables(0).Rows(0)
             Dim decAmt As Decimal = FnNum(strAmt)
             Dim decST As Decimal = Math.Round(decAmt * CDec(drST("STEligiblePercentage")) * CDec(drST("STPercent")) / 10000D, MidpointRounding.AwayFromZero)
-            Dim blnTDS As Boolean = CDec(drST("TDSPercent")) > 0 AndAlso CDec(drST("TCumAmt")) + decAmt > CDec(drST("TLimit"))
-            Dim decTDS As Decimal = If(blnTDS, Math.Round(decAmt * CDec(drST("TDSPercent")) / 100D, MidpointRounding.AwayFromZero), 0D)
-            Dim arrFigs(,) As String = {{"STApp", If(decST > 0, "Y", "N")}, {"STAmt", decST.ToString()}, {"STGrossAmt", (decAmt + decST - decTDS).ToString()},
-                {"TDSApp", If(blnTDS, "Y", "N")}, {"TDSAmt", decTDS.ToString()}, {"GST", If(strGST = "Y", "Y", "N")}}
-            For i As Integer = 0 To arrFigs.GetUpperBound(0)
-                dsST.Tables(0).Columns.Add(arrFigs(i, 0))
-                drST(arrFigs(i, 0)) = arrFigs(i, 1)
+            Dim blnTDS As Boolean = CDec(drST("TDSPercent")) > 0 And CDec(drST("TCumAmt")) + decAmt > CDec(drST("TLimit"))
+            Dim decTDS As Decimal = 0
+            If blnTDS Then decTDS = Math.Round(decAmt * CDec(drST("TDSPercent")) / 100D, MidpointRounding.AwayFromZero)
+            Dim arrNames() As String = {"STApp", "STAmt", "STGrossAmt", "TDSApp", "TDSAmt", "GST"}
+            Dim arrFigs() As String = {IIf(decST > 0, "Y", "N"), decST.ToString(), (decAmt + decST - decTDS).ToString(), IIf(blnTDS, "Y", "N"), decTDS.ToString(), IIf(strGST = "Y", "Y", "N")}
+            For i As Integer = 0 To arrNames.Length - 1
+                dsST.Tables(0).Columns.Add(arrNames(i))
+                drST(arrNames(i)) = arrFigs(i)
             Next
             Return New String() {"-1", objTTDepr.FnDSToXML(dsST), ""}
         End Function
@@ -37,26 +39,36 @@ Namespace Global.WELNONO.FAS.DAL
         ' strTDSAmt; the same with a local tax head strTaxGL and its amount strTaxAmt where given).
         ' Lines of no amount are left out; strGST does not change them. The expense lines take the
         ' account's product where an account is given, else the head's.
-        Public Function FnGetGLHead_BVP_ST(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strSTAmt As String, ByVal strCashAmt As String, ByVal strTaxGL As String, ByVal strTaxAmt As String, Optional ByVal strGST As String = "N") As String()
-            Dim dsHeads As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE((SELECT PrdId FROM FAS_tAcctMst WHERE BrId = @p0 AND AcctId = @p1), (SELECT MIN(PrdId) FROM COM_tProduct WHERE GLHeadId = @p2 AND PrdType = 'GL'), @p2) AS PrdID, " &
-                "r.STGLHeadId, r.TDSGLHeadId, m.PrdID AS MnuPrdID, m.GlHeadID AS MnuGLHeadID, m.OptiontypeId AS MnuOptnTypeID FROM (SELECT 1) LEFT JOIN FAS_tSTRule r ON r.GLHeadId = @p2 LEFT JOIN FAS_tMnuDefLine m ON m.MnuId = @p3", strBrID, strAcctID, strGLHeadID, strMnuID)
+        Public Function FnGetGLHead_BVP_ST(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String,
+            ByVal strAcctID As String, ByVal strNarration As String, ByVal strSTAmt As String, ByVal strCashAmt As String, ByVal strTaxGL As String, ByVal strTaxAmt As String, Optional ByVal strGST As String = "N") As String()
+            Dim dsHeads As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE((SELECT PrdId FROM FAS_tAcctMst WHERE BrId = @p0 AND AcctId = @p1), " &
+                "(SELECT MIN(PrdId) FROM COM_tProduct WHERE GLHeadId = @p2 AND PrdType = 'GL'), @p2) AS PrdID, " &
+                "r.STGLHeadId, r.TDSGLHeadId, m.PrdID AS MnuPrdID, m.GlHeadID AS MnuGLHeadID, m.OptiontypeId AS MnuOptnTypeID " &
+                "FROM (SELECT 1) LEFT JOIN FAS_tSTRule r ON r.GLHeadId = @p2 LEFT JOIN FAS_tMnuDefLine m ON m.MnuId = @p3", strBrID, strAcctID, strGLHeadID, strMnuID)
             Dim drHeads As DataRow = dsHeads.Tables(0).Rows(0)
             Dim dtLines As New DataTable("Table")
-            For Each strCol As String In {"TxnInsGrpSlNo", "TxnIDHdr", "BrID", "PrdID", "AcctID", "GLHeadID", "TxnType", "DrAmt", "CrAmt", "TxnCyID", "ValueDt", "Narration", "OptnTypeID", "BOID", "TTNDAcctlsas", "GrdRecStatus"}
+            Dim arrCols() As String = {"TxnInsGrpSlNo", "TxnIDHdr", "BrID", "PrdID", "AcctID", "GLHeadID", "TxnType", "DrAmt", "CrAmt", "TxnCyID", "ValueDt",
+                "Narration", "OptnTypeID", "BOID", "TTNDAcctlsas", "GrdRecStatus"}
+            For Each strCol As String In arrCols
                 dtLines.Columns.Add(strCol)
             Next
             Dim strExpPrd As String = drHeads("PrdID")
-            Dim strSTGL As String = Convert.ToString(drHeads("STGLHeadId")), strTDSGL As String = Convert.ToString(drHeads("TDSGLHeadId"))
+            Dim strSTGL As String = Convert.ToString(drHeads("STGLHeadId"))
+            Dim strTDSGL As String = Convert.ToString(drHeads("TDSGLHeadId"))
             FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strCashAmt, "TRF")
             FnLine(dtLines, strSTGL, "", strSTGL, "Debit", strSTAmt, "TRF")
-            FnLine(dtLines, Convert.ToString(drHeads("MnuPrdID")), "", Convert.ToString(drHeads("MnuGLHeadID")), "Credit", strAmt, Convert.ToString(drHeads("MnuOptnTypeID")))
+            FnLine(dtLines, Convert.ToString(drHeads("MnuPrdID")), "", Convert.ToString(drHeads("MnuGLHeadID")), "Credit", strAmt,
+                Convert.ToString(drHeads("MnuOptnTypeID")))
             FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strTDSAmt, "TRF")
             FnLine(dtLines, strTDSGL, "", strTDSGL, "Credit", strTDSAmt, "TRF")
             FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strTaxAmt, "TRF")
             FnLine(dtLines, strTaxGL, "", strTaxGL, "Credit", strTaxAmt, "TRF")
             Dim strCyID As String = Convert.ToString(DataSvc.ExecuteScalar(strUnqID, "SELECT BrCyId FROM COM_tBranch WHERE BrId = @p0", strBrID))
             For Each drLine As DataRow In dtLines.Rows
-                drLine("BrID") = strBrID : drLine("TxnCyID") = strCyID : drLine("ValueDt") = strValueDt : drLine("Narration") = strNarration
+                drLine("BrID") = strBrID
+                drLine("TxnCyID") = strCyID
+                drLine("ValueDt") = strValueDt
+                drLine("Narration") = strNarration
             Next
             Dim dsLines As New DataSet
             dsLines.Tables.Add(dtLines)
@@ -66,15 +78,20 @@ Namespace Global.WELNONO.FAS.DAL
         ' Adds a grid line of a side, amount and option type, where the amount is not nothing.
         Private Shared Sub FnLine(ByVal dtLines As DataTable, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strTxnType As String, ByVal strAmt As String, ByVal strOptnTypeID As String)
             If FnNum(strAmt) = 0 Then Return
-            dtLines.Rows.Add("", "", "", strPrdID, strAcctID, strGLHeadID, strTxnType, If(strTxnType = "Debit", strAmt, "0"), If(strTxnType = "Debit", "0", strAmt), "", "", "", strOptnTypeID, "", "", "NI")
+            Dim strDrAmt As String = "0"
+            Dim strCrAmt As String = strAmt
+            If strTxnType = "Debit" Then
+                strDrAmt = strAmt
+                strCrAmt = "0"
+            End If
+            dtLines.Rows.Add("", "", "", strPrdID, strAcctID, strGLHeadID, strTxnType, strDrAmt, strCrAmt, "", "", "", strOptnTypeID, "", "", "NI")
         End Sub
         Private Shared Function FnNum(ByVal strNum As String) As Decimal
-            Return If(Trim(strNum) = "", 0D, CDec(strNum))
+            If Trim(strNum) = "" Then Return 0
+            Return CDec(strNum)
         End Function
     End Class
-End Namespace
 
-Namespace Global.WELNONO.FAS.DAL
     ' The cash payment voucher: its menu's own line is cash.
     Public Class DAL_ServiceTaxTxnCPV
         Inherits DAL_ServiceTaxTxn
@@ -85,7 +102,8 @@ Namespace Global.WELNONO.FAS.DAL
         ' A payment without service tax: the lines of FnGetGLHead_BVP_ST with none, strAmt being
         ' the amount less TDS.
         Public Overloads Function FnGetGLHead_BVP(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strTaxGL As String, ByVal strTaxAmt As String) As String()
-            Return FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGLHeadID, strAmt, strTDSAmt, strBrID, strValueDt, strAcctID, strNarration, "0", strAmt, strTaxGL, strTaxAmt)
+            Return FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGLHeadID, strAmt, strTDSAmt, strBrID, strValueDt, strAcctID, strNarration, "0", strAmt,
+                strTaxGL, strTaxAmt)
         End Function
     End Class
 End Namespace
