@@ -3,7 +3,6 @@
 Namespace TTDataAccess.FRW.TTDataAccess
     Public Class DAComCon
         Public Enum UdtTransactionLevel
-            ReadUncommitted = IsolationLevel.ReadUncommitted
             ReadCommitted = IsolationLevel.ReadCommitted
             TxnReadCommitted = IsolationLevel.ReadCommitted
             TTReadCommited = IsolationLevel.ReadCommitted
@@ -27,8 +26,6 @@ Namespace TTDataAccess.FRW.TTDataAccess
             Return True
         End Function
         Public Function FuncBeginTransaction(ByVal strUnqID As String, ByVal Level As UdtTransactionLevel) As Boolean
-            If colTxn.ContainsKey(strUnqID) Then Return True
-            If Not colConn.ContainsKey(strUnqID) Then FuncCreateConnection(strUnqID, New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr())
             colTxn(strUnqID) = colConn(strUnqID).BeginTransaction(CType(Level, IsolationLevel))
             Return True
         End Function
