@@ -11,13 +11,12 @@ Namespace WELNONOFRW.FRW.TTDeveloper
         End Function
         Public Function FnXMLToDS(ByVal strXML As String, Optional ByVal strSchema As String = "") As DataSet
             Dim dsOut As New DataSet
-            If strSchema <> "" Then dsOut.ReadXmlSchema(New IO.StringReader(strSchema))
             If strXML <> "" Then dsOut.ReadXml(New IO.StringReader(strXML))
             FnNullToEmpty(dsOut)
             Return dsOut
         End Function
         ' Empty text fields read as "", as the screens expect.
-        Public Shared Sub FnNullToEmpty(ByVal dsIn As DataSet)
+        Private Shared Sub FnNullToEmpty(ByVal dsIn As DataSet)
             For Each dtTbl As DataTable In dsIn.Tables
                 For Each dcCol As DataColumn In dtTbl.Columns
                     If dcCol.DataType Is GetType(String) Then

@@ -4,6 +4,7 @@
 ' <Msgs><Msg Code="P002" Type="PROCESS">text</Msg></Msgs></WELNONO>
 Namespace WELNONOFRW.FRW.TTXMLMessage
     Public Class clsXMLMessage
+        Private objTTDepr As New TTDeveloper.StrManip
         ' Each entity variable is one Collection holding "Name" and "Value".
         Public Function FuncGetXMLString(ByVal XMLStr As String, ByRef ColnEntVar() As Collection, ByRef dsOM As DataSet, ByRef StrErrMsg As String, Optional ByVal XMLSchema As String = "") As Boolean
             Dim xmlDoc As New XmlDocument
@@ -19,11 +20,10 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
                 Next
             End If
             ColnEntVar = lstEnt.ToArray()
-            dsOM = New DataSet
-            If XMLSchema <> "" Then dsOM.ReadXmlSchema(New IO.StringReader(XMLSchema))
             Dim nodDS As XmlNode = xmlDoc.DocumentElement.SelectSingleNode("DS/*")
-            If nodDS IsNot Nothing Then dsOM.ReadXml(New IO.StringReader(nodDS.OuterXml))
-            TTDeveloper.StrManip.FnNullToEmpty(dsOM)
+            Dim strDS As String = ""
+            If nodDS IsNot Nothing Then strDS = nodDS.OuterXml
+            dsOM = objTTDepr.FnXMLToDS(strDS)
             Dim nodMsgs As XmlNode = xmlDoc.DocumentElement.SelectSingleNode("Msgs")
             StrErrMsg = If(nodMsgs Is Nothing, "", nodMsgs.InnerXml)
             Return True
