@@ -42,21 +42,15 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
             nodRoot.AppendChild(xmlDoc.CreateElement("Msgs")).InnerXml = FnMsgNodes(StrErrMsg)
             Return xmlDoc.OuterXml
         End Function
-        ' The Msg elements in StrErrMsg, wherever they stand (a DAL may hand back a whole reply);
-        ' plain text becomes one message without a code.
+        ' The Msg elements in StrErrMsg, wherever they stand (a DAL may hand back a whole reply).
         Private Function FnMsgNodes(ByVal StrErrMsg As String) As String
             If StrErrMsg = "" Then Return ""
             Dim xmlDoc As New XmlDocument
-            Try
-                xmlDoc.LoadXml("<x>" & StrErrMsg & "</x>")
-            Catch ex As XmlException
-                Return FuncAppendMessage("", "", "", StrErrMsg)
-            End Try
+            xmlDoc.LoadXml("<x>" & StrErrMsg & "</x>")
             Dim strMsgs As String = ""
             For Each nodMsg As XmlNode In xmlDoc.GetElementsByTagName("Msg")
                 strMsgs &= nodMsg.OuterXml
             Next
-            If strMsgs = "" AndAlso xmlDoc.DocumentElement.InnerText.Trim() <> "" Then Return FuncAppendMessage("", "", "", xmlDoc.DocumentElement.InnerText)
             Return strMsgs
         End Function
         Public Function FuncAppendMessage(ByVal StrErrMsg As String, ByVal strCode As String, ByVal strType As String, ByVal strText As String, Optional ByVal strParam As String = "") As String
