@@ -11,7 +11,6 @@ Namespace Global.WELNONO.WELNONOGEN
             Return ""
         End Function
         Public Sub FnChngEntColValues(ByRef ColnEntVar() As Collection, ByVal strName As String, ByVal strValue As String)
-            If ColnEntVar Is Nothing Then ColnEntVar = New Collection() {}
             For Each colVar As Collection In ColnEntVar
                 If String.Equals(colVar("Name"), strName, StringComparison.OrdinalIgnoreCase) Then
                     colVar.Remove("Value")
