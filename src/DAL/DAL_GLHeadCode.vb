@@ -69,7 +69,7 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' Writes the approved head, new or modified, with its approval stamps.
         Public Function FnAPPMODGLHeadIdMst(ByVal strXML As String) As String()
-            Return FnSaveHead(strXML, "REPLACE")
+            Return FnSaveHead(strXML, "UPDATE")
         End Function
         ' A posted head gets a product of its own, through which vouchers post to it.
         Public Function FnInsGLHeadCreateProductMN(ByVal strUnqID As String, ByVal strGLHead As String, ByVal strHeadName As String, ByVal strHeadType As String, ByVal strCrtdBy As String, ByVal strPostHead As String) As String
@@ -77,8 +77,8 @@ Namespace Global.WELNONO.FAS.DAL
             Return "-1"
         End Function
 
-        ' INSERT, UPDATE or REPLACE the head of the message's FAS_tGLHead; the fields the message
-        ' lacks keep their stored values on UPDATE and REPLACE.
+        ' INSERT or UPDATE the head of the message's FAS_tGLHead; the fields the message lacks keep
+        ' their stored values on UPDATE.
         Private Function FnSaveHead(ByVal strXML As String, ByVal strMode As String) As String()
             Dim ColnEntVar() As Collection, dsHead As DataSet, StrErrMsg As String
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsHead, StrErrMsg)
@@ -93,13 +93,9 @@ Namespace Global.WELNONO.FAS.DAL
             Dim strParams As String = String.Join(", ", Enumerable.Range(0, arrCols.Length).Select(Function(i) "@p" & i))
             Dim intRows As Integer
             If strMode = "INSERT" Then
-                If DataSvc.ExecuteScalar(strUnqID, "SELECT 1 FROM FAS_tGLHead WHERE GLHeadId = @p0", arrVals(0)) IsNot Nothing Then
-                    Return New String() {"0", objXMLMsg.FuncAppendMessage(StrErrMsg, "V003", "Validations", objTTDepr.FNReadResource("V003", "en-US", "MSG")), "V003"}
-                End If
                 intRows = DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLHead (" & String.Join(", ", arrCols) & ") VALUES (" & strParams & ")", arrVals.ToArray())
             Else
                 intRows = DataSvc.ExecuteNonQuery(strUnqID, "UPDATE FAS_tGLHead SET " & strSets.Substring(2) & " WHERE GLHeadId = @p0", arrVals.ToArray())
-                If intRows = 0 AndAlso strMode = "REPLACE" Then intRows = DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLHead (" & String.Join(", ", arrCols) & ") VALUES (" & strParams & ")", arrVals.ToArray())
             End If
             If intRows = 0 Then Return New String() {"0", objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "Validations", objTTDepr.FNReadResource("V017", "en-US", "MSG")), "V017"}
             Return New String() {"-1", StrErrMsg, ""}
