@@ -72,7 +72,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
             objCmd.CommandText = strSQL
             If DAComCon.colTxn.ContainsKey(strUnqID) Then objCmd.Transaction = DAComCon.colTxn(strUnqID)
             For i As Integer = 0 To arrParams.Length - 1
-                objCmd.Parameters.AddWithValue("@p" & i, If(arrParams(i) Is Nothing OrElse TypeOf arrParams(i) Is DBNull, DBNull.Value, arrParams(i)))
+                objCmd.Parameters.AddWithValue("@p" & i, IIf(arrParams(i) Is Nothing OrElse TypeOf arrParams(i) Is DBNull, DBNull.Value, arrParams(i)))
             Next
             Return objCmd
         End Function
@@ -102,7 +102,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
             Try
                 Using objRdr As SqliteDataReader = objCmd.ExecuteReader()
                     Do
-                        Dim dtTbl As DataTable = dsRtn.Tables.Add("Table" & If(dsRtn.Tables.Count = 0, "", CStr(dsRtn.Tables.Count)))
+                        Dim dtTbl As DataTable = dsRtn.Tables.Add("Table" & IIf(dsRtn.Tables.Count = 0, "", CStr(dsRtn.Tables.Count)))
                         Dim lstRows As New List(Of Object())
                         While objRdr.Read()
                             Dim arrVals(objRdr.FieldCount - 1) As Object
@@ -112,13 +112,18 @@ Namespace TTDataAccess.FRW.TTDataAccess
                         For i As Integer = 0 To objRdr.FieldCount - 1
                             Dim objType As Type = GetType(String)
                             For Each arrVals As Object() In lstRows
-                                If Not TypeOf arrVals(i) Is DBNull Then objType = arrVals(i).GetType() : Exit For
+                                If Not TypeOf arrVals(i) Is DBNull Then
+                                    objType = arrVals(i).GetType()
+                                    Exit For
+                                End If
                             Next
                             dtTbl.Columns.Add(objRdr.GetName(i), objType)
                         Next
                         For Each arrVals As Object() In lstRows
                             For i As Integer = 0 To arrVals.Length - 1
-                                If Not TypeOf arrVals(i) Is DBNull AndAlso arrVals(i).GetType() IsNot dtTbl.Columns(i).DataType Then arrVals(i) = Convert.ChangeType(arrVals(i), dtTbl.Columns(i).DataType)
+                                If Not TypeOf arrVals(i) Is DBNull AndAlso arrVals(i).GetType() IsNot dtTbl.Columns(i).DataType Then
+                                    arrVals(i) = Convert.ChangeType(arrVals(i), dtTbl.Columns(i).DataType)
+                                End If
                             Next
                             dtTbl.Rows.Add(arrVals)
                         Next

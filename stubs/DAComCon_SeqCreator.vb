@@ -13,12 +13,12 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
         Public Function SetNextValue(ByVal strUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, ByVal strPrefix As String, ByVal strBrID As String) As String
             Dim dsSeq As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT rowid AS RowNo, NextVal " & strSeqRow, strPurpose, strBrID)
             Dim lngNext As Long = dsSeq.Tables(0).Rows(0)("NextVal")
-            Dim lngTaken As Long = If(CLng(strCurVal) >= lngNext, CLng(strCurVal), lngNext)
+            Dim lngTaken As Long = IIf(CLng(strCurVal) >= lngNext, CLng(strCurVal), lngNext)
             DataSvc.ExecuteNonQuery(strUnqID, "UPDATE TTSeqNo SET NextVal=@p1 WHERE rowid=@p0", dsSeq.Tables(0).Rows(0)("RowNo"), lngTaken + 1)
             Dim dsRtn As New DataSet
             dsRtn.Tables.Add("Table").Columns.Add("Value")
             dsRtn.Tables(0).Columns.Add("Changed")
-            dsRtn.Tables(0).Rows.Add(CStr(lngTaken), If(lngTaken = CLng(strCurVal), "0", "1"))
+            dsRtn.Tables(0).Rows.Add(CStr(lngTaken), IIf(lngTaken = CLng(strCurVal), "0", "1"))
             Return objTTDepr.FnDSToXML(dsRtn)
         End Function
     End Class

@@ -51,7 +51,11 @@ Namespace WELNONOFRW.FRW.TTDeveloper
                 Next
                 colMsg = colRead
             End If
-            Return If(colMsg.ContainsKey(strCode), colMsg(strCode), strCode)
+            If colMsg.ContainsKey(strCode) Then
+                Return colMsg(strCode)
+            Else
+                Return strCode
+            End If
         End Function
     End Class
 End Namespace

@@ -6,7 +6,8 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
     Public Class clsXMLMessage
         Private objTTDepr As New TTDeveloper.StrManip
         ' Each entity variable is one Collection holding "Name" and "Value".
-        Public Function FuncGetXMLString(ByVal XMLStr As String, ByRef ColnEntVar() As Collection, ByRef dsOM As DataSet, ByRef StrErrMsg As String, Optional ByVal XMLSchema As String = "") As Boolean
+        Public Function FuncGetXMLString(ByVal XMLStr As String, ByRef ColnEntVar() As Collection, ByRef dsOM As DataSet, ByRef StrErrMsg As String, _
+        Optional ByVal XMLSchema As String = "") As Boolean
             Dim xmlDoc As New XmlDocument
             xmlDoc.LoadXml(XMLStr)
             Dim lstEnt As New List(Of Collection)
@@ -25,7 +26,11 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
             If nodDS IsNot Nothing Then strDS = nodDS.OuterXml
             dsOM = objTTDepr.FnXMLToDS(strDS)
             Dim nodMsgs As XmlNode = xmlDoc.DocumentElement.SelectSingleNode("Msgs")
-            StrErrMsg = If(nodMsgs Is Nothing, "", nodMsgs.InnerXml)
+            If nodMsgs Is Nothing Then
+                StrErrMsg = ""
+            Else
+                StrErrMsg = nodMsgs.InnerXml
+            End If
             Return True
         End Function
         Public Function FuncSetXMLString(ByVal ColnEntVar() As Collection, ByVal dsOM As DataSet, ByVal StrErrMsg As String) As String
@@ -58,7 +63,7 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
             Dim nodMsg As XmlElement = xmlDoc.CreateElement("Msg")
             nodMsg.SetAttribute("Code", strCode)
             nodMsg.SetAttribute("Type", strType)
-            nodMsg.InnerText = If(strParam <> "", FnAssgnMsgParam(strParam, strText), strText)
+            nodMsg.InnerText = IIf(strParam <> "", FnAssgnMsgParam(strParam, strText), strText)
             Return StrErrMsg & nodMsg.OuterXml
         End Function
         ' Puts the parameter in place of {0} in a message text.
@@ -71,7 +76,11 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
             xmlDoc.LoadXml(strXML)
             If xmlDoc.DocumentElement.Name = strTag Then Return xmlDoc.DocumentElement.InnerXml
             Dim nodTag As XmlNodeList = xmlDoc.GetElementsByTagName(strTag)
-            Return If(nodTag.Count = 0, "", nodTag(0).InnerXml)
+            If nodTag.Count = 0 Then
+                Return ""
+            Else
+                Return nodTag(0).InnerXml
+            End If
         End Function
     End Class
 End Namespace
