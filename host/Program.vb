@@ -7,7 +7,11 @@ Public Module Program
             Console.Error.WriteLine("usage: host SCREEN ENTRY REQUEST.xml [ARGS...]")
             Return 2
         End If
-        Dim objAnswer As Object = CallScreen(args(0), args(1), IO.File.ReadAllText(args(2)), args.Skip(3).ToArray())
+        Dim arrExtra(args.Length - 4) As String
+        For i As Integer = 3 To args.Length - 1
+            arrExtra(i - 3) = args(i)
+        Next
+        Dim objAnswer As Object = CallScreen(args(0), args(1), IO.File.ReadAllText(args(2)), arrExtra)
         If TypeOf objAnswer Is String() Then
             Dim arrAnswer() As String = objAnswer
             For i As Integer = 0 To arrAnswer.Length - 1
@@ -22,7 +26,14 @@ Public Module Program
     Public Function CallScreen(ByVal strScreen As String, ByVal strEntry As String, ByVal strRequest As String, ByVal ParamArray arrExtra() As String) As Object
         EnsureDatabase()
         Dim objScreen As Object = Activator.CreateInstance(GetType(WELNONO.FAS.OM.OM_GLHeadCode).Assembly.GetType("WELNONO.FAS.OM." & strScreen, True))
-        Dim objMethod As MethodInfo = objScreen.GetType().GetMethods().First(Function(m) m.Name = strEntry)
+        Dim objMethod As MethodInfo = Nothing
+        For Each objFound As MethodInfo In objScreen.GetType().GetMethods()
+            If objFound.Name = strEntry Then
+                objMethod = objFound
+                Exit For
+            End If
+        Next
+        If objMethod Is Nothing Then Throw New MissingMethodException(strScreen, strEntry)
         Dim arrArgs As New List(Of Object)
         Dim intExtra As Integer = 0
         For Each objParam As ParameterInfo In objMethod.GetParameters()
@@ -37,7 +48,7 @@ Public Module Program
                 arrArgs.Add(Convert.ChangeType(arrExtra(intExtra), objParam.ParameterType))
                 intExtra += 1
             Else
-                arrArgs.Add(If(objParam.IsOptional, Type.Missing, Nothing))
+                arrArgs.Add(IIf(objParam.IsOptional, Type.Missing, Nothing))
             End If
         Next
         Return objMethod.Invoke(objScreen, BindingFlags.OptionalParamBinding, Nothing, arrArgs.ToArray(), Nothing)
@@ -51,7 +62,9 @@ Public Module Program
         If IO.File.Exists(strFile) Then Return
         Using objConn As New SqliteConnection(strConn)
             objConn.Open()
-            For Each strSql As String In IO.Directory.GetFiles(IO.Path.Combine(AppContext.BaseDirectory, "Database"), "*.sql").OrderBy(Function(f) f)
+            Dim arrFiles() As String = IO.Directory.GetFiles(IO.Path.Combine(AppContext.BaseDirectory, "Database"), "*.sql")
+            Array.Sort(arrFiles)
+            For Each strSql As String In arrFiles
                 Using objCmd As SqliteCommand = objConn.CreateCommand()
                     objCmd.CommandText = IO.File.ReadAllText(strSql)
                     objCmd.ExecuteNonQuery()
