@@ -36,7 +36,7 @@ Namespace Global.WELNONO.FAS.BL
                 strCode = "V004"
             End If
             If strCode <> "" Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strCode, "Validations", objTTDepr.FNReadResource(strCode, "en-US", "MSG"))
-            Return New String() {If(strCode = "", "-1", "0"), objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), strCode}
+            Return New String() {IIf(strCode = "", "-1", "0"), objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), strCode}
         End Function
     End Class
 End Namespace

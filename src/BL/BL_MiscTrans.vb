@@ -38,11 +38,15 @@ Namespace Global.WELNONO.FAS.BL
         End Function
 
         Protected Shared Function FnAmt(ByVal objAmt As Object) As Decimal
-            Return If(Trim(Convert.ToString(objAmt)) = "", 0D, CDec(objAmt))
+            If Trim(Convert.ToString(objAmt)) = "" Then
+                Return 0D
+            Else
+                Return CDec(objAmt)
+            End If
         End Function
         Protected Function FnAnswer(ByVal ColnEntVar() As Collection, ByVal dsOM As DataSet, ByVal StrErrMsg As String, ByVal strCode As String, ByVal strParam As String) As String()
             If strCode <> "" Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strCode, "Validations", objTTDepr.FNReadResource(strCode, "en-US", "MSG"), strParam)
-            Return New String() {If(strCode = "", "-1", "0"), objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), strCode}
+            Return New String() {IIf(strCode = "", "-1", "0"), objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), strCode}
         End Function
     End Class
 End Namespace

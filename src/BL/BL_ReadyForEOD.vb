@@ -25,10 +25,11 @@ Namespace Global.WELNONO.FAS.BL
             Dim ColnEntVar() As Collection, dsOM As DataSet, StrErrMsg As String
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, ScrXmlSchema)
             Dim drCtrl As DataRow = dsOM.Tables("TBLCONTROL").Rows(0)
-            Dim arrFlds(,) As String = {{"BrId", "Branch"}, {"BusnsDt", "Business date"}, {"Freq", "Frequency"}}
+            Dim arrFlds() As String = {"BrId", "BusnsDt", "Freq"}
+            Dim arrNames() As String = {"Branch", "Business date", "Frequency"}
             For i As Integer = 0 To arrFlds.GetUpperBound(0)
-                If Trim(Convert.ToString(drCtrl(arrFlds(i, 0)))) = "" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", objTTDepr.FNReadResource("V002", "en-US", "MSG"), arrFlds(i, 1))
+                If Trim(Convert.ToString(drCtrl(arrFlds(i)))) = "" Then
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", objTTDepr.FNReadResource("V002", "en-US", "MSG"), arrNames(i))
                     Return New String() {"0", objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), "V002"}
                 End If
             Next

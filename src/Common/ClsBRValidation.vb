@@ -7,7 +7,10 @@ Namespace Global.WELNONO.BRValidation
         Dim objXMLMsg As New TTXMLMessage.clsXMLMessage
         Dim objTTDepr As New TTDeveloper.StrManip
 
-        Public Function FnBrValidation(ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strUnqID As String, ByVal strLang As String, Optional ByVal blnFlag As Boolean = False, Optional ByVal strPrm1 As String = "", Optional ByVal strPrm2 As String = "", Optional ByVal strPrm3 As String = "", Optional ByVal strPrm4 As String = "", Optional ByVal strPrm5 As String = "") As String()
+        Public Function FnBrValidation(ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strUnqID As String, _
+        ByVal strLang As String, Optional ByVal blnFlag As Boolean = False, Optional ByVal strPrm1 As String = "", _
+        Optional ByVal strPrm2 As String = "", Optional ByVal strPrm3 As String = "", Optional ByVal strPrm4 As String = "", _
+        Optional ByVal strPrm5 As String = "") As String()
             Dim ColnEntVar() As Collection = Nothing, dsReq As DataSet, StrErrMsg As String = "", strCode As String = ""
             If strXML.TrimStart().StartsWith("<WELNONO") Then
                 objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsReq, StrErrMsg)
@@ -25,7 +28,7 @@ Namespace Global.WELNONO.BRValidation
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strCode, "Validations", objTTDepr.FNReadResource(strCode, strLang, "MSG"), Convert.ToString(drRule("MsgParam")))
                 End If
             Next
-            Return New String() {If(strCode = "", "-1", "0"), objXMLMsg.FuncSetXMLString(ColnEntVar, dsReq, StrErrMsg), strCode}
+            Return New String() {IIf(strCode = "", "-1", "0"), objXMLMsg.FuncSetXMLString(ColnEntVar, dsReq, StrErrMsg), strCode}
         End Function
     End Class
 End Namespace

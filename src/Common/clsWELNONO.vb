@@ -16,15 +16,17 @@ Namespace Global.WELNONO.DAL_WELNONO
         ' Puts the record's status into the entity variables: evRecStatus "Unauthorised" or
         ' "Rejected" while the record waits in the authorisation queue, else "Authorised"; with the
         ' queue entry's maker or modifier and date.
-        Public Sub FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strScrMVal As String, ByRef ColnEntVar() As Collection, ByVal strOprtn As String, ByVal strOprBrID As String, ByVal strFlag1 As String, ByVal strFlag2 As String)
+        Public Sub FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strScrMVal As String, _
+        ByRef ColnEntVar() As Collection, ByVal strOprtn As String, ByVal strOprBrID As String, ByVal strFlag1 As String, _
+        ByVal strFlag2 As String)
             Dim dsEntry As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT Status, CrtdBy, CrtdDt, LstModBy, LstModDt FROM TTUnAuth WHERE MnuId=@p0 AND ScrMVal=@p1", strMnuID, strScrMVal)
             If dsEntry.Tables(0).Rows.Count = 0 Then
                 objBSyGen.FnChngEntColValues(ColnEntVar, "evRecStatus", "Authorised")
             Else
                 Dim drEntry As DataRow = dsEntry.Tables(0).Rows(0)
-                objBSyGen.FnChngEntColValues(ColnEntVar, "evRecStatus", If(drEntry("Status") = "R", "Rejected", "Unauthorised"))
-                objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", If(IsDBNull(drEntry("LstModBy")), drEntry("CrtdBy"), drEntry("LstModBy")))
-                objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", If(IsDBNull(drEntry("LstModDt")), drEntry("CrtdDt"), drEntry("LstModDt")))
+                objBSyGen.FnChngEntColValues(ColnEntVar, "evRecStatus", IIf(drEntry("Status") = "R", "Rejected", "Unauthorised"))
+                objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", IIf(IsDBNull(drEntry("LstModBy")), drEntry("CrtdBy"), drEntry("LstModBy")))
+                objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", IIf(IsDBNull(drEntry("LstModDt")), drEntry("CrtdDt"), drEntry("LstModDt")))
             End If
         End Sub
     End Class

@@ -5,9 +5,15 @@ Namespace Global.WELNONO.FAS.DAL
         Dim objTTDepr As New TTDeveloper.StrManip
         Dim objXMLMsg As New TTXMLMessage.clsXMLMessage
         Dim objBSyGen As New clsWELNONOGEN
-        Private Const strHeadSel As String = "SELECT h.GLHeadId, h.HeadName, h.HeadType, h.HeadCatg, h.TopLvlHeadId, h.PostedHead, h.DirectPosting, h.MultiCyId, h.CyId, h.HasLwLvl, c.CatgId, c.CatgName, c.BalCatgId AS BALCATGID, b.CatgName AS BALCatgName FROM FAS_tGLHead h LEFT JOIN FAS_tGLCatgMst c ON c.CatgId = h.HeadCatg LEFT JOIN FAS_tGLCatgMst b ON b.CatgId = c.BalCatgId "
-        Private Const strTreeSel As String = "SELECT GLHeadId AS HeadCode, GLHeadId AS value, TopLvlHeadId AS TopLevel, HasLwLvl AS HasLowLevel, HeadType, HeadCatg, PostedHead, HeadName AS branchText FROM FAS_tGLHead WHERE Approve = 'Y' AND "
-        Private ReadOnly arrCols() As String = {"GLHeadId", "HeadName", "HeadType", "HeadCatg", "TopLvlHeadId", "PostedHead", "DirectPosting", "MultiCyId", "CyId", "HasLwLvl", "CrtdBy", "CrtdDt", "LstModBy", "LstModDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit"}
+        Private Const strHeadSel As String = "SELECT h.GLHeadId, h.HeadName, h.HeadType, h.HeadCatg, h.TopLvlHeadId, h.PostedHead, " & _
+                                             "h.DirectPosting, h.MultiCyId, h.CyId, h.HasLwLvl, c.CatgId, c.CatgName, " & _
+                                             "c.BalCatgId AS BALCATGID, b.CatgName AS BALCatgName FROM FAS_tGLHead h " & _
+                                             "LEFT JOIN FAS_tGLCatgMst c ON c.CatgId = h.HeadCatg LEFT JOIN FAS_tGLCatgMst b ON b.CatgId = c.BalCatgId "
+        Private Const strTreeSel As String = "SELECT GLHeadId AS HeadCode, GLHeadId AS value, TopLvlHeadId AS TopLevel, HasLwLvl AS HasLowLevel, " & _
+                                             "HeadType, HeadCatg, PostedHead, HeadName AS branchText FROM FAS_tGLHead WHERE Approve = 'Y' AND "
+        Private ReadOnly arrCols() As String = {"GLHeadId", "HeadName", "HeadType", "HeadCatg", "TopLvlHeadId", "PostedHead", "DirectPosting", _
+                                                "MultiCyId", "CyId", "HasLwLvl", "CrtdBy", "CrtdDt", "LstModBy", "LstModDt", "LstApprvdBy", _
+                                                "LstApprvdDt", "Approve", "Reject", "SendToEdit"}
 
         Private Function FnAnswer(ByVal dsRtn As DataSet) As String()
             If dsRtn.Tables(0).Rows.Count = 0 Then Return New String() {"0", "", ""}
@@ -21,8 +27,10 @@ Namespace Global.WELNONO.FAS.DAL
             Return FnAnswer(DataSvc.ExecuteDataSet(strUnqID, strHeadSel & "WHERE h.Approve = 'Y' ORDER BY h.GLHeadId"))
         End Function
         ' One head by strGLHead, else by strScrMVal: V and M read approved heads only, H any.
-        Public Function FnFetchGLHeadDetl(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strMnuID As String, ByVal strGLHead As String, ByVal strType As String, ByVal strScrMVal As String) As String()
-            Return FnAnswer(DataSvc.ExecuteDataSet(strUnqID, strHeadSel & "WHERE h.GLHeadId = @p0 AND (h.Approve = 'Y' OR @p1 = 'H')", If(strGLHead <> "", strGLHead, strScrMVal), strOprtn))
+        Public Function FnFetchGLHeadDetl(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strMnuID As String, _
+        ByVal strGLHead As String, ByVal strType As String, ByVal strScrMVal As String) As String()
+            Return FnAnswer(DataSvc.ExecuteDataSet(strUnqID, strHeadSel & "WHERE h.GLHeadId = @p0 AND (h.Approve = 'Y' OR @p1 = 'H')", _
+                                                   IIf(strGLHead <> "", strGLHead, strScrMVal), strOprtn))
         End Function
         Public Function FuncFAS_ViewUpd(ByVal strUnqID As String, ByVal strGLHead As String, ByVal strViewUpd As String) As String()
             Return FnAnswer(DataSvc.ExecuteDataSet(strUnqID, strHeadSel & "WHERE h.GLHeadId = @p0", strGLHead))
@@ -35,15 +43,15 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' "-1" while the head is not approved yet.
         Public Function FnGLHeadApprvdChk(ByVal strUnqID As String, ByVal strGLHead As String) As String
-            Return If(Convert.ToString(DataSvc.ExecuteScalar(strUnqID, "SELECT Approve FROM FAS_tGLHead WHERE GLHeadId = @p0", strGLHead)) = "N", "-1", "0")
+            Return IIf(Convert.ToString(DataSvc.ExecuteScalar(strUnqID, "SELECT Approve FROM FAS_tGLHead WHERE GLHeadId = @p0", strGLHead)) = "N", "-1", "0")
         End Function
         ' "-1" while the head is open for editing by its maker.
         Public Function FnGLHeadSendToEditChk(ByVal strUnqID As String, ByVal strGLHead As String) As String
-            Return If(Convert.ToString(DataSvc.ExecuteScalar(strUnqID, "SELECT SendToEdit FROM FAS_tGLHead WHERE GLHeadId = @p0", strGLHead)) = "Y", "-1", "0")
+            Return IIf(Convert.ToString(DataSvc.ExecuteScalar(strUnqID, "SELECT SendToEdit FROM FAS_tGLHead WHERE GLHeadId = @p0", strGLHead)) = "Y", "-1", "0")
         End Function
         Public Function FnDelGLHeadIdMst(ByVal strUnqID As String, ByVal strGLHead As String, ByVal strLang As String) As String()
             Dim intRows As Integer = DataSvc.ExecuteNonQuery(strUnqID, "DELETE FROM FAS_tGLHead WHERE GLHeadId = @p0", strGLHead)
-            Return New String() {If(intRows > 0, "-1", "0"), "", ""}
+            Return New String() {IIf(intRows > 0, "-1", "0"), "", ""}
         End Function
         Public Function FnInsGLHeadIdMst(ByVal strXML As String) As String()
             Return FnSaveHead(strXML, "INSERT")
@@ -72,8 +80,12 @@ Namespace Global.WELNONO.FAS.DAL
             Return FnSaveHead(strXML, "UPDATE")
         End Function
         ' A posted head gets a product of its own, through which vouchers post to it.
-        Public Function FnInsGLHeadCreateProductMN(ByVal strUnqID As String, ByVal strGLHead As String, ByVal strHeadName As String, ByVal strHeadType As String, ByVal strCrtdBy As String, ByVal strPostHead As String) As String
-            If strPostHead = "Y" Then DataSvc.ExecuteNonQuery(strUnqID, "INSERT OR IGNORE INTO COM_tProduct (PrdId, PrdName, PrdType, GLHeadId, CrtdBy) VALUES (@p0, @p1, 'GL', @p0, @p2)", strGLHead, strHeadName, strCrtdBy)
+        Public Function FnInsGLHeadCreateProductMN(ByVal strUnqID As String, ByVal strGLHead As String, ByVal strHeadName As String, _
+        ByVal strHeadType As String, ByVal strCrtdBy As String, ByVal strPostHead As String) As String
+            If strPostHead = "Y" Then
+                DataSvc.ExecuteNonQuery(strUnqID, "INSERT OR IGNORE INTO COM_tProduct (PrdId, PrdName, PrdType, GLHeadId, CrtdBy) " & _
+                                        "VALUES (@p0, @p1, 'GL', @p0, @p2)", strGLHead, strHeadName, strCrtdBy)
+            End If
             Return "-1"
         End Function
 
@@ -86,14 +98,16 @@ Namespace Global.WELNONO.FAS.DAL
             Dim drHead As DataRow = dsHead.Tables("FAS_tGLHead").Rows(0)
             Dim arrVals As New List(Of Object)
             Dim strSets As String = ""
+            Dim strParams As String = ""
             For i As Integer = 0 To arrCols.Length - 1
                 arrVals.Add(FnValue(drHead, arrCols(i)))
+                strParams &= ", @p" & i
                 If i > 0 Then strSets &= ", " & arrCols(i) & " = COALESCE(@p" & i & ", " & arrCols(i) & ")"
             Next
-            Dim strParams As String = String.Join(", ", Enumerable.Range(0, arrCols.Length).Select(Function(i) "@p" & i))
             Dim intRows As Integer
             If strMode = "INSERT" Then
-                intRows = DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLHead (" & String.Join(", ", arrCols) & ") VALUES (" & strParams & ")", arrVals.ToArray())
+                intRows = DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLHead (" & String.Join(", ", arrCols) & ") VALUES (" & strParams.Substring(2) & ")", _
+                                                  arrVals.ToArray())
             Else
                 intRows = DataSvc.ExecuteNonQuery(strUnqID, "UPDATE FAS_tGLHead SET " & strSets.Substring(2) & " WHERE GLHeadId = @p0", arrVals.ToArray())
             End If

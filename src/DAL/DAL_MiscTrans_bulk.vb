@@ -13,7 +13,8 @@ Namespace Global.WELNONO.FAS.DAL
             strPreAdvID = Trim(strPreAdvID)
             If strPreAdvID = "" Then Return New String() {"-1", "", "0"}
             Dim drHdr As DataRow = objTTDepr.FnXMLToDS(strHdr).Tables(0).Rows(0)
-            Dim dsPay As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT Amount - AdjAmt AS Outstanding FROM FAS_tPreAdvPay WHERE PreAdvId = @p0 AND BrId = @p1 AND Status = 'O'", strPreAdvID, drHdr("OprBrID"))
+            Dim dsPay As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT Amount - AdjAmt AS Outstanding FROM FAS_tPreAdvPay " & _
+                                                          "WHERE PreAdvId = @p0 AND BrId = @p1 AND Status = 'O'", strPreAdvID, drHdr("OprBrID"))
             If dsPay.Tables(0).Rows.Count = 0 Then
                 Dim strMsg As String = objXMLMsg.FuncAppendMessage("", "V600", "Validations", objTTDepr.FNReadResource("V600", "en-US", "MSG"), strPreAdvID)
                 Return New String() {"0", strMsg, "V600"}
@@ -23,8 +24,10 @@ Namespace Global.WELNONO.FAS.DAL
                 If drDet("TxnType") = "D" Then decTotal += CDec(drDet("TxnAmt"))
             Next
             Dim decAdj As Decimal = Math.Min(decTotal, CDec(dsPay.Tables(0).Rows(0)("Outstanding")))
-            DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tPreAdvAdj (PreAdvId, FASTxnID, Amount, AdjBy, AdjDt) VALUES (@p0, @p1, @p2, @p3, @p4)", strPreAdvID, drHdr("FASTxnID"), decAdj, drHdr("LstApprvdBy"), drHdr("LstApprvdDt"))
-            DataSvc.ExecuteNonQuery(strUnqID, "UPDATE FAS_tPreAdvPay SET AdjAmt = AdjAmt + @p1, Status = CASE WHEN Amount - AdjAmt - @p1 <= 0 THEN 'C' ELSE 'O' END WHERE PreAdvId = @p0", strPreAdvID, decAdj)
+            DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tPreAdvAdj (PreAdvId, FASTxnID, Amount, AdjBy, AdjDt) VALUES (@p0, @p1, @p2, @p3, @p4)", _
+                                    strPreAdvID, drHdr("FASTxnID"), decAdj, drHdr("LstApprvdBy"), drHdr("LstApprvdDt"))
+            DataSvc.ExecuteNonQuery(strUnqID, "UPDATE FAS_tPreAdvPay SET AdjAmt = AdjAmt + @p1, " & _
+                                    "Status = CASE WHEN Amount - AdjAmt - @p1 <= 0 THEN 'C' ELSE 'O' END WHERE PreAdvId = @p0", strPreAdvID, decAdj)
             Return New String() {"-1", "", "pre-advance payment " & strPreAdvID & " adjusted by " & decAdj & ", " & (CDec(dsPay.Tables(0).Rows(0)("Outstanding")) - decAdj) & " outstanding"}
         End Function
     End Class

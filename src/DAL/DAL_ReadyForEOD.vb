@@ -12,7 +12,8 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' One row per voucher of the branch and day not yet approved.
         Public Function FunChkTxnStatus(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As DataSet
-            Return DataSvc.ExecuteDataSet(strUnqID, "SELECT FASTxnID AS ""Inst.GroupID"", 'MISCELLANEOUS TRANSACTION' AS OprName FROM INT_tMiscTxnHdr WHERE BrID = @p0 AND BusnDt = @p1 AND IFNULL(Approve, 'N') <> 'Y' ORDER BY FASTxnID", strBrId, strBusnsDt)
+            Return DataSvc.ExecuteDataSet(strUnqID, "SELECT FASTxnID AS ""Inst.GroupID"", 'MISCELLANEOUS TRANSACTION' AS OprName FROM INT_tMiscTxnHdr " & _
+                                          "WHERE BrID = @p0 AND BusnDt = @p1 AND IFNULL(Approve, 'N') <> 'Y' ORDER BY FASTxnID", strBrId, strBusnsDt)
         End Function
         ' Cashiers and vaults of the day not closed.
         Public Function FunChkBrCashierStatus(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
@@ -57,11 +58,15 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' The pay order and FD heads (REM_tPayOrderFDHead) with a balance in the branch.
         Public Function FunREM_sChkGLBalPayOrderFD(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As DataSet
-            Return DataSvc.ExecuteDataSet(strUnqID, "SELECT DISTINCT r.GLHeadId AS GLHeadID, h.HeadName FROM REM_tPayOrderFDHead r JOIN FAS_tGLBal b ON b.GLHeadId = r.GLHeadId JOIN FAS_tGLHead h ON h.GLHeadId = r.GLHeadId WHERE b.BrId = @p0 AND b.Balance <> 0 ORDER BY r.GLHeadId", strBrId)
+            Return DataSvc.ExecuteDataSet(strUnqID, "SELECT DISTINCT r.GLHeadId AS GLHeadID, h.HeadName FROM REM_tPayOrderFDHead r " & _
+                                          "JOIN FAS_tGLBal b ON b.GLHeadId = r.GLHeadId JOIN FAS_tGLHead h ON h.GLHeadId = r.GLHeadId " & _
+                                          "WHERE b.BrId = @p0 AND b.Balance <> 0 ORDER BY r.GLHeadId", strBrId)
         End Function
         ' Records the branch's status for the date and frequency, by the user on the login date.
-        Public Function FunUpdateBrEODStatus(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String, ByVal strFreq As String, ByVal strReady As String, ByVal strUsrID As String, ByVal strLogDt As String) As String()
-            DataSvc.ExecuteNonQuery(strUnqID, "INSERT OR REPLACE INTO FAS_tBrEODStatus (BrId, BusnsDt, Freq, Ready, UpdBy, UpdDt) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)", strBrId, strBusnsDt, strFreq, strReady, strUsrID, strLogDt)
+        Public Function FunUpdateBrEODStatus(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String, _
+        ByVal strFreq As String, ByVal strReady As String, ByVal strUsrID As String, ByVal strLogDt As String) As String()
+            DataSvc.ExecuteNonQuery(strUnqID, "INSERT OR REPLACE INTO FAS_tBrEODStatus (BrId, BusnsDt, Freq, Ready, UpdBy, UpdDt) " & _
+                                    "VALUES (@p0, @p1, @p2, @p3, @p4, @p5)", strBrId, strBusnsDt, strFreq, strReady, strUsrID, strLogDt)
             Return New String() {"-1", "", ""}
         End Function
     End Class
