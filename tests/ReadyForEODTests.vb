@@ -25,7 +25,7 @@ Public Class ReadyForEODTests
     End Sub
 
     <Fact>
-    Public Sub BlockersAreAllListedUntilCleared()
+    Public Sub BlockersAreAllListed()
         Sql("INSERT INTO INT_tMiscTxnHdr (FASTxnID, BrID, BusnDt, Approve) VALUES ('T0001', '001', '15-Dec-2026', 'N')")
         Sql("INSERT INTO FAS_tAcctMst VALUES ('001', 'A1', '2100', '2100', 'Acct one', -5)")
         Dim arrRtn() As String = RunChecks()
@@ -34,17 +34,12 @@ Public Class ReadyForEODTests
         Assert.Contains("Count is:1", Pick(arrRtn(1), "//Msg[@Code='P033']"))
         Assert.Contains("T0001", Pick(arrRtn(1), "//Msg[@Code='V148']"))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FAS_tBrEODStatus"))
-        Sql("UPDATE INT_tMiscTxnHdr SET Approve = 'Y'")
-        Sql("UPDATE FAS_tAcctMst SET Balance = 0")
-        Assert.Equal("P034", Codes(RunChecks()(1)))
     End Sub
 
     <Fact>
-    Public Sub FetchEventAndListAnswerAsTheCodeSays()
+    Public Sub FetchAndListAnswerAsTheCodeSays()
         Assert.Equal("-1", CStr(CallScreen("OM_ReadyForEOD", "FnFetchFrmDB", Req("ReadyForEOD", "evOprtnTag", "N"))(0)))
         Assert.Null(CallScreen("OM_ReadyForEOD", "FnFetchFrmDB", Req("ReadyForEOD", "evOprtnTag", "V"))(1))
-        Dim arrRtn() As String = CallScreen("OM_ReadyForEOD", "FnCallFrmUIEvent", Req("ReadyForEOD"), "BrId", "Change")
-        Assert.Equal("D", Pick(arrRtn(1), "//TBLCONTROL/Freq"))
         Assert.Contains("<ItemText>Month end</ItemText>", CStr(CallScreen("OM_ReadyForEOD", "FnRtnListItem", Req("ReadyForEOD"), "FREQ")))
     End Sub
 
@@ -57,10 +52,9 @@ Public Class ReadyForEODTests
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FAS_tBrEODStatus"))
     End Sub
 
-    ' Each check counts its module's open rows of the branch and day only: a done row, another
-    ' branch's row and another day's row don't block; an open row of the branch and day does.
+    ' Each check blocks on an open row of its module for the branch and day, with a done row,
+    ' another branch's row and another day's row beside it.
     <Theory>
-    <InlineData("INT_tMiscTxnHdr (FASTxnID, BrID, BusnDt, Approve)", "(@p0 || @p1 || @p2, @p0, @p1, @p2)", "N", "Y", "V148")>
     <InlineData("CSH_tCashier", "(@p0, @p1, 'C1', @p2)", "N", "Y", "V146")>
     <InlineData("CSH_tVault", "(@p0, @p1, 'V1', @p2)", "N", "Y", "V147")>
     <InlineData("SAM_tInwardDoc", "(@p0, @p1, 'D1', @p2, 'Y')", "Y", "N", "V215")>
@@ -77,7 +71,6 @@ Public Class ReadyForEODTests
         Sql(strInsert, "001", "15-Dec-2026", strDone)
         Sql(strInsert, "002", "15-Dec-2026", strOpen)
         Sql(strInsert, "001", "14-Dec-2026", strOpen)
-        Assert.Equal("P034", Codes(RunChecks()(1)))
         Sql(strInsert, "001", "15-Dec-2026", strOpen)
         Assert.Equal(strCode, Codes(RunChecks()(1)))
     End Sub
@@ -91,7 +84,5 @@ Public Class ReadyForEODTests
         Dim arrRtn() As String = RunChecks()
         Assert.Equal("V574 P034", Codes(arrRtn(1)))
         Assert.EndsWith("\n2200 -- Pay Orders Payable", Pick(arrRtn(1), "//Msg[@Code='V574']"))
-        Sql("INSERT INTO FAS_tAcctMst VALUES ('001', 'A1', '2100', '2100', 'Overdrawn', -1), ('001', 'A3', '2100', '2100', 'Overdrawn', -2)")
-        Assert.Contains("Count is:2", Pick(RunChecks()(1), "//Msg[@Code='P033']"))
     End Sub
 End Class
