@@ -4,8 +4,10 @@
 ' <Msgs><Msg Code="P002" Type="PROCESS">text</Msg></Msgs></WELNONO>
 Namespace WELNONOFRW.FRW.TTXMLMessage
     Public Class clsXMLMessage
+        Private objTTDepr As New TTDeveloper.StrManip
         ' Each entity variable is one Collection holding "Name" and "Value".
-        Public Function FuncGetXMLString(ByVal XMLStr As String, ByRef ColnEntVar() As Collection, ByRef dsOM As DataSet, ByRef StrErrMsg As String, Optional ByVal XMLSchema As String = "") As Boolean
+        Public Function FuncGetXMLString(ByVal XMLStr As String, ByRef ColnEntVar() As Collection, ByRef dsOM As DataSet, ByRef StrErrMsg As String, _
+        Optional ByVal XMLSchema As String = "") As Boolean
             Dim xmlDoc As New XmlDocument
             xmlDoc.LoadXml(XMLStr)
             Dim lstEnt As New List(Of Collection)
@@ -19,13 +21,16 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
                 Next
             End If
             ColnEntVar = lstEnt.ToArray()
-            dsOM = New DataSet
-            If XMLSchema <> "" Then dsOM.ReadXmlSchema(New IO.StringReader(XMLSchema))
             Dim nodDS As XmlNode = xmlDoc.DocumentElement.SelectSingleNode("DS/*")
-            If nodDS IsNot Nothing Then dsOM.ReadXml(New IO.StringReader(nodDS.OuterXml))
-            TTDeveloper.StrManip.FnNullToEmpty(dsOM)
+            Dim strDS As String = ""
+            If nodDS IsNot Nothing Then strDS = nodDS.OuterXml
+            dsOM = objTTDepr.FnXMLToDS(strDS)
             Dim nodMsgs As XmlNode = xmlDoc.DocumentElement.SelectSingleNode("Msgs")
-            StrErrMsg = If(nodMsgs Is Nothing, "", nodMsgs.InnerXml)
+            If nodMsgs Is Nothing Then
+                StrErrMsg = ""
+            Else
+                StrErrMsg = nodMsgs.InnerXml
+            End If
             Return True
         End Function
         Public Function FuncSetXMLString(ByVal ColnEntVar() As Collection, ByVal dsOM As DataSet, ByVal StrErrMsg As String) As String
@@ -42,21 +47,15 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
             nodRoot.AppendChild(xmlDoc.CreateElement("Msgs")).InnerXml = FnMsgNodes(StrErrMsg)
             Return xmlDoc.OuterXml
         End Function
-        ' The Msg elements in StrErrMsg, wherever they stand (a DAL may hand back a whole reply);
-        ' plain text becomes one message without a code.
+        ' The Msg elements in StrErrMsg, wherever they stand (a DAL may hand back a whole reply).
         Private Function FnMsgNodes(ByVal StrErrMsg As String) As String
             If StrErrMsg = "" Then Return ""
             Dim xmlDoc As New XmlDocument
-            Try
-                xmlDoc.LoadXml("<x>" & StrErrMsg & "</x>")
-            Catch ex As XmlException
-                Return FuncAppendMessage("", "", "", StrErrMsg)
-            End Try
+            xmlDoc.LoadXml("<x>" & StrErrMsg & "</x>")
             Dim strMsgs As String = ""
             For Each nodMsg As XmlNode In xmlDoc.GetElementsByTagName("Msg")
                 strMsgs &= nodMsg.OuterXml
             Next
-            If strMsgs = "" AndAlso xmlDoc.DocumentElement.InnerText.Trim() <> "" Then Return FuncAppendMessage("", "", "", xmlDoc.DocumentElement.InnerText)
             Return strMsgs
         End Function
         Public Function FuncAppendMessage(ByVal StrErrMsg As String, ByVal strCode As String, ByVal strType As String, ByVal strText As String, Optional ByVal strParam As String = "") As String
@@ -64,7 +63,7 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
             Dim nodMsg As XmlElement = xmlDoc.CreateElement("Msg")
             nodMsg.SetAttribute("Code", strCode)
             nodMsg.SetAttribute("Type", strType)
-            nodMsg.InnerText = If(strParam <> "", FnAssgnMsgParam(strParam, strText), strText)
+            nodMsg.InnerText = IIf(strParam <> "", FnAssgnMsgParam(strParam, strText), strText)
             Return StrErrMsg & nodMsg.OuterXml
         End Function
         ' Puts the parameter in place of {0} in a message text.
@@ -77,7 +76,11 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
             xmlDoc.LoadXml(strXML)
             If xmlDoc.DocumentElement.Name = strTag Then Return xmlDoc.DocumentElement.InnerXml
             Dim nodTag As XmlNodeList = xmlDoc.GetElementsByTagName(strTag)
-            Return If(nodTag.Count = 0, "", nodTag(0).InnerXml)
+            If nodTag.Count = 0 Then
+                Return ""
+            Else
+                Return nodTag(0).InnerXml
+            End If
         End Function
     End Class
 End Namespace
