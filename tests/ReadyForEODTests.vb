@@ -52,8 +52,8 @@ Public Class ReadyForEODTests
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FAS_tBrEODStatus"))
     End Sub
 
-    ' Each check blocks on an open row of its module for the branch and day, with a done row,
-    ' another branch's row and another day's row beside it.
+    ' Each check counts its module's open rows of the branch and day only: a done row, another
+    ' branch's row and another day's row don't block; an open row of the branch and day does.
     <Theory>
     <InlineData("CSH_tCashier", "(@p0, @p1, 'C1', @p2)", "N", "Y", "V146")>
     <InlineData("CSH_tVault", "(@p0, @p1, 'V1', @p2)", "N", "Y", "V147")>
@@ -71,6 +71,7 @@ Public Class ReadyForEODTests
         Sql(strInsert, "001", "15-Dec-2026", strDone)
         Sql(strInsert, "002", "15-Dec-2026", strOpen)
         Sql(strInsert, "001", "14-Dec-2026", strOpen)
+        Assert.Equal("P034", Codes(RunChecks()(1)))
         Sql(strInsert, "001", "15-Dec-2026", strOpen)
         Assert.Equal(strCode, Codes(RunChecks()(1)))
     End Sub

@@ -12,8 +12,10 @@ Namespace Global.WELNONO.FAS.OM
         ' OptnID) and currency (CyId, the header's CyFK); strDelXML: entries removed (the lines an MC
         ' edit deleted); strFASHdr (TransactionDetails rows) / strFASDet (FASDet row): the postings
         ' of an approved voucher, "" while it waits for approval.
-        Public Function FnInsertInstLdgrEntry(ByVal strUnqID As String, ByVal strLdgrXML As String, Optional ByVal strDelXML As String = "", Optional ByVal strFASHdr As String = "", Optional ByVal strFASDet As String = "", Optional ByVal strSrc As String = "",
-            Optional ByVal strLang As String = "", Optional ByVal StrErrMsg As String = "", Optional ByVal AllowOverride As Boolean = False, Optional ByVal strFlag As String = "", Optional ByVal objExtra As Object = Nothing) As String()
+        Public Function FnInsertInstLdgrEntry(ByVal strUnqID As String, ByVal strLdgrXML As String, Optional ByVal strDelXML As String = "",
+            Optional ByVal strFASHdr As String = "", Optional ByVal strFASDet As String = "", Optional ByVal strSrc As String = "",
+            Optional ByVal strLang As String = "", Optional ByVal StrErrMsg As String = "", Optional ByVal AllowOverride As Boolean = False, Optional ByVal strFlag As String = "",
+            Optional ByVal objExtra As Object = Nothing) As String()
             Dim strFASTxnID As String = ""
             For Each nodLdgr As XmlNode In FnLedgers(strDelXML)
                 Dim nodHdr As XmlElement = nodLdgr.SelectSingleNode("NewDataSet/HeaderLdgr")
@@ -44,7 +46,8 @@ Namespace Global.WELNONO.FAS.OM
         End Function
 
         ' Removes a voucher's ledger entries.
-        Public Function FnDeleteInstLdgrEntry(ByVal strUnqID As String, ByVal strOprBrID As String, ByVal strBusnsDt As String, ByVal strFASTxnID As String, ByVal strTxnID As String, ByVal strFlag As String) As String()
+        Public Function FnDeleteInstLdgrEntry(ByVal strUnqID As String, ByVal strOprBrID As String, ByVal strBusnsDt As String, ByVal strFASTxnID As String,
+            ByVal strTxnID As String, ByVal strFlag As String) As String()
             DataSvc.ExecuteNonQuery(strUnqID, "DELETE FROM INT_tInstLdgr WHERE FASTxnID = @p0", strFASTxnID)
             Return New String() {"-1", "", "0"}
         End Function

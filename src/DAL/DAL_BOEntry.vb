@@ -5,12 +5,14 @@ Namespace Global.WELNONO.FAS.DAL
     Public Class DAL_BOEntry
         Inherits DAL_MiscTrans
 
-        Public Overrides Function FnInsertMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal StrErrMsg As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
+        Public Overrides Function FnInsertMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal StrErrMsg As String, ByVal strMnuID As String,
+            ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             Dim strRtn() As String = MyBase.FnInsertMiscTran(strUnqID, strHdr, strDet, StrErrMsg, strMnuID, strOprtn, strLang, Xmlstr)
             If strRtn(0) = "-1" Then FnSaveEntity(strUnqID, strHdr, Xmlstr)
             Return strRtn
         End Function
-        Public Overrides Function FnModifyMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
+        Public Overrides Function FnModifyMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String,
+            ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             Dim strRtn() As String = MyBase.FnModifyMiscTran(strUnqID, strHdr, strDet, strDelXml, strMnuID, strOprtn, strLang, Xmlstr)
             If strRtn(0) = "-1" Then FnSaveEntity(strUnqID, strHdr, Xmlstr)
             Return strRtn

@@ -78,7 +78,8 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
 
         ' Writes the header (maker's stamps and state) and its lines; the message text is answered back.
-        Public Overridable Function FnInsertMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal StrErrMsg As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
+        Public Overridable Function FnInsertMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal StrErrMsg As String, ByVal strMnuID As String,
+            ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             Dim drHdr As DataRow = FnHdrRow(strHdr)
             Dim colFlds As Dictionary(Of String, Object) = FnNewFields()
             FnAddFields(colFlds, drHdr)
@@ -88,21 +89,24 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' MC: the header's modification stamps and state, the lines as now (new ones added), the
         ' deleted lines (strDelXml, grid rows) removed.
-        Public Overridable Function FnModifyMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
+        Public Overridable Function FnModifyMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String,
+            ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             Dim drHdr As DataRow = FnHdrRow(strHdr)
             If FnUpdHdr(strUnqID, drHdr, "") = 0 Then Return New String() {"0", FnMsg(FnMsgs(Xmlstr), "V017"), "V017"}
             FnSaveLines(strUnqID, drHdr("FASTxnID"), strDet, strDelXml)
             Return New String() {"-1", FnMsg(FnMsgs(Xmlstr), "P023", drHdr("FASTxnID")), ""}
         End Function
         ' A: the approval stamps; the voucher is approved.
-        Public Function FnApproveMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
+        Public Function FnApproveMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String,
+            ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             If FnUpdHdr(strUnqID, FnHdrRow(strHdr), ", Approve = 'Y', Reject = 'N', SendToEdit = 'N'") = 0 Then
                 Return New String() {"0", FnMsg(FnMsgs(Xmlstr), "V040"), "V040"}
             End If
             Return New String() {"-1", FnMsgs(Xmlstr), ""}
         End Function
         ' R: rejected and sent back to its maker for editing.
-        Public Function FnRejectMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
+        Public Function FnRejectMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String,
+            ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             If FnUpdHdr(strUnqID, FnHdrRow(strHdr), ", Reject = 'Y', SendToEdit = 'Y'") = 0 Then
                 Return New String() {"0", FnMsg(FnMsgs(Xmlstr), "V040"), "V040"}
             End If
@@ -118,7 +122,8 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' The voucher's office-note attachment (the header's Attach) in INT_tOffiNoteAttch, approved
         ' as the voucher header the screen hands over is (its Approve); a voucher without one keeps none.
-        Public Sub FnInsertOffiNoteAttch(ByVal strUnqID As String, ByVal strHdrXml As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strUsrID As String, ByVal strLogDtTime As String)
+        Public Sub FnInsertOffiNoteAttch(ByVal strUnqID As String, ByVal strHdrXml As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strUsrID As String,
+            ByVal strLogDtTime As String)
             Dim drHdr As DataRow = objTTDepr.FnXMLToDS(strHdrXml).Tables(0).Rows(0)
             If FnValue(drHdr, "Attach") Is Nothing Then Return
             DataSvc.ExecuteNonQuery(strUnqID, "INSERT OR REPLACE INTO INT_tOffiNoteAttch (FASTxnID, MnuId, Attach, Approve, LstBy, LstDt) " &
@@ -145,7 +150,8 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' A voucher's lines as grid rows (with FASTxnID and BusnDt). For M, "6" when the voucher is
         ' approved already and "0" while it waits for approval (its queued copy is the one to edit).
-        Public Function FnMiscTran_Sel(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strMnuID As String, ByVal strFASTxnID As String, ByVal strTxnID As String, ByVal strBusnDt As String, ByVal strFlag As String) As String()
+        Public Function FnMiscTran_Sel(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strMnuID As String, ByVal strFASTxnID As String, ByVal strTxnID As String,
+            ByVal strBusnDt As String, ByVal strFlag As String) As String()
             If strOprtn = "M" Then
                 Dim strApprove As String = FnHdrFld(strUnqID, "Approve", strFASTxnID)
                 If strApprove = "Y" Then Return New String() {"6", "", ""}
@@ -177,7 +183,8 @@ Namespace Global.WELNONO.FAS.DAL
         ' The business operation of an operation and side (D / C) by the line's option type (strOptnTypeID;
         ' a line of none takes the operation's transfer): Tables(0) OptnType, OptnId (the line's GL
         ' head), OptnName; Tables(1) SetlmntId, SetlmntName.
-        Public Function FnFetchBusnsOprtnDet(ByVal strUnqID As String, ByVal strPrdID As String, ByVal strGLHeadID As String, ByVal strTxnType As String, ByVal strOprtnID As String, ByVal strOptnTypeID As String) As DataSet
+        Public Function FnFetchBusnsOprtnDet(ByVal strUnqID As String, ByVal strPrdID As String, ByVal strGLHeadID As String, ByVal strTxnType As String,
+            ByVal strOprtnID As String, ByVal strOptnTypeID As String) As DataSet
             Dim strWhere As String = " FROM FAS_tBusnsOprtn WHERE OprtnId = @p0 AND TxnType = @p1 AND OptnType = @p3"
             If Trim(strOptnTypeID) = "" Then strOptnTypeID = "TRF"
             Return DataSvc.ExecuteDataSet(strUnqID, "SELECT OptnType, @p2 AS OptnId, OptnName" & strWhere & "; SELECT SetlmntId, SetlmntName" & strWhere,

@@ -11,7 +11,8 @@ Namespace Global.WELNONO.FAS.DAL
         ' (TCumAmt) and this amount pass the rule's limit (TLimit). Whole rupees; STGrossAmt is
         ' the net payment (amount + service tax - TDS). A head without a rule has neither. The
         ' rule goes by the head alone (the product and account are the screen's own).
-        Public Function FnGetSTDET(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strAmt As String, Optional ByVal strGST As String = "N") As String()
+        Public Function FnGetSTDET(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String,
+            ByVal strGLHeadID As String, ByVal strAmt As String, Optional ByVal strGST As String = "N") As String()
             Dim dsST As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE(r.STRegNo, '') AS STRegNo, COALESCE(r.PANNo, '') AS TDSPANNo, " &
                 "COALESCE(CASE @p2 WHEN 'Y' THEN r.GSTPercent ELSE r.STPercent END, 0) AS STPercent, " &
                 "COALESCE(r.STEligiblePercentage, 0) AS STEligiblePercentage, COALESCE(r.TDSPercent, 0) AS TDSPercent, COALESCE(r.TLimit, 0) AS TLimit, " &
@@ -39,8 +40,9 @@ Namespace Global.WELNONO.FAS.DAL
         ' strTDSAmt; the same with a local tax head strTaxGL and its amount strTaxAmt where given).
         ' Lines of no amount are left out; strGST does not change them. The expense lines take the
         ' account's product where an account is given, else the head's.
-        Public Function FnGetGLHead_BVP_ST(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String,
-            ByVal strAcctID As String, ByVal strNarration As String, ByVal strSTAmt As String, ByVal strCashAmt As String, ByVal strTaxGL As String, ByVal strTaxAmt As String, Optional ByVal strGST As String = "N") As String()
+        Public Function FnGetGLHead_BVP_ST(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, ByVal strTDSAmt As String,
+            ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strSTAmt As String,
+            ByVal strCashAmt As String, ByVal strTaxGL As String, ByVal strTaxAmt As String, Optional ByVal strGST As String = "N") As String()
             Dim dsHeads As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE((SELECT PrdId FROM FAS_tAcctMst WHERE BrId = @p0 AND AcctId = @p1), " &
                 "(SELECT MIN(PrdId) FROM COM_tProduct WHERE GLHeadId = @p2 AND PrdType = 'GL'), @p2) AS PrdID, " &
                 "r.STGLHeadId, r.TDSGLHeadId, m.PrdID AS MnuPrdID, m.GlHeadID AS MnuGLHeadID, m.OptiontypeId AS MnuOptnTypeID " &
@@ -76,7 +78,8 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
 
         ' Adds a grid line of a side, amount and option type, where the amount is not nothing.
-        Private Shared Sub FnLine(ByVal dtLines As DataTable, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strTxnType As String, ByVal strAmt As String, ByVal strOptnTypeID As String)
+        Private Shared Sub FnLine(ByVal dtLines As DataTable, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strTxnType As String,
+            ByVal strAmt As String, ByVal strOptnTypeID As String)
             If FnNum(strAmt) = 0 Then Return
             Dim strDrAmt As String = "0"
             Dim strCrAmt As String = strAmt
@@ -101,7 +104,9 @@ Namespace Global.WELNONO.FAS.DAL
         Inherits DAL_ServiceTaxTxn
         ' A payment without service tax: the lines of FnGetGLHead_BVP_ST with none, strAmt being
         ' the amount less TDS.
-        Public Overloads Function FnGetGLHead_BVP(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strTaxGL As String, ByVal strTaxAmt As String) As String()
+        Public Overloads Function FnGetGLHead_BVP(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String,
+            ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strTaxGL As String,
+            ByVal strTaxAmt As String) As String()
             Return FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGLHeadID, strAmt, strTDSAmt, strBrID, strValueDt, strAcctID, strNarration, "0", strAmt,
                 strTaxGL, strTaxAmt)
         End Function
