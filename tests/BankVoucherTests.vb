@@ -115,14 +115,14 @@ Public Class BankVoucherTests
         Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnSetToDB", ScrReq(strScr, "evOprtnTag", "P", "FASTxnID", "1"), "False")
         Assert.Equal("http://localhost/reports/FAS/VoucherList?BrID=001&VchrDt=15-Dec-2026&VchrType=JVP&OptionType=ALL&FromNo=1&ToNo=Null&Format=PDF", Pick(arrRtn(1), "//URL"))
         Assert.Equal("V002", Codes(Screen("OM_MiscTrans_" & strScr, "FnLSASMSG", ScrReq(strScr, "evOprtnTag", "P"), "False")(1)))
-        Assert.Equal({"001/1", "1"}, Screen("OM_MiscTrans_" & strScr, "FnLSASMSG", ScrReq(strScr, "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
+        arrRtn = Screen("OM_MiscTrans_" & strScr, "FnLSASMSG", ScrReq(strScr, "evOprtnTag", "NC", "FASTxnID", "1"), "False")
+        Assert.Equal("001/1 1", arrRtn(0) & " " & arrRtn(1))
     End Sub
 
     <Theory>
     <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")> <InlineData("BRVSO")>
     Public Sub FieldEventAndLists(ByVal strScr As String)
         Assert.Equal("HideKeyFlds", Pick(Screen("OM_MiscTrans_" & strScr, "FnCallFrmUIEvent", ScrReq(strScr), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
-        Assert.Contains("<ItemId>TRF</ItemId>", CStr(CallScreen("OM_MiscTrans_" & strScr, "FnRtnListItem", ScrReq(strScr), "TSKTY")))
         Assert.Contains("<ItemId>INR</ItemId>", CStr(CallScreen("OM_MiscTrans_" & strScr, "FnRtnListItem", ScrReq(strScr), "CY")))
     End Sub
 

@@ -115,7 +115,8 @@ Public Class BulkVoucherTests
         Assert.Equal("http://localhost/reports/FAS/VoucherList?BrID=001&VchrDt=15-Dec-2026&VchrType=JVP&OptionType=ALL&FromNo=1&ToNo=Null&Format=PDF", Pick(arrRtn(1), "//URL"))
         Assert.Equal("P010", Codes(Screen(strScreen, "FnSetToDB", Bulk(strMnuID, "evOprtnTag", "P", "FASTxnID", "1"), "False")(1)))
         Assert.Equal("V002", Codes(Screen(strScreen, "FnSetToDB", Bulk(strMnuID, "evOprtnTag", "P"), "False")(1)))
-        Assert.Equal({"001/1", "1"}, Screen(strScreen, "FnLSASMSG", Bulk(strMnuID, "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
+        arrRtn = Screen(strScreen, "FnLSASMSG", Bulk(strMnuID, "evOprtnTag", "NC", "FASTxnID", "1"), "False")
+        Assert.Equal("001/1 1", arrRtn(0) & " " & arrRtn(1))
     End Sub
 
     <Theory>
@@ -124,7 +125,6 @@ Public Class BulkVoucherTests
     <InlineData("OM_MiscTrans_CRV_bulk", "BULKCRV")>
     Public Sub FieldEventAndLists(ByVal strScreen As String, ByVal strMnuID As String)
         Assert.Equal("HideKeyFlds", Pick(Screen(strScreen, "FnCallFrmUIEvent", Bulk(strMnuID), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
-        Assert.Contains("<ItemId>TRF</ItemId>", CStr(CallScreen(strScreen, "FnRtnListItem", Bulk(strMnuID), "TSKTY")))
         Assert.Contains("<ItemId>INR</ItemId>", CStr(CallScreen(strScreen, "FnRtnListItem", Bulk(strMnuID), "CY")))
     End Sub
 

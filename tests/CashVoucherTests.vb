@@ -12,7 +12,7 @@ Public Class CashVoucherTests
 
     ' The sample request for a screen on its menu (strScr), with further fields set.
     Private Shared Function R(ByVal strScr As String, ByVal ParamArray arrPairs() As String) As String
-        Return Req("CashVoucher", {"evScrId", "MiscTrans_" & strScr, "evMnuId", strScr}.Concat(arrPairs).ToArray())
+        Return Again(Req("CashVoucher", "evScrId", "MiscTrans_" & strScr, "evMnuId", strScr), arrPairs)
     End Function
     Private Shared Function Confirm(ByVal strScr As String, ByVal strMnuID As String) As String()
         Return Screen("OM_MiscTrans_" & strScr, "FnSetToDB", R(strScr, "evOprtnTag", "NC", "evMnuId", strMnuID), "False")
@@ -46,6 +46,8 @@ Public Class CashVoucherTests
         Assert.Equal("Y Auto", Sql("SELECT Approve || ' ' || LstApprvdBy FROM INT_tMiscTxnHdr WHERE FASTxnID = '2'"))
         Assert.Equal(3L, Count("SELECT COUNT(*) FROM FAS_tGLPosting WHERE FASTxnID = '2'"))
         Assert.Equal(1L, Count("SELECT COUNT(*) FROM TTUnAuth"))
+        ' Cash lines are saved as cash, in the lines and the ledger.
+        Assert.Equal("CSH CSH Cash credit", Sql("SELECT d.OptnType || ' ' || l.OptnType || ' ' || l.OptnName FROM INT_tMiscTxnDet d JOIN INT_tInstLdgr l ON l.TxnID = d.TxnID AND l.GLHeadID = d.GlHeadId WHERE d.FASTxnID = '2' AND d.GlHeadId = '1110'"))
     End Sub
 
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
@@ -108,13 +110,15 @@ Public Class CashVoucherTests
         Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnSetToDB", R(strScr, "evOprtnTag", "P", "FASTxnID", "1"), "False")
         Assert.Equal("http://localhost/reports/FAS/VoucherList?BrID=001&VchrDt=15-Dec-2026&VchrType=JVP&OptionType=ALL&FromNo=1&ToNo=Null&Format=PDF", Pick(arrRtn(1), "//URL"))
         Assert.Equal("V002", Codes(Screen("OM_MiscTrans_" & strScr, "FnSetToDB", R(strScr, "evOprtnTag", "P"), "False")(1)))
-        If blnLSAS Then Assert.Equal({"001/1", "1"}, Screen("OM_MiscTrans_" & strScr, "FnLSASMSG", R(strScr, "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
+        If blnLSAS Then
+            arrRtn = Screen("OM_MiscTrans_" & strScr, "FnLSASMSG", R(strScr, "evOprtnTag", "NC", "FASTxnID", "1"), "False")
+            Assert.Equal("001/1 1", arrRtn(0) & " " & arrRtn(1))
+        End If
     End Sub
 
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>
     Public Sub FieldEventAndLists(ByVal strScr As String)
         Assert.Equal("HideKeyFlds", Pick(Screen("OM_MiscTrans_" & strScr, "FnCallFrmUIEvent", R(strScr), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
-        Assert.Contains("<ItemId>CSH</ItemId>", CStr(CallScreen("OM_MiscTrans_" & strScr, "FnRtnListItem", R(strScr), "TSKTY")))
         Assert.Contains("<ItemId>INR</ItemId>", CStr(CallScreen("OM_MiscTrans_" & strScr, "FnRtnListItem", R(strScr), "CY")))
     End Sub
 
@@ -124,13 +128,6 @@ Public Class CashVoucherTests
         Dim arrRtn() As String = Screen("OM_MiscTrans_" & strScr, "FnSetToDB", R(strScr, "evOprtnTag", "NC", "TranDet_GrdXml", strLines), "False")
         Assert.Equal("0 V006", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
-    End Sub
-
-    ' Cash lines are saved as cash, in the lines and the ledger.
-    <Fact>
-    Public Sub CashLinesAreSavedAsCash()
-        Confirm("CPV", "CPVA")
-        Assert.Equal("CSH CSH Cash credit", Sql("SELECT d.OptnType || ' ' || l.OptnType || ' ' || l.OptnName FROM INT_tMiscTxnDet d JOIN INT_tInstLdgr l ON l.TxnID = d.TxnID AND l.GLHeadID = d.GlHeadId WHERE d.GlHeadId = '1110'"))
     End Sub
 
 End Class

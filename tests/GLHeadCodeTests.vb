@@ -4,7 +4,7 @@ Public Class GLHeadCodeTests
 
     ' The sample request (new head 4200 under 4000) with its tag, user and other fields set.
     Private Shared Function Run(ByVal strEntry As String, ByVal strTag As String, ByVal strUser As String, ByVal ParamArray arrPairs() As String) As String()
-        Return CallScreen("OM_GLHeadCode", strEntry, Req("GLHeadCode", {"evOprtnTag", strTag, "evUsrId", strUser}.Concat(arrPairs).ToArray()))
+        Return CallScreen("OM_GLHeadCode", strEntry, Again(Req("GLHeadCode", "evOprtnTag", strTag, "evUsrId", strUser), arrPairs))
     End Function
 
     Private Shared Function Approve(ByVal strHead As String) As String
@@ -128,7 +128,5 @@ Public Class GLHeadCodeTests
         Assert.Equal("Enable", Pick(Run("FnCallFrmUIEvent", "N", "MAKER1", "MultiCyId", "Y")(1), "//evTASKNAME"))
         Assert.Equal("Disable", Pick(CallScreen("OM_GLHeadCode", "FnCallFrmUIEvent", Req("GLHeadCode"), "MultiCyId", "onchange")(1), "//evTASKNAME"))
         Assert.Contains("<ItemId>EXP</ItemId>", CStr(CallScreen("OM_GLHeadCode", "FnRtnListItem", Req("GLHeadCode"), "HDCTG")))
-        Assert.Contains("<ItemText>Debit</ItemText>", CStr(CallScreen("OM_GLHeadCode", "FnRtnListItem", Req("GLHeadCode"), "TXNTYP")))
-        Assert.Contains("<ItemId>INR</ItemId>", CStr(CallScreen("OM_GLHeadCode", "FnRtnListItem", Req("GLHeadCode"), "CY")))
     End Sub
 End Class

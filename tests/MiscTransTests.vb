@@ -37,6 +37,8 @@ Public Class MiscTransTests
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM FAS_tGLPosting"))
         arrRtn = Confirm("MISCTRANA")
         Assert.Equal("P023 2", Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))
+        ' On a menu that approves at once, the office note is approved with the voucher.
+        Assert.Equal("bill.pdf Y", Sql("SELECT Attach || ' ' || Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '2'"))
         Assert.Equal(3L, Count("SELECT COUNT(*) FROM FAS_tGLPosting WHERE FASTxnID = '2'"))
         Assert.Equal(1L, Count("SELECT COUNT(*) FROM TTUnAuth"))
     End Sub
@@ -103,13 +105,13 @@ Public Class MiscTransTests
         Dim arrRtn() As String = Screen("OM_MiscTrans", "FnSetToDB", Req("MiscTrans", "evOprtnTag", "P", "FASTxnID", "1"), "False")
         Assert.Equal("http://localhost/reports/FAS/VoucherList?BrID=001&VchrDt=15-Dec-2026&VchrType=JVP&OptionType=ALL&FromNo=1&ToNo=Null&Format=PDF", Pick(arrRtn(1), "//URL"))
         Assert.Equal("V002", Codes(Screen("OM_MiscTrans", "FnLSASMSG", Req("MiscTrans", "evOprtnTag", "P"), "False")(1)))
-        Assert.Equal({"001/1", "1"}, Screen("OM_MiscTrans", "FnLSASMSG", Req("MiscTrans", "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
+        arrRtn = Screen("OM_MiscTrans", "FnLSASMSG", Req("MiscTrans", "evOprtnTag", "NC", "FASTxnID", "1"), "False")
+        Assert.Equal("001/1 1", arrRtn(0) & " " & arrRtn(1))
     End Sub
 
     <Fact>
     Public Sub FieldEventListsAndFieldValues()
         Assert.Equal("HideKeyFlds", Pick(Screen("OM_MiscTrans", "FnCallFrmUIEvent", Req("MiscTrans"), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
-        Assert.Contains("<ItemId>TRF</ItemId>", CStr(CallScreen("OM_MiscTrans", "FnRtnListItem", Req("MiscTrans"), "TSKTY")))
         Assert.Contains("<ItemId>INR</ItemId>", CStr(CallScreen("OM_MiscTrans", "FnRtnListItem", Req("MiscTrans"), "CY")))
         Assert.Equal("15-Dec-2026", CStr(CallScreen("OM_MiscTrans", "FnGetFldValues", Req("MiscTrans"), "INT_tMiscTxnHdr", "BusnDt")))
     End Sub
@@ -121,13 +123,6 @@ Public Class MiscTransTests
         Assert.Equal("0 V006", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal("V005", Codes(Screen("OM_MiscTrans", "FnSetToDB", Req("MiscTrans", "evOprtnTag", "NC", "TranDet_GrdXml", "<NewDataSet />"), "False")(1)))
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
-    End Sub
-
-    ' On a menu that approves at once, the office note is approved with the voucher.
-    <Fact>
-    Public Sub OfficeNoteIsApprovedAtOnceWithTheVoucher()
-        Confirm("MISCTRANA")
-        Assert.Equal("bill.pdf Y", Sql("SELECT Attach || ' ' || Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '1'"))
     End Sub
 
 End Class

@@ -55,6 +55,7 @@ Public Class ReadyForEODTests
     ' Each check counts its module's open rows of the branch and day only: a done row, another
     ' branch's row and another day's row don't block; an open row of the branch and day does.
     <Theory>
+    <InlineData("INT_tMiscTxnHdr (FASTxnID, BrID, BusnDt, Approve)", "(@p0 || @p1 || @p2, @p0, @p1, @p2)", "N", "Y", "V148")>
     <InlineData("CSH_tCashier", "(@p0, @p1, 'C1', @p2)", "N", "Y", "V146")>
     <InlineData("CSH_tVault", "(@p0, @p1, 'V1', @p2)", "N", "Y", "V147")>
     <InlineData("SAM_tInwardDoc", "(@p0, @p1, 'D1', @p2, 'Y')", "Y", "N", "V215")>

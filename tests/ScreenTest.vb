@@ -34,14 +34,21 @@ Public MustInherit Class ScreenTest
         Dim xmlDoc As New XmlDocument
         xmlDoc.LoadXml(strReply)
         Dim nodFound As XmlNode = xmlDoc.SelectSingleNode(strXPath)
-        Return If(nodFound Is Nothing, "", nodFound.InnerText)
+        If nodFound Is Nothing Then
+            Return ""
+        End If
+        Return nodFound.InnerText
     End Function
 
     ' The codes of the reply's messages, space separated.
     Protected Shared Function Codes(ByVal strReply As String) As String
         Dim xmlDoc As New XmlDocument
         xmlDoc.LoadXml(strReply)
-        Return String.Join(" ", xmlDoc.SelectNodes("//Msgs/Msg").Cast(Of XmlElement).Select(Function(m) m.GetAttribute("Code")))
+        Dim strCodes As String = ""
+        For Each nodMsg As XmlElement In xmlDoc.SelectNodes("//Msgs/Msg")
+            strCodes = strCodes & " " & nodMsg.GetAttribute("Code")
+        Next
+        Return Mid(strCodes, 2)
     End Function
 
     ' The first field of the first row as text ("" when there is none).

@@ -10,12 +10,15 @@ Public Class ServiceTaxTests
     Private Shared Function Confirm(ByVal strScreen As String, ByVal strMnuID As String) As String()
         Return Screen(strScreen, "FnSetToDB", Req("ServiceTaxTxn", "evOprtnTag", "NC", "evMnuId", strMnuID), "False")
     End Function
-    ' A new voucher's lines (N) as "head side amount" text, with the header's tax figures.
+    ' A new voucher's lines (N) as "head side amount option type" text, with the header's tax figures.
     Private Shared Function NewLines(ByVal strScreen As String, ByVal ParamArray arrPairs() As String) As String
         Dim arrRtn() As String = Screen(strScreen, "FnFetchFrmDB", Req("ServiceTaxTxn", arrPairs))
         Dim dsLines As System.Data.DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Pick(arrRtn(1), "//TranDet_GrdXml"))
-        Dim strLines As String = String.Join(", ", dsLines.Tables(0).Rows.Cast(Of System.Data.DataRow).Select(Function(r As System.Data.DataRow) r("GLHeadID") & " " & r("TxnType") & " " & If(r("TxnType") = "Debit", r("DrAmt"), r("CrAmt"))))
-        Return "ST " & Pick(arrRtn(1), "//STApp") & Pick(arrRtn(1), "//STAmt") & " TDS " & Pick(arrRtn(1), "//TDSApp") & Pick(arrRtn(1), "//TDSAmt") & " gross " & Pick(arrRtn(1), "//STGrossAmt") & ": " & strLines
+        Dim strLines As String = ""
+        For Each drLine As System.Data.DataRow In dsLines.Tables(0).Rows
+            strLines = strLines & ", " & drLine("GLHeadID") & " " & drLine("TxnType") & " " & IIf(drLine("TxnType") = "Debit", drLine("DrAmt"), drLine("CrAmt")) & " " & drLine("OptnTypeID")
+        Next
+        Return "ST " & Pick(arrRtn(1), "//STApp") & Pick(arrRtn(1), "//STAmt") & " TDS " & Pick(arrRtn(1), "//TDSApp") & Pick(arrRtn(1), "//TDSAmt") & " gross " & Pick(arrRtn(1), "//STGrossAmt") & ": " & Mid(strLines, 3)
     End Function
 
     <Theory>
@@ -27,24 +30,24 @@ Public Class ServiceTaxTests
         Assert.Equal("-1 001 1000 INR", arrRtn(0) & " " & Pick(arrRtn(1), "//BrID1") & " " & Pick(arrRtn(1), "//PrdID1") & " " & Pick(arrRtn(1), "//TxnCyID"))
     End Sub
 
-    ' N: the figures and lines of the sample, the menu's own line bank (1120) or cash (1110).
+    ' N: the figures and lines of the sample, the menu's own line bank (1120, TRF) or cash (1110, CSH).
     <Theory>
-    <InlineData("OM_ServiceTaxTxn", "STTXN", "1120")>
-    <InlineData("OM_ServiceTaxTxnCPV", "STTXNCPV", "1110")>
-    <InlineData("OM_ServiceTaxTxn_SO", "STTXNSO", "1120")>
-    Public Sub NewWorksOutTheServiceTaxAndTDSLines(ByVal strScreen As String, ByVal strMnuID As String, ByVal strOwnHead As String)
-        Assert.Equal("ST Y7000 TDS Y5000 gross 52000: 4500 Debit 45000, 1130 Debit 7000, " & strOwnHead & " Credit 52000, 4500 Debit 5000, 2410 Credit 5000", NewLines(strScreen, "evMnuId", strMnuID))
+    <InlineData("OM_ServiceTaxTxn", "STTXN", "1120 Credit 52000 TRF")>
+    <InlineData("OM_ServiceTaxTxnCPV", "STTXNCPV", "1110 Credit 52000 CSH")>
+    <InlineData("OM_ServiceTaxTxn_SO", "STTXNSO", "1120 Credit 52000 TRF")>
+    Public Sub NewWorksOutTheServiceTaxAndTDSLines(ByVal strScreen As String, ByVal strMnuID As String, ByVal strOwnLine As String)
+        Assert.Equal("ST Y7000 TDS Y5000 gross 52000: 4500 Debit 45000 TRF, 1130 Debit 7000 TRF, " & strOwnLine & ", 4500 Debit 5000 TRF, 2410 Credit 5000 TRF", NewLines(strScreen, "evMnuId", strMnuID))
     End Sub
 
     <Fact>
     Public Sub GSTTakesItsOwnRate()
-        Assert.StartsWith("ST Y9000 TDS Y5000 gross 54000: 4500 Debit 45000, 1130 Debit 9000, 1120 Credit 54000", NewLines("OM_ServiceTaxTxn", "GST", "Y"))
+        Assert.StartsWith("ST Y9000 TDS Y5000 gross 54000: 4500 Debit 45000 TRF, 1130 Debit 9000 TRF, 1120 Credit 54000", NewLines("OM_ServiceTaxTxn", "GST", "Y"))
     End Sub
 
     ' Below the limit no TDS is kept back, until the head's posted debits take the total past it.
     <Fact>
     Public Sub TDSStartsPastTheLimitCountingThePostedPayments()
-        Assert.Equal("ST Y2800 TDS N0 gross 22800: 4500 Debit 20000, 1130 Debit 2800, 1120 Credit 22800", NewLines("OM_ServiceTaxTxn", "cashAmt", "20000"))
+        Assert.Equal("ST Y2800 TDS N0 gross 22800: 4500 Debit 20000 TRF, 1130 Debit 2800 TRF, 1120 Credit 22800 TRF", NewLines("OM_ServiceTaxTxn", "cashAmt", "20000"))
         Confirm("OM_ServiceTaxTxn", "STTXNA")
         Assert.StartsWith("ST Y2800 TDS Y2000 gross 20800:", NewLines("OM_ServiceTaxTxn", "cashAmt", "20000"))
     End Sub
@@ -55,13 +58,13 @@ Public Class ServiceTaxTests
     <InlineData("OM_ServiceTaxTxn")>
     <InlineData("OM_ServiceTaxTxn_SO")>
     Public Sub WithoutServiceTaxThePaymentAndTDSOnly(ByVal strScreen As String)
-        Assert.Equal("ST N0 TDS Y20000 gross 180000: 4600 Debit 180000, 1120 Credit 180000, 4600 Debit 20000, 2410 Credit 20000", NewLines(strScreen, "GLHeadID1", "4600", "PrdID1", "4600", "cashAmt", "200000"))
-        Assert.Equal("ST N0 TDS N0 gross 800: 4100 Debit 800, 1120 Credit 800", NewLines(strScreen, "GLHeadID1", "4100", "PrdID1", "4100", "cashAmt", "800"))
+        Assert.Equal("ST N0 TDS Y20000 gross 180000: 4600 Debit 180000 TRF, 1120 Credit 180000 TRF, 4600 Debit 20000 TRF, 2410 Credit 20000 TRF", NewLines(strScreen, "GLHeadID1", "4600", "PrdID1", "4600", "cashAmt", "200000"))
+        Assert.Equal("ST N0 TDS N0 gross 800: 4100 Debit 800 TRF, 1120 Credit 800 TRF", NewLines(strScreen, "GLHeadID1", "4100", "PrdID1", "4100", "cashAmt", "800"))
     End Sub
 
     <Fact>
     Public Sub ALocalTaxAddsItsJournalPair()
-        Assert.EndsWith("2410 Credit 5000, 4500 Debit 300, 2100 Credit 300", NewLines("OM_ServiceTaxTxn", "TXTLtaxGL", "2100", "TXTLtaxGLamt", "300"))
+        Assert.EndsWith("2410 Credit 5000 TRF, 4500 Debit 300 TRF, 2100 Credit 300 TRF", NewLines("OM_ServiceTaxTxn", "TXTLtaxGL", "2100", "TXTLtaxGLamt", "300"))
     End Sub
 
     <Theory>
@@ -77,6 +80,8 @@ Public Class ServiceTaxTests
         arrRtn = Confirm(strScreen, strMnuID & "A")
         Assert.Equal("P023 2", Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))
         Assert.Equal("5 7000 5000", Sql("SELECT COUNT(*) || ' ' || CAST(SUM(CASE GLHeadId WHEN '1130' THEN Amount END) AS INTEGER) || ' ' || CAST(SUM(CASE GLHeadId WHEN '2410' THEN Amount END) AS INTEGER) FROM FAS_tGLPosting WHERE FASTxnID = '2'"))
+        ' The header keeps the voucher's service tax and TDS figures.
+        Assert.Equal("Y 7000 52000 5000 AAACL1234F 4500", Sql("SELECT Approve || ' ' || STAmt || ' ' || STGrossAmt || ' ' || TDSAmt || ' ' || TDSPanNo || ' ' || GLHeadID1 FROM INT_tMiscTxnHdr WHERE FASTxnID = '2'"))
     End Sub
 
     <Theory>
@@ -170,19 +175,6 @@ Public Class ServiceTaxTests
         Dim arrRtn() As String = Screen(strScreen, "FnSetToDB", Req("ServiceTaxTxn", "evOprtnTag", "NC", "evMnuId", strMnuID, "TranDet_GrdXml", strGrid), "False")
         Assert.Equal("0 V006", arrRtn(0) & " " & Codes(arrRtn(1)))
         Assert.Equal(0L, Count("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnHdr) + (SELECT COUNT(*) FROM INT_tInstLdgr) + (SELECT COUNT(*) FROM TTUnAuth)"))
-    End Sub
-    ' The header keeps the voucher's service tax and TDS figures.
-    <Fact>
-    Public Sub ServiceTaxVoucherKeepsItsTaxFigures()
-        Screen("OM_ServiceTaxTxn", "FnSetToDB", Req("ServiceTaxTxn", "evOprtnTag", "NC", "evMnuId", "STTXNA", "GST", "Y", "STAmt", "9000", "STGrossAmt", "54000"), "False")
-        Assert.Equal("Y Y 9000 54000 5000 AAACL1234F 4500", Sql("SELECT Approve || ' ' || GST || ' ' || STAmt || ' ' || STGrossAmt || ' ' || TDSAmt || ' ' || TDSPanNo || ' ' || GLHeadID1 FROM INT_tMiscTxnHdr"))
-    End Sub
-
-    ' The cash payment's own line is cash (CSH).
-    <Fact>
-    Public Sub CashPaymentsOwnLineIsCash()
-        Dim strGrid As String = Pick(Screen("OM_ServiceTaxTxnCPV", "FnFetchFrmDB", Req("ServiceTaxTxn", "evMnuId", "STTXNCPV"))(1), "//TranDet_GrdXml")
-        Assert.Contains("GLHeadID=""1110"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""52000"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Audit fees for 2026"" OptnTypeID=""CSH""", strGrid)
     End Sub
 
 End Class

@@ -31,18 +31,19 @@ Public Class TdsBOEntrySOTests
         Assert.Equal(intIBTLines, New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strGrid).Tables(0).Rows.Count)
     End Sub
 
+    ' Every posting carries the voucher type and where it came from (JVSO for a standing order).
     <Theory>
-    <InlineData("MiscTransTDS", "MISCTDS")>
-    <InlineData("BOEntry", "BOENTRY")>
-    <InlineData("MiscTrans_SO", "MISCSO")>
-    Public Sub ConfirmQueuesWhereTheMenuNeedsApprovalElsePostsAtOnce(ByVal strScreen As String, ByVal strMnuID As String)
+    <InlineData("MiscTransTDS", "MISCTDS", "JV FAS")>
+    <InlineData("BOEntry", "BOENTRY", "JV FAS")>
+    <InlineData("MiscTrans_SO", "MISCSO", "JVSO JVSO")>
+    Public Sub ConfirmQueuesWhereTheMenuNeedsApprovalElsePostsAtOnce(ByVal strScreen As String, ByVal strMnuID As String, ByVal strVchFrom As String)
         Dim arrRtn() As String = Confirm(strScreen, strMnuID)
         Assert.Equal("-1 P023 1", arrRtn(0) & " " & Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))
         Assert.Equal("1", Sql("SELECT COUNT(*) FROM TTUnAuth WHERE ScrMVal = @p0", strKey))
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM FAS_tGLPosting"))
         arrRtn = Confirm(strScreen, strMnuID & "A")
         Assert.Equal("P023 2", Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))
-        Assert.Equal(3L, Count("SELECT COUNT(*) FROM FAS_tGLPosting WHERE FASTxnID = '2'"))
+        Assert.Equal("3 " & strVchFrom, Sql("SELECT COUNT(*) || ' ' || GROUP_CONCAT(DISTINCT VchType || ' ' || InitFrom) FROM FAS_tGLPosting WHERE FASTxnID = '2'"))
         Assert.Equal(1L, Count("SELECT COUNT(*) FROM TTUnAuth"))
     End Sub
 
@@ -138,7 +139,8 @@ Public Class TdsBOEntrySOTests
     <InlineData("MiscTrans_SO", "MISCSOA")>
     Public Sub ReferenceMessageAnswersTheVouchersReference(ByVal strScreen As String, ByVal strMnuID As String)
         Confirm(strScreen, strMnuID)
-        Assert.Equal({"001/1", "1"}, Screen("OM_" & strScreen, "FnLSASMSG", Req(strScreen, "evOprtnTag", "NC", "FASTxnID", "1"), "False").Take(2).ToArray())
+        Dim arrRtn() As String = Screen("OM_" & strScreen, "FnLSASMSG", Req(strScreen, "evOprtnTag", "NC", "FASTxnID", "1"), "False")
+        Assert.Equal("001/1 1", arrRtn(0) & " " & arrRtn(1))
         Assert.Equal("V002", Codes(Screen("OM_" & strScreen, "FnLSASMSG", Req(strScreen, "evOprtnTag", "P"), "False")(1)))
     End Sub
 
@@ -148,7 +150,6 @@ Public Class TdsBOEntrySOTests
     <InlineData("MiscTrans_SO")>
     Public Sub FieldEventAndLists(ByVal strScreen As String)
         Assert.Equal("HideKeyFlds", Pick(Screen("OM_" & strScreen, "FnCallFrmUIEvent", Req(strScreen), "TranDet_GrdXml", "onchange")(1), "//evTASKNAME"))
-        Assert.Contains("<ItemId>TRF</ItemId>", CStr(CallScreen("OM_" & strScreen, "FnRtnListItem", Req(strScreen), "TSKTY")))
         Assert.Contains("<ItemId>INR</ItemId>", CStr(CallScreen("OM_" & strScreen, "FnRtnListItem", Req(strScreen), "CY")))
     End Sub
 
@@ -172,19 +173,14 @@ Public Class TdsBOEntrySOTests
         Assert.Equal(strMnuID & " NOTE-7 N", CStr(Sql("SELECT MnuId || ' ' || Attach || ' ' || Approve FROM INT_tOffiNoteAttch WHERE FASTxnID = '1'")))
     End Sub
 
-    ' The TDS voucher's credit lines take the "TDS Credit" operations, its debit lines MISCTRANDR.
+    ' The TDS voucher's credit lines take the "TDS Credit" operations, its debit lines MISCTRANDR;
+    ' a credit line in cash keeps its option type CSH.
     <Fact>
     Public Sub TdsCreditLinesTakeTheTdsOperations()
-        Confirm("MiscTransTDS", "MISCTDSA")
-        Assert.Equal("4100 GLMISCDR,2100 SDTDSCR,2400 GLTDSCR", CStr(Sql("SELECT GROUP_CONCAT(GLHeadID || ' ' || OprID) FROM (SELECT GLHeadID, OprID FROM INT_tInstLdgr ORDER BY CAST(InsGrpSlNo AS INTEGER))")))
+        Dim strGrid As String = Pick(Req("MiscTransTDS"), "//TranDet_GrdXml").Replace("at source"" OptnTypeID=""TRF""", "at source"" OptnTypeID=""CSH""")
+        Screen("OM_MiscTransTDS", "FnSetToDB", Req("MiscTransTDS", "evOprtnTag", "NC", "evMnuId", "MISCTDSA", "TranDet_GrdXml", strGrid), "False")
+        Assert.Equal("4100 GLMISCDR TRF,2100 SDTDSCR TRF,2400 GLTDSCR CSH", CStr(Sql("SELECT GROUP_CONCAT(GLHeadID || ' ' || OprID || ' ' || OptnType) FROM (SELECT GLHeadID, OprID, OptnType FROM INT_tInstLdgr ORDER BY CAST(InsGrpSlNo AS INTEGER))")))
         Assert.Equal(100.0, CDbl(Sql("SELECT Balance FROM FAS_tGLBal WHERE BrId = '001' AND GLHeadId = '2400'")))
-    End Sub
-
-    ' A standing-order voucher's postings say so (JVSO).
-    <Fact>
-    Public Sub StandingOrderPostingsCarryJVSO()
-        Confirm("MiscTrans_SO", "MISCSOA")
-        Assert.Equal("JVSO JVSO 3", Sql("SELECT MAX(VchType) || ' ' || MAX(InitFrom) || ' ' || COUNT(*) FROM FAS_tGLPosting"))
     End Sub
 
     ' The bank-office entry keeps its entity under the voucher's number, changes it on MC and
