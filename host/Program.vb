@@ -41,7 +41,7 @@ Public Module Program
                 arrArgs.Add(strRequest)
             ElseIf objParam.ParameterType Is GetType(System.Data.DataSet) Then
                 ' A DataSet parameter (FnGetFldValues) takes the request's DataSet.
-                Dim colEnt() As Microsoft.VisualBasic.Collection, dsReq As System.Data.DataSet, strMsgs As String
+                Dim colEnt() As Microsoft.VisualBasic.Collection = Nothing, dsReq As System.Data.DataSet = Nothing, strMsgs As String = ""
                 Call New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncGetXMLString(strRequest, colEnt, dsReq, strMsgs)
                 arrArgs.Add(dsReq)
             ElseIf intExtra < arrExtra.Length Then

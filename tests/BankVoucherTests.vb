@@ -5,7 +5,7 @@
 Public Class BankVoucherTests
     Inherits VoucherTest
 
-    Private Const strGrid As String = "<NewDataSet><ITEMDET TxnInsGrpSlNo=""1"" TxnIDHdr=""1"" BrID=""001"" PrdID=""4100"" AcctID="""" GLHeadID=""4100"" TxnType=""Debit"" DrAmt=""1000"" CrAmt=""0"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Office rent"" OptnTypeID=""TRF"" BOID="""" TTNDAcctlsas="""" GrdRecStatus=""U"" />" &
+    Private Const strGrid As String = "<NewDataSet><ITEMDET TxnInsGrpSlNo=""1"" TxnIDHdr=""1"" BrID=""001"" PrdID=""4100"" AcctID="""" GLHeadID=""4100"" TxnType=""Debit"" DrAmt=""1000"" CrAmt=""0"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Office rent"" OptnTypeID=""TRF"" BOID="""" TTNDAcctlsas="""" GrdRecStatus=""U"" />" & _
         "<ITEMDET TxnInsGrpSlNo=""3"" TxnIDHdr=""3"" BrID=""001"" PrdID=""1120"" AcctID="""" GLHeadID=""1120"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""1000"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Cheque 000123"" OptnTypeID=""TRF"" BOID="""" TTNDAcctlsas="""" GrdRecStatus=""U"" /></NewDataSet>"
     Private Const strDelRow As String = "<ITEMDET TxnInsGrpSlNo=""2"" TxnIDHdr=""2"" BrID=""001"" PrdID=""2100"" AcctID="""" GLHeadID=""2100"" TxnType=""Debit"" DrAmt=""500"" CrAmt=""0"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration="""" OptnTypeID=""TRF"" BOID="""" TTNDAcctlsas="""" GrdRecStatus=""U"" />"
 

@@ -6,7 +6,7 @@
 Public Class BulkVoucherTests
     Inherits VoucherTest
 
-    Private Const strGrid As String = "<NewDataSet><ITEMDET TxnInsGrpSlNo=""1"" TxnIDHdr=""1"" BrID=""001"" PrdID=""4100"" AcctID="""" GLHeadID=""4100"" TxnType=""Debit"" DrAmt=""1000"" CrAmt=""0"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Stationery"" OptnTypeID=""TRF"" BOID="""" CBOEMI=""N"" TTNDAcctlsas="""" GrdRecStatus=""U"" />" &
+    Private Const strGrid As String = "<NewDataSet><ITEMDET TxnInsGrpSlNo=""1"" TxnIDHdr=""1"" BrID=""001"" PrdID=""4100"" AcctID="""" GLHeadID=""4100"" TxnType=""Debit"" DrAmt=""1000"" CrAmt=""0"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Stationery"" OptnTypeID=""TRF"" BOID="""" CBOEMI=""N"" TTNDAcctlsas="""" GrdRecStatus=""U"" />" & _
         "<ITEMDET TxnInsGrpSlNo=""2"" TxnIDHdr=""2"" BrID=""001"" PrdID=""1110"" AcctID="""" GLHeadID=""1110"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""1000"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration=""Paid in cash"" OptnTypeID=""TRF"" BOID="""" CBOEMI=""N"" TTNDAcctlsas="""" GrdRecStatus=""U"" /></NewDataSet>"
     Private Const strDelRow As String = "<ITEMDET TxnInsGrpSlNo=""3"" TxnIDHdr=""1"" BrID=""001"" PrdID=""SD01"" AcctID=""SD0100001"" GLHeadID=""2100"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""500"" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" Narration="""" OptnTypeID=""TRF"" BOID="""" CBOEMI=""N"" TTNDAcctlsas="""" GrdRecStatus=""U"" />"
 

@@ -19,7 +19,7 @@ Namespace Global.WELNONO.FAS.BL
         End Function
 
         Private Function FnCheck(ByVal XMLStr As String, ByVal blnConfirm As Boolean) As String()
-            Dim ColnEntVar() As Collection, dsOM As DataSet, StrErrMsg As String
+            Dim ColnEntVar() As Collection = Nothing, dsOM As DataSet = Nothing, StrErrMsg As String = ""
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, ScrXmlSchema)
             Dim strOPRTN As String = objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
             Dim strUnqID As String = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")

@@ -10,7 +10,7 @@ Namespace Global.WELNONO.FAS.BL
 
         ' V, M: the voucher number (FASTxnID) is required.
         Public Function FnKeyFiledValdtion(ByVal strUnqID As String, ByVal XMLStr As String) As String()
-            Dim ColnEntVar() As Collection, dsOM As DataSet, StrErrMsg As String
+            Dim ColnEntVar() As Collection = Nothing, dsOM As DataSet = Nothing, StrErrMsg As String = ""
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, ScrXmlSchema)
             Dim strOPRTN As String = objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
             Dim strTxnID As String = Trim(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("FASTxnID"))
@@ -21,7 +21,7 @@ Namespace Global.WELNONO.FAS.BL
         ' NC, MC, GC: the voucher has lines (TranDet_GrdXml), and its debits (DrAmt of Debit
         ' lines) equal its credits (CrAmt of Credit lines).
         Public Function FnRecordValdtion(ByVal strUnqID As String, ByVal XMLStr As String) As String()
-            Dim ColnEntVar() As Collection, dsOM As DataSet, StrErrMsg As String
+            Dim ColnEntVar() As Collection = Nothing, dsOM As DataSet = Nothing, StrErrMsg As String = ""
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, ScrXmlSchema)
             Dim dsLines As DataSet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"))
             Dim strCode As String = ""

@@ -22,7 +22,7 @@ Namespace Global.WELNONO.FAS.BL
         ' TBLCONTROL must name the branch, the business date and the frequency. Answers "-1" with
         ' the reply, or "0" with the reply carrying V002 for the first one missing.
         Public Function FnKeyFiledValdtion(ByVal strUnqID As String, ByVal XMLStr As String) As String()
-            Dim ColnEntVar() As Collection, dsOM As DataSet, StrErrMsg As String
+            Dim ColnEntVar() As Collection = Nothing, dsOM As DataSet = Nothing, StrErrMsg As String = ""
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, ScrXmlSchema)
             Dim drCtrl As DataRow = dsOM.Tables("TBLCONTROL").Rows(0)
             Dim arrFlds() As String = {"BrId", "BusnsDt", "Freq"}

@@ -11,7 +11,7 @@ Namespace Global.WELNONO.BRValidation
         ByVal strLang As String, Optional ByVal blnFlag As Boolean = False, Optional ByVal strPrm1 As String = "", _
         Optional ByVal strPrm2 As String = "", Optional ByVal strPrm3 As String = "", Optional ByVal strPrm4 As String = "", _
         Optional ByVal strPrm5 As String = "") As String()
-            Dim ColnEntVar() As Collection = Nothing, dsReq As DataSet, StrErrMsg As String = "", strCode As String = ""
+            Dim ColnEntVar() As Collection = Nothing, dsReq As DataSet = Nothing, StrErrMsg As String = "", strCode As String = ""
             If strXML.TrimStart().StartsWith("<WELNONO") Then
                 objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsReq, StrErrMsg)
             Else

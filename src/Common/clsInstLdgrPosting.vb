@@ -12,14 +12,14 @@ Namespace Global.WELNONO.FAS.OM
         ' OptnID) and currency (CyId, the header's CyFK); strDelXML: entries removed (the lines an MC
         ' edit deleted); strFASHdr (TransactionDetails rows) / strFASDet (FASDet row): the postings
         ' of an approved voucher, "" while it waits for approval.
-        Public Function FnInsertInstLdgrEntry(ByVal strUnqID As String, ByVal strLdgrXML As String, Optional ByVal strDelXML As String = "",
-            Optional ByVal strFASHdr As String = "", Optional ByVal strFASDet As String = "", Optional ByVal strSrc As String = "",
-            Optional ByVal strLang As String = "", Optional ByVal StrErrMsg As String = "", Optional ByVal AllowOverride As Boolean = False, Optional ByVal strFlag As String = "",
+        Public Function FnInsertInstLdgrEntry(ByVal strUnqID As String, ByVal strLdgrXML As String, Optional ByVal strDelXML As String = "", _
+            Optional ByVal strFASHdr As String = "", Optional ByVal strFASDet As String = "", Optional ByVal strSrc As String = "", _
+            Optional ByVal strLang As String = "", Optional ByVal StrErrMsg As String = "", Optional ByVal AllowOverride As Boolean = False, Optional ByVal strFlag As String = "", _
             Optional ByVal objExtra As Object = Nothing) As String()
             Dim strFASTxnID As String = ""
             For Each nodLdgr As XmlNode In FnLedgers(strDelXML)
                 Dim nodHdr As XmlElement = nodLdgr.SelectSingleNode("NewDataSet/HeaderLdgr")
-                DataSvc.ExecuteNonQuery(strUnqID, "DELETE FROM INT_tInstLdgr WHERE FASTxnID = @p0 AND Ldgr = @p1 AND TxnID = @p2",
+                DataSvc.ExecuteNonQuery(strUnqID, "DELETE FROM INT_tInstLdgr WHERE FASTxnID = @p0 AND Ldgr = @p1 AND TxnID = @p2", _
                     nodHdr.GetAttribute("FASTxnID"), nodHdr.GetAttribute("Ldgr"), nodHdr.GetAttribute("TxnID"))
             Next
             For Each nodLdgr As XmlNode In FnLedgers(strLdgrXML)
@@ -38,7 +38,7 @@ Namespace Global.WELNONO.FAS.OM
                         strSets = strSets & strCol & " = COALESCE(excluded." & strCol & ", " & strCol & ")"
                     End If
                 Next
-                DataSvc.ExecuteNonQuery(strUnqID, DAL_MiscTrans.FnInsertSql("INSERT", "INT_tInstLdgr", colFlds) &
+                DataSvc.ExecuteNonQuery(strUnqID, DAL_MiscTrans.FnInsertSql("INSERT", "INT_tInstLdgr", colFlds) & _
                     " ON CONFLICT (FASTxnID, Ldgr, TxnID) DO UPDATE SET " & strSets, DAL_MiscTrans.FnValues(colFlds))
             Next
             If strFASHdr <> "" Then FnPostFAS(strUnqID, strFASHdr, strFASDet, strFASTxnID)
@@ -46,7 +46,7 @@ Namespace Global.WELNONO.FAS.OM
         End Function
 
         ' Removes a voucher's ledger entries.
-        Public Function FnDeleteInstLdgrEntry(ByVal strUnqID As String, ByVal strOprBrID As String, ByVal strBusnsDt As String, ByVal strFASTxnID As String,
+        Public Function FnDeleteInstLdgrEntry(ByVal strUnqID As String, ByVal strOprBrID As String, ByVal strBusnsDt As String, ByVal strFASTxnID As String, _
             ByVal strTxnID As String, ByVal strFlag As String) As String()
             DataSvc.ExecuteNonQuery(strUnqID, "DELETE FROM INT_tInstLdgr WHERE FASTxnID = @p0", strFASTxnID)
             Return New String() {"-1", "", "0"}
@@ -73,14 +73,14 @@ Namespace Global.WELNONO.FAS.OM
                 Dim strHeadType As String = Convert.ToString(DataSvc.ExecuteScalar(strUnqID, "SELECT HeadType FROM FAS_tGLHead WHERE GLHeadId = @p0", strHead))
                 Dim decMove As Decimal = decCr - decDr
                 If strHeadType = "A" Or strHeadType = "E" Then decMove = decDr - decCr
-                DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLPosting (BrId, BusnDt, FASTxnID, PrdId, GLHeadId, AcctId, TxnType, Amount, CyId, ValueDt, Narration, " &
-                    "CrtdBy, CrtdDt, VchType, VchNo, InitFrom, AcctBrID, OprtngBrID, AvalDt, IsRvrsl) " &
-                    "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15, @p16, @p17, @p18, @p19)",
-                    strBrID, nodFAS.GetAttribute("BusnDt"), strFASTxnID, nodTxn.GetAttribute("PrdID"), strHead, nodTxn.GetAttribute("AcctID"),
-                    nodTxn.GetAttribute("TxnType"), decDr + decCr, nodTxn.GetAttribute("CyID"), nodTxn.GetAttribute("ValDt"), nodTxn.GetAttribute("Narration"),
-                    nodFAS.GetAttribute("CrtdBy"), nodFAS.GetAttribute("CrtdDt"), nodTxn.GetAttribute("VchType"), nodTxn.GetAttribute("VchNo"),
+                DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLPosting (BrId, BusnDt, FASTxnID, PrdId, GLHeadId, AcctId, TxnType, Amount, CyId, ValueDt, Narration, " & _
+                    "CrtdBy, CrtdDt, VchType, VchNo, InitFrom, AcctBrID, OprtngBrID, AvalDt, IsRvrsl) " & _
+                    "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15, @p16, @p17, @p18, @p19)", _
+                    strBrID, nodFAS.GetAttribute("BusnDt"), strFASTxnID, nodTxn.GetAttribute("PrdID"), strHead, nodTxn.GetAttribute("AcctID"), _
+                    nodTxn.GetAttribute("TxnType"), decDr + decCr, nodTxn.GetAttribute("CyID"), nodTxn.GetAttribute("ValDt"), nodTxn.GetAttribute("Narration"), _
+                    nodFAS.GetAttribute("CrtdBy"), nodFAS.GetAttribute("CrtdDt"), nodTxn.GetAttribute("VchType"), nodTxn.GetAttribute("VchNo"), _
                     nodTxn.GetAttribute("InitFrom"), strBrID, nodTxn.GetAttribute("OprtngBrID"), nodTxn.GetAttribute("AvalDt"), nodTxn.GetAttribute("IsRvrsl"))
-                DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLBal (BrId, GLHeadId, CyId, Balance) VALUES (@p0, @p1, @p2, @p3) " &
+                DataSvc.ExecuteNonQuery(strUnqID, "INSERT INTO FAS_tGLBal (BrId, GLHeadId, CyId, Balance) VALUES (@p0, @p1, @p2, @p3) " & _
                     "ON CONFLICT (BrId, GLHeadId, CyId) DO UPDATE SET Balance = Balance + excluded.Balance", strBrID, strHead, nodTxn.GetAttribute("CyID"), decMove)
                 If nodTxn.GetAttribute("AcctID") <> "" Then
                     DataSvc.ExecuteNonQuery(strUnqID, "UPDATE FAS_tAcctMst SET Balance = Balance + @p2 WHERE BrId = @p0 AND AcctId = @p1", strBrID, nodTxn.GetAttribute("AcctID"), decMove)

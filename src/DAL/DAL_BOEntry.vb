@@ -5,13 +5,13 @@ Namespace Global.WELNONO.FAS.DAL
     Public Class DAL_BOEntry
         Inherits DAL_MiscTrans
 
-        Public Overrides Function FnInsertMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal StrErrMsg As String, ByVal strMnuID As String,
+        Public Overrides Function FnInsertMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal StrErrMsg As String, ByVal strMnuID As String, _
             ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             Dim strRtn() As String = MyBase.FnInsertMiscTran(strUnqID, strHdr, strDet, StrErrMsg, strMnuID, strOprtn, strLang, Xmlstr)
             If strRtn(0) = "-1" Then FnSaveEntity(strUnqID, strHdr, Xmlstr)
             Return strRtn
         End Function
-        Public Overrides Function FnModifyMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String,
+        Public Overrides Function FnModifyMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String, _
             ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             Dim strRtn() As String = MyBase.FnModifyMiscTran(strUnqID, strHdr, strDet, strDelXml, strMnuID, strOprtn, strLang, Xmlstr)
             If strRtn(0) = "-1" Then FnSaveEntity(strUnqID, strHdr, Xmlstr)
@@ -23,8 +23,8 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
 
         Private Sub FnSaveEntity(ByVal strUnqID As String, ByVal strHdr As String, ByVal Xmlstr As String)
-            Dim ColnEntVar() As Collection
-            Dim dsReq As DataSet
+            Dim ColnEntVar() As Collection = Nothing
+            Dim dsReq As DataSet = Nothing
             Dim StrErrMsg As String = ""
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsReq, StrErrMsg)
             Dim colFlds As Dictionary(Of String, Object) = FnNewFields()

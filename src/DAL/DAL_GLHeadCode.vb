@@ -60,7 +60,7 @@ Namespace Global.WELNONO.FAS.DAL
         ' values wait in the authorisation queue; otherwise they are written at once. R marks the
         ' head rejected and sends it back to its maker.
         Public Function FnMODGLHeadIdMst(ByVal strXML As String) As String()
-            Dim ColnEntVar() As Collection, dsHead As DataSet, StrErrMsg As String
+            Dim ColnEntVar() As Collection = Nothing, dsHead As DataSet = Nothing, StrErrMsg As String = ""
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsHead, StrErrMsg)
             Dim strUnqID As String = FnUnqID(ColnEntVar)
             Dim strGLHead As String = dsHead.Tables("FAS_tGLHead").Rows(0)("GLHeadId")
@@ -92,7 +92,7 @@ Namespace Global.WELNONO.FAS.DAL
         ' INSERT or UPDATE the head of the message's FAS_tGLHead; the fields the message lacks keep
         ' their stored values on UPDATE.
         Private Function FnSaveHead(ByVal strXML As String, ByVal strMode As String) As String()
-            Dim ColnEntVar() As Collection, dsHead As DataSet, StrErrMsg As String
+            Dim ColnEntVar() As Collection = Nothing, dsHead As DataSet = Nothing, StrErrMsg As String = ""
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsHead, StrErrMsg)
             Dim strUnqID As String = FnUnqID(ColnEntVar)
             Dim drHead As DataRow = dsHead.Tables("FAS_tGLHead").Rows(0)

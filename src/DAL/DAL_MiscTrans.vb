@@ -7,12 +7,12 @@ Namespace Global.WELNONO.FAS.DAL
         Protected objTTDepr As New TTDeveloper.StrManip
         Protected objXMLMsg As New TTXMLMessage.clsXMLMessage
         ' A voucher's lines as the screens' grid holds them (ITEMDET rows).
-        Protected Const strGridSel As String = "SELECT d.FASTxnID, h.BusnDt, CAST(d.TxnInsGrpSlNo AS TEXT) AS TxnInsGrpSlNo, " &
-            "d.TxnID AS TxnIDHdr, d.BrId AS BrID, d.PrdId AS PrdID, COALESCE(d.AcctId, '') AS AcctID, d.GlHeadId AS GLHeadID, " &
-            "CASE d.TxnType WHEN 'D' THEN 'Debit' ELSE 'Credit' END AS TxnType, " &
-            "CASE d.TxnType WHEN 'D' THEN d.TxnAmt ELSE 0 END AS DrAmt, CASE d.TxnType WHEN 'D' THEN 0 ELSE d.TxnAmt END AS CrAmt, " &
-            "d.TxnCyID, COALESCE(d.ValueDt, '') AS ValueDt, COALESCE(d.Narration, '') AS Narration, COALESCE(d.OptnTypeID, '') AS OptnTypeID, " &
-            "'' AS BOID, '' AS TTNDAcctlsas, 'U' AS GrdRecStatus " &
+        Protected Const strGridSel As String = "SELECT d.FASTxnID, h.BusnDt, CAST(d.TxnInsGrpSlNo AS TEXT) AS TxnInsGrpSlNo, " & _
+            "d.TxnID AS TxnIDHdr, d.BrId AS BrID, d.PrdId AS PrdID, COALESCE(d.AcctId, '') AS AcctID, d.GlHeadId AS GLHeadID, " & _
+            "CASE d.TxnType WHEN 'D' THEN 'Debit' ELSE 'Credit' END AS TxnType, " & _
+            "CASE d.TxnType WHEN 'D' THEN d.TxnAmt ELSE 0 END AS DrAmt, CASE d.TxnType WHEN 'D' THEN 0 ELSE d.TxnAmt END AS CrAmt, " & _
+            "d.TxnCyID, COALESCE(d.ValueDt, '') AS ValueDt, COALESCE(d.Narration, '') AS Narration, COALESCE(d.OptnTypeID, '') AS OptnTypeID, " & _
+            "'' AS BOID, '' AS TTNDAcctlsas, 'U' AS GrdRecStatus " & _
             "FROM INT_tMiscTxnDet d JOIN INT_tMiscTxnHdr h ON h.FASTxnID = d.FASTxnID WHERE d.FASTxnID = @p0 ORDER BY d.TxnInsGrpSlNo"
 
         Protected Function FnAnswer(ByVal dsRtn As DataSet) As String()
@@ -32,8 +32,8 @@ Namespace Global.WELNONO.FAS.DAL
             Return drHdr
         End Function
         Private Function FnMsgs(ByVal Xmlstr As String) As String
-            Dim ColnEntVar() As Collection
-            Dim dsReq As DataSet
+            Dim ColnEntVar() As Collection = Nothing
+            Dim dsReq As DataSet = Nothing
             Dim StrErrMsg As String = ""
             If Xmlstr <> "" Then objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsReq, StrErrMsg)
             Return StrErrMsg
@@ -78,7 +78,7 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
 
         ' Writes the header (maker's stamps and state) and its lines; the message text is answered back.
-        Public Overridable Function FnInsertMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal StrErrMsg As String, ByVal strMnuID As String,
+        Public Overridable Function FnInsertMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal StrErrMsg As String, ByVal strMnuID As String, _
             ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             Dim drHdr As DataRow = FnHdrRow(strHdr)
             Dim colFlds As Dictionary(Of String, Object) = FnNewFields()
@@ -89,7 +89,7 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' MC: the header's modification stamps and state, the lines as now (new ones added), the
         ' deleted lines (strDelXml, grid rows) removed.
-        Public Overridable Function FnModifyMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String,
+        Public Overridable Function FnModifyMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String, _
             ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             Dim drHdr As DataRow = FnHdrRow(strHdr)
             If FnUpdHdr(strUnqID, drHdr, "") = 0 Then Return New String() {"0", FnMsg(FnMsgs(Xmlstr), "V017"), "V017"}
@@ -97,7 +97,7 @@ Namespace Global.WELNONO.FAS.DAL
             Return New String() {"-1", FnMsg(FnMsgs(Xmlstr), "P023", drHdr("FASTxnID")), ""}
         End Function
         ' A: the approval stamps; the voucher is approved.
-        Public Function FnApproveMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String,
+        Public Function FnApproveMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String, _
             ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             If FnUpdHdr(strUnqID, FnHdrRow(strHdr), ", Approve = 'Y', Reject = 'N', SendToEdit = 'N'") = 0 Then
                 Return New String() {"0", FnMsg(FnMsgs(Xmlstr), "V040"), "V040"}
@@ -105,7 +105,7 @@ Namespace Global.WELNONO.FAS.DAL
             Return New String() {"-1", FnMsgs(Xmlstr), ""}
         End Function
         ' R: rejected and sent back to its maker for editing.
-        Public Function FnRejectMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String,
+        Public Function FnRejectMiscTran(ByVal strUnqID As String, ByVal strHdr As String, ByVal strDet As String, ByVal strDelXml As String, ByVal strMnuID As String, _
             ByVal strOprtn As String, ByVal strLang As String, ByVal Xmlstr As String) As String()
             If FnUpdHdr(strUnqID, FnHdrRow(strHdr), ", Reject = 'Y', SendToEdit = 'Y'") = 0 Then
                 Return New String() {"0", FnMsg(FnMsgs(Xmlstr), "V040"), "V040"}
@@ -122,11 +122,11 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' The voucher's office-note attachment (the header's Attach) in INT_tOffiNoteAttch, approved
         ' as the voucher header the screen hands over is (its Approve); a voucher without one keeps none.
-        Public Sub FnInsertOffiNoteAttch(ByVal strUnqID As String, ByVal strHdrXml As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strUsrID As String,
+        Public Sub FnInsertOffiNoteAttch(ByVal strUnqID As String, ByVal strHdrXml As String, ByVal strMnuID As String, ByVal strOprtn As String, ByVal strUsrID As String, _
             ByVal strLogDtTime As String)
             Dim drHdr As DataRow = objTTDepr.FnXMLToDS(strHdrXml).Tables(0).Rows(0)
             If FnValue(drHdr, "Attach") Is Nothing Then Return
-            DataSvc.ExecuteNonQuery(strUnqID, "INSERT OR REPLACE INTO INT_tOffiNoteAttch (FASTxnID, MnuId, Attach, Approve, LstBy, LstDt) " &
+            DataSvc.ExecuteNonQuery(strUnqID, "INSERT OR REPLACE INTO INT_tOffiNoteAttch (FASTxnID, MnuId, Attach, Approve, LstBy, LstDt) " & _
                 "VALUES (@p0, @p1, @p2, @p3, @p4, @p5)", drHdr("FASTxnID"), strMnuID, Trim(drHdr("Attach")), IIf(Convert.ToString(FnValue(drHdr, "Approve")) = "Y", "Y", "N"), strUsrID, strLogDtTime)
         End Sub
         ' "-1" while the voucher waits for approval.
@@ -138,7 +138,7 @@ Namespace Global.WELNONO.FAS.DAL
             Return IIf(FnHdrFld(strUnqID, "SendToEdit", strFASTxnID) = "Y", "-1", "0")
         End Function
         Public Function FnFetchRecStat(ByVal strUnqID As String, ByVal strFASTxnID As String, ByVal strBrID As String, ByVal strBusnsDt As String) As String()
-            Return FnAnswer(DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE(SendToEdit, '') AS SendToEdit, COALESCE(LstModBy, '') AS LstModBy, " &
+            Return FnAnswer(DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE(SendToEdit, '') AS SendToEdit, COALESCE(LstModBy, '') AS LstModBy, " & _
                 "COALESCE(LstModDt, '') AS LstModDt FROM INT_tMiscTxnHdr WHERE FASTxnID = @p0", strFASTxnID))
         End Function
         Public Function FnFetchKeyDet(ByVal strUnqID As String, ByVal strFASTxnID As String) As DataSet
@@ -150,7 +150,7 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' A voucher's lines as grid rows (with FASTxnID and BusnDt). For M, "6" when the voucher is
         ' approved already and "0" while it waits for approval (its queued copy is the one to edit).
-        Public Function FnMiscTran_Sel(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strMnuID As String, ByVal strFASTxnID As String, ByVal strTxnID As String,
+        Public Function FnMiscTran_Sel(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strMnuID As String, ByVal strFASTxnID As String, ByVal strTxnID As String, _
             ByVal strBusnDt As String, ByVal strFlag As String) As String()
             If strOprtn = "M" Then
                 Dim strApprove As String = FnHdrFld(strUnqID, "Approve", strFASTxnID)
@@ -161,9 +161,9 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
         ' An inter-branch transaction's lines as new grid rows.
         Public Function FnIBTMiscTran_Sel(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strMnuID As String, ByVal strIBTNo As String, ByVal strBusnDt As String) As String()
-            Return FnAnswer(DataSvc.ExecuteDataSet(strUnqID, "SELECT '' AS FASTxnID, BusnDt, '' AS TxnInsGrpSlNo, '' AS TxnIDHdr, BrID, PrdID, AcctID, GLHeadID, " &
-                "CASE TxnType WHEN 'D' THEN 'Debit' ELSE 'Credit' END AS TxnType, CASE TxnType WHEN 'D' THEN TxnAmt ELSE 0 END AS DrAmt, " &
-                "CASE TxnType WHEN 'D' THEN 0 ELSE TxnAmt END AS CrAmt, TxnCyID, @p1 AS ValueDt, Narration, '' AS OptnTypeID, '' AS BOID, " &
+            Return FnAnswer(DataSvc.ExecuteDataSet(strUnqID, "SELECT '' AS FASTxnID, BusnDt, '' AS TxnInsGrpSlNo, '' AS TxnIDHdr, BrID, PrdID, AcctID, GLHeadID, " & _
+                "CASE TxnType WHEN 'D' THEN 'Debit' ELSE 'Credit' END AS TxnType, CASE TxnType WHEN 'D' THEN TxnAmt ELSE 0 END AS DrAmt, " & _
+                "CASE TxnType WHEN 'D' THEN 0 ELSE TxnAmt END AS CrAmt, TxnCyID, @p1 AS ValueDt, Narration, '' AS OptnTypeID, '' AS BOID, " & _
                 "'' AS TTNDAcctlsas, 'NI' AS GrdRecStatus FROM INT_tIBTDet WHERE IBTNo = @p0 ORDER BY SlNo", strIBTNo, strBusnDt))
         End Function
         ' The menu's default voucher line: TxnType, PrdID, GlHeadID, AcctID, OptiontypeId.
@@ -173,7 +173,7 @@ Namespace Global.WELNONO.FAS.DAL
         ' The operation of a type (MISCTRANCR / MISCTRANDR) for a product: Tables(0) OprtnId,
         ' Tables(1) the product's PrdType.
         Public Function FnFetchOprId(ByVal strUnqID As String, ByVal strOprType As String, ByVal strPrdID As String) As DataSet
-            Return DataSvc.ExecuteDataSet(strUnqID, "SELECT o.OprtnId FROM FAS_tOprtn o JOIN COM_tProduct p ON p.PrdType = o.PrdType WHERE o.OprtnType = @p0 AND p.PrdId = @p1; " &
+            Return DataSvc.ExecuteDataSet(strUnqID, "SELECT o.OprtnId FROM FAS_tOprtn o JOIN COM_tProduct p ON p.PrdType = o.PrdType WHERE o.OprtnType = @p0 AND p.PrdId = @p1; " & _
                 "SELECT PrdType FROM COM_tProduct WHERE PrdId = @p1", strOprType, strPrdID)
         End Function
         ' The operation group of a type: OprtnId.
@@ -183,11 +183,11 @@ Namespace Global.WELNONO.FAS.DAL
         ' The business operation of an operation and side (D / C) by the line's option type (strOptnTypeID;
         ' a line of none takes the operation's transfer): Tables(0) OptnType, OptnId (the line's GL
         ' head), OptnName; Tables(1) SetlmntId, SetlmntName.
-        Public Function FnFetchBusnsOprtnDet(ByVal strUnqID As String, ByVal strPrdID As String, ByVal strGLHeadID As String, ByVal strTxnType As String,
+        Public Function FnFetchBusnsOprtnDet(ByVal strUnqID As String, ByVal strPrdID As String, ByVal strGLHeadID As String, ByVal strTxnType As String, _
             ByVal strOprtnID As String, ByVal strOptnTypeID As String) As DataSet
             Dim strWhere As String = " FROM FAS_tBusnsOprtn WHERE OprtnId = @p0 AND TxnType = @p1 AND OptnType = @p3"
             If Trim(strOptnTypeID) = "" Then strOptnTypeID = "TRF"
-            Return DataSvc.ExecuteDataSet(strUnqID, "SELECT OptnType, @p2 AS OptnId, OptnName" & strWhere & "; SELECT SetlmntId, SetlmntName" & strWhere,
+            Return DataSvc.ExecuteDataSet(strUnqID, "SELECT OptnType, @p2 AS OptnId, OptnName" & strWhere & "; SELECT SetlmntId, SetlmntName" & strWhere, _
                 strOprtnID, strTxnType, strGLHeadID, strOptnTypeID)
         End Function
 

@@ -11,12 +11,12 @@ Namespace Global.WELNONO.FAS.DAL
         ' (TCumAmt) and this amount pass the rule's limit (TLimit). Whole rupees; STGrossAmt is
         ' the net payment (amount + service tax - TDS). A head without a rule has neither. The
         ' rule goes by the head alone (the product and account are the screen's own).
-        Public Function FnGetSTDET(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String,
+        Public Function FnGetSTDET(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, _
             ByVal strGLHeadID As String, ByVal strAmt As String, Optional ByVal strGST As String = "N") As String()
-            Dim dsST As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE(r.STRegNo, '') AS STRegNo, COALESCE(r.PANNo, '') AS TDSPANNo, " &
-                "COALESCE(CASE @p2 WHEN 'Y' THEN r.GSTPercent ELSE r.STPercent END, 0) AS STPercent, " &
-                "COALESCE(r.STEligiblePercentage, 0) AS STEligiblePercentage, COALESCE(r.TDSPercent, 0) AS TDSPercent, COALESCE(r.TLimit, 0) AS TLimit, " &
-                "(SELECT COALESCE(SUM(Amount), 0) FROM FAS_tGLPosting WHERE BrId = @p0 AND GLHeadId = @p1 AND TxnType = 'D') AS TCumAmt " &
+            Dim dsST As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE(r.STRegNo, '') AS STRegNo, COALESCE(r.PANNo, '') AS TDSPANNo, " & _
+                "COALESCE(CASE @p2 WHEN 'Y' THEN r.GSTPercent ELSE r.STPercent END, 0) AS STPercent, " & _
+                "COALESCE(r.STEligiblePercentage, 0) AS STEligiblePercentage, COALESCE(r.TDSPercent, 0) AS TDSPercent, COALESCE(r.TLimit, 0) AS TLimit, " & _
+                "(SELECT COALESCE(SUM(Amount), 0) FROM FAS_tGLPosting WHERE BrId = @p0 AND GLHeadId = @p1 AND TxnType = 'D') AS TCumAmt " & _
                 "FROM (SELECT 1) LEFT JOIN FAS_tSTRule r ON r.GLHeadId = @p1", strBrID, strGLHeadID, strGST)
             Dim drST As DataRow = dsST.Tables(0).Rows(0)
             Dim decAmt As Decimal = FnNum(strAmt)
@@ -40,16 +40,16 @@ Namespace Global.WELNONO.FAS.DAL
         ' strTDSAmt; the same with a local tax head strTaxGL and its amount strTaxAmt where given).
         ' Lines of no amount are left out; strGST does not change them. The expense lines take the
         ' account's product where an account is given, else the head's.
-        Public Function FnGetGLHead_BVP_ST(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, ByVal strTDSAmt As String,
-            ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strSTAmt As String,
+        Public Function FnGetGLHead_BVP_ST(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, ByVal strTDSAmt As String, _
+            ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strSTAmt As String, _
             ByVal strCashAmt As String, ByVal strTaxGL As String, ByVal strTaxAmt As String, Optional ByVal strGST As String = "N") As String()
-            Dim dsHeads As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE((SELECT PrdId FROM FAS_tAcctMst WHERE BrId = @p0 AND AcctId = @p1), " &
-                "(SELECT MIN(PrdId) FROM COM_tProduct WHERE GLHeadId = @p2 AND PrdType = 'GL'), @p2) AS PrdID, " &
-                "r.STGLHeadId, r.TDSGLHeadId, m.PrdID AS MnuPrdID, m.GlHeadID AS MnuGLHeadID, m.OptiontypeId AS MnuOptnTypeID " &
+            Dim dsHeads As DataSet = DataSvc.ExecuteDataSet(strUnqID, "SELECT COALESCE((SELECT PrdId FROM FAS_tAcctMst WHERE BrId = @p0 AND AcctId = @p1), " & _
+                "(SELECT MIN(PrdId) FROM COM_tProduct WHERE GLHeadId = @p2 AND PrdType = 'GL'), @p2) AS PrdID, " & _
+                "r.STGLHeadId, r.TDSGLHeadId, m.PrdID AS MnuPrdID, m.GlHeadID AS MnuGLHeadID, m.OptiontypeId AS MnuOptnTypeID " & _
                 "FROM (SELECT 1) LEFT JOIN FAS_tSTRule r ON r.GLHeadId = @p2 LEFT JOIN FAS_tMnuDefLine m ON m.MnuId = @p3", strBrID, strAcctID, strGLHeadID, strMnuID)
             Dim drHeads As DataRow = dsHeads.Tables(0).Rows(0)
             Dim dtLines As New DataTable("Table")
-            Dim arrCols() As String = {"TxnInsGrpSlNo", "TxnIDHdr", "BrID", "PrdID", "AcctID", "GLHeadID", "TxnType", "DrAmt", "CrAmt", "TxnCyID", "ValueDt",
+            Dim arrCols() As String = {"TxnInsGrpSlNo", "TxnIDHdr", "BrID", "PrdID", "AcctID", "GLHeadID", "TxnType", "DrAmt", "CrAmt", "TxnCyID", "ValueDt", _
                 "Narration", "OptnTypeID", "BOID", "TTNDAcctlsas", "GrdRecStatus"}
             For Each strCol As String In arrCols
                 dtLines.Columns.Add(strCol)
@@ -59,7 +59,7 @@ Namespace Global.WELNONO.FAS.DAL
             Dim strTDSGL As String = Convert.ToString(drHeads("TDSGLHeadId"))
             FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strCashAmt, "TRF")
             FnLine(dtLines, strSTGL, "", strSTGL, "Debit", strSTAmt, "TRF")
-            FnLine(dtLines, Convert.ToString(drHeads("MnuPrdID")), "", Convert.ToString(drHeads("MnuGLHeadID")), "Credit", strAmt,
+            FnLine(dtLines, Convert.ToString(drHeads("MnuPrdID")), "", Convert.ToString(drHeads("MnuGLHeadID")), "Credit", strAmt, _
                 Convert.ToString(drHeads("MnuOptnTypeID")))
             FnLine(dtLines, strExpPrd, strAcctID, strGLHeadID, "Debit", strTDSAmt, "TRF")
             FnLine(dtLines, strTDSGL, "", strTDSGL, "Credit", strTDSAmt, "TRF")
@@ -78,7 +78,7 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
 
         ' Adds a grid line of a side, amount and option type, where the amount is not nothing.
-        Private Shared Sub FnLine(ByVal dtLines As DataTable, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strTxnType As String,
+        Private Shared Sub FnLine(ByVal dtLines As DataTable, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strTxnType As String, _
             ByVal strAmt As String, ByVal strOptnTypeID As String)
             If FnNum(strAmt) = 0 Then Return
             Dim strDrAmt As String = "0"
@@ -95,7 +95,8 @@ Namespace Global.WELNONO.FAS.DAL
         End Function
     End Class
 
-    ' The cash payment voucher: its menu's own line is cash.
+    ' The cash payment voucher: its menu's own line, and that line's option type, come from
+    ' FAS_tMnuDefLine (OptiontypeId) as on the other service tax screens.
     Public Class DAL_ServiceTaxTxnCPV
         Inherits DAL_ServiceTaxTxn
     End Class
@@ -104,10 +105,10 @@ Namespace Global.WELNONO.FAS.DAL
         Inherits DAL_ServiceTaxTxn
         ' A payment without service tax: the lines of FnGetGLHead_BVP_ST with none, strAmt being
         ' the amount less TDS.
-        Public Overloads Function FnGetGLHead_BVP(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String,
-            ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strTaxGL As String,
+        Public Overloads Function FnGetGLHead_BVP(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmt As String, _
+            ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strTaxGL As String, _
             ByVal strTaxAmt As String) As String()
-            Return FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGLHeadID, strAmt, strTDSAmt, strBrID, strValueDt, strAcctID, strNarration, "0", strAmt,
+            Return FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGLHeadID, strAmt, strTDSAmt, strBrID, strValueDt, strAcctID, strNarration, "0", strAmt, _
                 strTaxGL, strTaxAmt)
         End Function
     End Class
