@@ -482,6 +482,7 @@ Public Class OM_BOEntry
         Dim strAftrAppr, sFASHdr, sFASDet As String
         sFASHdr = "" : sFASDet = ""
         Try
+            strTxnFlg = "N"
 
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -637,6 +638,7 @@ Public Class OM_BOEntry
                 End If
             ElseIf strOPRTN = "A" Then
                 strAftrAppr = "" ''Variable to String .. Build For Delete
+                strMsgs = ""
 
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
@@ -827,7 +829,7 @@ Public Class OM_BOEntry
             Next
 
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) <> "" Then
-                DelDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows"))
+                DelDet = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>")
                 For IntrCnt = 0 To DelDet.Tables(0).Rows.Count - 1
                     If CInt(DelDet.Tables(0).Rows(IntrCnt)("TxnInsGrpSlNo")) > intMaxSlNo Then
                         intMaxSlNo = DelDet.Tables(0).Rows(IntrCnt)("TxnInsGrpSlNo")
@@ -1707,6 +1709,7 @@ Public Class OM_BOEntry
                     AplRes(0) = "-1"
 
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strurl
+                    strState = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strState, "")
                     AplRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1772,6 +1775,7 @@ Public Class OM_BOEntry
                     dsResult.Tables(0).Columns.Remove("FASTxnID")
                     dsResult.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsResult)
+                    strScrMVal = strIbtNo & "|" & strFasTxnId & "|" & StrBusDate
                     Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     StrReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -2034,6 +2038,7 @@ Public Class OM_BOEntry
                             dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = srHDU
                             strResult(0) = "-1"
                             ' The decision uses the class-level strOPRTN, not the Oprtn argument.
+                            If strOPRTN = "U" Then strScrMVal = srHDU
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
