@@ -556,6 +556,7 @@ Partial Public Class OM_MiscTrans
         Dim strFASDet As String
 
         Try
+            strTxnFlg = "N"
 
             strHdrtDetRst = New String(2) {}
             strReturn = New String(2) {}
@@ -723,6 +724,7 @@ Partial Public Class OM_MiscTrans
                 End If
 
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
                 strMiscTxnDet = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -933,7 +935,7 @@ Partial Public Class OM_MiscTrans
 
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
 
-                DeleteMiscDetGrid = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"), "")
+                DeleteMiscDetGrid = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
 
                 For intColCount = 0 To DeleteMiscDetGrid.Tables(0).Rows.Count - 1
                     If CInt(DeleteMiscDetGrid.Tables(0).Rows(intColCount).Item("TxnInsGrpSlNo")) > intMax Then
@@ -1806,6 +1808,7 @@ Partial Public Class OM_MiscTrans
             strConn = objBConfg.GetCnStr()
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
+            strVchId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
             Dim strXMLString As String = objTTDepr.FnDSToXML(dsOM)
             Dim dsXml As New DataSet
             dsXml = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)(1), "")
@@ -1962,6 +1965,7 @@ GetOut:
                         dsCashHdr.Tables(0).Columns.Remove("FASTxnID")
                         dsCashHdr.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsCashHdr)
+                        strScrMVal = strPID & "|" & strMiscID & "|" & dteBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strSecVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
@@ -2234,6 +2238,7 @@ GetOut:
                             dsOM = DS.Copy
                             dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = KeyID
                             strSecVal(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = KeyID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
