@@ -639,6 +639,7 @@ Partial Public Class OM_MiscTransTDS
         Dim RecStat() As String
 
         Try
+            strTxnFlg = "N"
             DsTran = New DataSet
             dsTranDet = New DataSet
             FlrArr = New String(2) {}
@@ -829,6 +830,7 @@ Partial Public Class OM_MiscTransTDS
                 End If
 
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
 
                 txdelxml = ""
                 With objUnAuth
@@ -1047,7 +1049,7 @@ Partial Public Class OM_MiscTransTDS
             X = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
 
-                delds = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"))
+                delds = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>")
 
                 For X = 0 To delds.Tables(0).Rows.Count - 1
                     If CInt(delds.Tables(0).Rows(X).Item("TxnInsGrpSlNo")) > intInsGrpID Then intInsGrpID = CInt(delds.Tables(0).Rows(X).Item("TxnInsGrpSlNo"))
@@ -1987,6 +1989,7 @@ Partial Public Class OM_MiscTransTDS
                     RepDatafle = objViewReport.ViewReport(strUnqID, strRptVchCode, strUsrID, ArrStrParameterName)
                     ScreenValidationMsg(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = RepDatafle
+                    strRptFrmlParamVal = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " + strRptFrmlParamVal)
                     ScreenValidationMsg(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
@@ -2076,6 +2079,7 @@ Partial Public Class OM_MiscTransTDS
                         dsTmp.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTmp)
 
+                        strScrMVal = strTxnNo + "|" + strInsGrpID + "|" + strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
 
                         RecStat(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -2378,6 +2382,7 @@ Partial Public Class OM_MiscTransTDS
                             dsOM = DS.Copy
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strKey
                             ArrRetVal(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = strKey
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
