@@ -627,6 +627,7 @@ Public Class OM_MiscTrans_BPV
     ''' </summary>
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Try
+            strTxnFlg = "N"
             Dim strAVBDDelXML As String
             Dim strVLTDDelXML As String
             Dim strCD9XML As String
@@ -808,6 +809,7 @@ Public Class OM_MiscTrans_BPV
                     StrErrMsg = ArrStr(1)
                 End If
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
                 Dim strMsgCode As String
                 strAVBDDelXML = ""
                 With objUnAuth
@@ -1027,7 +1029,7 @@ Public Class OM_MiscTrans_BPV
             ' this edit. Example: grid 1 and 2, deleted 3, one new line gives 4. Every deleted row
             ' must carry a numeric TxnInsGrpSlNo, since CInt throws on a blank one.
             If Not Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) = "" Then
-                dsDeletedata = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"))
+                dsDeletedata = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>")
                 For intGrp = 0 To dsDeletedata.Tables(0).Rows.Count - 1
                     If CInt(dsDeletedata.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")) > intFind Then
                         intFind = dsDeletedata.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")
@@ -1915,6 +1917,7 @@ Public Class OM_MiscTrans_BPV
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
             Dim strRpt As String = "VchrLst"
+            strVoucherId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
             Xml = objTTDepr.FnDSToXML(dsOM)
 
             Dim tempds As DataSet = New DataSet
@@ -2055,6 +2058,7 @@ Public Class OM_MiscTrans_BPV
                     dsTransDefault.Tables(0).Columns.Remove("FASTxnID")
                     dsTransDefault.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTransDefault)
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     ArrStr1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And ArrStr1(0) = "-1" Then
@@ -2335,6 +2339,7 @@ Public Class OM_MiscTrans_BPV
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strKeyID
                             ArrStr(0) = "-1"
                             ' Uses the class field strOPRTN, not the Oprtn argument.
+                            If strOPRTN = "U" Then strScrMVal = strKeyID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
