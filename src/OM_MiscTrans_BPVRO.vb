@@ -579,6 +579,7 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim strDsOwnHdr As String
         Dim strCondition As String
         Try
+            strTxnFlg = "N"
             dsTranMst = New DataSet
             dsTranDet = New DataSet
             strRes = New String(2) {}
@@ -755,6 +756,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                     StrErrMsg = strRes(1)
                 End If
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
                 strDsDelXml = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -970,7 +972,7 @@ Partial Public Class OM_MiscTrans_BPVRO
             intNotPerform = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
                 ' here get entire delete xml and get max instlmntslno for adding new rows.
-                dsTempXML = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"), "")
+                dsTempXML = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
                 For intNotPerform = 0 To dsTempXML.Tables(0).Rows.Count - 1
                     If CInt(dsTempXML.Tables(0).Rows(intNotPerform).Item("TxnInsGrpSlNo")) > intMaxInsGRPSlNo Then
                         intMaxInsGRPSlNo = CInt(dsTempXML.Tables(0).Rows(intNotPerform).Item("TxnInsGrpSlNo"))
@@ -1873,6 +1875,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                     strRes = objViewReport.ViewReport(strUnqID, strReportId, strUsrID, strParamname, Nothing, Nothing)
                     strResult(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strRes
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1941,6 +1944,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                         dsDet.Tables(0).Columns.Remove("FASTxnID")
                         dsDet.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDet)
+                        strScrMVal = strIbtNo & "|" & strTxnId & "|" & strDate
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And strResult(0) = "-1" Then
@@ -2204,6 +2208,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                             dsOM = DS.Copy
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strDrftId
                             strResult(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = strDrftId
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 '  ds mean check for unauth rec if exists fetch and freeze the record
                                 Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
