@@ -520,6 +520,7 @@ Public Class OM_MiscTrans_BPVSO
     ''' </summary>
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Try
+            strTxnFlg = "N"
             Dim strDealDet As String
             Dim dsTxnMst, dsGrd, dsTranDet As DataSet
             Dim StrResponse(2), strResult(), strArrVal(2) As String
@@ -697,6 +698,7 @@ Public Class OM_MiscTrans_BPVSO
                 End If
 
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
                 strEmg = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
@@ -892,7 +894,7 @@ Public Class OM_MiscTrans_BPVSO
             Next
             lnI = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) <> "" Then
-                dsDelt = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows"), "")
+                dsDelt = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
                 For intDel = 0 To dsDelt.Tables(0).Rows.Count - 1
                     If CInt(dsDelt.Tables(0).Rows(intDel)("TxnInsGrpSlNo")) > intVal Then
                         intVal = dsDelt.Tables(0).Rows(intDel)("TxnInsGrpSlNo")
@@ -1811,6 +1813,7 @@ Public Class OM_MiscTrans_BPVSO
                     strReportName = objViewReport.ViewReport(strUnqID, strReportName, strUsrID, arrNm, Nothing, Nothing)
                     StrArrPrnt(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strReportName
+                    StrKeyId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & StrKeyId, "")
                     StrArrPrnt(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1877,6 +1880,7 @@ Public Class OM_MiscTrans_BPVSO
                         dsTrans.Tables(0).Columns.Remove("FASTxnID")
                         dsTrans.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTrans)
+                        strScrMVal = strSrchBusn & "|" & strSrchAcctNo & "|" & strSrchDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         StrReult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And StrReult(0) = "-1" Then
@@ -2132,6 +2136,7 @@ Public Class OM_MiscTrans_BPVSO
                             ' queue row.
                             dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strDrftKeyId
                             strReXml(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = strDrftKeyId
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
