@@ -435,6 +435,7 @@ Public Class OM_MiscTrans_BRV
         Dim strErr1() As String
         Dim strFasDet, strFasHdr As String
         Try
+            strTxnFlg = "N"
             ResvrmstDs = New DataSet
             ResvrDtlDs = New DataSet
             strErr = New String(2) {}
@@ -556,6 +557,7 @@ Public Class OM_MiscTrans_BRV
                     StrErrMsg = strErr(1)
                 End If
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
                 strDelXml = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -696,7 +698,7 @@ Public Class OM_MiscTrans_BRV
             Next
             cnt = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsDelRows = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"), "")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
                 For cnt = 0 To dsDelRows.Tables(0).Rows.Count - 1
                     If dsDelRows.Tables(0).Rows(cnt).Item("TxnInsGrpSlNo") > intInsGrpSlNo Then
                         intInsGrpSlNo = dsDelRows.Tables(0).Rows(cnt).Item("TxnInsGrpSlNo")
@@ -1406,6 +1408,7 @@ Public Class OM_MiscTrans_BRV
                     rptviewer = objViewReport.ViewReport(strUnqID, strRptID, strUsrID, Iproval, Nothing, Nothing)
                     ArrRtn(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = rptviewer
+                    strResult = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strResult, "")
                     ArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1460,6 +1463,7 @@ Public Class OM_MiscTrans_BRV
                         resDs.Tables("ITEMDET").Columns.Remove("FASTxnID")
                         resDs.Tables("ITEMDET").Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(resDs)
+                        strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strAcId
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And strRtn(0) = "-1" Then
@@ -1659,6 +1663,7 @@ Public Class OM_MiscTrans_BRV
                             dsOM = DS.Copy
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = TxnID
                             strErr(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = TxnID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
