@@ -768,6 +768,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             strTxnId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            strTxnFlg = "N"
             StrVchId = ""
 
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & _
@@ -958,6 +959,7 @@ Partial Public Class OM_MiscTrans_BRVRO
                 ' ***************     A (Approve)     ***************
             ElseIf strOPRTN = "A" Then
                 strDelRowXml = ""
+                strMsgs = ""
                 UnAuth = objUnAuth
                 objTxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
                 strTxnFlg = "Y"
@@ -1205,7 +1207,7 @@ Partial Public Class OM_MiscTrans_BRVRO
             ' number of a removed one. Example: grid legs 1 and 2, deleted leg 3 and one new leg:
             ' the new leg gets 4, not 3.
             If Not Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) = "" Then
-                dsDeletedRec = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows"), "")
+                dsDeletedRec = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
                 For intLandNSLno = 0 To dsDeletedRec.Tables(0).Rows.Count - 1
                     If CInt(dsDeletedRec.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")) > intTrnSlNo Then
                         intTrnSlNo = dsDeletedRec.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")
@@ -2298,6 +2300,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strViewRptUrl
 
+                    strCrRefNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strCrRefNo, "")
                     strValidateRec(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -2390,6 +2393,10 @@ Partial Public Class OM_MiscTrans_BRVRO
                         dsRes.Tables(0).Columns.Remove("FASTxnID")
                         dsRes.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsRes)
+
+                        Me.strScrMVal = strIBTNo & "|" & _
+                                        strTxnInstGrpSlNo & "|" & _
+                                        strTranDtTo
 
                         ' SET LOCK ON Header table...
                         Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
@@ -2759,6 +2766,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                             ' Modify, unauthorised and held loads refresh the record-status
                             ' entities with lock flag "N".
+                            If strOPRTN = "U" Then strScrMVal = strHDUKey
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
