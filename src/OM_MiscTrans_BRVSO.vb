@@ -493,6 +493,7 @@ Public Class OM_MiscTrans_BRVSO
 
 
         Try
+            strTxnFlg = "N"
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             strTxnId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
@@ -619,6 +620,7 @@ Public Class OM_MiscTrans_BRVSO
                     StrErrMsg = strArr(1)
                 End If
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
                 strDelXml = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.TTReadCommited)
@@ -790,7 +792,7 @@ Public Class OM_MiscTrans_BRVSO
             Next
             intDelIndctr = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) <> "" Then
-                dsDetail = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows"), "")
+                dsDetail = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
                 For intDelIndctr = 0 To dsDetail.Tables(0).Rows.Count - 1
                     If CInt(dsDetail.Tables(0).Rows(intDelIndctr)("TxnInsGrpSlNo")) > intTxnInsGrpSlNo Then
                         intTxnInsGrpSlNo = dsDetail.Tables(0).Rows(intDelIndctr)("TxnInsGrpSlNo")
@@ -1630,6 +1632,7 @@ Public Class OM_MiscTrans_BRVSO
                     strReportURL = objViewReport.ViewReport(strUnqID, componentID, strUsrID, ArrParams, Nothing, Nothing)
                     strValidationMsg(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strReportURL
+                    strCashId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " + strCashId, "")
                     strValidationMsg(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1694,6 +1697,7 @@ Public Class OM_MiscTrans_BRVSO
                         dsGrd.Tables(0).Columns.Remove("FASTxnID")
                         dsGrd.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrd)
+                        strScrMVal = IBTNo & "|" & strFASTxnID & "|" & BusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
@@ -1928,6 +1932,7 @@ Public Class OM_MiscTrans_BRVSO
                             dsOM = DS.Copy
                             dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = HDUPK
                             strRtn(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = HDUPK
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
