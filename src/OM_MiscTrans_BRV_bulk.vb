@@ -521,6 +521,7 @@ Public Class OM_MiscTrans_BRV_bulk
         Dim RetArr() As String
         Dim strFasDet, FinStr, strActvty, intAdvMsg As String
         Try
+            strTxnFlg = "N"
             dsMst = New DataSet
             dsTranDet = New DataSet
             TranArr = New String(2) {}
@@ -666,6 +667,7 @@ Public Class OM_MiscTrans_BRV_bulk
                 End If
 
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
                 strDelGrdXml = ""
                 With objUnAuth
 
@@ -681,7 +683,7 @@ Public Class OM_MiscTrans_BRV_bulk
                             objILP.ScrXmlCaption = XMLCaption
                             TranArr = objILP.FnInsertInstLdgrEntry(strUnqID, strAddGrdXml, "", FinStr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
-                        If strOPRTN = "A" Then
+                        If strOPRTN = "A" And TranArr(0) = "-1" Then
                             intAdvMsg = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
                             TranArr = objDAL.FnPreAdvancePayement(strUnqID, HdrDSstr, GrdDsStr, strOPRTN, intAdvMsg)
                         End If
@@ -841,7 +843,7 @@ Public Class OM_MiscTrans_BRV_bulk
             'Below code is used to get the count of Old Deleted records
             rowCnt = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsDel = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"), "")
+                dsDel = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
 
                 For rowCnt = 0 To dsDel.Tables(0).Rows.Count - 1
                     If CInt(dsDel.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")) > NewGLRowCnt Then
@@ -1743,6 +1745,7 @@ Public Class OM_MiscTrans_BRV_bulk
                     Report = objViewReport.ViewReport(strUnqID, Report, strUsrID, ParamArry, Nothing, Nothing)
                     RetArr(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = Report
+                    strVchNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVchNo, "")
                     RetArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1805,6 +1808,7 @@ Public Class OM_MiscTrans_BRV_bulk
 
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGen)
 
+                    strScrMVal = IBTNo & "|" & TranId & "|" & strTranDate
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     rtnds(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And rtnds(0) = "-1" Then
@@ -2061,6 +2065,7 @@ Public Class OM_MiscTrans_BRV_bulk
                             dsOM = DS.Copy()
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = DrDrId
                             rtnds(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = DrDrId
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
