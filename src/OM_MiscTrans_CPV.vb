@@ -462,6 +462,7 @@ Public Class OM_MiscTrans_CPV
         Dim strOSApprv, strXMLHdr, strXMLDet, strXMLDelRows, strXMLDelLdgr As String
         Dim strOSAuthLst, strTmpInsGrpID, strMomRowId As String
         Try
+            strTxnFlg = "N"
             dsTranMst = New DataSet
             dsTranDet = New DataSet
             strOSApprv = ""
@@ -591,6 +592,7 @@ Public Class OM_MiscTrans_CPV
                     StrErrMsg = RtnArr(1)
                 End If
             ElseIf strOPRTN = "A" Then 'Approve
+                strMsgs = ""
                 strXMLDelRows = ""
                 UdtTran = objUnAuth
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.TxnReadCommitted)
@@ -742,7 +744,7 @@ Public Class OM_MiscTrans_CPV
             Next
             intCtr = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsTmpDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"), "")
+                dsTmpDet = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
                 For intCtr = 0 To dsTmpDet.Tables(0).Rows.Count - 1
                     If CInt(dsTmpDet.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo")) > intSubIDCount Then
                         intSubIDCount = CInt(dsTmpDet.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo"))
@@ -1559,6 +1561,7 @@ Public Class OM_MiscTrans_CPV
                         ElseIf strQuote = "H" Then
                             ParamName(i) = ParamName(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParamField(i))
                         ElseIf strQuote = "X" Then
+                            strRptTxnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                             ParamName(i) = ParamName(i) & "=" & strRptTxnId
                         ElseIf strQuote = "V" Then 'Value Conetent from Database
                             ParamName(i) = ParamName(i) + "=" + dsTmpGrd.Tables(0).Rows(i).Item("ParamValue")
@@ -1572,6 +1575,7 @@ Public Class OM_MiscTrans_CPV
 
                     RtnArr(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = rptURL
+                    strVchNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVchNo)
                     RtnArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
@@ -1641,6 +1645,7 @@ Public Class OM_MiscTrans_CPV
                         dsMstDet.Tables(0).Columns.Remove("FASTxnID")
                         dsMstDet.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsMstDet)
+                        strScrMVal = strIBTNo & "|" & strFASTranID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         RtnArr1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And RtnArr1(0) = "-1" Then 'return mstr data
@@ -1916,6 +1921,7 @@ Public Class OM_MiscTrans_CPV
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strDocID
 
                             RtnArr(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = strDocID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
