@@ -674,6 +674,7 @@ Public Class OM_MiscTrans_CPVSO
         Dim ArrStrTemp, arrChkRS, strApprvlDet As String()
         Dim ActionDescription As String
         Try
+            strTxnFlg = "N"
             DsTranMst = New DataSet
             DsTranDet = New DataSet
 
@@ -861,6 +862,7 @@ Public Class OM_MiscTrans_CPVSO
                     StrErrMsg = ArrStrTemp(1)
                 End If
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
 
                 strDet = ""
                 Dim objUnAuth_ As TTUnAuthorized = objUnAuth
@@ -1073,7 +1075,7 @@ Public Class OM_MiscTrans_CPVSO
             ' Deleted rows are converted with CType without the blank check used above, so each
             ' deleted row must carry a numeric TxnInsGrpSlNo or the conversion throws.
             If Trim(dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsDeletedData = objTTDepr.FnXMLToDS(dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("TranDet_DelRows"), "")
+                dsDeletedData = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
                 For X = 0 To dsDeletedData.Tables(0).Rows.Count - 1
                     If CType(dsDeletedData.Tables(0).Rows(X).Item("TxnInsGrpSlNo"), Integer) > intTxnSlno Then
                         intTxnSlno = CType(dsDeletedData.Tables(0).Rows(X).Item("TxnInsGrpSlNo"), Integer)
@@ -1318,6 +1320,7 @@ Public Class OM_MiscTrans_CPVSO
                 ' dsOwnDet is rebuilt for each grid row before its detail row is added, so each
                 ' block carries exactly one detail row.
                 Call FnInitOwnDetlDS()
+                dsOwnDet.Tables.Item("DetailLdgr").Columns.Add("BRDID", GetType(System.String))
 
                 dsOwnHdr.DataSetName = "NewDataSet"
                 ' Each grid row becomes its own <Ledger><NewDataSet>…</NewDataSet></Ledger> block
@@ -2021,6 +2024,7 @@ Public Class OM_MiscTrans_CPVSO
                     StrFileName = objViewReport.ViewReport(strUnqID, strReportName, strUsrID, ArrParam, Nothing, Nothing)
                     ArrStrTemp(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = StrFileName
+                    receiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & receiptNo, "")
                     ArrStrTemp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -2087,6 +2091,7 @@ Public Class OM_MiscTrans_CPVSO
                 ' store, so a voucher that exists only as a pending record can be opened for
                 ' modify.
                 If strOPRTN = "V" Then
+                    strScrMVal = IBTReqNo & "|" & strID & "|" & strVchrDt
                     Ds = objTTDepr.FnXMLToDS(strGrdVal(1), "")
                     Ds.Tables(0).TableName = "ITEMDET"
                     Ds.Tables(0).Columns.Remove(("FASTxnID"))
@@ -2356,6 +2361,7 @@ Public Class OM_MiscTrans_CPVSO
                             dsOM = DS.Copy()
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strKeyID
                             ArrStrTemp(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = strKeyID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
