@@ -513,6 +513,7 @@ Public Class OM_MiscTrans_CRV
         Dim strRelatedRec As String, strDelXml As String
         Dim strDeleteTran As String
         Try
+            strTxnFlg = "N"
             dsTranMst = New DataSet
             dsTranDet = New DataSet
             strFASXml = ""
@@ -634,6 +635,7 @@ Public Class OM_MiscTrans_CRV
                     StrErrMsg = strArrXML(1)
                 End If
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
                 strRelatedRec = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
@@ -782,7 +784,7 @@ Public Class OM_MiscTrans_CRV
             Next
             i = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsTmpDelDet = objTTDepr.FnXMLToDS(CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")))
+                dsTmpDelDet = objTTDepr.FnXMLToDS("<NewDataSet>" & CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) & "</NewDataSet>")
                 For i = 0 To dsTmpDelDet.Tables(0).Rows.Count - 1
                     If CInt(dsTmpDelDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")) > MaxVal Then
                         MaxVal = CInt(dsTmpDelDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo"))
@@ -1493,6 +1495,7 @@ Public Class OM_MiscTrans_CRV
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
             strRepID = "VchrLst"
+            strVchID = CStr(dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"))
             strParam = objTTDepr.FnDSToXML(dsOM)
 
             Dim TDSde As New DataSet
@@ -1612,6 +1615,7 @@ Public Class OM_MiscTrans_CRV
                     dsGrid.Tables(0).Columns.Remove("FASTxnID")
                     dsGrid.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrid)
+                    strScrMVal = strIBTNo & "|" & strInstID & "|" & strBusnsDt
                     Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     strArrXML(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And strArrXML(0) = "-1" Then
@@ -1849,6 +1853,7 @@ Public Class OM_MiscTrans_CRV
                             dsOM = DS.Copy()
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strKeyID
                             arrReturn(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = strKeyID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
