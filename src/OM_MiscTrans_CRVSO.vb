@@ -453,6 +453,7 @@ Public Class OM_MiscTrans_CRVSO
 
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Try
+            strTxnFlg = "N"
             Dim DsTranMst, DsTranDet As DataSet
             Dim aryRslt(2), aryAppRslt(2), aryUnAuthDet(2) As String
             Dim Action As String
@@ -593,6 +594,7 @@ Public Class OM_MiscTrans_CRVSO
                     StrErrMsg = aryRslt(1)
                 End If
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
                 strDelXML = ""
                 objMiscTrans = objUnAuth
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -754,7 +756,7 @@ Public Class OM_MiscTrans_CRVSO
             inti = 0
 
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) <> "" Then
-                DsDelMaxDDs = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows"), "")
+                DsDelMaxDDs = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
                 For inti = 0 To DsDelMaxDDs.Tables(0).Rows.Count - 1
                     If CInt(DsDelMaxDDs.Tables(0).Rows(inti)("TxnInsGrpSlNo")) > intCntr Then intCntr = DsDelMaxDDs.Tables(0).Rows(inti)("TxnInsGrpSlNo")
                 Next
@@ -1618,6 +1620,7 @@ Public Class OM_MiscTrans_CRVSO
                     strURL = objViewReport.ViewReport(strUnqID, strReportName, strUsrID, ParameterFields, Nothing, Nothing)
                     aryRslt(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strURL
+                    vchrno = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & vchrno & "", "")
                     aryRslt(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1641,7 +1644,7 @@ Public Class OM_MiscTrans_CRVSO
         Dim strValue As Object
         Try
 
-            For i = 0 To Ds.Tables.Count
+            For i = 0 To Ds.Tables.Count - 1
                 If Ds.Tables(i).TableName = TableName Then
                     strValue = Ds.Tables(i).Rows(0)(FieldName)
                     If Len(Trim(strValue)) = 0 Then
@@ -1687,6 +1690,7 @@ Public Class OM_MiscTrans_CRVSO
                     DsView2.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(DsView2)
 
+                    strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & Busndt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     aryDFRslt(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And aryDFRslt(0) = "-1" Then
@@ -1916,6 +1920,7 @@ Public Class OM_MiscTrans_CRVSO
                             dsOM = DS.Copy
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = gstrKeyId
                             aryAryRslt(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = gstrKeyId
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
