@@ -620,6 +620,7 @@ Public Class OM_MiscTrans_CRV_bulk
         Dim DsFetch As DataSet
 
         Try
+            strTxnFlg = "N"
 
             DsFetchNxt = New DataSet
             DsFetch = New DataSet
@@ -820,6 +821,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     StrErrMsg = strArr(1)
                 End If
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
 
                 ExpDelStr = ""
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -838,11 +840,11 @@ Public Class OM_MiscTrans_CRV_bulk
                         strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLstAppDT, "", strFasRecs, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     End If
                     'Auto Auth and Insufficient Balance
-                    If strOPRTN = "A" Then
+                    If strOPRTN = "A" And strArr(0) = "-1" Then
                         Dim PreAdv As String
                         PreAdv = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
-                        ' The pre-advance call runs after ledger posting and its result replaces
-                        ' strArr, so its outcome is what the checks below see.
+                        ' The pre-advance call runs after a successful ledger posting and its result
+                        ' replaces strArr, so its outcome is what the checks below see.
                         strArr = objDAL.FnPreAdvancePayement(strUnqID, strRej, StrLstAppBy, strOPRTN, PreAdv)
                     End If
                     If strArr(0) = "-1" Then
@@ -1024,7 +1026,7 @@ Public Class OM_MiscTrans_CRV_bulk
             Next
             index = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) <> "" Then
-                dFQ = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows"), "")
+                dFQ = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
                 For index = 0 To dFQ.Tables(0).Rows.Count - 1
                     If CInt(dFQ.Tables(0).Rows(index)("TxnInsGrpSlNo")) > intUpVal Then
                         intUpVal = dFQ.Tables(0).Rows(index)("TxnInsGrpSlNo")
@@ -1950,6 +1952,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     strArrbr(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = ReportUrl
                     'Date:23_July_2012
+                    StrVchNo1 = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & StrVchNo1, "")
                     strArrbr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -2026,6 +2029,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     dsFetch.Tables(0).Columns.Remove("FASTxnID")
                     dsFetch.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsFetch)
+                    strScrMVal = StrIBTNo & "|" & StrGrpID & "|" & StrValDate
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     StrArrTxn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf (strOPRTN = "M" And StrArrTxn(0) = "-1") Then
@@ -2307,6 +2311,7 @@ Public Class OM_MiscTrans_CRV_bulk
                             StrArr(0) = "-1"
                             ' Status entity values are refreshed only for M, U and H, judged by
                             ' the strOPRTN field.
+                            If strOPRTN = "U" Then strScrMVal = strKeyID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
