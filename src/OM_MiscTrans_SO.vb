@@ -502,6 +502,7 @@ Partial Public Class OM_MiscTrans_SO
         Dim strFASRefNo, strFASDt, strChkOprID As String
 
         Try
+            strTxnFlg = "N"
             dsFASHdr = New DataSet
             dsFASDet = New DataSet
 
@@ -663,6 +664,7 @@ Partial Public Class OM_MiscTrans_SO
                 End If
 
             ElseIf strOPRTN = "A" Then '--Approve
+                strMsgs = ""
                 strFASDt = ""
                 With objUnAuth
 
@@ -853,7 +855,7 @@ Partial Public Class OM_MiscTrans_SO
             i = 0
             '-Taking the Latest Value In Insg 'G' for Deleting Records.
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsTempXML = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"), "")
+                dsTempXML = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
                 For i = 0 To dsTempXML.Tables(0).Rows.Count - 1
                     If dsTempXML.Tables(0).Rows(i).Item("TxnInsGrpSlNo") > j Then
                         j = dsTempXML.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
@@ -1625,6 +1627,7 @@ Partial Public Class OM_MiscTrans_SO
             strConn = objBConfg.GetCnStr
             objTxn.FuncCreateConnection(strUnqID, strConn)
             strRptUrl1 = "VchrLst" ' Report Name of the Screen
+            strKeyID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
 
             RprtParam = objTTDepr.FnDSToXML(dsOM)
 
@@ -1769,6 +1772,7 @@ Partial Public Class OM_MiscTrans_SO
                     dsRes.Tables(0).Columns.Remove("BusnDt")
 
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsRes)
+                    strScrMVal = IBTNo & "|" & FasTxnID & "|" & DayBeginDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     strArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf (strOPRTN = "M" And strArr(0) = "-1") Then
@@ -2033,6 +2037,7 @@ Partial Public Class OM_MiscTrans_SO
                             dsOM = DS.Copy
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strHDUKeyID
                             strArr(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = strHDUKeyID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
