@@ -448,6 +448,7 @@ Partial Public Class OM_MiscTrans_bulk
         Dim strPVoucherVals As String
         Dim strMyXML As String
         Try
+            strTxnFlg = "N"
             dsDum = New DataSet
             dsDet = New DataSet
             ReDim arrVals(2)
@@ -577,6 +578,7 @@ Partial Public Class OM_MiscTrans_bulk
                     StrErrMsg = arrVals(1)
                 End If
             ElseIf strOPRTN = "A" Then 'Approve
+                strMsgs = ""
                 DelRowXML = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -591,7 +593,7 @@ Partial Public Class OM_MiscTrans_bulk
                             StrErrMsg = arrVals(1)
                             objILP.ScrXmlCaption = XMLCaption
                             arrVals = objILP.FnInsertInstLdgrEntry(strUnqID, strIHdrXML, "", strFASDetXml, strMyXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
-                            If strOPRTN = "A" Then
+                            If strOPRTN = "A" And arrVals(0) = "-1" Then
                                 strPVoucherVals = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
                                 arrVals = objDAL.FnPreAdvancePayement(strUnqID, strHdrDS, strDetailXML, strOPRTN, strPVoucherVals)
                             End If
@@ -744,7 +746,7 @@ Partial Public Class OM_MiscTrans_bulk
             Next
             intRow = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsDelDT = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows"), "")
+                dsDelDT = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
                 For intRow = 0 To dsDelDT.Tables(0).Rows.Count - 1
                     If CInt(dsDelDT.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) > intCnt Then
                         intCnt = dsDelDT.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")
@@ -1516,6 +1518,7 @@ Partial Public Class OM_MiscTrans_bulk
                     strResult = objViewReport.ViewReport(strUnqID, strReportId, strUsrID, strParamVals, Nothing, Nothing)
                     arrValues12(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strResult
+                    strRecieptVoucher = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strRecieptVoucher, "")
                     arrValues12(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1572,6 +1575,7 @@ Partial Public Class OM_MiscTrans_bulk
                     dsdum.Tables(0).Columns.Remove("FASTxnID")
                     dsdum.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsdum)
+                    strScrMVal = strIBNNo & "|" & strFasTxnId & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     arrValues1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And arrValues1(0) = "-1" Then
@@ -1795,6 +1799,7 @@ Partial Public Class OM_MiscTrans_bulk
                             dsOM = DS.Copy
                             dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strKeyID
                             arrValues(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = strKeyID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
