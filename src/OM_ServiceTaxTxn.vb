@@ -165,7 +165,7 @@ Public Class OM_ServiceTaxTxn
 					Call objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", "HideKeyFlds")
 					Dim strPrdId1 As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("PrdID1")
 
-					Dim strCashAmt As String = Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashAmt"))
+					Dim strCashAmt As String = Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashAmt"))
 					Dim strGLHeadID1 As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("GlHeadID1")
 					Dim strBrID1 As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("BrID1")
 					Dim strAcctID1 As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("AcctID1")
@@ -198,15 +198,15 @@ Public Class OM_ServiceTaxTxn
 					Dim strTXTLtaxGLamt As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TXTLtaxGLamt")
 
 					If strSTAmt = 0 Then
-						Dim strDebitAmt As String = Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) + Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("STAmt")) - Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
-						Dim strCashAcctAmt As String = Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) - Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
+						Dim strDebitAmt As String = Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) + Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("STAmt")) - Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
+						Dim strCashAcctAmt As String = Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) - Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
 						strGST = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("GST")
 						strArrAcctValues = objDAL.FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGLHeadID1, strDebitAmt, TDSAmt, strBrID1, strValueDt, strAcctID1, strNarration, strSTAmt, strCashAcctAmt, strTXTLtaxGL, strTXTLtaxGLamt, strGST)
 					End If
 
 					If strSTAmt <> 0 Then
-						Dim strDebitAmt As String = Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) + Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("STAmt")) - Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
-						Dim strCashAcctAmt As String = Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) - Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
+						Dim strDebitAmt As String = Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) + Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("STAmt")) - Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
+						Dim strCashAcctAmt As String = Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) - Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
 						Dim strGrossAmt As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")
 						strArrAcctValues = objDAL.FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGLHeadID1, strDebitAmt, TDSAmt, strBrID1, strValueDt, strAcctID1, strNarration, strSTAmt, strCashAcctAmt, strTXTLtaxGL, strTXTLtaxGLamt, strGST)
 					End If
@@ -292,12 +292,14 @@ Public Class OM_ServiceTaxTxn
 
 			Select Case strOPRTN
 				Case "NC", "MC", "A", "GC", "R"
-					arrstrConfirmMsg = FnConfirm(XMLStr, AllowOverride)
-					If dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("GST") = "" Then
+					If (strOPRTN = "NC" Or strOPRTN = "MC" Or strOPRTN = "GC") And dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("GST") = "" Then
 						strMsgId = "Enter the Debitamt"
 						strMsgToDisp = clsXMLMessage.FnAssgnMsgParam(strMsgId, objTTDepr.FNReadResource("V002", strLang, "MSG"))
 						StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "ERROR", strMsgId, "")
-						arrstrConfirmMsg(0) = "-1"
+						arrstrConfirmMsg(0) = "0"
+						arrstrConfirmMsg(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+					Else
+						arrstrConfirmMsg = FnConfirm(XMLStr, AllowOverride)
 					End If
 				Case "NF", "GF"
 					Return FnSetDraft(XMLStr)
@@ -486,6 +488,7 @@ Public Class OM_ServiceTaxTxn
 
 	Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
 		Try
+			strTxnFlg = "N"
 			Dim dsMiscInst As New DataSet
 			Dim dsGrd As New DataSet
 			Dim arrstrTranInst(2) As String
@@ -615,6 +618,7 @@ Public Class OM_ServiceTaxTxn
 					StrErrMsg = arrstrTranInst(1)
 				End If
 			ElseIf strOPRTN = "A" Then
+				strMsgs = ""
 				Dim strRtnVal As String
 				strUnqID1 = ""
 				Dim objUA As TTUnAuthorized = objUnAuth
@@ -794,7 +798,7 @@ Public Class OM_ServiceTaxTxn
 			Next
 			i = 0
 			If Not Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) = "" Then
-				dsDelDtlDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"), "")
+				dsDelDtlDet = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
 				For i = 0 To dsDelDtlDet.Tables(0).Rows.Count - 1
 					If CType(dsDelDtlDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo"), Integer) > intMaxCount Then
 						intMaxCount = dsDelDtlDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
@@ -1653,6 +1657,7 @@ Public Class OM_ServiceTaxTxn
 					strOperations = objViewReport.ViewReport(strUnqID, strRptId, strUsrID, strRepParamArr, Nothing, Nothing)
 					arrstrNew(0) = "-1"
 					dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strOperations
+					StrVNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
 					StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & StrVNo & "", "")
 					arrstrNew(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 				Else
@@ -1715,6 +1720,7 @@ Public Class OM_ServiceTaxTxn
 					dsTemp.Tables(0).Columns.Remove("FASTxnID")
 					dsTemp.Tables(0).Columns.Remove("BusnDt")
 					dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTemp)
+					strScrMVal = strMiscSys & "|" & strTxnId & "|" & strBusnsDt
 					Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
 					strArrVIEW(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 				ElseIf strOPRTN = "M" And strArrVIEW(0) = "-1" Then
@@ -1947,6 +1953,7 @@ Public Class OM_ServiceTaxTxn
 							dsOM = DS.Copy
 							dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strHDUPKID
 							strArrRetStatus(0) = "-1"
+							If strOPRTN = "U" Then strScrMVal = strHDUPKID
 							If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
 								Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
 							End If
