@@ -162,9 +162,7 @@ Public Class OM_ServiceTaxTxnCPV
                     Dim GST As String
                     Dim dsGLHead As DataSet
                     strPrdID = dsOM.Tables(strTNameHdr).Rows(0).Item("PrdID1")
-                    ' cashAmt is converted to Int64 before the lookup, so the amount passed on is
-                    ' a whole number.
-                    strAmt = CType(dsOM.Tables(strTNameHdr).Rows(0).Item("cashAmt"), Int64)
+                    strAmt = CType(dsOM.Tables(strTNameHdr).Rows(0).Item("cashAmt"), Decimal)
                     strGLHeadId = dsOM.Tables(strTNameHdr).Rows(0).Item("GlHeadID1")
                     strBrID1 = dsOM.Tables(strTNameHdr).Rows(0).Item("BrID1")
                     strAcctId = dsOM.Tables(strTNameHdr).Rows(0).Item("AcctID1")
@@ -201,17 +199,17 @@ Public Class OM_ServiceTaxTxnCPV
                         ' Net payment is cash plus service tax minus TDS, and strTDSAmt is cash
                         ' minus TDS. Example: cashAmt 10000, STAmt 1800, TDSAmt 1000 gives strAmt
                         ' 10800 and strTDSAmt 9000.
-                        strAmt = CType(dsOM.Tables(strTNameHdr).Rows(0).Item("cashamt"), Int64) + _
-                        CType(dsOM.Tables(strTNameHdr).Rows(0).Item("STAmt"), Int64) - CType(dsOM.Tables(strTNameHdr).Rows(0).Item("TDSAmt"), Int64)
-                        strTDSAmt = CType(dsOM.Tables(strTNameHdr).Rows(0).Item("cashamt"), Int64) - CType(dsOM.Tables(strTNameHdr).Rows(0).Item("TDSAmt"), Int64)
+                        strAmt = CType(dsOM.Tables(strTNameHdr).Rows(0).Item("cashamt"), Decimal) + _
+                        CType(dsOM.Tables(strTNameHdr).Rows(0).Item("STAmt"), Decimal) - CType(dsOM.Tables(strTNameHdr).Rows(0).Item("TDSAmt"), Decimal)
+                        strTDSAmt = CType(dsOM.Tables(strTNameHdr).Rows(0).Item("cashamt"), Decimal) - CType(dsOM.Tables(strTNameHdr).Rows(0).Item("TDSAmt"), Decimal)
                         GST = dsOM.Tables(strTNameHdr).Rows(0).Item("GST")
                         strErr = objDAL.FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGLHeadId, strAmt, TDSValAmt, strBrID1, strValueDt, strAcctId, strNarration, STAmt, strTDSAmt, strPrdIDT, strGLHeadIDT, GST)
                     End If
                     If STAmt <> 0 Then
                         ' Same amounts as the zero-tax branch. Only that branch re-reads GST from
                         ' the header before the GL lookup.
-                        strAmt = CType(dsOM.Tables(strTNameHdr).Rows(0).Item("cashamt"), Int64) + CType(dsOM.Tables(strTNameHdr).Rows(0).Item("STAmt"), Int64) - CType(dsOM.Tables(strTNameHdr).Rows(0).Item("TDSAmt"), Int64)
-                        strTDSAmt = CType(dsOM.Tables(strTNameHdr).Rows(0).Item("cashamt"), Int64) - CType(dsOM.Tables(strTNameHdr).Rows(0).Item("TDSAmt"), Int64)
+                        strAmt = CType(dsOM.Tables(strTNameHdr).Rows(0).Item("cashamt"), Decimal) + CType(dsOM.Tables(strTNameHdr).Rows(0).Item("STAmt"), Decimal) - CType(dsOM.Tables(strTNameHdr).Rows(0).Item("TDSAmt"), Decimal)
+                        strTDSAmt = CType(dsOM.Tables(strTNameHdr).Rows(0).Item("cashamt"), Decimal) - CType(dsOM.Tables(strTNameHdr).Rows(0).Item("TDSAmt"), Decimal)
                         strErr = objDAL.FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGLHeadId, strAmt, TDSValAmt, strBrID1, strValueDt, strAcctId, strNarration, STAmt, strTDSAmt, strPrdIDT, strGLHeadIDT, GST)
                     End If
                     ' The grid is rebuilt from the returned GL rows only on success. Otherwise
@@ -531,6 +529,7 @@ Public Class OM_ServiceTaxTxnCPV
     ''' </summary>
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Try
+            strTxnFlg = "N"
             Dim dsTranHdr As DataSet
             Dim dsTranDet As DataSet
             Dim strInputs() As String
@@ -714,6 +713,7 @@ Public Class OM_ServiceTaxTxnCPV
                     StrErrMsg = strInputs(1)
                 End If
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
                 strMiscDels = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, 4096)
@@ -935,7 +935,7 @@ Public Class OM_ServiceTaxTxnCPV
             Next
             inCnt = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsDelXML = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"), "")
+                dsDelXML = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
                 For inCnt = 0 To dsDelXML.Tables(0).Rows.Count - 1
                     If CType(dsDelXML.Tables(0).Rows(inCnt).Item("TxnInsGrpSlNo"), Integer) > intSLNO Then
                         intSLNO = CType(dsDelXML.Tables(0).Rows(inCnt).Item("TxnInsGrpSlNo"), Integer)
@@ -1878,7 +1878,7 @@ Public Class OM_ServiceTaxTxnCPV
                     strUrl = objViewReport.ViewReport(strUnqID, strReportName, strUsrID, ParamName, Nothing, Nothing)
                     strOutputs(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strUrl
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & VchType, "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), "")
 
                     strOutputs(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1950,6 +1950,7 @@ Public Class OM_ServiceTaxTxnCPV
                         dsDetls.Tables(0).Columns.Remove("FASTxnID")
                         dsDetls.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDetls)
+                        strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strInputs(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And strInputs(0) = "-1" Then
@@ -2217,6 +2218,7 @@ Public Class OM_ServiceTaxTxnCPV
                             dsOM = DS.Copy
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strKeyId
                             strResults(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = strKeyId
                             If strOPRTN = "M" Or strOPRTN = "U" _
                             Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
