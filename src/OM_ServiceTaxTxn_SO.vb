@@ -192,9 +192,9 @@ Public Class OM_ServiceTaxTxn_SO
 
                     Dim PrdID As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("PrdID1")
                     Dim TxnAmount As String
-                    ' Amounts in this block go through Convert.ToInt64, so they are handled as
-                    ' whole numbers and passed to the DAL as text.
-                    TxnAmount = System.Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashAmt"))
+                    ' Amounts in this block go through Convert.ToDecimal and are passed to the
+                    ' DAL as text.
+                    TxnAmount = System.Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashAmt"))
                     Dim GLHead As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("GlHeadID1")
                     Dim BrID As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("BrID1")
                     Dim AcctId As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("AcctID1")
@@ -234,7 +234,7 @@ Public Class OM_ServiceTaxTxn_SO
                     ' Without service tax, the amount is cash less TDS. Example: cash 1000 and TDS
                     ' 20 give 980.
                     If STAmt = 0 Then
-                        TxnAmount = System.Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")) - System.Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSAmt"))
+                        TxnAmount = System.Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")) - System.Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSAmt"))
                         StrReturn = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID, GLHead, TxnAmount, TDSAmt, BrID, ValueDt, AcctId, Narration, TXTLtaxGL, TXTLtaxGLamt)
                     End If
                     ' With service tax, the amount is cash plus ST less TDS, and CashAmt is cash
@@ -242,8 +242,8 @@ Public Class OM_ServiceTaxTxn_SO
                     ' CashAmt 980.
                     If STAmt <> 0 Then
                         Dim CashAmt As String
-                        TxnAmount = System.Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")) + System.Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STAmt")) - System.Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSAmt"))
-                        CashAmt = System.Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")) - System.Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSAmt"))
+                        TxnAmount = System.Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")) + System.Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STAmt")) - System.Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSAmt"))
+                        CashAmt = System.Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")) - System.Convert.ToDecimal(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSAmt"))
                         StrReturn = objDAL.FnGetGLHead_BVP_ST(strUnqID, strMnuID, GLHead, TxnAmount, TDSAmt, BrID, ValueDt, AcctId, Narration, STAmt, CashAmt, TXTLtaxGL, TXTLtaxGLamt)
                     End If
                     ' Only a successful voucher lookup fills the grid. Otherwise RtnVal keeps its
@@ -594,6 +594,7 @@ Public Class OM_ServiceTaxTxn_SO
         Dim StrRetVal As String
         Dim RtnVal2 As String
         Try
+            strTxnFlg = "N"
             dsTran = New DataSet
             ds = New DataSet
             StrReturn = New String(2) {}
@@ -776,6 +777,7 @@ Public Class OM_ServiceTaxTxn_SO
 
 
             ElseIf strOPRTN = "A" Then
+                strMsgs = ""
 
                 TxnDetFAS = ""
                 With objUnAuth
@@ -1004,7 +1006,7 @@ Public Class OM_ServiceTaxTxn_SO
             Next
             i1 = 0
             If Not (Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) = "") Then
-                ds2 = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows"), "")
+                ds2 = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
                 For i1 = 0 To ds2.Tables(0).Rows.Count - 1
                     If ds2.Tables(0).Rows(i1).Item("TxnInsGrpSlNo") > IGrpMaxSlNo Then
                         IGrpMaxSlNo = ds2.Tables(0).Rows(i1).Item("TxnInsGrpSlNo")
@@ -1952,6 +1954,7 @@ Public Class OM_ServiceTaxTxn_SO
 
                     StrReturn(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strval
+                    StrVchNoLst = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & StrVchNoLst, "")
                     StrReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -2022,6 +2025,7 @@ Public Class OM_ServiceTaxTxn_SO
                     ds.Tables(0).Columns.Remove("FASTxnID")
                     ds.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(ds)
+                    strScrMVal = IBTNo & "|" & FASTxnID & "|" & BusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N") 'For Generator Mode UnAuthorize
 
                     RtnValue(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -2305,6 +2309,7 @@ Public Class OM_ServiceTaxTxn_SO
 
                             dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = HduKeyID
                             RtnValue(0) = "-1"
+                            If strOPRTN = "U" Then strScrMVal = HduKeyID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N") 'For Generator Mode UnAuthorize
                             End If
