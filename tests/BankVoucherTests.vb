@@ -84,6 +84,7 @@ Public Class BankVoucherTests
         Assert.Equal("1000 1000", Sql("SELECT GROUP_CONCAT(CAST(Amount AS INTEGER), ' ') FROM INT_tInstLdgr WHERE FASTxnID = '1'"))
         Assert.Equal("1", Pick(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//INT_tMiscTxnHdr/FASTxnID"))
         Assert.Equal("Err013", Codes(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", ScrReq(strScr, "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
+        Assert.Equal("Unauthorised -1 4 5 Unauthorised", EnterLinesAgain("OM_MiscTrans_" & strScr, ScrReq(strScr)))
     End Sub
 
     <Theory>

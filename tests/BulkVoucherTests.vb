@@ -78,6 +78,7 @@ Public Class BulkVoucherTests
         Assert.Equal("2 1000,1000", Sql("SELECT (SELECT COUNT(*) FROM INT_tMiscTxnDet) || ' ' || GROUP_CONCAT(CAST(Amount AS INTEGER)) FROM INT_tInstLdgr"))
         Assert.Equal("1", Pick(Screen(strScreen, "FnFetchFrmDB", Bulk(strMnuID, "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//INT_tMiscTxnHdr/FASTxnID"))
         Assert.Equal("Err013", Codes(Screen(strScreen, "FnFetchFrmDB", Bulk(strMnuID, "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
+        Assert.Equal("Unauthorised -1 3 4 Unauthorised", EnterLinesAgain(strScreen, Bulk(strMnuID)))
     End Sub
 
     <Theory>

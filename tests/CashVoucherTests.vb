@@ -79,6 +79,7 @@ Public Class CashVoucherTests
         Assert.Equal("GL GL", Sql("SELECT GROUP_CONCAT(Ldgr, ' ') FROM INT_tInstLdgr WHERE FASTxnID = '1'"))
         Assert.Equal(2, Lines(Pick(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//TranDet_GrdXml")))
         Assert.Equal("Err013", Codes(Screen("OM_MiscTrans_" & strScr, "FnFetchFrmDB", R(strScr, "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
+        Assert.Equal("Unauthorised -1 4 5 Unauthorised", EnterLinesAgain("OM_MiscTrans_" & strScr, R(strScr)))
     End Sub
 
     <Theory, InlineData("CPV"), InlineData("CPVSO"), InlineData("CRV"), InlineData("CRVSO")>

@@ -76,6 +76,7 @@ Public Class MiscTransTests
         Assert.Equal("1000", CStr(Sql("SELECT CAST(Amount AS INTEGER) FROM INT_tInstLdgr WHERE FASTxnID = '1' AND GLHeadID = '4100'")))
         Assert.Equal("1", Pick(Screen("OM_MiscTrans", "FnFetchFrmDB", Req("MiscTrans", "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//INT_tMiscTxnHdr/FASTxnID"))
         Assert.Equal("Err013", Codes(Screen("OM_MiscTrans", "FnFetchFrmDB", Req("MiscTrans", "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
+        Assert.Equal("Unauthorised -1 3 4 Unauthorised", EnterLinesAgain("OM_MiscTrans", Req("MiscTrans")))
     End Sub
 
     <Fact>

@@ -30,18 +30,23 @@ Public Class ServiceTaxTests
         Assert.Equal("-1 001 1000 INR", arrRtn(0) & " " & Pick(arrRtn(1), "//BrID1") & " " & Pick(arrRtn(1), "//PrdID1") & " " & Pick(arrRtn(1), "//TxnCyID"))
     End Sub
 
-    ' N: the figures and lines of the sample, the menu's own line bank (1120, TRF) or cash (1110, CSH).
+    ' N: the figures and lines of the sample, the menu's own line bank (1120, TRF) or cash (1110, CSH);
+    ' an amount in paise keeps them.
     <Theory>
     <InlineData("OM_ServiceTaxTxn", "STTXN", "1120 Credit 52000 TRF")>
     <InlineData("OM_ServiceTaxTxnCPV", "STTXNCPV", "1110 Credit 52000 CSH")>
     <InlineData("OM_ServiceTaxTxn_SO", "STTXNSO", "1120 Credit 52000 TRF")>
     Public Sub NewWorksOutTheServiceTaxAndTDSLines(ByVal strScreen As String, ByVal strMnuID As String, ByVal strOwnLine As String)
         Assert.Equal("ST Y7000 TDS Y5000 gross 52000: 4500 Debit 45000 TRF, 1130 Debit 7000 TRF, " & strOwnLine & ", 4500 Debit 5000 TRF, 2410 Credit 5000 TRF", NewLines(strScreen, "evMnuId", strMnuID))
+        Assert.StartsWith("ST Y7000 TDS Y5000 gross 52000.50: 4500 Debit 45000.50 TRF, 1130 Debit 7000 TRF, 11", NewLines(strScreen, "evMnuId", strMnuID, "cashAmt", "50000.50"))
     End Sub
 
     <Fact>
     Public Sub GSTTakesItsOwnRate()
         Assert.StartsWith("ST Y9000 TDS Y5000 gross 54000: 4500 Debit 45000 TRF, 1130 Debit 9000 TRF, 1120 Credit 54000", NewLines("OM_ServiceTaxTxn", "GST", "Y"))
+        ' Without the GST choice the voucher is refused, and nothing is saved.
+        Dim arrRtn() As String = Screen("OM_ServiceTaxTxn", "FnSetToDB", Req("ServiceTaxTxn", "evOprtnTag", "NC", "GST", ""), "False")
+        Assert.Equal("0 V002 0", arrRtn(0) & " " & Codes(arrRtn(1)) & " " & Sql("SELECT COUNT(*) FROM INT_tMiscTxnHdr"))
     End Sub
 
     ' Below the limit no TDS is kept back, until the head's posted debits take the total past it.
@@ -119,6 +124,7 @@ Public Class ServiceTaxTests
         Assert.Equal("-1 5 20261215103000", arrRtn(0) & " " & Sql("SELECT COUNT(*) FROM INT_tMiscTxnDet WHERE FASTxnID = '1'") & " " & Sql("SELECT LstModDt FROM INT_tMiscTxnHdr WHERE FASTxnID = '1'"))
         Assert.Equal("1", Pick(Screen(strScreen, "FnFetchFrmDB", Req("ServiceTaxTxn", "evOprtnTag", "U", "evMnuId", strMnuID, "HDU_PK_ID", strKey))(1), "//INT_tMiscTxnHdr/FASTxnID"))
         Assert.Equal("Err013", Codes(Screen(strScreen, "FnFetchFrmDB", Req("ServiceTaxTxn", "evOprtnTag", "H", "evMnuId", strMnuID, "HDU_PK_ID", strKey))(1)))
+        Assert.Equal("Unauthorised -1 6 7 8 9 10 Unauthorised", EnterLinesAgain(strScreen, Req("ServiceTaxTxn", "evMnuId", strMnuID)))
     End Sub
 
     <Theory>

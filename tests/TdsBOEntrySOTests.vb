@@ -93,6 +93,7 @@ Public Class TdsBOEntrySOTests
         Assert.Equal(2L, Count("SELECT COUNT(*) FROM INT_tInstLdgr WHERE FASTxnID = '1'"))
         Assert.Equal("1", Pick(Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "U", "HDU_PK_ID", strKey))(1), "//FASTxnID"))
         Assert.Equal("Err013", Codes(Screen("OM_" & strScreen, "FnFetchFrmDB", Req(strScreen, "evOprtnTag", "H", "HDU_PK_ID", strKey))(1)))
+        Assert.Equal("Unauthorised -1 3 4 Unauthorised", EnterLinesAgain("OM_" & strScreen, Req(strScreen)))
     End Sub
 
     <Theory>

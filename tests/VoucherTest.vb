@@ -14,6 +14,29 @@ Public MustInherit Class VoucherTest
         Dim arrQueued() As String = Screen(strClass, "FnFetchFrmDB", Again(strRequest, "evOprtnTag", "U", "evUsrId", "CHECKER1", "evDateTime", "2026121511000" & strID, "HDU_PK_ID", "0|" & strID & "|15-Dec-2026"))
         Return Screen(strClass, "FnSetToDB", Again(arrQueued(1), "evOprtnTag", strTag), "False")
     End Function
+    ' Voucher 1, queued, through strClass with strRequest: its status as viewed (V), then every
+    ' line deleted and entered again in one modification (MC), the lines' serials after it, and
+    ' its status as fetched from the queue (U). The new lines take the bulk screens' EMI choice
+    ' (CBOEMI), which V does not show.
+    Protected Shared Function EnterLinesAgain(ByVal strClass As String, ByVal strRequest As String) As String
+        Dim arrRtn() As String = Screen(strClass, "FnFetchFrmDB", Again(strRequest, "evOprtnTag", "V", "FASTxnID", "1"))
+        Dim strOut As String = Pick(arrRtn(1), "//evRecStatus")
+        Dim xmlGrid As New XmlDocument
+        xmlGrid.LoadXml(Pick(arrRtn(1), "//TranDet_GrdXml"))
+        Dim strDelRows As String = ""
+        For Each xmlLine As XmlElement In xmlGrid.SelectNodes("//ITEMDET")
+            strDelRows = strDelRows & xmlLine.OuterXml
+            xmlLine.SetAttribute("TxnInsGrpSlNo", "")
+            xmlLine.SetAttribute("TxnIDHdr", "")
+            xmlLine.SetAttribute("GrdRecStatus", "MI")
+            xmlLine.SetAttribute("CBOEMI", "N")
+        Next
+        arrRtn = Screen(strClass, "FnFetchFrmDB", Again(strRequest, "evOprtnTag", "M", "FASTxnID", "1"))
+        arrRtn = Screen(strClass, "FnSetToDB", Again(arrRtn(1), "evOprtnTag", "MC", "TranDet_GrdXml", xmlGrid.OuterXml, "TranDet_DelRows", strDelRows), "False")
+        strOut = strOut & " " & arrRtn(0) & " " & Sql("SELECT GROUP_CONCAT(TxnInsGrpSlNo, ' ') FROM (SELECT TxnInsGrpSlNo FROM INT_tMiscTxnDet WHERE FASTxnID = '1' ORDER BY TxnInsGrpSlNo)")
+        arrRtn = Screen(strClass, "FnFetchFrmDB", Again(strRequest, "evOprtnTag", "U", "evUsrId", "CHECKER1", "HDU_PK_ID", strKey))
+        Return strOut & " " & Pick(arrRtn(1), "//evRecStatus")
+    End Function
     ' The number of lines in a grid's XML text.
     Protected Shared Function Lines(ByVal strGridXml As String) As Integer
         Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strGridXml).Tables(0).Rows.Count
