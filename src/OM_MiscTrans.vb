@@ -117,13 +117,13 @@ Partial Public Class OM_MiscTrans
 
         Try
             Dim strFAS() As String
-            Dim drftstr As String
-            Dim tblname As String
+            Dim strBusnDt As String
+            Dim strIBTNo As String
 
-            Dim strFASDetRst() As String
+            Dim strIBTRst() As String
             Dim strHdrtDetRst() As String = New String(2) {}
             Dim strFnGetGLHead_BVP() As String = New String(2) {}
-            Dim dsFasDet_GLHead As New DataSet
+            Dim dsItemDet As New DataSet
             Dim dsGLHead As DataSet
 
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -158,11 +158,11 @@ Partial Public Class OM_MiscTrans
                     strFnGetGLHead_BVP = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
 
                     If strFnGetGLHead_BVP(0) = "-1" Then
-                        dsFasDet_GLHead = objTTDepr.FnXMLToDS(strFnGetGLHead_BVP(1), "")
-                        dsFasDet_GLHead.Tables(0).TableName = "ITEMDET"
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("TxnType") = dsFasDet_GLHead.Tables("ITEMDET").Rows(0)("TxnType")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("PrdID") = dsFasDet_GLHead.Tables("ITEMDET").Rows(0)("PrdID")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("GlHeadID") = dsFasDet_GLHead.Tables("ITEMDET").Rows(0)("GlHeadID")
+                        dsItemDet = objTTDepr.FnXMLToDS(strFnGetGLHead_BVP(1), "")
+                        dsItemDet.Tables(0).TableName = "ITEMDET"
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("TxnType") = dsItemDet.Tables("ITEMDET").Rows(0)("TxnType")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("PrdID") = dsItemDet.Tables("ITEMDET").Rows(0)("PrdID")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("GlHeadID") = dsItemDet.Tables("ITEMDET").Rows(0)("GlHeadID")
 
                         strHdrtDetRst(0) = "-1"
                         strHdrtDetRst(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -175,18 +175,18 @@ Partial Public Class OM_MiscTrans
                         strHdrtDetRst = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If strHdrtDetRst(0) = "-1" Then
 
-                            tblname = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                            drftstr = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                            strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                             With objDAL
-                                strFASDetRst = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, tblname, drftstr)
+                                strIBTRst = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
                             End With
 
-                            If strFASDetRst(0) = "-1" Then
-                                dsFasDet_GLHead = objTTDepr.FnXMLToDS(strFASDetRst(1), "")
-                                dsFasDet_GLHead.Tables(0).TableName = "ITEMDET"
-                                dsFasDet_GLHead.Tables(0).Columns.Remove("FASTxnID")
-                                dsFasDet_GLHead.Tables(0).Columns.Remove("BusnDt")
-                                dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsFasDet_GLHead)
+                            If strIBTRst(0) = "-1" Then
+                                dsItemDet = objTTDepr.FnXMLToDS(strIBTRst(1), "")
+                                dsItemDet.Tables(0).TableName = "ITEMDET"
+                                dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                                dsItemDet.Tables(0).Columns.Remove("BusnDt")
+                                dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
                                 strHdrtDetRst(0) = "-1"
                                 strHdrtDetRst(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                             Else
@@ -536,19 +536,19 @@ Partial Public Class OM_MiscTrans
     End Function
 
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
-        Dim dsREP As New DataSet
+        Dim dsTranDet As New DataSet
         Dim strSetRst() As String = New String(2) {}
-        Dim dsXML As New DataSet
-        Dim strColNames As String
+        Dim dsTranMst As New DataSet
+        Dim strLdgrDelXML As String
         Dim strColValues As String
         Dim dsOwnHdrName As String
         Dim strReturn() As String
         Dim strMsg As String
         Dim strHdrtDetRst() As String = New String(2) {}
 
-        Dim strMiscTxnDet As String
+        Dim strDelXML As String
         Dim strMiscHdr As String
-        Dim strFinYrChk As String
+        Dim strLdgrXML As String
 
         Dim strMiscDet As String
 
@@ -572,70 +572,70 @@ Partial Public Class OM_MiscTrans
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             strDispFld = ""
 
-            dsXML = dsOM.Copy
-            dsREP = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
+            dsTranMst = dsOM.Copy
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
 
-            dsXML.Tables.Remove("INT_tMiscTxnDet")
-            dsXML.Tables.Remove("TBLCONTROLDEF")
-            dsXML.Tables.Remove("TBLCONTROL")
-            dsXML.Tables.Remove("TBLOMTASK")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
 
                 strReturn = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If strReturn(0) = "0" Then
-                    FnAssignToDS(dsXML, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsXML, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsXML, "APPROVE", "Y")
-                    FnAssignToDS(dsXML, "REJECT", "N")
-                    FnAssignToDS(dsXML, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
 
                     FnInitDSForFAS()
-                    strFASHdr = FnBuildFASRecs(dsXML, dsREP)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
 
                     FnInitFASDS()
-                    strFASDet = FnBuildFASDet(dsXML, dsREP)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
                 Else
-                    FnAssignToDS(dsXML, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsXML, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsXML, "APPROVE", "N")
-                    FnAssignToDS(dsXML, "REJECT", "N")
-                    FnAssignToDS(dsXML, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
 
-                FnAssignToDS(dsXML, "CRTDBY", strUsrID)
-                FnAssignToDS(dsXML, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
 
             ElseIf strOPRTN = "MC" Then
 
-                FnAssignToDS(dsXML, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsXML, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsXML, "APPROVE", "N")
-                FnAssignToDS(dsXML, "REJECT", "N")
-                FnAssignToDS(dsXML, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
             ElseIf strOPRTN = "A" Then
 
-                FnAssignToDS(dsXML, "APPROVE", "Y")
-                FnAssignToDS(dsXML, "REJECT", "N")
-                FnAssignToDS(dsXML, "SENDTOEDIT", "N")
-                FnAssignToDS(dsXML, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsXML, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
 
                 FnInitDSForFAS()
-                strFASHdr = FnBuildFASRecs(dsXML, dsREP)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
 
                 FnInitFASDS()
-                strFASDet = FnBuildFASDet(dsXML, dsREP)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
             End If
 
             FnInitializesDS()
-            strMiscHdr = FnBuildMiscTxnHdrDS(dsXML, dsREP)
-            strMiscDet = FnBuildMiscTxnDetDS(dsXML, dsREP)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
 
-            strFinYrChk = FnBuildHdrDS(dsXML, dsREP)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             'the transaction begain with savemode
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
@@ -650,16 +650,16 @@ Partial Public Class OM_MiscTrans
                     strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                     dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") = strIGrp
 
-                    FnAssignToDS(dsREP, "GrdRecStatus", "U")
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
 
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsREP)
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 
                     StrErrMsg = strHdrtDetRst(1)
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
 
                     objILP.ScrXmlCaption = XMLCaption
-                    strHdrtDetRst = objILP.FnInsertInstLdgrEntry(strUnqID, strFinYrChk, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strHdrtDetRst = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     If (strOPRTN = "GC") And (strHdrtDetRst(0) = "-1") Then
 
@@ -682,26 +682,26 @@ Partial Public Class OM_MiscTrans
             ElseIf strOPRTN = "MC" Then
 
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
-                    strMiscTxnDet = ""
-                    strColNames = ""
+                    strDelXML = ""
+                    strLdgrDelXML = ""
                 Else
-                    strMiscTxnDet = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
-                    strColNames = FnBuildDelXMl(dsXML, objTTDepr.FnXMLToDS(strMiscTxnDet, ""))
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML, ""))
 
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                strHdrtDetRst = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strMiscTxnDet, strMnuID, strOPRTN, strLang, Xmlstr)
+                strHdrtDetRst = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If strHdrtDetRst(0) = "-1" Then
                     StrErrMsg = strHdrtDetRst(1)
                     If strOPRTN = "MC" Then FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsREP)
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 
                     'Implementation of Instrumental Ledger Posting
                     objILP.ScrXmlCaption = XMLCaption
-                    strHdrtDetRst = objILP.FnInsertInstLdgrEntry(strUnqID, strFinYrChk, strColNames, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strHdrtDetRst = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     If strHdrtDetRst(0) <> "-1" Then
                         StrErrMsg = strHdrtDetRst(1)
@@ -725,7 +725,7 @@ Partial Public Class OM_MiscTrans
 
             ElseIf strOPRTN = "A" Then
                 strMsgs = ""
-                strMiscTxnDet = ""
+                strDelXML = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     strTxnFlg = "Y"
@@ -735,12 +735,12 @@ Partial Public Class OM_MiscTrans
 
                         If strOPRTN = "A" Then FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
 
-                        strHdrtDetRst = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strMiscTxnDet, strMnuID, strOPRTN, strLang, Xmlstr)
+                        strHdrtDetRst = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                         If strHdrtDetRst(0) = "-1" Then
                             StrErrMsg = strHdrtDetRst(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strHdrtDetRst = objILP.FnInsertInstLdgrEntry(strUnqID, strFinYrChk, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            strHdrtDetRst = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                         End If
 
@@ -907,10 +907,10 @@ Partial Public Class OM_MiscTrans
 
         Dim dtrMiscDet As DataRow
         Dim dsMiscOprn As New DataSet
-        Dim dsXml As New DataSet
+        Dim dsOprnDS As New DataSet
         Dim movNo As Integer
         Dim intMax As Integer
-        Dim DeleteMiscDetGrid As New DataSet
+        Dim dsDelRows As New DataSet
 
         Try
 
@@ -918,28 +918,28 @@ Partial Public Class OM_MiscTrans
             Dim strGLHeadID As String
             Dim strOprtnID As String
             Dim strOprtnType As String
-            Dim intColCount As Integer
+            Dim intRow As Integer
             Dim strTxnTyp As String
 
             intMax = 0
 
-            For intColCount = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                If Trim(dsTranDet.Tables(0).Rows(intColCount).Item("TxnInsGrpSlNo")) <> "" Then
-                    If CInt(dsTranDet.Tables(0).Rows(intColCount).Item("TxnInsGrpSlNo")) > intMax Then
-                        intMax = CInt(dsTranDet.Tables(0).Rows(intColCount).Item("TxnInsGrpSlNo"))
+            For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
+                If Trim(dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) <> "" Then
+                    If CInt(dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) > intMax Then
+                        intMax = CInt(dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo"))
                     End If
                 End If
             Next
 
-            intColCount = 0
+            intRow = 0
 
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
 
-                DeleteMiscDetGrid = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
 
-                For intColCount = 0 To DeleteMiscDetGrid.Tables(0).Rows.Count - 1
-                    If CInt(DeleteMiscDetGrid.Tables(0).Rows(intColCount).Item("TxnInsGrpSlNo")) > intMax Then
-                        intMax = CInt(DeleteMiscDetGrid.Tables(0).Rows(intColCount).Item("TxnInsGrpSlNo"))
+                For intRow = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) > intMax Then
+                        intMax = CInt(dsDelRows.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo"))
                     End If
                 Next
             End If
@@ -990,7 +990,7 @@ Partial Public Class OM_MiscTrans
 
                 strOprtnType = dsMiscOprn.Tables(1).Rows(0)("PrdType")
 
-                dsXml = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
+                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(movNo)
 
@@ -1023,9 +1023,9 @@ Partial Public Class OM_MiscTrans
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprtnID
-                    .Item("OptnType") = dsXml.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(movNo).Item("OptnTypeID")
-                    .Item("OptnID") = dsXml.Tables(0).Rows(0)("OptnId")
+                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0)("OptnId")
 
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(movNo).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(movNo).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(movNo).Item("DrAmt"), dsTranDet.Tables(0).Rows(movNo).Item("CrAmt"))
@@ -1790,7 +1790,7 @@ Partial Public Class OM_MiscTrans
             Dim dsJVVchDet As New DataSet
             Dim strRetVal() As String = New String(2) {}
             Dim count As Int32
-            Dim strVchId As String
+            Dim strReceiptNo As String
             Dim [paramArray] As String()
             Dim strParameterField As String()
             Dim strParamSecVal As String
@@ -1808,7 +1808,7 @@ Partial Public Class OM_MiscTrans
             strConn = objBConfg.GetCnStr()
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
-            strVchId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
+            strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
             Dim strXMLString As String = objTTDepr.FnDSToXML(dsOM)
             Dim dsXml As New DataSet
             dsXml = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)(1), "")
@@ -1874,7 +1874,7 @@ Partial Public Class OM_MiscTrans
 
                         ElseIf strParamSecVal = "X" Then 'Scenario may occur that should build the Value from the Function 
 
-                            [paramArray](count) = [paramArray](count) & "=" & strVchId
+                            [paramArray](count) = [paramArray](count) & "=" & strReceiptNo
                         ElseIf strParamSecVal = "V" Then
 
                             [paramArray](count) = [paramArray](count) + "=" + dsprint.Tables(0).Rows(count).Item("ParamValue")
@@ -1888,7 +1888,7 @@ Partial Public Class OM_MiscTrans
 
                     strFinalVal(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strURL
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVchId, "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     strFinalVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                 Else
@@ -1936,15 +1936,15 @@ GetOut:
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Dim TransID As String
         Dim dtRow As DataRow
-        Dim strMiscID As String
-        Dim strPID As String
-        Dim dteBusnDt As String
+        Dim strFASTxnID As String
+        Dim strIBTNo As String
+        Dim strBusnDt As String
 
         Try
 
-            Dim strCashMst() As String = New String(2) {}
+            Dim strFetchRst() As String = New String(2) {}
             Dim strSecVal() As String = New String(2) {}
-            Dim dsCashHdr As New DataSet
+            Dim dsItemDet As New DataSet
             With objDAL
 
                 objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -1952,26 +1952,26 @@ GetOut:
                 strTxnFlg = "Y"
 
                 If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")) = "" Then dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") = "0"
-                strPID = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                strMiscID = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-                dteBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-                strSecVal = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strMiscID, TransID, dteBusnDt, "0")
+                strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
+                strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+                strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                strSecVal = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, TransID, strBusnDt, "0")
                 If strSecVal(0) = "-1" Then
 
                     If strOPRTN = "V" Then
 
-                        dsCashHdr = objTTDepr.FnXMLToDS(strSecVal(1), "")
-                        dsCashHdr.Tables(0).TableName = "ITEMDET"
-                        dsCashHdr.Tables(0).Columns.Remove("FASTxnID")
-                        dsCashHdr.Tables(0).Columns.Remove("BusnDt")
-                        dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsCashHdr)
-                        strScrMVal = strPID & "|" & strMiscID & "|" & dteBusnDt
+                        dsItemDet = objTTDepr.FnXMLToDS(strSecVal(1), "")
+                        dsItemDet.Tables(0).TableName = "ITEMDET"
+                        dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                        dsItemDet.Tables(0).Columns.Remove("BusnDt")
+                        dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
+                        strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strSecVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                     ElseIf strOPRTN = "M" And strSecVal(0) = "-1" Then
 
-                        strScrMVal = strPID & "|" & strMiscID & "|" & dteBusnDt
+                        strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                         strSecVal = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
                         If strSecVal(0) = "-1" Then
@@ -1988,7 +1988,7 @@ GetOut:
                     End If
 
                 ElseIf strOPRTN = "M" And strSecVal(0) = "0" Then
-                    strScrMVal = strPID & "|" & strMiscID & "|" & dteBusnDt
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     strSecVal = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
                     If strSecVal(0) = "-1" Then
@@ -1998,31 +1998,31 @@ GetOut:
 
                 If strSecVal(0) = "-1" Then
 
-                    strCashMst(0) = strSecVal(0)
-                    strCashMst(1) = strSecVal(1)
+                    strFetchRst(0) = strSecVal(0)
+                    strFetchRst(1) = strSecVal(1)
 
                 ElseIf strSecVal(0) = "6" Then
 
-                    strCashMst(0) = "0"
+                    strFetchRst(0) = "0"
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P009", "Validations", objTTDepr.FNReadResource("P009", strLang, "MSG"), "")
-                    strCashMst(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    strFetchRst(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                 ElseIf strSecVal(2) = "0" Then
-                    strCashMst(0) = "0"
-                    strCashMst(1) = strSecVal(1)
+                    strFetchRst(0) = "0"
+                    strFetchRst(1) = strSecVal(1)
                 Else
-                    strCashMst(0) = "0"
+                    strFetchRst(0) = "0"
                     If strOPRTN = "V" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "Process", objTTDepr.FNReadResource("P019", strLang, "MSG"), "")
                     Else
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "Validations", objTTDepr.FNReadResource("V017", strLang, "MSG"), "")
                     End If
-                    strCashMst(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    strFetchRst(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                 End If
             End With
 
-            FnFetchDetls = strCashMst
+            FnFetchDetls = strFetchRst
 
 
         Catch ex As Exception
@@ -2167,12 +2167,12 @@ GetOut:
     Private Function FnSetDraft(ByVal Xmlstr As String) As String()
         Dim strDrftID As String
         Dim Rst(2) As String
-        Dim XMLDOc As String
+        Dim strDraftXML As String
 
         Try
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
-            XMLDOc = objTTDepr.FnDSToXML(dsOM)
+            strDraftXML = objTTDepr.FnDSToXML(dsOM)
 
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
@@ -2184,9 +2184,9 @@ GetOut:
             With objDrafts
 
                 If strDrftID = "" Then
-                    Rst = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, XMLDOc, strUsrID, strLogDtTime)
+                    Rst = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strDraftXML, strUsrID, strLogDtTime)
                 Else
-                    Rst = .FnUpdateDraft(strUnqID, strDrftID, strDispFld, XMLDOc, strUsrID, strLogDtTime)
+                    Rst = .FnUpdateDraft(strUnqID, strDrftID, strDispFld, strDraftXML, strUsrID, strLogDtTime)
 
                 End If
 
@@ -2218,7 +2218,7 @@ GetOut:
 
     Private Function FnChkRtnDS(ByVal DS As DataSet, ByVal XMLstr As String, Optional ByVal Oprtn As String = "") As String()
 
-        Dim strDr As String
+        Dim strScrXML As String
         Dim KeyID As String
         Dim strSecVal() As String = New String(2) {}
 
@@ -2229,9 +2229,9 @@ GetOut:
             KeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             If DS.Tables.Count > 0 Then
                 If DS.Tables(0).Rows.Count > 0 Then
-                    strDr = DS.Tables(0).Rows(0).Item(0)
+                    strScrXML = DS.Tables(0).Rows(0).Item(0)
                     DS = New DataSet
-                    DS = objTTDepr.FnXMLToDS(strDr, "")
+                    DS = objTTDepr.FnXMLToDS(strScrXML, "")
                     If DS.Tables.Count > 0 Then
                         If DS.Tables(0).Rows.Count > 0 Then
                             dsOM = New DataSet
