@@ -198,13 +198,13 @@ Partial Public Class OM_MiscTrans_SO
 
 
                 If strOPRTN <> "N" Then
-                    Dim dsXML As New DataSet
+                    Dim dsRecStat As New DataSet
                     strArrMst = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
                     If strArrMst(0) = "-1" Then
-                        dsXML = objTTDepr.FnXMLToDS(strArrMst(1), "")
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsXML.Tables(0).Rows(0).Item("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsXML.Tables(0).Rows(0).Item("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsXML.Tables(0).Rows(0).Item("LstModDt"))
+                        dsRecStat = objTTDepr.FnXMLToDS(strArrMst(1), "")
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0).Item("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0).Item("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0).Item("LstModDt"))
                     End If
                 End If
                 strArrOutPut(0) = "-1"
@@ -495,20 +495,20 @@ Partial Public Class OM_MiscTrans_SO
 
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
 
-        Dim dsFASHdr, dsFASDet As DataSet
-        Dim strArrOutPut(), strArrOutPun(), strFASHdr, strFASDet As String
+        Dim dsTranMst, dsTranDet As DataSet
+        Dim strArrOutPut(), strArrResult(), strFASHdr, strFASDet As String
         Dim StrMsgCode As String
-        Dim strArrFAS() As String
-        Dim strFASRefNo, strFASDt, strChkOprID As String
+        Dim strArrApprv() As String
+        Dim strFASRefNo, strDelXML, strLdgrDelXML As String
 
         Try
             strTxnFlg = "N"
-            dsFASHdr = New DataSet
-            dsFASDet = New DataSet
+            dsTranMst = New DataSet
+            dsTranDet = New DataSet
 
             strArrOutPut = New String(2) {}
-            strArrOutPun = New String(2) {}
-            strArrFAS = New String(2) {}
+            strArrResult = New String(2) {}
+            strArrApprv = New String(2) {}
             strFASHdr = ""
             strFASDet = ""
 
@@ -524,67 +524,67 @@ Partial Public Class OM_MiscTrans_SO
             strDispFld = ""
 
 
-            dsFASHdr = dsOM.Copy
-            dsFASDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
-            dsFASHdr.Tables.Remove("INT_tMiscTxnDet")
-            dsFASHdr.Tables.Remove("TBLCONTROLDEF")
-            dsFASHdr.Tables.Remove("TBLCONTROL")
-            dsFASHdr.Tables.Remove("TBLOMTASK")
+            dsTranMst = dsOM.Copy
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then '- New, '--Redoing
-                strArrFAS = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If strArrFAS(0) = "0" Then
-                    FnAssignToDS(dsFASHdr, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsFASHdr, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsFASHdr, "APPROVE", "Y")
-                    FnAssignToDS(dsFASHdr, "REJECT", "N")
-                    FnAssignToDS(dsFASHdr, "SENDTOEDIT", "N")
+                strArrApprv = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                If strArrApprv(0) = "0" Then
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     FnInitDSForFAS()
-                    strFASHdr = FnBuildFASRecs(dsFASHdr, dsFASDet)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    strFASDet = FnBuildFASDet(dsFASHdr, dsFASDet)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
-                    FnAssignToDS(dsFASHdr, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsFASHdr, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsFASHdr, "APPROVE", "N")
-                    FnAssignToDS(dsFASHdr, "REJECT", "N")
-                    FnAssignToDS(dsFASHdr, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(dsFASHdr, "CRTDBY", strUsrID)
-                FnAssignToDS(dsFASHdr, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
             ElseIf strOPRTN = "MC" Then
-                FnAssignToDS(dsFASHdr, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsFASHdr, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsFASHdr, "APPROVE", "N")
-                FnAssignToDS(dsFASHdr, "REJECT", "N")
-                FnAssignToDS(dsFASHdr, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
             ElseIf strOPRTN = "A" Then
-                FnAssignToDS(dsFASHdr, "APPROVE", "Y")
-                FnAssignToDS(dsFASHdr, "REJECT", "N")
-                FnAssignToDS(dsFASHdr, "SENDTOEDIT", "N")
-                FnAssignToDS(dsFASHdr, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsFASHdr, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                strFASHdr = FnBuildFASRecs(dsFASHdr, dsFASDet)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strFASDet = FnBuildFASDet(dsFASHdr, dsFASDet)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
 
             FnInitializesDS()
-            Dim Str111 As String = FnBuildMiscTxnHdrDS(dsFASHdr, dsFASDet)
-            Dim Str112 As String = FnBuildMiscTxnDetDS(dsFASHdr, dsFASDet)
-            Dim StrOwn As String = FnBuildHdrDS(dsFASHdr, dsFASDet)
+            Dim strMiscHdr As String = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            Dim strMiscDet As String = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            Dim strLdgrXML As String = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                 strTxnFlg = "Y"
 
 
-                strArrOutPut = objDAL.FnInsertMiscTran(strUnqID, Str111, Str112, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strArrOutPut = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If strArrOutPut(0) = "-1" Then
                     If strOPRTN = "NC" Then
-                        FnInsertOffiNoteAttch(Str111, strMnuID, AllowOverride)
+                        FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                     End If
 
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & _
@@ -592,14 +592,14 @@ Partial Public Class OM_MiscTrans_SO
                                 dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
                     dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") = strIGrp
-                    FnAssignToDS(dsFASDet, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsFASDet)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 
                     StrErrMsg = strArrOutPut(1)
                     strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    strArrOutPut = objILP.FnInsertInstLdgrEntry(strUnqID, StrOwn, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
+                    strArrOutPut = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                     If strOPRTN = "GC" And strArrOutPut(0) = "-1" Then
                         strArrOutPut = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
                         If strArrOutPut(0) = "0" Then
@@ -618,12 +618,12 @@ Partial Public Class OM_MiscTrans_SO
             ElseIf strOPRTN = "MC" Then
 
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
-                    strFASDt = ""
-                    strChkOprID = ""
+                    strDelXML = ""
+                    strLdgrDelXML = ""
                 Else
-                    strFASDt = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
                     '---------------------For the Ownership preparation
-                    strChkOprID = FnBuildDelXMl(dsFASHdr, objTTDepr.FnXMLToDS(strFASDt, ""))
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML, ""))
 
 
                 End If
@@ -632,20 +632,20 @@ Partial Public Class OM_MiscTrans_SO
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                 strTxnFlg = "Y"
 
-                strArrOutPut = objDAL.FnModifyMiscTran(strUnqID, Str111, Str112, strFASDt, strMnuID, strOPRTN, strLang, Xmlstr)
+                strArrOutPut = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strArrOutPut(0) = "-1" Then
                     StrErrMsg = strArrOutPut(1)
                     If strOPRTN = "MC" Then
-                        FnInsertOffiNoteAttch(Str111, strMnuID, AllowOverride)
+                        FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                     End If
 
 
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsFASDet)
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 
 
 
                     objILP.ScrXmlCaption = XMLCaption
-                    strArrOutPut = objILP.FnInsertInstLdgrEntry(strUnqID, StrOwn, strChkOprID, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
+                    strArrOutPut = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                     If strArrOutPut(0) <> "-1" Then
                         StrErrMsg = strArrOutPut(1)
                     End If
@@ -657,15 +657,15 @@ Partial Public Class OM_MiscTrans_SO
             ElseIf strOPRTN = "R" Then '--Reject
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                 strTxnFlg = "Y"
-                strArrOutPun = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
-                If strArrOutPun(0) = "-1" Then
-                    strArrOutPut = objDAL.FnRejectMiscTran(strUnqID, Str111, Str112, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                strArrResult = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
+                If strArrResult(0) = "-1" Then
+                    strArrOutPut = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = strArrOutPut(1)
                 End If
 
             ElseIf strOPRTN = "A" Then '--Approve
                 strMsgs = ""
-                strFASDt = ""
+                strDelXML = ""
                 With objUnAuth
 
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
@@ -674,14 +674,14 @@ Partial Public Class OM_MiscTrans_SO
 
                     If strArrOutPut(0) = "1" Then
                         If strOPRTN = "A" Then
-                            FnInsertOffiNoteAttch(Str111, strMnuID, AllowOverride)
+                            FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                         End If
 
-                        strArrOutPut = objDAL.FnApproveMiscTran(strUnqID, Str111, Str112, strFASDt, strMnuID, strOPRTN, strLang, Xmlstr)
+                        strArrOutPut = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                         If strArrOutPut(0) = "-1" Then
                             StrErrMsg = strArrOutPut(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strArrOutPut = objILP.FnInsertInstLdgrEntry(strUnqID, StrOwn, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
+                            strArrOutPut = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                         End If
 
                         If strArrOutPut(0) = "-1" Then
@@ -736,16 +736,16 @@ Partial Public Class OM_MiscTrans_SO
 
             If strArrOutPut(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUnqID)
-                strArrOutPun(0) = "-1"
-                strArrOutPun(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                strArrResult(0) = "-1"
+                strArrResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
                 objTxn.FuncRollbackTransaction(strUnqID)
-                strArrOutPun(0) = "0"
-                strArrOutPun(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                strArrResult(0) = "0"
+                strArrResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
 
 
-            Return strArrOutPun
+            Return strArrResult
 
         Catch
             If strTxnFlg = "Y" Then
@@ -756,22 +756,22 @@ Partial Public Class OM_MiscTrans_SO
     End Function
 
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim dsTemp1, dsTempOprdr As DataSet
-        Dim strStr1 As String
-        Dim drPAHdr As DataRow
+        Dim dsTemp1, dsKeyDet As DataSet
+        Dim strMiscHdr As String
+        Dim dtrMiscHdr As DataRow
 
         Try
             dsTemp1 = New DataSet
-            dsTempOprdr = New DataSet
+            dsKeyDet = New DataSet
 
-            drPAHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drPAHdr)
+            dtrMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(dtrMiscHdr)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then '--New, '--Redoing
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then '--Modify '--Approval
-                dsTempOprdr = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
             End If
@@ -823,31 +823,31 @@ Partial Public Class OM_MiscTrans_SO
             dsMiscHdr.Tables(0).TableName = "MiscTxnHdr"
 
 
-            strStr1 = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
-            Return strStr1
+            strMiscHdr = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
+            Return strMiscHdr
 
         Catch ex As Exception
             Throw
         End Try
     End Function
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim tempdr As DataRow
-        Dim strStr1 As String
-        Dim dsTempOprdr, dsRes1 As DataSet
-        Dim dsTempXML As DataSet
-        Dim i, j, k As Integer
-        Dim strGLHead, strPrdId, strOprdID, strNew, strTType, strPrdType As String
+        Dim dtrMiscDet As DataRow
+        Dim strMiscDet As String
+        Dim dsMiscOprn, dsOprnDS As DataSet
+        Dim dsDelRows As DataSet
+        Dim i, intMax, k As Integer
+        Dim strGLHead, strPrdId, strOprtnID, strTxnTyp, strTType, strPrdType As String
 
         Try
-            dsTempOprdr = New DataSet
-            dsRes1 = New DataSet
-            dsTempXML = New DataSet
-            j = 0
+            dsMiscOprn = New DataSet
+            dsOprnDS = New DataSet
+            dsDelRows = New DataSet
+            intMax = 0
 
             For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 If Trim(dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")) <> "" Then
-                    If dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo") > j Then
-                        j = dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
+                    If dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo") > intMax Then
+                        intMax = dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
                     End If
                 End If
             Next
@@ -855,66 +855,66 @@ Partial Public Class OM_MiscTrans_SO
             i = 0
             '-Taking the Latest Value In Insg 'G' for Deleting Records.
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsTempXML = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
-                For i = 0 To dsTempXML.Tables(0).Rows.Count - 1
-                    If dsTempXML.Tables(0).Rows(i).Item("TxnInsGrpSlNo") > j Then
-                        j = dsTempXML.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
+                For i = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If dsDelRows.Tables(0).Rows(i).Item("TxnInsGrpSlNo") > intMax Then
+                        intMax = dsDelRows.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
                     End If
                 Next
             End If
-            intFinVal = j
+            intFinVal = intMax
             For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                tempdr = dsMiscDet.Tables("MiscTxnDet").NewRow
-                dsMiscDet.Tables("MiscTxnDet").Rows.Add(tempdr)
+                dtrMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow
+                dsMiscDet.Tables("MiscTxnDet").Rows.Add(dtrMiscDet)
 
                 strPrdId = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                strNew = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strTxnTyp = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
 
                 If i = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(0).Item("BOID")) <> "" Then   '--For CompundEntry
-                        strOprdID = dsTranDet.Tables(0).Rows(0).Item("BOID")
-                        dsTempOprdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        strOprtnID = dsTranDet.Tables(0).Rows(0).Item("BOID")
+                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
 
                     Else
                         If dsTranDet.Tables(0).Rows(0).Item("TxnType") = "Credit" Then
-                            dsTempOprdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                            dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                             '----------------------------------------
-                            strOprdID = dsTempOprdr.Tables(0).Rows(0).Item("OprtnId")
+                            strOprtnID = dsMiscOprn.Tables(0).Rows(0).Item("OprtnId")
 
                         Else
-                            dsTempOprdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                            dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
                             '----------------------------------------
-                            strOprdID = dsTempOprdr.Tables(0).Rows(0).Item("OprtnId")
+                            strOprtnID = dsMiscOprn.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
                 Else
                     If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
-                        dsTempOprdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                         '----------------------------------------
-                        strOprdID = dsTempOprdr.Tables(0).Rows(0).Item("OprtnId")
+                        strOprtnID = dsMiscOprn.Tables(0).Rows(0).Item("OprtnId")
 
                     Else
-                        dsTempOprdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
                         '----------------------------------------
-                        strOprdID = dsTempOprdr.Tables(0).Rows(0).Item("OprtnId")
+                        strOprtnID = dsMiscOprn.Tables(0).Rows(0).Item("OprtnId")
 
                     End If
                 End If
 
 
-                strPrdType = dsTempOprdr.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dsMiscOprn.Tables(1).Rows(0).Item("PrdType")
 
-                dsRes1 = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
-                    IIf(strNew = "Debit", "D", "C"), strOprdID, strOptnTypeID)
+                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
+                    IIf(strTxnTyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
                 '-------------------------------------
                 With dsMiscDet.Tables(0).Rows(i)
                     If Trim(dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")) = "" Then
-                        .Item("TxnInsGrpSlNo") = j + 1
-                        dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo") = j + 1
-                        j = j + 1
+                        .Item("TxnInsGrpSlNo") = intMax + 1
+                        dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo") = intMax + 1
+                        intMax = intMax + 1
                     Else
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
                     End If
@@ -933,10 +933,10 @@ Partial Public Class OM_MiscTrans_SO
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
-                    .Item("OprID") = strOprdID
-                    .Item("OptnType") = dsRes1.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OprID") = strOprtnID
+                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-                    .Item("OptnID") = dsRes1.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i).Item("DrAmt"), dsTranDet.Tables(0).Rows(i).Item("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(i).Item("TxnCyID")
@@ -959,9 +959,9 @@ Partial Public Class OM_MiscTrans_SO
             dsMiscDet.DataSetName = "NewDataSet"
             dsMiscDet.Tables(0).TableName = "MiscTxndet"
 
-            strStr1 = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
+            strMiscDet = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
 
-            Return strStr1
+            Return strMiscDet
 
         Catch
             Throw
@@ -969,38 +969,38 @@ Partial Public Class OM_MiscTrans_SO
     End Function
 
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim tempdr1 As DataRow
-        Dim tempdr2 As DataRow
-        Dim strHdr As String
-        Dim dsTempSen, dsTempRec, dsTempHDR As DataSet
-        Dim i, K, FinInsGrpSlNo As Integer
-        Dim strStr1, strGLHead, strPrdId, strNew, strnewprd, strprdtype As String
-        Dim dsTempOprdr, dsAcctDet As DataSet
+        Dim dtrOwnHdr As DataRow
+        Dim dtrOwnDet As DataRow
+        Dim strLdgrXML As String
+        Dim dsDrOprnID, dsCrOprnID, dsDrOprID As DataSet
+        Dim i, intRow, FinInsGrpSlNo As Integer
+        Dim strResult, strGLHead, strPrdId, strTxnTyp, strOprID, strprdtype As String
+        Dim dsCrOprID, dsOprnDS As DataSet
 
         Try
-            K = 0
-            dsTempHDR = New DataSet
-            dsTempOprdr = New DataSet
-            dsTempRec = New DataSet
-            dsTempSen = New DataSet
-            dsAcctDet = New DataSet
+            intRow = 0
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
+            dsOprnDS = New DataSet
 
             FinInsGrpSlNo = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
 
             For j As Integer = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                tempdr1 = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(tempdr1)
+                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
 
-                dsTempOprdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
-                dsTempHDR = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
 
-                dsTempRec = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsTempSen = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strprdtype = dsTempOprdr.Tables(1).Rows(0).Item("PrdType")
+                strprdtype = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
-                With dsOwnHdr.Tables(0).Rows(K)
+                With dsOwnHdr.Tables(0).Rows(intRow)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(j).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(j).Item("PrdID")
                     .Item("AcctID") = dsTranDet.Tables(0).Rows(j).Item("AcctID")
@@ -1014,14 +1014,14 @@ Partial Public Class OM_MiscTrans_SO
                     If dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(j).Item("BOID")) = "" Then
-                            .Item("OprID") = dsTempOprdr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(j).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(j).Item("BOID")) = "" Then
-                            .Item("OprID") = dsTempHDR.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(j).Item("BOID")
 
@@ -1082,28 +1082,28 @@ Partial Public Class OM_MiscTrans_SO
                 End With
 
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strHdr = strHdr & "<Ledger>" & "<NewDataSet>" & _
+                strLdgrXML = strLdgrXML & "<Ledger>" & "<NewDataSet>" & _
                     WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 '-----------------------------------------------------
-                tempdr2 = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(tempdr2)
+                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
 
                 strPrdId = dsTranDet.Tables(0).Rows(j).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
-                strNew = dsTranDet.Tables(0).Rows(j).Item("TxnType")
+                strTxnTyp = dsTranDet.Tables(0).Rows(j).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
-                strnewprd = dsOwnHdr.Tables(0).Rows(K).Item("OprID")
-                dsAcctDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
-                            IIf(strNew = "Debit", "D", "C"), strnewprd, strOptnTypeID)
+                strOprID = dsOwnHdr.Tables(0).Rows(intRow).Item("OprID")
+                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
+                            IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
-                With dsOwnDet.Tables(0).Rows(K)
+                With dsOwnDet.Tables(0).Rows(intRow)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsAcctDet.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
-                    .Item("OptnName") = dsAcctDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
-                    .Item("SetlmntID") = dsAcctDet.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsAcctDet.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(j).Item("DrAmt"), dsTranDet.Tables(0).Rows(j).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(j).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1127,17 +1127,17 @@ Partial Public Class OM_MiscTrans_SO
                         If (j <> 0) Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strNew = "Credit" Then
-                                .Item("ContraOprtnID") = dsTempSen.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnTyp = "Credit" Then
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsTempRec.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strNew = "Credit" Then
-                            .Item("ContraOprtnID") = dsTempSen.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnTyp = "Credit" Then
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsTempRec.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1168,18 +1168,18 @@ Partial Public Class OM_MiscTrans_SO
 
                     .Item("Ldgr") = strprdtype
 
-                    .Item("TxnType") = IIf(strNew = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnTyp = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strHdr = strHdr & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strHdr = strHdr & "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML & "</NewDataSet></Ledger>"
 
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
 
-            strStr1 = strHdr
-            Return strStr1
+            strResult = strLdgrXML
+            Return strResult
 
         Catch ex As Exception
             Throw
@@ -1188,35 +1188,35 @@ Partial Public Class OM_MiscTrans_SO
 
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
-        Dim tempdr1 As DataRow
-        Dim tempdr2 As DataRow
+        Dim dtrOwnHdr As DataRow
+        Dim dtrOwnDet As DataRow
         Dim dsTempOwnHdr As DataSet
-        Dim strHdr As String
-        Dim dsTempSen, dsTempRec, dsTempHDR As DataSet
-        Dim i, K, FinInsGrpSlNo As Integer
-        Dim strStr1, strGLHead, strPrdId, strNew, strNewPrd, strPrdType As String
-        Dim dsTempOprdr, dsAcctDet As DataSet
+        Dim strLdgrDelXML As String
+        Dim dsDrOprnID, dsCrOprnID, dsDrOprID As DataSet
+        Dim i, intRow, FinInsGrpSlNo As Integer
+        Dim strResult, strGLHead, strPrdId, strTxnTyp, strOprID, strPrdType As String
+        Dim dsCrOprID, dsOprnDS As DataSet
 
         Try
-            K = 0
+            intRow = 0
             dsTempOwnHdr = New DataSet
-            dsTempHDR = New DataSet
-            dsTempOprdr = New DataSet
-            dsTempRec = New DataSet
-            dsTempSen = New DataSet
-            dsAcctDet = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
+            dsOprnDS = New DataSet
 
             For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                tempdr1 = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(tempdr1)
+                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
 
-                dsTempOprdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-                dsTempHDR = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-                dsTempRec = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsTempSen = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsTempOprdr.Tables(1).Rows(0).Item("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
-                With dsOwnHdr.Tables(0).Rows(K)
+                With dsOwnHdr.Tables(0).Rows(intRow)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(i).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                     .Item("AcctID") = dsTranDet.Tables(0).Rows(i).Item("AcctID")
@@ -1228,14 +1228,14 @@ Partial Public Class OM_MiscTrans_SO
                     If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-                            .Item("OprID") = dsTempOprdr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-                            .Item("OprID") = dsTempHDR.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
                         End If
@@ -1258,28 +1258,28 @@ Partial Public Class OM_MiscTrans_SO
                 End With
 
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strHdr = strHdr & "<Ledger>" & "<NewDataSet>" & _
+                strLdgrDelXML = strLdgrDelXML & "<Ledger>" & "<NewDataSet>" & _
                     WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 '-----------------------------------------------------
-                tempdr2 = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(tempdr2)
+                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
 
                 strPrdId = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                strNew = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strTxnTyp = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-                strNewPrd = dsOwnHdr.Tables(0).Rows(K).Item("OprID")
-                dsAcctDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
-                            IIf(strNew = "Debit", "D", "C"), strNewPrd, strOptnTypeID)
+                strOprID = dsOwnHdr.Tables(0).Rows(intRow).Item("OprID")
+                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
+                            IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
-                With dsOwnDet.Tables(0).Rows(K)
+                With dsOwnDet.Tables(0).Rows(intRow)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsAcctDet.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-                    .Item("OptnName") = dsAcctDet.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = dsAcctDet.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = dsAcctDet.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsAcctDet.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i).Item("DrAmt"), dsTranDet.Tables(0).Rows(i).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1289,18 +1289,18 @@ Partial Public Class OM_MiscTrans_SO
                         If (i <> 0) Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strNew = "Credit" Then
-                                .Item("ContraOprtnID") = dsTempSen.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnTyp = "Credit" Then
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsTempRec.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strNew = "Credit" Then
+                        If strTxnTyp = "Credit" Then
 
-                            .Item("ContraOprtnID") = dsTempSen.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsTempRec.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1327,15 +1327,15 @@ Partial Public Class OM_MiscTrans_SO
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strHdr = strHdr & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strHdr = strHdr & "</NewDataSet></Ledger>"
+                strLdgrDelXML = strLdgrDelXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "</NewDataSet></Ledger>"
 
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
 
-            strStr1 = strHdr
-            Return strStr1
+            strResult = strLdgrDelXML
+            Return strResult
 
         Catch ex As Exception
             Throw
@@ -1354,9 +1354,9 @@ Partial Public Class OM_MiscTrans_SO
 
         drItem = dtFinal.NewRow
         dsTemp = dsTranDet.Copy
-        Dim X1 As String
-        X1 = dsTemp.GetXmlSchema.ToString
-        objTxtRdr = New System.IO.StringReader(X1)
+        Dim strFileSchema As String
+        strFileSchema = dsTemp.GetXmlSchema.ToString
+        objTxtRdr = New System.IO.StringReader(strFileSchema)
 
         dsData.ReadXmlSchema(objTxtRdr)
         If dsTemp.Tables(0).DefaultView.Count <> 0 Then
@@ -1598,17 +1598,17 @@ Partial Public Class OM_MiscTrans_SO
     End Function
 
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim strOutput(2), strArr(3), strKeyID As String
+        Dim strOutput(2), strArr(3), strReceiptNo As String
         Dim arrRet3(2) As String
         Dim strRptUrl1 As String
         Dim orgid As String = ""
         Dim dsEnt As New DataSet
         Dim strBrId As String
-        Dim dsTemp As New DataSet
+        Dim dsRptParam As New DataSet
         Dim dsRes As New DataSet
-        Dim X() As String
-        Dim Y() As String
-        Dim Z() As String
+        Dim strArrParam() As String
+        Dim strArrParamFld() As String
+        Dim strArrParamTbl() As String
         Dim RprtParam As String
         Dim strArrOutPutTemp(2) As String
         Dim p As String
@@ -1627,7 +1627,7 @@ Partial Public Class OM_MiscTrans_SO
             strConn = objBConfg.GetCnStr
             objTxn.FuncCreateConnection(strUnqID, strConn)
             strRptUrl1 = "VchrLst" ' Report Name of the Screen
-            strKeyID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+            strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
 
             RprtParam = objTTDepr.FnDSToXML(dsOM)
 
@@ -1673,39 +1673,39 @@ Partial Public Class OM_MiscTrans_SO
 
                 '-- Parsing of parameters
                 If strArrOutPutTemp(0) = "-1" Then
-                    dsTemp = objTTDepr.FnXMLToDS(strArrOutPutTemp(1), "")
+                    dsRptParam = objTTDepr.FnXMLToDS(strArrOutPutTemp(1), "")
 
 
-                    ReDim X(dsTemp.Tables(0).Rows.Count - 1)
-                    ReDim Y(dsTemp.Tables(0).Rows.Count - 1)
-                    ReDim Z(dsTemp.Tables(0).Rows.Count - 1)
+                    ReDim strArrParam(dsRptParam.Tables(0).Rows.Count - 1)
+                    ReDim strArrParamFld(dsRptParam.Tables(0).Rows.Count - 1)
+                    ReDim strArrParamTbl(dsRptParam.Tables(0).Rows.Count - 1)
 
-                    For i As Integer = 0 To dsTemp.Tables(0).Rows.Count - 1
+                    For i As Integer = 0 To dsRptParam.Tables(0).Rows.Count - 1
 
-                        X(i) = dsTemp.Tables(0).Rows(i).Item("ParameterName")
-                        Z(i) = dsTemp.Tables(0).Rows(i).Item("ParamTblName")
-                        Y(i) = dsTemp.Tables(0).Rows(i).Item("ParameterField")
+                        strArrParam(i) = dsRptParam.Tables(0).Rows(i).Item("ParameterName")
+                        strArrParamTbl(i) = dsRptParam.Tables(0).Rows(i).Item("ParamTblName")
+                        strArrParamFld(i) = dsRptParam.Tables(0).Rows(i).Item("ParameterField")
 
-                        RprtParam = dsTemp.Tables(0).Rows(i).Item("ParamSection")
+                        RprtParam = dsRptParam.Tables(0).Rows(i).Item("ParamSection")
 
                         If RprtParam = "D" Then
-                            X(i) = X(i) & "=" & FnGetFldValues(dsPrint2, Z(i), Y(i))
+                            strArrParam(i) = strArrParam(i) & "=" & FnGetFldValues(dsPrint2, strArrParamTbl(i), strArrParamFld(i))
                         ElseIf RprtParam = "H" Then
-                            X(i) = X(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, Y(i))
+                            strArrParam(i) = strArrParam(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strArrParamFld(i))
                         ElseIf RprtParam = "X" Then
-                            X(i) = X(i) & "=" & p
+                            strArrParam(i) = strArrParam(i) & "=" & p
                         ElseIf RprtParam = "V" Then
 
 
-                            X(i) = X(i) & "=" & dsTemp.Tables(0).Rows(i).Item("ParamValue")
+                            strArrParam(i) = strArrParam(i) & "=" & dsRptParam.Tables(0).Rows(i).Item("ParamValue")
                         End If
                     Next
 
                     objTxn.FuncCloseConnection(strUnqID)
-                    strRptUrl1 = objViewReport.ViewReport(strUnqID, strRptUrl1, strUsrID, X)
+                    strRptUrl1 = objViewReport.ViewReport(strUnqID, strRptUrl1, strUsrID, strArrParam)
                     strArrOutPutTemp(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strRptUrl1
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strKeyID, "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     strArrOutPutTemp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     strArrOutPutTemp(0) = "0"
@@ -1739,15 +1739,15 @@ Partial Public Class OM_MiscTrans_SO
 
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Dim drTemp As DataRow
-        Dim dsRes As DataSet
-        Dim IBTNo, FasTxnID, DayBeginDt As String
+        Dim dsItemDet As DataSet
+        Dim strIBTNo, strFASTxnID, strBusnDt As String
 
-        Dim StrArrOpt(), strArr(), StrArrNo As String
+        Dim StrArrOpt(), strArr(), strTransID As String
 
         Try
             StrArrOpt = New String(2) {}
             strArr = New String(2) {}
-            dsRes = New DataSet
+            dsItemDet = New DataSet
 
             With objDAL
                 objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -1757,26 +1757,26 @@ Partial Public Class OM_MiscTrans_SO
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") = "0"
                 End If
 
-                IBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-                FasTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-                DayBeginDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-                strArr = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, FasTxnID, StrArrNo, DayBeginDt, "0")
+                strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
+                strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+                strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+                strArr = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strTransID, strBusnDt, "0")
             End With
 
 
             If strArr(0) = "-1" Then
                 If strOPRTN = "V" Then
-                    dsRes = objTTDepr.FnXMLToDS(strArr(1), "")
-                    dsRes.Tables(0).TableName = "ITEMDET"
-                    dsRes.Tables(0).Columns.Remove("FASTxnID")
-                    dsRes.Tables(0).Columns.Remove("BusnDt")
+                    dsItemDet = objTTDepr.FnXMLToDS(strArr(1), "")
+                    dsItemDet.Tables(0).TableName = "ITEMDET"
+                    dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                    dsItemDet.Tables(0).Columns.Remove("BusnDt")
 
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsRes)
-                    strScrMVal = IBTNo & "|" & FasTxnID & "|" & DayBeginDt
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     strArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf (strOPRTN = "M" And strArr(0) = "-1") Then
-                    strScrMVal = IBTNo & "|" & FasTxnID & "|" & DayBeginDt
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     strArr = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If strArr(0) = "-1" Then
                         strArr = FnChkRtnDS(objTTDepr.FnXMLToDS(strArr(1), ""), XMLstr)
@@ -1790,7 +1790,7 @@ Partial Public Class OM_MiscTrans_SO
 
             Else
                 If (strOPRTN = "M" And strArr(0) = "0") Then
-                    strScrMVal = IBTNo & "|" & FasTxnID & "|" & DayBeginDt
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     strArr = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If strArr(0) = "-1" Then
                         strArr = FnChkRtnDS(objTTDepr.FnXMLToDS(strArr(1), ""), XMLstr)
@@ -1973,14 +1973,14 @@ Partial Public Class OM_MiscTrans_SO
     End Function
 
     Private Function FnSetDraft(ByVal Xmlstr As String) As String()
-        Dim strOprtn, strKeyID, OprInfo As String
+        Dim strOprtn, strKeyID, strDraftXML As String
 
 
         Dim strArrOutPut(2) As String
         Try
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            OprInfo = objTTDepr.FnDSToXML(dsOM)
+            strDraftXML = objTTDepr.FnDSToXML(dsOM)
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & _
                 dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
@@ -1991,9 +1991,9 @@ Partial Public Class OM_MiscTrans_SO
             With objDrafts
                 If strKeyID = "" Then
                     strArrOutPut = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, _
-                        OprInfo, strUsrID, strLogDtTime)
+                        strDraftXML, strUsrID, strLogDtTime)
                 Else
-                    strArrOutPut = .FnUpdateDraft(strUnqID, strKeyID, strDispFld, OprInfo, _
+                    strArrOutPut = .FnUpdateDraft(strUnqID, strKeyID, strDispFld, strDraftXML, _
                                                 strUsrID, strLogDtTime)
                 End If
             End With
@@ -2018,7 +2018,7 @@ Partial Public Class OM_MiscTrans_SO
 
     Private Function FnChkRtnDS(ByVal DS As DataSet, ByVal XMLstr As String, Optional ByVal Oprtn As String = "") As String()
         Dim dst As DataSet
-        Dim strHDUKeyID, strNullArr, XMLval As String
+        Dim strHDUKeyID, strNullArr, strScrXML As String
         Dim strArr(2) As String
 
         Try
@@ -2028,9 +2028,9 @@ Partial Public Class OM_MiscTrans_SO
             strHDUKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             If DS.Tables.Count > 0 Then
                 If DS.Tables(0).Rows.Count > 0 Then
-                    XMLval = DS.Tables(0).Rows(0).Item(0)
+                    strScrXML = DS.Tables(0).Rows(0).Item(0)
                     DS = New DataSet
-                    DS = objTTDepr.FnXMLToDS(XMLval, "")
+                    DS = objTTDepr.FnXMLToDS(strScrXML, "")
                     If DS.Tables.Count > 0 Then
                         If DS.Tables(0).Rows.Count > 0 Then
                             dsOM = New DataSet
