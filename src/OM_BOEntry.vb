@@ -131,12 +131,12 @@ Public Class OM_BOEntry
     Private Function FuncGenCode(ByVal strUniqueID As String, ByVal strPurpose As String, Optional ByVal strBranchID As String = "")
         Try
             Dim dsSeq, dsVal As New DataSet
-            Dim tstr As String
+            Dim strNextVal As String
             dsSeq = objthedll.FnXMLToDS(objSeqGen.GetNextValue(strUniqueID, strPurpose, strBranchID))
             If dsSeq.Tables.Count > 0 Then
                 If dsSeq.Tables(0).Rows.Count > 0 Then
-                    tstr = dsSeq.Tables(0).Rows(0)("Value")
-                    Return tstr
+                    strNextVal = dsSeq.Tables(0).Rows(0)("Value")
+                    Return strNextVal
                 End If
             End If
         Catch
@@ -470,16 +470,16 @@ Public Class OM_BOEntry
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
 
         Dim strReturnVal1, ProcessCode As String
-        Dim dsTranDetl, dsResult As New DataSet
+        Dim dsTranMst, dsResult As New DataSet
         Dim strTransType, strTransName As String
         Dim strContraOprtnName As String
         Dim AplRes() As String = New String(2) {}
         Dim aRes() As String = New String(2) {}
         Dim Approveresult() As String = New String(2) {}
-        Dim stmiscHdr, stmiscDet, StHdr As String
-        Dim strTrnDets As String
-        Dim dsTrnDetlXML, dsTrnDetl As DataSet
-        Dim strAftrAppr, sFASHdr, sFASDet As String
+        Dim strMiscHdr, strMiscDet, strLdgrXML As String
+        Dim strDelXML As String
+        Dim dsTrnDetlXML, dsTranDet As DataSet
+        Dim strLdgrDelXML, sFASHdr, sFASDet As String
         sFASHdr = "" : sFASDet = ""
         Try
             strTxnFlg = "N"
@@ -492,17 +492,17 @@ Public Class OM_BOEntry
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             strDispFld = ""
-            ' dsTranDetl is a copy of the screen data with four tables removed. Every builder
+            ' dsTranMst is a copy of the screen data with four tables removed. Every builder
             ' reads dsTranMst.Tables(0) as the header row, so after these removals the header
             ' table must be the first table left.
-            dsTranDetl = dsOM.Copy()
+            dsTranMst = dsOM.Copy()
             ' The grid rows travel as XML in TBLCONTROL.TranDet_GrdXml. This parsed set is what
             ' the builders treat as detail lines.
-            dsTrnDetl = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"))
-            dsTranDetl.Tables.Remove("INT_tMiscTxnDet")
-            dsTranDetl.Tables.Remove("TBLCONTROLDEF")
-            dsTranDetl.Tables.Remove("TBLCONTROL")
-            dsTranDetl.Tables.Remove("TBLOMTASK")
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"))
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
             ' The FAS records are built before FnBuildMiscTxnHdrDS draws the new group number. For
             ' NC and GC, FnBuildFASDet therefore carries whatever FASTxnID the screen sent.
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
@@ -512,59 +512,59 @@ Public Class OM_BOEntry
                 ' approver, and FAS records are built. Otherwise sFASHdr and sFASDet stay empty
                 ' and the entry waits with SendToEdit set to Y.
                 If Approveresult(0) = "0" Then 'Not Applied for Approval
-                    FnAssignToDS(dsTranDetl, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsTranDetl, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsTranDetl, "APPROVE", "Y")
-                    FnAssignToDS(dsTranDetl, "REJECT", "N")
-                    FnAssignToDS(dsTranDetl, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     Call FnInitDSForFAS()
-                    sFASHdr = FnBuildFASRecs(dsTranDetl, dsTrnDetl)
+                    sFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    sFASDet = FnBuildFASDet(dsTranDetl, dsTrnDetl)
+                    sFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
                     ' FnAssignToDS skips empty values. These calls only make sure the columns
                     ' exist and leave any existing approver values as they were.
-                    FnAssignToDS(dsTranDetl, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsTranDetl, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsTranDetl, "APPROVE", "N")
-                    FnAssignToDS(dsTranDetl, "REJECT", "N")
-                    FnAssignToDS(dsTranDetl, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
 
-                FnAssignToDS(dsTranDetl, "CRTDBY", strUsrID)
-                FnAssignToDS(dsTranDetl, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
 
             ElseIf strOPRTN = "MC" Then 'Modify Confirm
-                FnAssignToDS(dsTranDetl, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsTranDetl, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsTranDetl, "APPROVE", "N")
-                FnAssignToDS(dsTranDetl, "REJECT", "N")
-                FnAssignToDS(dsTranDetl, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
             ElseIf strOPRTN = "A" Then
-                FnAssignToDS(dsTranDetl, "APPROVE", "Y")
-                FnAssignToDS(dsTranDetl, "REJECT", "N")
-                FnAssignToDS(dsTranDetl, "SENDTOEDIT", "N")
-                FnAssignToDS(dsTranDetl, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsTranDetl, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 Call FnInitDSForFAS()
-                sFASHdr = FnBuildFASRecs(dsTranDetl, dsTrnDetl)
+                sFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                sFASDet = FnBuildFASDet(dsTranDetl, dsTrnDetl)
+                sFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
             ' Order matters here. The header builder sets strIGrp. The detail builder fills TxnIDs
             ' and serials and sets intFinVal. FnBuildHdrDS then reads all three, so the three
             ' calls cannot be reordered.
             FnInitializesDS()
-            stmiscHdr = FnBuildMiscTxnHdrDS(dsTranDetl, dsTrnDetl)
-            stmiscDet = FnBuildMiscTxnDetDS(dsTranDetl, dsTrnDetl)
-            StHdr = FnBuildHdrDS(dsTranDetl, dsTrnDetl)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' The sequence numbers and lookups drawn by the builders above happen before this
                 ' transaction begins.
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
                 strTxnFlg = "Y"
-                AplRes = objDAL.FnInsertMiscTran(strUnqID, stmiscHdr, stmiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                AplRes = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If AplRes(0) = "-1" Then
                     ' The approval key is rebuilt with the new group number, so the pending record
                     ' written later is found under IBTNo|group|BusnDt.
@@ -572,14 +572,14 @@ Public Class OM_BOEntry
                     dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") = strIGrp
                     ' Every grid row is marked "U" in the XML returned to the screen, and the
                     ' header's FASTxnID now holds the new group number.
-                    FnAssignToDS(dsTrnDetl, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTrnDetl)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     StrErrMsg = AplRes(1)
                     strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     'Post the transaction to the ledgers
                     objILP.ScrXmlCaption = XMLCaption
-                    AplRes = objILP.FnInsertInstLdgrEntry(strUnqID, StHdr, "", sFASHdr, sFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    AplRes = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", sFASHdr, sFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     ' A GC save that posted successfully also removes the draft it came from. If
                     ' the draft delete returns "0", P027 is added and the whole save rolls back.
                     ' On success, the accumulated messages are put back into AplRes(1).
@@ -601,22 +601,22 @@ Public Class OM_BOEntry
                 ' wrapped in a NewDataSet root so they can be parsed and turned into "WH" ledger
                 ' blocks for the posting call.
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
-                    strTrnDets = ""
-                    strAftrAppr = ""
+                    strDelXML = ""
+                    strLdgrDelXML = ""
                 Else
-                    strTrnDets = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
-                    strAftrAppr = FnBuildDelXMl(dsTranDetl, objTTDepr.FnXMLToDS(strTrnDets))
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
                 strTxnFlg = "Y"
-                AplRes = objDAL.FnModifyMiscTran(strUnqID, stmiscHdr, stmiscDet, strTrnDets, strMnuID, strOPRTN, strLang, Xmlstr)
+                AplRes = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If AplRes(0) = "-1" Then
                     StrErrMsg = AplRes(1)
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTrnDetl)
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 
                     'Post the transaction to the ledgers
                     objILP.ScrXmlCaption = XMLCaption
-                    AplRes = objILP.FnInsertInstLdgrEntry(strUnqID, StHdr, strAftrAppr, sFASHdr, sFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    AplRes = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, sFASHdr, sFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If AplRes(0) <> "-1" Then
                         StrErrMsg = AplRes(1)
                     End If
@@ -633,11 +633,11 @@ Public Class OM_BOEntry
                 ' rolls the transaction back.
                 aRes = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If aRes(0) = "-1" Then
-                    AplRes = objDAL.FnRejectMiscTran(strUnqID, stmiscHdr, stmiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    AplRes = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = AplRes(1)
                 End If
             ElseIf strOPRTN = "A" Then
-                strAftrAppr = "" ''Variable to String .. Build For Delete
+                strLdgrDelXML = "" ''Variable to String .. Build For Delete
                 strMsgs = ""
 
                 With objUnAuth
@@ -648,12 +648,12 @@ Public Class OM_BOEntry
                     ' counted as success, so the transaction commits. "3", "4" and "5" only choose
                     ' a message and roll back. Any other code adds no message.
                     If AplRes(0) = "1" Then
-                        AplRes = objDAL.FnApproveMiscTran(strUnqID, stmiscHdr, stmiscDet, strAftrAppr, strMnuID, strOPRTN, strLang, Xmlstr)
+                        AplRes = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strLdgrDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                         If AplRes(0) = "-1" Then
                             StrErrMsg = AplRes(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            AplRes = objILP.FnInsertInstLdgrEntry(strUnqID, StHdr, "", sFASHdr, sFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            AplRes = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", sFASHdr, sFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                         End If
                         If AplRes(0) = "-1" Then
@@ -742,15 +742,15 @@ Public Class OM_BOEntry
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim drddd1, drddd2() As DataRow
-            Dim drDet As DataRow
-            Dim dsResult, dsResultHdr As New DataSet
-            drDet = dsMiscHdr.Tables("MiscTxnHdr").NewRow()
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drDet)
+            Dim dtrMiscHdr As DataRow
+            Dim dsResult, dsKeyDet As New DataSet
+            dtrMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow()
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(dtrMiscHdr)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                dsResultHdr = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0)("FASTxnID")
             End If
@@ -811,13 +811,13 @@ Public Class OM_BOEntry
         Try
             Dim drddd1, drddd2() As DataRow
             Dim drDet As DataRow
-            Dim dsResult, dsResltDtl As New DataSet
-            Dim strTxnNo, strPrdId, strTrType, strOptnID, strTranType, strOPType, StrTranFld, strFASAmt As String
+            Dim dsMiscOprn, dsOprnDS As New DataSet
+            Dim strTxnNo, strPrdId, strTrType, strOptnID, strTranType, strOPType, strOprtnID, strFASAmt As String
             Dim i As Integer
             Dim IntrCnt, j, sgnSlNo, intMaxSlNo As Integer
             Dim str1, StrId, strGLHeadId As String
-            Dim strReversal As String
-            Dim DelDet As New DataSet
+            Dim strPrdType As String
+            Dim dsDelRows As New DataSet
             intMaxSlNo = 0
             For IntrCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("TxnInsGrpSlNo")) <> "" Then
@@ -829,10 +829,10 @@ Public Class OM_BOEntry
             Next
 
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) <> "" Then
-                DelDet = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>")
-                For IntrCnt = 0 To DelDet.Tables(0).Rows.Count - 1
-                    If CInt(DelDet.Tables(0).Rows(IntrCnt)("TxnInsGrpSlNo")) > intMaxSlNo Then
-                        intMaxSlNo = DelDet.Tables(0).Rows(IntrCnt)("TxnInsGrpSlNo")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>")
+                For IntrCnt = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(IntrCnt)("TxnInsGrpSlNo")) > intMaxSlNo Then
+                        intMaxSlNo = dsDelRows.Tables(0).Rows(IntrCnt)("TxnInsGrpSlNo")
                     End If
                 Next
             End If
@@ -852,31 +852,31 @@ Public Class OM_BOEntry
                 ' is looked up by product and direction.
                 If IntrCnt = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("BOID")) <> "" Then
-                        StrTranFld = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
-                        dsResult = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        strOprtnID = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
+                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                     Else
                         If dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Credit" Then
-                            dsResult = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                            StrTranFld = dsResult.Tables(0).Rows(0)("OprtnId")
+                            dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                            strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
                         Else
-                            dsResult = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                            StrTranFld = dsResult.Tables(0).Rows(0)("OprtnId")
+                            dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                            strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Credit" Then
-                        dsResult = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                        StrTranFld = dsResult.Tables(0).Rows(0)("OprtnId")
+                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
                     Else
-                        dsResult = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                        StrTranFld = dsResult.Tables(0).Rows(0)("OprtnId")
+                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                        strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
                     End If
                 End If
                 ' The product type from the lookup picks the TXN sequence used for a new TxnID
                 ' (PrdType & "TXN").
-                strReversal = dsResult.Tables(1).Rows(0)("PrdType")
+                strPrdType = dsMiscOprn.Tables(1).Rows(0)("PrdType")
 
-                dsResltDtl = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTranType = "Debit", "D", "C"), StrTranFld, strOptnTypeID)
+                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTranType = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
 
 
                 With dsMiscDet.Tables(0).Rows(IntrCnt)
@@ -888,7 +888,7 @@ Public Class OM_BOEntry
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(IntrCnt)("TxnInsGrpSlNo")
                     End If
                     If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("TxnIDHdr")) = "" Then
-                        dsTranDet.Tables(0).Rows(IntrCnt)("TxnIDHdr") = FnSetAutoNum(strReversal & "TXN", strBrId)
+                        dsTranDet.Tables(0).Rows(IntrCnt)("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(IntrCnt)("TxnIDHdr")
                     Else
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(IntrCnt)("TxnIDHdr")
@@ -903,10 +903,10 @@ Public Class OM_BOEntry
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
-                    .Item("OprID") = StrTranFld
-                    .Item("OptnType") = dsResltDtl.Tables(0).Rows(0)("OptnType")
+                    .Item("OprID") = strOprtnID
+                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(IntrCnt)("OptnTypeID")
-                    .Item("OptnID") = dsResltDtl.Tables(0).Rows(0)("OptnId")
+                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0)("OptnId")
                     ' Any TxnType other than "Debit" is stored as "C", and its amount is taken
                     ' from CrAmt.
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Debit", "D", "C")
@@ -940,14 +940,14 @@ Public Class OM_BOEntry
     ''' </summary>
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim drDet, drDet1 As DataRow
+            Dim dtrOwnHdr, dtrOwnDet As DataRow
             Dim strGLNodeID, strGLHeadID, strTrType, strLdgr As String
-            Dim strXmlStr, strTrnDets As String
-            Dim dsResult, dsResult1, dsResultHdr, dsOprnDr, dsAcctDet As New DataSet
-            Dim IntrCnt, j, i, sgnSlNo As Integer
+            Dim strLdgrXML, strTrnDets As String
+            Dim dsOprIDCr, dsOprIDDr, dsOprnCr, dsOprnDr, dsOprnDS As New DataSet
+            Dim IntrCnt, j, intInsGrpSlNo, intRow As Integer
 
-            sgnSlNo = 0
-            i = intFinVal
+            intRow = 0
+            intInsGrpSlNo = intFinVal
 
             ' dsOwnDet is recreated by FnInitializesDS before each call. Adding BRDID a second
             ' time to the same table would throw.
@@ -955,16 +955,16 @@ Public Class OM_BOEntry
 
 
             For IntrCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                drDet = dsOwnHdr.Tables("HeaderLdgr").NewRow()
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drDet)
-                dsResult = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
-                dsResult1 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
-                dsResultHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
+                dsOprIDCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
+                dsOprIDDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
+                dsOprnCr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
                 dsOprnDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strLdgr = dsResult.Tables(1).Rows(0)("PrdType")
-                ' sgnSlNo stays 0. Each pass adds one row and removes it at the end of the loop,
+                strLdgr = dsOprIDCr.Tables(1).Rows(0)("PrdType")
+                ' intRow stays 0. Each pass adds one row and removes it at the end of the loop,
                 ' so row 0 is always the current line.
-                With dsOwnHdr.Tables(0).Rows(sgnSlNo)
+                With dsOwnHdr.Tables(0).Rows(intRow)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(IntrCnt)("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(IntrCnt)("PrdID")
                     .Item("AcctID") = dsTranDet.Tables(0).Rows(IntrCnt)("AcctID")
@@ -978,7 +978,7 @@ Public Class OM_BOEntry
                     If dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("BOID")) = "" Then
-                            .Item("OprID") = dsResult.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsOprIDCr.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
                         End If
@@ -986,7 +986,7 @@ Public Class OM_BOEntry
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("BOID")) = "" Then
-                            .Item("OprID") = dsResult1.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsOprIDDr.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
                         End If
@@ -1048,26 +1048,26 @@ Public Class OM_BOEntry
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
                 'Ledger Opening Tag
-                strXmlStr = strXmlStr & "<Ledger><" & dsOwnHdr.DataSetName & ">"
-                strXmlStr = strXmlStr & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), dsOwnHdr.DataSetName)
+                strLdgrXML = strLdgrXML & "<Ledger><" & dsOwnHdr.DataSetName & ">"
+                strLdgrXML = strLdgrXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), dsOwnHdr.DataSetName)
 
-                drDet1 = dsOwnDet.Tables("DetailLdgr").NewRow()
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(drDet1)
+                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow()
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
                 Dim prdid As String = dsTranDet.Tables(0).Rows(IntrCnt)("PrdID")
                 Dim glheadid As String = dsTranDet.Tables(0).Rows(IntrCnt)("GLHeadID")
                 Dim strtrntype As String = dsTranDet.Tables(0).Rows(IntrCnt)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(IntrCnt)("OptnTypeID")
-                Dim strOprId As String = dsOwnHdr.Tables(0).Rows(sgnSlNo)("OprID")
-                dsAcctDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, prdid, glheadid, IIf(strtrntype = "Debit", "D", "C"), strOprId, strOptnTypeID)
-                With dsOwnDet.Tables(0).Rows(sgnSlNo)
+                Dim strOprId As String = dsOwnHdr.Tables(0).Rows(intRow)("OprID")
+                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, prdid, glheadid, IIf(strtrntype = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                With dsOwnDet.Tables(0).Rows(intRow)
                     ' Each header carries exactly one detail row.
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsAcctDet.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(IntrCnt)("OptnTypeID")
-                    .Item("OptnName") = dsAcctDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0)("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(IntrCnt)("GLHeadID")
-                    .Item("SetlmntID") = dsAcctDet.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsAcctDet.Tables(1).Rows(0)("SetlmntName")
+                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(IntrCnt)("DrAmt"), dsTranDet.Tables(0).Rows(IntrCnt)("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(IntrCnt)("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1099,7 +1099,7 @@ Public Class OM_BOEntry
                             If strtrntype = "Credit" Then
                                 .Item("ContraOprtnID") = dsOprnDr.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsResultHdr.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsOprnCr.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
@@ -1108,7 +1108,7 @@ Public Class OM_BOEntry
                         If strtrntype = "Credit" Then
                             .Item("ContraOprtnID") = dsOprnDr.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsResultHdr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsOprnCr.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1127,8 +1127,8 @@ Public Class OM_BOEntry
                     .Item("Narration") = dsTranDet.Tables(0).Rows(IntrCnt)("Narration")
                     .Item("HdrUnqID") = IntrCnt + 1
                     If dsTranDet.Tables(0).Rows(IntrCnt)("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = i + 1
-                        i = i + 1
+                        .Item("InsGrpSlNo") = intInsGrpSlNo + 1
+                        intInsGrpSlNo = intInsGrpSlNo + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(IntrCnt)("TxnInsGrpSlNo")
                     End If
@@ -1139,17 +1139,17 @@ Public Class OM_BOEntry
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                strXmlStr = strXmlStr & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), dsOwnDet.DataSetName)
+                strLdgrXML = strLdgrXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), dsOwnDet.DataSetName)
                 ' EndLedger with The Current Node
-                strXmlStr = strXmlStr & "</" & "NewDataSet" & "></Ledger>"
+                strLdgrXML = strLdgrXML & "</" & "NewDataSet" & "></Ledger>"
                 ' Removing the rows leaves both tables empty, which is what the next pass and
                 ' FnBuildDelXMl rely on to work at row 0.
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
 
-            FnBuildHdrDS = strXmlStr
-            Return strXmlStr
+            FnBuildHdrDS = strLdgrXML
+            Return strLdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1157,29 +1157,29 @@ Public Class OM_BOEntry
     ''' <summary>
     ''' Builds the same Ledger blocks as FnBuildHdrDS for grid lines removed during a modify. Every
     ''' row is marked "WH" and keeps its stored TxnIDHdr and serial. It runs after FnBuildHdrDS has
-    ''' emptied dsOwnHdr and dsOwnDet, so index i stays 0.
+    ''' emptied dsOwnHdr and dsOwnDet, so index intRow stays 0.
     ''' </summary>
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
 
-            Dim drDet, drDet1 As DataRow
+            Dim dtrOwnHdr, dtrOwnDet As DataRow
             Dim strGLNodeID, strGLHeadID, strTrType, strLdgr As String
-            Dim strXmlStr, strTrnDets As String
-            Dim dsResult, dsResult1, dsResultHdr, dsOprnDr, dsAcctDet, dsOprLst As New DataSet
-            Dim IntrCnt, j, i, sgnSlNo As Integer
+            Dim strLdgrDelXML, strTrnDets As String
+            Dim dsOprIDCr, dsOprIDDr, dsOprnCr, dsOprnDr, dsOprnDS, dsOprLst As New DataSet
+            Dim IntrCnt, j, intRow, sgnSlNo As Integer
 
 
-            i = 0
+            intRow = 0
 
             For IntrCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                drDet = dsOwnHdr.Tables("HeaderLdgr").NewRow()
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drDet)
-                dsResult = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
-                dsResult1 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
-                dsResultHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
+                dsOprIDCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
+                dsOprIDDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
+                dsOprnCr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
                 dsOprnDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strLdgr = dsResult.Tables(1).Rows(0)("PrdType")
-                With dsOwnHdr.Tables(0).Rows(i)
+                strLdgr = dsOprIDCr.Tables(1).Rows(0)("PrdType")
+                With dsOwnHdr.Tables(0).Rows(intRow)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(IntrCnt)("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(IntrCnt)("PrdID")
                     .Item("AcctID") = dsTranDet.Tables(0).Rows(IntrCnt)("AcctID")
@@ -1191,7 +1191,7 @@ Public Class OM_BOEntry
                     If dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("BOID")) = "" Then
-                            .Item("OprID") = dsResult.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsOprIDCr.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
                         End If
@@ -1199,7 +1199,7 @@ Public Class OM_BOEntry
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("BOID")) = "" Then
-                            .Item("OprID") = dsResult1.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsOprIDDr.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
                         End If
@@ -1225,25 +1225,25 @@ Public Class OM_BOEntry
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
                 'Ledger Opening Tag
-                strXmlStr = strXmlStr & "<Ledger><" & dsOwnHdr.DataSetName & ">"
-                strXmlStr = strXmlStr & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), dsOwnHdr.DataSetName)
+                strLdgrDelXML = strLdgrDelXML & "<Ledger><" & dsOwnHdr.DataSetName & ">"
+                strLdgrDelXML = strLdgrDelXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), dsOwnHdr.DataSetName)
 
-                drDet1 = dsOwnDet.Tables("DetailLdgr").NewRow()
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(drDet1)
+                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow()
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
                 Dim prdid As String = dsTranDet.Tables(0).Rows(IntrCnt)("PrdID")
                 Dim glheadid As String = dsTranDet.Tables(0).Rows(IntrCnt)("GLHeadID")
                 Dim strtrntype As String = dsTranDet.Tables(0).Rows(IntrCnt)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(IntrCnt)("OptnTypeID")
-                Dim strOprId As String = dsOwnHdr.Tables(0).Rows(i)("OprID")
-                dsAcctDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, prdid, glheadid, IIf(strtrntype = "Debit", "D", "C"), strOprId, strOptnTypeID)
-                With dsOwnDet.Tables(0).Rows(i)
+                Dim strOprId As String = dsOwnHdr.Tables(0).Rows(intRow)("OprID")
+                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, prdid, glheadid, IIf(strtrntype = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                With dsOwnDet.Tables(0).Rows(intRow)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsAcctDet.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(IntrCnt)("OptnTypeID")
-                    .Item("OptnName") = dsAcctDet.Tables(0).Rows(0)("OptnName")
-                    .Item("OptnID") = dsAcctDet.Tables(0).Rows(0)("OptnId")
-                    .Item("SetlmntID") = dsAcctDet.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsAcctDet.Tables(1).Rows(0)("SetlmntName")
+                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0)("OptnId")
+                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(IntrCnt)("DrAmt"), dsTranDet.Tables(0).Rows(IntrCnt)("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(IntrCnt)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
@@ -1259,14 +1259,14 @@ Public Class OM_BOEntry
                             If strtrntype = "Credit" Then
                                 .Item("ContraOprtnID") = dsOprnDr.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsResultHdr.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsOprnCr.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strtrntype = "Credit" Then
                             .Item("ContraOprtnID") = dsOprnDr.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsResultHdr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsOprnCr.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1291,15 +1291,15 @@ Public Class OM_BOEntry
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                strXmlStr = strXmlStr & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), dsOwnDet.DataSetName)
+                strLdgrDelXML = strLdgrDelXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), dsOwnDet.DataSetName)
                 ' EndLedger with The Current Node
-                strXmlStr = strXmlStr & "</" & "NewDataSet" & "></Ledger>"
+                strLdgrDelXML = strLdgrDelXML & "</" & "NewDataSet" & "></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
 
-            FnBuildDelXMl = strXmlStr
-            Return strXmlStr
+            FnBuildDelXMl = strLdgrDelXML
+            Return strLdgrDelXML
         Catch ex As Exception
             Throw
         End Try
@@ -1316,18 +1316,18 @@ Public Class OM_BOEntry
         Dim strDrType As String
         Dim NewDS As DataSet
 
-        Dim objDsCr As DataSet
-        objDsCr = dsTranDet.Copy
+        Dim dsCopy As DataSet
+        dsCopy = dsTranDet.Copy
 
-        Dim ConstStr As String = objDsCr.GetXmlSchema.ToString
-        Dim Rd As Object = New System.IO.StringReader(ConstStr)
+        Dim strFileSchema As String = dsCopy.GetXmlSchema.ToString
+        Dim Rd As Object = New System.IO.StringReader(strFileSchema)
         ResultDS.ReadXmlSchema(Rd)
 
-        If objDsCr.Tables(0).DefaultView.Count Then
-            dtr1 = objDsCr.Tables(0).Copy()
+        If dsCopy.Tables(0).DefaultView.Count Then
+            dtr1 = dsCopy.Tables(0).Copy()
         End If
         ''Filter To Dr Record
-        dr1 = objDsCr.Tables(0).Select("TxnType = '" & strFilterTyp & "'")
+        dr1 = dsCopy.Tables(0).Select("TxnType = '" & strFilterTyp & "'")
         Dim i As Integer
 
         For i = 0 To dr1.Length - 1
@@ -1602,7 +1602,7 @@ Public Class OM_BOEntry
     ''' </summary>
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
 
-        Dim strCountTag, query As String
+        Dim strRptCode, query As String
         Dim strReportRes() As String = New String(3) {}
         Dim strRes() As String = New String(2) {}
         Dim strurl As String = ""
@@ -1617,7 +1617,7 @@ Public Class OM_BOEntry
         Dim Result() As String = New String(2) {}
         Dim dsChkPrm As New DataSet
         Dim strEUniqueID As String
-        Dim strState As String
+        Dim strReceiptNo As String
         Dim strPrnBrId As String
 
         Try
@@ -1632,7 +1632,7 @@ Public Class OM_BOEntry
 
             strConn = objBConfg.GetCnStr
             objTxn.FuncCreateConnection(strUnqID, strConn)
-            strCountTag = "VchrLst"
+            strRptCode = "VchrLst"
             strXML = objTTDepr.FnDSToXML(dsOM)
             Dim dsreportXML As New DataSet()
             ' The second column of TBLCONTROL is read by position and parsed as a dataset.
@@ -1677,7 +1677,7 @@ Public Class OM_BOEntry
                 AplRes(0) = "-1"
                 'First Get the Parameter Names from the Table by Passing the Param
 
-                AplRes = objReports.FnGetParamByOrder(strUnqID, strCountTag)
+                AplRes = objReports.FnGetParamByOrder(strUnqID, strRptCode)
                 If AplRes(0) = "-1" Then
                     dsChkPrm = objTTDepr.FnXMLToDS(AplRes(1))
                     Dim strPrmname(dsChkPrm.Tables(0).Rows.Count - 1) As String
@@ -1705,12 +1705,12 @@ Public Class OM_BOEntry
                     ' The connection is closed before the report is rendered. Finally closes it
                     ' again.
                     objTxn.FuncCloseConnection(strUnqID)
-                    strurl = objViewReport.ViewReport(strUnqID, strCountTag, strUsrID, strPrmname, Nothing, Nothing)
+                    strurl = objViewReport.ViewReport(strUnqID, strRptCode, strUsrID, strPrmname, Nothing, Nothing)
                     AplRes(0) = "-1"
 
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strurl
-                    strState = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strState, "")
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     AplRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     AplRes(0) = "0"
@@ -1756,8 +1756,8 @@ Public Class OM_BOEntry
         Try
             Dim drDet As DataRow
             Dim strResult(2), StrReturn(2), strIbtNo, StrBusDate As String
-            Dim strFasTxnId, str_Icode As String
-            Dim dsResult As New DataSet
+            Dim strFasTxnId, strTransID As String
+            Dim dsItemDet As New DataSet
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")) = "" Then
@@ -1766,15 +1766,15 @@ Public Class OM_BOEntry
             strIbtNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
             strFasTxnId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
             StrBusDate = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            StrReturn = objDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFasTxnId, str_Icode, StrBusDate, "0")
+            StrReturn = objDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFasTxnId, strTransID, StrBusDate, "0")
 
             If StrReturn(0) = "-1" Then
                 If strOPRTN = "V" Then
-                    dsResult = objTTDepr.FnXMLToDS(StrReturn(1))
-                    dsResult.Tables(0).TableName = "ITEMDET"
-                    dsResult.Tables(0).Columns.Remove("FASTxnID")
-                    dsResult.Tables(0).Columns.Remove("BusnDt")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsResult)
+                    dsItemDet = objTTDepr.FnXMLToDS(StrReturn(1))
+                    dsItemDet.Tables(0).TableName = "ITEMDET"
+                    dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                    dsItemDet.Tables(0).Columns.Remove("BusnDt")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
                     strScrMVal = strIbtNo & "|" & strFasTxnId & "|" & StrBusDate
                     Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     StrReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -2021,24 +2021,24 @@ Public Class OM_BOEntry
             Dim i As Integer
             Dim NewDS As New DataSet
             Dim strResult(2) As String
-            Dim srHDU As String
+            Dim strHDUKeyID As String
             Dim dsResultMst As DataSet
-            Dim strProcCode As String
+            Dim strScrXML As String
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            srHDU = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
+            strHDUKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             If DS.Tables.Count > 0 Then
                 If DS.Tables(0).Rows.Count > 0 Then
-                    strProcCode = DS.Tables(0).Rows(0)(0)
+                    strScrXML = DS.Tables(0).Rows(0)(0)
                     DS = New DataSet
-                    DS = objTTDepr.FnXMLToDS(strProcCode)
+                    DS = objTTDepr.FnXMLToDS(strScrXML)
                     If DS.Tables.Count > 0 Then
                         If DS.Tables(0).Rows.Count > 0 Then
                             dsOM = New DataSet
                             dsOM = DS.Copy()
-                            dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = srHDU
+                            dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strHDUKeyID
                             strResult(0) = "-1"
                             ' The decision uses the class-level strOPRTN, not the Oprtn argument.
-                            If strOPRTN = "U" Then strScrMVal = srHDU
+                            If strOPRTN = "U" Then strScrMVal = strHDUKeyID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
@@ -2139,12 +2139,12 @@ Public Class OM_BOEntry
     Private Function FnGenID(ByVal strUniqueID As String, ByVal strPurpose As String, ByVal strBranchID As String)
         Try
             Dim dsSeq, dsVal As New DataSet
-            Dim tstr As String
+            Dim strNextVal As String
             dsSeq = objTTDepr.FnXMLToDS(objSeqGen.GetNextValue(strUniqueID, strPurpose, strBranchID))
             If dsSeq.Tables.Count > 0 Then
                 If dsSeq.Tables(0).Rows.Count > 0 Then
-                    tstr = dsSeq.Tables(0).Rows(0)("Value")
-                    Return tstr
+                    strNextVal = dsSeq.Tables(0).Rows(0)("Value")
+                    Return strNextVal
                 End If
             End If
         Catch
@@ -2159,14 +2159,14 @@ Public Class OM_BOEntry
         Try
             Dim dsSeq As New DataSet
             Dim dsNextVal As New DataSet
-            Dim tstr As String
+            Dim strID As String
             dsNextVal = objTTDepr.FnXMLToDS(objSeqGen.SetNextValue(strUniqueID, strCurVal, strPurpose, "", strBranchID))
             If dsNextVal.Tables(0).Rows(0)("Changed") <> "0" Then
-                tstr = dsNextVal.Tables(0).Rows(0)("Value")
+                strID = dsNextVal.Tables(0).Rows(0)("Value")
             Else
-                tstr = strCurVal
+                strID = strCurVal
             End If
-            Return tstr
+            Return strID
         Catch
             Throw
         End Try
@@ -2179,17 +2179,17 @@ Public Class OM_BOEntry
     Private Function FnSetAutoNum(ByVal strPurpose As String, ByVal strBranchID As String)
         Try
             Dim dsAutNo, dsSetAutoNo As New DataSet
-            Dim tstr As String
+            Dim strCurVal As String
             dsAutNo = objTTDepr.FnXMLToDS(objSeqGen.GetNextValue(strUnqID, strPurpose, strBranchID))
             If dsAutNo.Tables.Count > 0 Then
                 If dsAutNo.Tables(0).Rows.Count > 0 Then
-                    tstr = dsAutNo.Tables(0).Rows(0)("Value")
-                    dsSetAutoNo = objTTDepr.FnXMLToDS(objSeqGen.SetNextValue(strUnqID, tstr, strPurpose, "", strBranchID))
+                    strCurVal = dsAutNo.Tables(0).Rows(0)("Value")
+                    dsSetAutoNo = objTTDepr.FnXMLToDS(objSeqGen.SetNextValue(strUnqID, strCurVal, strPurpose, "", strBranchID))
                     If dsSetAutoNo.Tables(0).Rows(0)("Changed") = "1" Then
                         FnSetAutoNum = dsSetAutoNo.Tables(0).Rows(0)("Value")
                         Exit Function
                     Else
-                        FnSetAutoNum = tstr
+                        FnSetAutoNum = strCurVal
                         Exit Function
                     End If
                 End If
