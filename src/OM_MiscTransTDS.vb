@@ -143,17 +143,17 @@ Partial Public Class OM_MiscTransTDS
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
 
         Try
-            Dim strTxnNo As String
+            Dim strIBTNo As String
             Dim strBusnDt As String
 
             Dim FlrArr(2) As String
-            Dim VchArr(2) As String
-            Dim RecLock(2) As String
+            Dim ArrRecStat(2) As String
+            Dim ArrIBTRst(2) As String
             Dim DetArr(2) As String
 
-            Dim dsTmp As DataSet
+            Dim dsItemDet As DataSet
 
-            dsTmp = New DataSet
+            dsItemDet = New DataSet
 
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
@@ -196,11 +196,11 @@ Partial Public Class OM_MiscTransTDS
                     ' only.
                     DetArr = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
                     If DetArr(0) = "-1" Then
-                        dsTmp = objTTDepr.FnXMLToDS(DetArr(1))
-                        dsTmp.Tables(0).TableName = "ITEMDET"
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("TxnType") = dsTmp.Tables("ITEMDET").Rows(0).Item("TxnType")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("PrdID") = dsTmp.Tables("ITEMDET").Rows(0).Item("PrdID")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("GlHeadID") = dsTmp.Tables("ITEMDET").Rows(0).Item("GlHeadID")
+                        dsItemDet = objTTDepr.FnXMLToDS(DetArr(1))
+                        dsItemDet.Tables(0).TableName = "ITEMDET"
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("TxnType") = dsItemDet.Tables("ITEMDET").Rows(0).Item("TxnType")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("PrdID") = dsItemDet.Tables("ITEMDET").Rows(0).Item("PrdID")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("GlHeadID") = dsItemDet.Tables("ITEMDET").Rows(0).Item("GlHeadID")
                         FlrArr(0) = "-1"
                         FlrArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
@@ -215,17 +215,17 @@ Partial Public Class OM_MiscTransTDS
                         FlrArr = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If FlrArr(0) = "-1" Then
 
-                            strTxnNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
+                            strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
                             strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
                             With objDAL
-                                RecLock = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnNo, strBusnDt)
-                                If RecLock(0) = "-1" Then
-                                    dsTmp = objTTDepr.FnXMLToDS(RecLock(1))
-                                    dsTmp.Tables(0).TableName = "ITEMDET"
-                                    dsTmp.Tables(0).Columns.Remove("FASTxnID")
-                                    dsTmp.Tables(0).Columns.Remove("BusnDt")
-                                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTmp)
+                                ArrIBTRst = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
+                                If ArrIBTRst(0) = "-1" Then
+                                    dsItemDet = objTTDepr.FnXMLToDS(ArrIBTRst(1))
+                                    dsItemDet.Tables(0).TableName = "ITEMDET"
+                                    dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                                    dsItemDet.Tables(0).Columns.Remove("BusnDt")
+                                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
                                     FlrArr(0) = "-1"
                                     FlrArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                                 Else
@@ -251,14 +251,14 @@ Partial Public Class OM_MiscTransTDS
                 ' Only existing records have a status. The modified-by, modified-date and
                 ' send-to-edit values are copied into the entity collection for display.
                 If strOPRTN <> "N" Then
-                    Dim DsTmp1 As New DataSet
+                    Dim dsRecStat As New DataSet
 
-                    VchArr = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
-                    If VchArr(0) = "-1" Then
-                        DsTmp1 = objTTDepr.FnXMLToDS(VchArr(1))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", DsTmp1.Tables(0).Rows(0).Item("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", DsTmp1.Tables(0).Rows(0).Item("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", DsTmp1.Tables(0).Rows(0).Item("LstModDt"))
+                    ArrRecStat = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
+                    If ArrRecStat(0) = "-1" Then
+                        dsRecStat = objTTDepr.FnXMLToDS(ArrRecStat(1))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0).Item("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0).Item("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0).Item("LstModDt"))
                     End If
                 End If
 
@@ -624,28 +624,28 @@ Partial Public Class OM_MiscTransTDS
 
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
 
-        Dim strFASMsg As String
+        Dim strFASHdr As String
         Dim dsTranDet As DataSet
-        Dim DsTran As DataSet
-        Dim txdelxml As String
-        Dim delxml As String
-        Dim strTranDet As String
-        Dim strOwnHdr As String
-        Dim strRstMsg As String
+        Dim dsTranMst As DataSet
+        Dim strDelXML As String
+        Dim strLdgrDelXML As String
+        Dim strMiscHdr As String
+        Dim strMiscDet As String
+        Dim strLdgrXML As String
         Dim strFASDet As String
         Dim RstErrArr() As String
         Dim strAlrtMsg As String
         Dim FlrArr() As String
-        Dim RecStat() As String
+        Dim ChkApprvArr() As String
 
         Try
             strTxnFlg = "N"
-            DsTran = New DataSet
+            dsTranMst = New DataSet
             dsTranDet = New DataSet
             FlrArr = New String(2) {}
             RstErrArr = New String(2) {}
-            RecStat = New String(2) {}
-            strFASMsg = ""
+            ChkApprvArr = New String(2) {}
+            strFASHdr = ""
             strFASDet = ""
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -657,68 +657,68 @@ Partial Public Class OM_MiscTransTDS
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
             strDispFld = ""
 
-            ' DsTran is a copy of the screen data reduced to the header table. Later code reads it
-            ' as DsTran.Tables(0), so the header must be the only table left after these removals.
+            ' dsTranMst is a copy of the screen data reduced to the header table. Later code reads it
+            ' as dsTranMst.Tables(0), so the header must be the only table left after these removals.
             ' dsTranDet is parsed separately from the grid XML.
-            DsTran = dsOM.Copy()
+            dsTranMst = dsOM.Copy()
             dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"))
-            DsTran.Tables.Remove("INT_tMiscTxnDet")
-            DsTran.Tables.Remove("TBLCONTROLDEF")
-            DsTran.Tables.Remove("TBLCONTROL")
-            DsTran.Tables.Remove("TBLOMTASK")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
 
                 ' When FnChkApprv returns "0", the record is stamped approved by "Auto" and the
                 ' FAS voucher records are built at once. Otherwise it is saved pending with
                 ' SendToEdit "Y", and the second check further down queues it for authorisation.
-                RecStat = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                ChkApprvArr = objUnAuth.FnChkApprv(strUnqID, strMnuID)
 
-                If RecStat(0) = "0" Then
-                    FnAssignToDS(DsTran, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(DsTran, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(DsTran, "APPROVE", "Y")
-                    FnAssignToDS(DsTran, "REJECT", "N")
-                    FnAssignToDS(DsTran, "SENDTOEDIT", "N")
+                If ChkApprvArr(0) = "0" Then
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
 
                     FnInitDSForFAS()
-                    strFASMsg = FnBuildFASRecs(DsTran, dsTranDet)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
                     ' FnBuildFASDet runs before FnBuildMiscTxnHdrDS. For NC and GC its FASTxnID is
                     ' the value from the screen, not the group id drawn later.
-                    strFASDet = FnBuildFASDet(DsTran, dsTranDet)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
                     ' FnAssignToDS ignores empty values, so these two calls only make sure the
                     ' columns exist. Any values already in the header are kept.
-                    FnAssignToDS(DsTran, "LSTAPPRVDBY", "")
-                    FnAssignToDS(DsTran, "LSTAPPRVDDT", "")
-                    FnAssignToDS(DsTran, "APPROVE", "N")
-                    FnAssignToDS(DsTran, "REJECT", "N")
-                    FnAssignToDS(DsTran, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(DsTran, "CRTDBY", strUsrID)
-                FnAssignToDS(DsTran, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
 
             ElseIf strOPRTN = "MC" Then
 
 
-                FnAssignToDS(DsTran, "LSTMODBY", strUsrID)
-                FnAssignToDS(DsTran, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(DsTran, "APPROVE", "N")
-                FnAssignToDS(DsTran, "REJECT", "N")
-                FnAssignToDS(DsTran, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
             ElseIf strOPRTN = "A" Then
 
-                FnAssignToDS(DsTran, "APPROVE", "Y")
-                FnAssignToDS(DsTran, "REJECT", "N")
-                FnAssignToDS(DsTran, "SENDTOEDIT", "N")
-                FnAssignToDS(DsTran, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(DsTran, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                strFASMsg = FnBuildFASRecs(DsTran, dsTranDet)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strFASDet = FnBuildFASDet(DsTran, dsTranDet)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
             End If
 
@@ -727,23 +727,23 @@ Partial Public Class OM_MiscTransTDS
             ' by row index. The tables are recreated first so rows from an earlier call on this
             ' instance do not carry over.
             FnInitializesDS()
-            ' strTranDet receives the MiscTxnHdr XML and strOwnHdr the MiscTxnDet XML. The DAL
-            ' insert, modify, approve and reject calls take them in that order. strRstMsg is the
+            ' strMiscHdr receives the MiscTxnHdr XML and strMiscDet the MiscTxnDet XML. The DAL
+            ' insert, modify, approve and reject calls take them in that order. strLdgrXML is the
             ' concatenated Ledger blocks for the ledger posting.
-            strTranDet = FnBuildMiscTxnHdrDS(DsTran, dsTranDet)
-            strOwnHdr = FnBuildMiscTxnDetDS(DsTran, dsTranDet)
-            strRstMsg = FnBuildHdrDS(DsTran, dsTranDet)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             ' Sequence numbers for the group id, TxnIDs and BRDIDs are drawn by the build calls
             ' above, before this transaction begins.
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                FlrArr = objDAL.FnInsertMiscTran(strUnqID, strTranDet, strOwnHdr, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                FlrArr = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If FlrArr(0) = "-1" Then
 
                     If strOPRTN = "NC" Then
-                        FnInsertOffiNoteAttch(strTranDet, strMnuID, AllowOverride)
+                        FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                     End If
 
                     ' The key is rebuilt with the newly drawn group id. It has the form
@@ -764,7 +764,7 @@ Partial Public Class OM_MiscTransTDS
 
 
                     objILP.ScrXmlCaption = XMLCaption
-                    FlrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strRstMsg, "", strFASMsg, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
+                    FlrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
 
                     ' For GC the draft is removed only after a successful posting. If the draft
                     ' delete fails, P027 is added and the "0" result rolls the whole transaction
@@ -790,24 +790,24 @@ Partial Public Class OM_MiscTransTDS
                 ' to parse them, and FnBuildDelXMl turns them into ledger blocks marked "WH" for
                 ' the ledger call.
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
-                    txdelxml = ""
-                    delxml = ""
+                    strDelXML = ""
+                    strLdgrDelXML = ""
                 Else
-                    txdelxml = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    delxml = FnBuildDelXMl(DsTran, objTTDepr.FnXMLToDS(txdelxml))
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                FlrArr = objDAL.FnModifyMiscTran(strUnqID, strTranDet, strOwnHdr, txdelxml, strMnuID, strOPRTN, strLang, Xmlstr)
+                FlrArr = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If FlrArr(0) = "-1" Then
 
                     StrErrMsg = FlrArr(1)
                     If strOPRTN = "MC" Then
-                        FnInsertOffiNoteAttch(strTranDet, strMnuID, AllowOverride)
+                        FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                     End If
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    FlrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strRstMsg, delxml, strFASMsg, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
+                    FlrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
 
                     If FlrArr(0) <> "-1" Then
                         StrErrMsg = FlrArr(1)
@@ -825,14 +825,14 @@ Partial Public Class OM_MiscTransTDS
                 ' as it was.
                 RstErrArr = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If RstErrArr(0) = "-1" Then
-                    FlrArr = objDAL.FnRejectMiscTran(strUnqID, strTranDet, strOwnHdr, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    FlrArr = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = FlrArr(1)
                 End If
 
             ElseIf strOPRTN = "A" Then
                 strMsgs = ""
 
-                txdelxml = ""
+                strDelXML = ""
                 With objUnAuth
 
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -846,15 +846,15 @@ Partial Public Class OM_MiscTransTDS
                     If FlrArr(0) = "1" Then
 
                         If strOPRTN = "A" Then
-                            FnInsertOffiNoteAttch(strTranDet, strMnuID, AllowOverride)
+                            FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                         End If
 
-                        FlrArr = objDAL.FnApproveMiscTran(strUnqID, strTranDet, strOwnHdr, txdelxml, strMnuID, strOPRTN, strLang, Xmlstr)
+                        FlrArr = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                         If FlrArr(0) = "-1" Then
                             StrErrMsg = FlrArr(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            FlrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strRstMsg, "", strFASMsg, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
+                            FlrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                         End If
 
                         If FlrArr(0) = "-1" Then
@@ -951,12 +951,12 @@ Partial Public Class OM_MiscTransTDS
 
         Try
 
-            Dim drDS As DataRow
+            Dim dtrMiscHdr As DataRow
             Dim DsTmpParam1 As New DataSet
-            Dim DsTmpParam As New DataSet
+            Dim dsKeyDet As New DataSet
 
-            drDS = dsMiscHdr.Tables("MiscTxnHdr").NewRow
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drDS)
+            dtrMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(dtrMiscHdr)
 
             ' NC and GC draw a fresh group id from the "IGRP" sequence of this branch. MC, A and R
             ' reuse the record's FASTxnID, so the group id and FASTxnID stay equal for the life of
@@ -966,7 +966,7 @@ Partial Public Class OM_MiscTransTDS
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
 
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                DsTmpParam = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
 
@@ -1024,46 +1024,46 @@ Partial Public Class OM_MiscTransTDS
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
 
-            Dim dsTemp As New DataSet
+            Dim dsOprnDS As New DataSet
             Dim dsOprtn As New DataSet
-            Dim drDS As DataRow
-            Dim strFASPrdType As String
+            Dim dtrMiscDet As DataRow
+            Dim strPrdType As String
             Dim i As Integer
             Dim X As Integer
-            Dim intInsGrpID As Integer
-            Dim delds As New DataSet
-            Dim strlbTransInfo As String
+            Dim intMaxSlNo As Integer
+            Dim dsDelRows As New DataSet
+            Dim strTxnType As String
             Dim strProductID As String
             Dim strGlHead As String
-            Dim strOprtngType As String
+            Dim strOprtnID As String
 
             ' The next serial starts above the highest TxnInsGrpSlNo found in the grid and in the
             ' deleted rows, so a new row never reuses a deleted row's number. Example: grid
             ' serials 1, 3 and blank, deleted serial 4. The maximum is 4 and the blank row gets 5.
-            intInsGrpID = 0
+            intMaxSlNo = 0
             For X = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 If Trim(dsTranDet.Tables(0).Rows(X).Item("TxnInsGrpSlNo")) <> "" Then
-                    If CInt(dsTranDet.Tables(0).Rows(X).Item("TxnInsGrpSlNo")) > intInsGrpID Then intInsGrpID = CInt(dsTranDet.Tables(0).Rows(X).Item("TxnInsGrpSlNo"))
+                    If CInt(dsTranDet.Tables(0).Rows(X).Item("TxnInsGrpSlNo")) > intMaxSlNo Then intMaxSlNo = CInt(dsTranDet.Tables(0).Rows(X).Item("TxnInsGrpSlNo"))
                 End If
             Next
             X = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
 
-                delds = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>")
 
-                For X = 0 To delds.Tables(0).Rows.Count - 1
-                    If CInt(delds.Tables(0).Rows(X).Item("TxnInsGrpSlNo")) > intInsGrpID Then intInsGrpID = CInt(delds.Tables(0).Rows(X).Item("TxnInsGrpSlNo"))
+                For X = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(X).Item("TxnInsGrpSlNo")) > intMaxSlNo Then intMaxSlNo = CInt(dsDelRows.Tables(0).Rows(X).Item("TxnInsGrpSlNo"))
                 Next
             End If
             ' intFinVal keeps the maximum before any blank rows are numbered (4 in the example).
             ' FnBuildHdrDS starts its own line counter from it.
-            intFinVal = intInsGrpID
+            intFinVal = intMaxSlNo
             For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                drDS = dsMiscDet.Tables("MiscTxnDet").NewRow
-                dsMiscDet.Tables("MiscTxnDet").Rows.Add(drDS)
+                dtrMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow
+                dsMiscDet.Tables("MiscTxnDet").Rows.Add(dtrMiscDet)
                 strProductID = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGlHead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                strlbTransInfo = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
 
                 ' Only the first row may supply its operation id through BOID. It then takes the
@@ -1071,37 +1071,37 @@ Partial Public Class OM_MiscTransTDS
                 ' PrdType. Every other row looks up its operation id by TxnType.
                 If i = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) <> "" Then
-                        strOprtngType = dsTranDet.Tables(0).Rows(i).Item("BOID")
+                        strOprtnID = dsTranDet.Tables(0).Rows(i).Item("BOID")
                         dsOprtn = objDAL.FnFetchOprId(strUnqID, "TDS Credit", strProductID)
                     ElseIf dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                         dsOprtn = objDAL.FnFetchOprId(strUnqID, "TDS Credit", strProductID)
-                        strOprtngType = dsOprtn.Tables(0).Rows(0).Item("OprtnId")
+                        strOprtnID = dsOprtn.Tables(0).Rows(0).Item("OprtnId")
 
                     Else
                         dsOprtn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strProductID)
-                        strOprtngType = dsOprtn.Tables(0).Rows(0).Item("OprtnId")
+                        strOprtnID = dsOprtn.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                         dsOprtn = objDAL.FnFetchOprId(strUnqID, "TDS Credit", strProductID)
-                        strOprtngType = dsOprtn.Tables(0).Rows(0).Item("OprtnId")
+                        strOprtnID = dsOprtn.Tables(0).Rows(0).Item("OprtnId")
                     Else
                         dsOprtn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strProductID)
-                        strOprtngType = dsOprtn.Tables(0).Rows(0).Item("OprtnId")
+                        strOprtnID = dsOprtn.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
 
-                strFASPrdType = dsOprtn.Tables(1).Rows(0).Item("PrdType")
-                dsTemp = objDAL.FnFetchBusnsOprtnDet(strUnqID, strProductID, strGlHead, IIf(strlbTransInfo = "Debit", "D", "C"), strOprtngType, strOptnTypeID)
+                strPrdType = dsOprtn.Tables(1).Rows(0).Item("PrdType")
+                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strProductID, strGlHead, IIf(strTxnType = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(i)
 
                     ' A blank serial is written back into dsTranDet as well as dsMiscDet.
                     ' FnBuildHdrDS and the saved TranDet_GrdXml then see the same number.
                     If Trim(dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")) = "" Then
-                        .Item("TxnInsGrpSlNo") = intInsGrpID + 1
-                        dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo") = intInsGrpID + 1
-                        intInsGrpID = intInsGrpID + 1
+                        .Item("TxnInsGrpSlNo") = intMaxSlNo + 1
+                        dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo") = intMaxSlNo + 1
+                        intMaxSlNo = intMaxSlNo + 1
                     Else
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
                     End If
@@ -1109,7 +1109,7 @@ Partial Public Class OM_MiscTransTDS
                     ' type plus "TXN" for this branch. It is written back to the grid so the
                     ' ledger rows built later use the same TxnID.
                     If Trim(dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")) = "" Then
-                        dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr") = FnSetAutoNum(strFASPrdType + "TXN", strBrId)
+                        dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr") = FnSetAutoNum(strPrdType + "TXN", strBrId)
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
                     Else
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
@@ -1127,10 +1127,10 @@ Partial Public Class OM_MiscTransTDS
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
-                    .Item("OprID") = strOprtngType
-                    .Item("OptnType") = dsTemp.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OprID") = strOprtnID
+                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-                    .Item("OptnID") = dsTemp.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i).Item("DrAmt"), dsTranDet.Tables(0).Rows(i).Item("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(i).Item("TxnCyID")
@@ -1164,14 +1164,14 @@ Partial Public Class OM_MiscTransTDS
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
         Try
-            Dim dscurdt As DataSet
-            Dim drDS As DataRow
-            Dim drOwnHdrDS As DataRow
-            Dim strOprtngType As String
-            Dim DsTmpOprnID As DataSet
-            Dim DsTmpOprnType As DataSet
-            Dim DsTmp As DataSet
-            Dim DsTmpParam As DataSet
+            Dim dsOprnDS As DataSet
+            Dim dtrOwnDet As DataRow
+            Dim dtrOwnHdr As DataRow
+            Dim strOprID As String
+            Dim dsCrOprID As DataSet
+            Dim dsDrOprID As DataSet
+            Dim dsCrOprnID As DataSet
+            Dim dsDrOprnID As DataSet
             Dim Flag As Integer
             Dim lineNo As Integer
             Dim strPrdID As String
@@ -1181,13 +1181,13 @@ Partial Public Class OM_MiscTransTDS
 
             Flag = 0
 
-            DsTmpOprnType = New DataSet
-            DsTmpOprnID = New DataSet
-            DsTmp = New DataSet
-            DsTmpParam = New DataSet
-            dscurdt = New DataSet
-            Dim build As String
-            Dim stru As String
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
+            dsOprnDS = New DataSet
+            Dim strLdgrXML As String
+            Dim strResult As String
 
             ' lineNo continues from intFinVal, the highest serial in use before new rows were
             ' numbered.
@@ -1200,15 +1200,15 @@ Partial Public Class OM_MiscTransTDS
             For iValue = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
 
-                drOwnHdrDS = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drOwnHdrDS)
-                DsTmpOprnID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
-                DsTmpOprnType = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
-                DsTmp = objDAL.FnFetchOprnId(strUnqID, "TDS Credit")
-                DsTmpParam = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = DsTmpOprnID.Tables(1).Rows(0).Item("PrdType")
+                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "TDS Credit")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
-                With drOwnHdrDS
+                With dtrOwnHdr
                     .Item("BrID") = dsTranDet.Tables(0).Rows(iValue).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(iValue).Item("PrdID")
                     .Item("AcctID") = dsTranDet.Tables(0).Rows(iValue).Item("AcctID")
@@ -1224,7 +1224,7 @@ Partial Public Class OM_MiscTransTDS
                         .Item("OprType") = "TDS Credit"
 
                         If Trim(dsTranDet.Tables(0).Rows(iValue).Item("BOID")) = "" Then
-                            .Item("OprID") = DsTmpOprnID.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(iValue).Item("BOID")
                         End If
@@ -1233,7 +1233,7 @@ Partial Public Class OM_MiscTransTDS
                         .Item("OprType") = "MISCTRANDR"
 
                         If Trim(dsTranDet.Tables(0).Rows(iValue).Item("BOID")) = "" Then
-                            .Item("OprID") = DsTmpOprnType.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(iValue).Item("BOID")
                         End If
@@ -1306,25 +1306,25 @@ Partial Public Class OM_MiscTransTDS
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
 
-                build = build + "<Ledger>" + "<NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML + "<Ledger>" + "<NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
-                drDS = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(drDS)
+                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
                 strPrdID = dsTranDet.Tables(0).Rows(iValue).Item("PrdID")
                 strGlHeadDet = dsTranDet.Tables(0).Rows(iValue).Item("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(iValue).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(iValue).Item("OptnTypeID")
-                strOprtngType = drOwnHdrDS.Item("OprID")
+                strOprID = dtrOwnHdr.Item("OprID")
 
-                dscurdt = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadDet, IIf(strTxnType = "Debit", "D", "C"), strOprtngType, strOptnTypeID)
-                With drDS
+                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadDet, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                With dtrOwnDet
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dscurdt.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(iValue).Item("OptnTypeID")
-                    .Item("OptnName") = dscurdt.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(iValue).Item("GLHeadID")
-                    .Item("SetlmntID") = dscurdt.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dscurdt.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(iValue).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(iValue).Item("DrAmt"), dsTranDet.Tables(0).Rows(iValue).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(iValue).Item("TxnID")
 
@@ -1355,14 +1355,14 @@ Partial Public Class OM_MiscTransTDS
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
 
                         ElseIf strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = DsTmpParam.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = DsTmp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     ElseIf strTxnType = "Credit" Then
-                        .Item("ContraOprtnID") = DsTmpParam.Tables(0).Rows(0).Item("OprtnId")
+                        .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        .Item("ContraOprtnID") = DsTmp.Tables(0).Rows(0).Item("OprtnId")
+                        .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                     End If
 
                     .Item("TxnBrID") = ""
@@ -1393,8 +1393,8 @@ Partial Public Class OM_MiscTransTDS
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                build = build + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                build = build + "</NewDataSet>" + "</Ledger>"
+                strLdgrXML = strLdgrXML + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML + "</NewDataSet>" + "</Ledger>"
                 ' dsOwnHdr and dsOwnDet hold one row at a time. Each grid row is serialised into
                 ' its own Ledger block and then removed, so Rows(0) is always the current grid
                 ' row. For two grid rows the result is two consecutive
@@ -1404,10 +1404,10 @@ Partial Public Class OM_MiscTransTDS
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
                 Flag = Flag + 1
             Next
-            ' With no detail rows, build is never assigned and the function returns Nothing rather
+            ' With no detail rows, strLdgrXML is never assigned and the function returns Nothing rather
             ' than an empty string.
-            stru = build
-            FnBuildHdrDS = stru
+            strResult = strLdgrXML
+            FnBuildHdrDS = strResult
         Catch ex As Exception
             Throw
         End Try
@@ -1424,15 +1424,15 @@ Partial Public Class OM_MiscTransTDS
 
         Try
 
-            Dim dscurdt As DataSet
-            Dim drDS As DataRow
-            Dim drOwnHdrDS As DataRow
-            Dim strOprtngType As String
+            Dim dsOprnDS As DataSet
+            Dim dtrOwnDet As DataRow
+            Dim dtrOwnHdr As DataRow
+            Dim strOprID As String
             Dim dsTemp As DataSet
-            Dim DsTmpOprnID As DataSet
-            Dim DsTmpOprnType As DataSet
-            Dim DsTmp As DataSet
-            Dim DsTmpParam As DataSet
+            Dim dsCrOprID As DataSet
+            Dim dsDrOprID As DataSet
+            Dim dsCrOprnID As DataSet
+            Dim dsDrOprnID As DataSet
             Dim Flag As Integer
             Dim strPrdID As String
             Dim strGlHeadDet As String
@@ -1442,25 +1442,25 @@ Partial Public Class OM_MiscTransTDS
             Flag = 0
 
             dsTemp = New DataSet
-            DsTmpOprnType = New DataSet
-            DsTmpOprnID = New DataSet
-            DsTmp = New DataSet
-            DsTmpParam = New DataSet
-            dscurdt = New DataSet
-            Dim build As String
-            Dim stru As String
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
+            dsOprnDS = New DataSet
+            Dim strLdgrDelXML As String
+            Dim strResult As String
 
             For iValue As Integer = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                drOwnHdrDS = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drOwnHdrDS)
-                DsTmpOprnID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
-                DsTmpOprnType = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
-                DsTmp = objDAL.FnFetchOprnId(strUnqID, "TDS Credit")
-                DsTmpParam = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = DsTmpOprnID.Tables(1).Rows(0).Item("PrdType")
+                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "TDS Credit")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
 
-                With drOwnHdrDS
+                With dtrOwnHdr
                     .Item("BrID") = dsTranDet.Tables(0).Rows(iValue).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(iValue).Item("PrdID")
                     .Item("AcctID") = dsTranDet.Tables(0).Rows(iValue).Item("AcctID")
@@ -1474,7 +1474,7 @@ Partial Public Class OM_MiscTransTDS
                         .Item("OprType") = "TDS Credit"
 
                         If Trim(dsTranDet.Tables(0).Rows(iValue).Item("BOID")) = "" Then
-                            .Item("OprID") = DsTmpOprnID.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(iValue).Item("BOID")
                         End If
@@ -1482,7 +1482,7 @@ Partial Public Class OM_MiscTransTDS
                         .Item("OprType") = "MISCTRANDR"
 
                         If Trim(dsTranDet.Tables(0).Rows(iValue).Item("BOID")) = "" Then
-                            .Item("OprID") = DsTmpOprnType.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(iValue).Item("BOID")
                         End If
@@ -1503,26 +1503,26 @@ Partial Public Class OM_MiscTransTDS
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
 
-                build = build + "<Ledger>" + "<NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML + "<Ledger>" + "<NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
-                drDS = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(drDS)
+                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
                 strPrdID = dsTranDet.Tables(0).Rows(iValue).Item("PrdID")
                 strGlHeadDet = dsTranDet.Tables(0).Rows(iValue).Item("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(iValue).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(iValue).Item("OptnTypeID")
-                strOprtngType = drOwnHdrDS.Item("OprID")
+                strOprID = dtrOwnHdr.Item("OprID")
 
-                dscurdt = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadDet, IIf(strTxnType = "Debit", "D", "C"), strOprtngType, strOptnTypeID)
-                With drDS
+                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadDet, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                With dtrOwnDet
 
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dscurdt.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(iValue).Item("OptnTypeID")
-                    .Item("OptnName") = dscurdt.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = dscurdt.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = dscurdt.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dscurdt.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(iValue).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(iValue).Item("DrAmt"), dsTranDet.Tables(0).Rows(iValue).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(iValue).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1533,14 +1533,14 @@ Partial Public Class OM_MiscTransTDS
                         If iValue <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = DsTmpParam.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = DsTmp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     ElseIf strTxnType = "Credit" Then
-                        .Item("ContraOprtnID") = DsTmpParam.Tables(0).Rows(0).Item("OprtnId")
+                        .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        .Item("ContraOprtnID") = DsTmp.Tables(0).Rows(0).Item("OprtnId")
+                        .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                     End If
 
                     .Item("TxnBrID") = ""
@@ -1565,15 +1565,15 @@ Partial Public Class OM_MiscTransTDS
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                build = build + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                build = build + "</NewDataSet>" + "</Ledger>"
+                strLdgrDelXML = strLdgrDelXML + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML + "</NewDataSet>" + "</Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
                 Flag = Flag + 1
 
             Next
-            stru = build
-            FnBuildDelXMl = stru
+            strResult = strLdgrDelXML
+            FnBuildDelXMl = strResult
         Catch ex As Exception
             Throw
         End Try
@@ -1880,12 +1880,12 @@ Partial Public Class OM_MiscTransTDS
         Dim Dts As DataSet
         Dim FlrArr(3) As String
         Dim RepayArr(2) As String
-        Dim RepDatafle As String = ""
-        Dim ArrStrBrId() As String
+        Dim strRptURL As String = ""
+        Dim ArrStrParamTbl() As String
         Dim ArrStrParameterName() As String
-        Dim ArrStrControl() As String
+        Dim ArrStrParamFld() As String
         Dim strAcctBrId As String
-        Dim strRptFrmlParamVal As String
+        Dim strReceiptNo As String
         Dim strValStr As String
 
         dsTmp = New DataSet
@@ -1960,22 +1960,22 @@ Partial Public Class OM_MiscTransTDS
 
                     dsTmp = objTTDepr.FnXMLToDS(ScreenValidationMsg(1))
                     ArrStrParameterName = New String(dsTmp.Tables(0).Rows.Count - 1) {}
-                    ArrStrControl = New String(dsTmp.Tables(0).Rows.Count - 1) {}
-                    ArrStrBrId = New String(dsTmp.Tables(0).Rows.Count - 1) {}
+                    ArrStrParamFld = New String(dsTmp.Tables(0).Rows.Count - 1) {}
+                    ArrStrParamTbl = New String(dsTmp.Tables(0).Rows.Count - 1) {}
 
 
                     For i As Integer = 0 To dsTmp.Tables(0).Rows.Count - 1
                         ArrStrParameterName(i) = dsTmp.Tables(0).Rows(i).Item("ParameterName")
-                        ArrStrBrId(i) = dsTmp.Tables(0).Rows(i).Item("ParamTblName")
-                        ArrStrControl(i) = dsTmp.Tables(0).Rows(i).Item("ParameterField")
+                        ArrStrParamTbl(i) = dsTmp.Tables(0).Rows(i).Item("ParamTblName")
+                        ArrStrParamFld(i) = dsTmp.Tables(0).Rows(i).Item("ParameterField")
                         strPrintVal = dsTmp.Tables(0).Rows(i).Item("ParamSection")
                         ' ParamSection selects the source of each parameter. "D" reads a field of
                         ' dsTranPrm, "H" an entity value, "X" strValStr, and "V" the stored
                         ' ParamValue. The result has the form "Name=Value".
                         If strPrintVal = "D" Then
-                            ArrStrParameterName(i) = ArrStrParameterName(i) + "=" + FnGetFldValues(dsTranPrm, ArrStrBrId(i), ArrStrControl(i))
+                            ArrStrParameterName(i) = ArrStrParameterName(i) + "=" + FnGetFldValues(dsTranPrm, ArrStrParamTbl(i), ArrStrParamFld(i))
                         ElseIf strPrintVal = "H" Then
-                            ArrStrParameterName(i) = ArrStrParameterName(i) + "=" + objBSyGen.FnRtnEntColValue(ColnEntVar, ArrStrControl(i))
+                            ArrStrParameterName(i) = ArrStrParameterName(i) + "=" + objBSyGen.FnRtnEntColValue(ColnEntVar, ArrStrParamFld(i))
                         ElseIf strPrintVal = "X" Then
                             ArrStrParameterName(i) = ArrStrParameterName(i) + "=" + strValStr
                         ElseIf strPrintVal = "V" Then
@@ -1986,11 +1986,11 @@ Partial Public Class OM_MiscTransTDS
                     ' The connection is closed before the report is rendered, and the Finally
                     ' block closes it again.
                     objTxn.FuncCloseConnection(strUnqID)
-                    RepDatafle = objViewReport.ViewReport(strUnqID, strRptVchCode, strUsrID, ArrStrParameterName)
+                    strRptURL = objViewReport.ViewReport(strUnqID, strRptVchCode, strUsrID, ArrStrParameterName)
                     ScreenValidationMsg(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = RepDatafle
-                    strRptFrmlParamVal = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " + strRptFrmlParamVal)
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strRptURL
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " + strReceiptNo)
                     ScreenValidationMsg(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                 Else
@@ -2045,16 +2045,16 @@ Partial Public Class OM_MiscTransTDS
     ''' </summary>
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
 
-        Dim dsTmp As DataSet
-        Dim strVchNo As String
-        Dim strTxnNo As String
+        Dim dsItemDet As DataSet
+        Dim strTransID As String
+        Dim strIBTNo As String
         Dim strBusnDt As String
-        Dim strInsGrpID As String
+        Dim strFASTxnID As String
 
         Try
             Dim FetchArr(2) As String
-            Dim RecStat(2) As String
-            dsTmp = New DataSet
+            Dim ArrRetVal(2) As String
+            dsItemDet = New DataSet
 
             With objDAL
 
@@ -2065,67 +2065,67 @@ Partial Public Class OM_MiscTransTDS
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") = "0"
                 End If
 
-                strTxnNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-                strInsGrpID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+                strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
+                strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                 strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
-                RecStat = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strInsGrpID, strVchNo, strBusnDt, "0")
+                ArrRetVal = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strTransID, strBusnDt, "0")
 
-                If RecStat(0) = "-1" Then
+                If ArrRetVal(0) = "-1" Then
                     If strOPRTN = "V" Then
-                        dsTmp = objTTDepr.FnXMLToDS(RecStat(1))
-                        dsTmp.Tables(0).TableName = "ITEMDET"
-                        dsTmp.Tables(0).Columns.Remove("FASTxnID")
-                        dsTmp.Tables(0).Columns.Remove("BusnDt")
-                        dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTmp)
+                        dsItemDet = objTTDepr.FnXMLToDS(ArrRetVal(1))
+                        dsItemDet.Tables(0).TableName = "ITEMDET"
+                        dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                        dsItemDet.Tables(0).Columns.Remove("BusnDt")
+                        dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
 
-                        strScrMVal = strTxnNo + "|" + strInsGrpID + "|" + strBusnDt
+                        strScrMVal = strIBTNo + "|" + strFASTxnID + "|" + strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
 
-                        RecStat(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                    ElseIf strOPRTN = "M" And RecStat(0) = "-1" Then
+                        ArrRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    ElseIf strOPRTN = "M" And ArrRetVal(0) = "-1" Then
                         'Fetch from unAuthorised Table
 
-                        strScrMVal = strTxnNo + "|" + strInsGrpID + "|" + strBusnDt
+                        strScrMVal = strIBTNo + "|" + strFASTxnID + "|" + strBusnDt
 
                         ' The pending copy is found by the key "IBTNo|FASTxnID|BusnDt".
-                        RecStat = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
+                        ArrRetVal = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
-                        If RecStat(0) = "-1" Then
+                        If ArrRetVal(0) = "-1" Then
 
-                            RecStat = FnChkRtnDS(objTTDepr.FnXMLToDS(RecStat(1)), XMLstr)
+                            ArrRetVal = FnChkRtnDS(objTTDepr.FnXMLToDS(ArrRetVal(1)), XMLstr)
                         End If
 
                     Else
 
-                        RecStat(0) = "0"
+                        ArrRetVal(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V038", "VALIDATIONS", objTTDepr.FNReadResource("V038", strLang, "MSG"))
-                        RecStat(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                        RecStat(2) = "0"
+                        ArrRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                        ArrRetVal(2) = "0"
                     End If
-                ElseIf strOPRTN = "M" And RecStat(0) = "0" Then
+                ElseIf strOPRTN = "M" And ArrRetVal(0) = "0" Then
                     'Fetch from UnAuthorised Table
 
-                    strScrMVal = strTxnNo + "|" + strInsGrpID + "|" + strBusnDt
-                    RecStat = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
+                    strScrMVal = strIBTNo + "|" + strFASTxnID + "|" + strBusnDt
+                    ArrRetVal = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
-                    If RecStat(0) = "-1" Then
+                    If ArrRetVal(0) = "-1" Then
 
-                        RecStat = FnChkRtnDS(objTTDepr.FnXMLToDS(RecStat(1)), XMLstr)
+                        ArrRetVal = FnChkRtnDS(objTTDepr.FnXMLToDS(ArrRetVal(1)), XMLstr)
                     End If
                 End If
 
                 'showing the message of Modified by and Modified Date
-                If RecStat(0) = "-1" Then
+                If ArrRetVal(0) = "-1" Then
                     FetchArr(0) = "-1"
-                    FetchArr(1) = RecStat(1)
-                ElseIf RecStat(0) = "6" Then
+                    FetchArr(1) = ArrRetVal(1)
+                ElseIf ArrRetVal(0) = "6" Then
                     FetchArr(0) = "0"
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P009", "Validations", objTTDepr.FNReadResource("P009", strLang, "MSG"))
                     FetchArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-                ElseIf RecStat(2) = "0" Then
+                ElseIf ArrRetVal(2) = "0" Then
                     FetchArr(0) = "0"
-                    FetchArr(1) = RecStat(1)
+                    FetchArr(1) = ArrRetVal(1)
                 Else
                     FetchArr(0) = "0"
                     If strOPRTN = "V" Then
@@ -2164,7 +2164,7 @@ Partial Public Class OM_MiscTransTDS
         Dim dsTmp, dsHdr As DataSet
 
         Try
-            Dim ArrRecStat(2) As String
+            Dim ArrFetchRst(2) As String
             Dim ArrRetVal(2) As String
 
             dsHdr = New DataSet
@@ -2182,25 +2182,25 @@ Partial Public Class OM_MiscTransTDS
 
                 If strOPRTN = "G" Then
 
-                    ArrRecStat = objDrafts.FnGetDraft(strUnqID, strKeyID)
-                    If ArrRecStat(0) = "-1" Then
-                        ArrRecStat = FnChkRtnDS(objTTDepr.FnXMLToDS(ArrRecStat(1)), XMLstr, strOPRTN)
+                    ArrFetchRst = objDrafts.FnGetDraft(strUnqID, strKeyID)
+                    If ArrFetchRst(0) = "-1" Then
+                        ArrFetchRst = FnChkRtnDS(objTTDepr.FnXMLToDS(ArrFetchRst(1)), XMLstr, strOPRTN)
                     End If
                 ElseIf strOPRTN = "U" Then
-                    ArrRecStat = objUnAuth.FnGETUnAuth(strUnqID, strKeyID)
-                    If ArrRecStat(0) = "-1" Then
-                        ArrRecStat = FnChkRtnDS(objTTDepr.FnXMLToDS(ArrRecStat(1)), XMLstr, strOPRTN)
+                    ArrFetchRst = objUnAuth.FnGETUnAuth(strUnqID, strKeyID)
+                    If ArrFetchRst(0) = "-1" Then
+                        ArrFetchRst = FnChkRtnDS(objTTDepr.FnXMLToDS(ArrFetchRst(1)), XMLstr, strOPRTN)
                     End If
 
                 ElseIf strOPRTN = "H" Then
                 End If
             Else
-                ArrRecStat(0) = "0"
-                ArrRecStat(1) = XMLstr
+                ArrFetchRst(0) = "0"
+                ArrFetchRst(1) = XMLstr
             End If
 
 
-            If ArrRecStat(0) <> "-1" Then
+            If ArrFetchRst(0) <> "-1" Then
                 If strOPRTN = "G" Then
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "Err012", "Error", objTTDepr.FNReadResource("Err012", strLang, "MSG"))
                 ElseIf strOPRTN = "H" Then
@@ -2208,10 +2208,10 @@ Partial Public Class OM_MiscTransTDS
                 ElseIf strOPRTN = "U" Then
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "Err011", "Error", objTTDepr.FNReadResource("Err011", strLang, "MSG"))
                 End If
-                ArrRecStat(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                ArrFetchRst(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
 
-            Return ArrRecStat
+            Return ArrFetchRst
         Catch ex As Exception
             Throw
         End Try
