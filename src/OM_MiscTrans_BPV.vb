@@ -628,18 +628,18 @@ Public Class OM_MiscTrans_BPV
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Try
             strTxnFlg = "N"
-            Dim strAVBDDelXML As String
-            Dim strVLTDDelXML As String
-            Dim strCD9XML As String
-            Dim strCHPXML As String
-            Dim strVLTDXML As String
-            Dim CopyDS As DataSet = New DataSet
+            Dim strLdgrDelXML As String
+            Dim strDelXML As String
+            Dim strMiscHdr As String
+            Dim strMiscDet As String
+            Dim strLdgrXML As String
+            Dim dsTranMst As DataSet = New DataSet
             Dim dsTranDet As New DataSet
             Dim ArrStr(2) As String
             Dim ArrStrRetVal(2) As String
             Dim ArrStrChk(2) As String
-            Dim strXML As String = ""
-            Dim strAVBDXML As String = ""
+            Dim strFASHdr As String = ""
+            Dim strFASDet As String = ""
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
@@ -648,18 +648,18 @@ Public Class OM_MiscTrans_BPV
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
             strDispFld = ""
-            ' After these removals CopyDS is read by the builders as Tables(0).Rows(0) for the
+            ' After these removals dsTranMst is read by the builders as Tables(0).Rows(0) for the
             ' header. dsOM must therefore hold no tables other than these four and the header, or
             ' that index would point elsewhere.
-            CopyDS = dsOM.Copy
+            dsTranMst = dsOM.Copy
             ' dsTranDet holds the grid lines. The builders receive it as a reference, so the
             ' serials and IDs they fill in land in these rows and are sent back to the screen in
             ' TranDet_GrdXml.
             dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"))
-            CopyDS.Tables.Remove("INT_tMiscTxnDet")
-            CopyDS.Tables.Remove("TBLCONTROLDEF")
-            CopyDS.Tables.Remove("TBLCONTROL")
-            CopyDS.Tables.Remove("TBLOMTASK")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' When FnChkApprv returns "0", the voucher is stamped as approved by "Auto" at
@@ -667,45 +667,45 @@ Public Class OM_MiscTrans_BPV
                 ' SendToEdit "Y" and is queued for authorisation after the insert.
                 ArrStrChk = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If ArrStrChk(0) = "0" Then
-                    FnAssignToDS(CopyDS, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(CopyDS, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(CopyDS, "APPROVE", "Y")
-                    FnAssignToDS(CopyDS, "REJECT", "N")
-                    FnAssignToDS(CopyDS, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     ' Each Init call empties the data set the next builder fills. The builders
                     ' address rows by index from 0, so skipping an Init would mix in rows from an
                     ' earlier call on this instance.
                     FnInitDSForFAS()
-                    strXML = FnBuildFASRecs(CopyDS, dsTranDet)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    strAVBDXML = FnBuildFASDet(CopyDS, dsTranDet)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
                     ' FnAssignToDS ignores empty values, so these two calls only make sure the
                     ' columns exist. The rows keep whatever they already held for them.
-                    FnAssignToDS(CopyDS, "LSTAPPRVDBY", "")
-                    FnAssignToDS(CopyDS, "LSTAPPRVDDT", "")
-                    FnAssignToDS(CopyDS, "APPROVE", "N")
-                    FnAssignToDS(CopyDS, "REJECT", "N")
-                    FnAssignToDS(CopyDS, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(CopyDS, "CRTDBY", strUsrID)
-                FnAssignToDS(CopyDS, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
             ElseIf strOPRTN = "MC" Then
-                FnAssignToDS(CopyDS, "LSTMODBY", strUsrID)
-                FnAssignToDS(CopyDS, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(CopyDS, "APPROVE", "N")
-                FnAssignToDS(CopyDS, "REJECT", "N")
-                FnAssignToDS(CopyDS, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
             ElseIf strOPRTN = "A" Then
-                FnAssignToDS(CopyDS, "APPROVE", "Y")
-                FnAssignToDS(CopyDS, "REJECT", "N")
-                FnAssignToDS(CopyDS, "SENDTOEDIT", "N")
-                FnAssignToDS(CopyDS, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(CopyDS, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                strXML = FnBuildFASRecs(CopyDS, dsTranDet)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strAVBDXML = FnBuildFASDet(CopyDS, dsTranDet)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
 
             ' Clears the header, detail and ledger data sets before building. FnBuildHdrDS adds a
@@ -715,18 +715,18 @@ Public Class OM_MiscTrans_BPV
 
             ' Must run first. It sets strIGrp, drawing a new IGRP number for NC and GC, and every
             ' later builder writes that value as FASTxnID or InsGrpID.
-            strCD9XML = FnBuildMiscTxnHdrDS(CopyDS, dsTranDet)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
             ' Must run before FnBuildHdrDS. It sets intFinVal and the TxnID of each MiscTxnDet
             ' row, and the ledger rows copy those by row index.
-            strCHPXML = FnBuildMiscTxnDetDS(CopyDS, dsTranDet)
-            strVLTDXML = FnBuildHdrDS(CopyDS, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' The transaction starts only after all XML is built. Sequence numbers drawn by
                 ' the builders are taken before it begins.
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                ArrStr = objDAL.FnInsertMiscTran(strUnqID, strCD9XML, strCHPXML, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                ArrStr = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If ArrStr(0) = "-1" Then
                     ' The queue key is rebuilt with the newly drawn ID in place of the screen's
                     ' FASTxnID "0", so later approve and delete calls find this entry. The header
@@ -748,9 +748,9 @@ Public Class OM_MiscTrans_BPV
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs)
                     objILP.ScrXmlCaption = XMLCaption
-                    ' Posts to the branch ledgers inside the same transaction. strXML and
-                    ' strAVBDXML are still "" here unless the voucher was auto-approved above.
-                    ArrStr = objILP.FnInsertInstLdgrEntry(strUnqID, strVLTDXML, "", strXML, strAVBDXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    ' Posts to the branch ledgers inside the same transaction. strFASHdr and
+                    ' strFASDet are still "" here unless the voucher was auto-approved above.
+                    ArrStr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     ' GC confirms a voucher loaded from a draft. The draft keyed by HDU_PK_ID is
                     ' deleted in the same transaction, and a failed delete adds P027 and rolls
                     ' everything back.
@@ -772,17 +772,17 @@ Public Class OM_MiscTrans_BPV
                 ' An empty TranDet_DelRows means no line was deleted in this edit. Otherwise the
                 ' rows are wrapped in a NewDataSet root for FnModifyMiscTran and FnBuildDelXMl.
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
-                    strVLTDDelXML = ""
-                    strAVBDDelXML = ""
+                    strDelXML = ""
+                    strLdgrDelXML = ""
                 Else
-                    strVLTDDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
                     ' The deleted lines become ledger rows marked "WH". They go to the ledger
                     ' posting as its delete XML.
-                    strAVBDDelXML = FnBuildDelXMl(CopyDS, objTTDepr.FnXMLToDS(strVLTDDelXML))
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                ArrStr = objDAL.FnModifyMiscTran(strUnqID, strCD9XML, strCHPXML, strVLTDDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                ArrStr = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If ArrStr(0) = "-1" Then
                     StrErrMsg = ArrStr(1)
 
@@ -790,7 +790,7 @@ Public Class OM_MiscTrans_BPV
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 
                     objILP.ScrXmlCaption = XMLCaption
-                    ArrStr = objILP.FnInsertInstLdgrEntry(strUnqID, strVLTDXML, strAVBDDelXML, strXML, strAVBDXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    ArrStr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If Not ArrStr(0) = "-1" Then
 
                         StrErrMsg = ArrStr(1)
@@ -805,13 +805,13 @@ Public Class OM_MiscTrans_BPV
                 strTxnFlg = "Y"
                 ArrStrRetVal = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If ArrStrRetVal(0) = "-1" Then
-                    ArrStr = objDAL.FnRejectMiscTran(strUnqID, strCD9XML, strCHPXML, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    ArrStr = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = ArrStr(1)
                 End If
             ElseIf strOPRTN = "A" Then
                 strMsgs = ""
                 Dim strMsgCode As String
-                strAVBDDelXML = ""
+                strLdgrDelXML = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     strTxnFlg = "Y"
@@ -822,11 +822,11 @@ Public Class OM_MiscTrans_BPV
                     ' an unset strMsgCode compares equal to "".
                     ArrStr = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                     If ArrStr(0) = "1" Then
-                        ArrStr = objDAL.FnApproveMiscTran(strUnqID, strCD9XML, strCHPXML, strAVBDDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                        ArrStr = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strLdgrDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                         If ArrStr(0) = "-1" Then
                             StrErrMsg = ArrStr(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            ArrStr = objILP.FnInsertInstLdgrEntry(strUnqID, strVLTDXML, "", strXML, strAVBDXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            ArrStr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If ArrStr(0) = "-1" Then
                             strMsgs = ""
@@ -913,23 +913,23 @@ Public Class OM_MiscTrans_BPV
     ''' </summary>
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim strCD9xml As String
-            Dim drCD9 As DataRow
+            Dim strMiscHdr As String
+            Dim drMiscHdr As DataRow
             Dim ds As DataSet
-            Dim dsBOID As DataSet
+            Dim dsKeyDet As DataSet
 
             ds = New DataSet
-            dsBOID = New DataSet
+            dsKeyDet = New DataSet
 
-            drCD9 = dsMiscHdr.Tables("MiscTxnHdr").NewRow
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drCD9)
+            drMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drMiscHdr)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strTxnId = ""
                 ' Draws the next IGRP value for the login branch; it becomes the voucher's
                 ' FASTxnID.
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                dsBOID = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
                 strTxnId = ""
                 ' Existing vouchers keep the FASTxnID from the screen.
                 strIGrp = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -978,8 +978,8 @@ Public Class OM_MiscTrans_BPV
             End With
             dsMiscHdr.DataSetName = "NewDataSet"
             dsMiscHdr.Tables(0).TableName = "MiscTxnHdr"
-            strCD9xml = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
-            Return strCD9xml
+            strMiscHdr = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
+            Return strMiscHdr
         Catch ex As Exception
             Throw
         End Try
@@ -992,32 +992,32 @@ Public Class OM_MiscTrans_BPV
     ''' </summary>
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim drCHP As DataRow
+            Dim drMiscDet As DataRow
 
-            Dim strCHPxml As String
+            Dim strMiscDet As String
             Dim strOprID As String
             Dim strPrdType As String
 
             Dim ds As DataSet
-            Dim dsDeletedata As DataSet
+            Dim dsDelRows As DataSet
             Dim dsBOID As DataSet
             Dim intGrp As Integer
             Dim intOpr As Integer
-            Dim intFind As Integer
+            Dim intMaxSlNo As Integer
             Dim strGLHead As String
             Dim strPrd As String
             Dim strTxnType As String
 
             ds = New DataSet
             dsBOID = New DataSet
-            dsDeletedata = New DataSet
+            dsDelRows = New DataSet
 
-            intFind = 0
+            intMaxSlNo = 0
 
             For intGrp = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 If Not Trim(dsTranDet.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")) = "" Then
-                    If CInt(dsTranDet.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")) > intFind Then
-                        intFind = dsTranDet.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")
+                    If CInt(dsTranDet.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")) > intMaxSlNo Then
+                        intMaxSlNo = dsTranDet.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")
 
                     End If
                 End If
@@ -1029,20 +1029,20 @@ Public Class OM_MiscTrans_BPV
             ' this edit. Example: grid 1 and 2, deleted 3, one new line gives 4. Every deleted row
             ' must carry a numeric TxnInsGrpSlNo, since CInt throws on a blank one.
             If Not Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) = "" Then
-                dsDeletedata = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>")
-                For intGrp = 0 To dsDeletedata.Tables(0).Rows.Count - 1
-                    If CInt(dsDeletedata.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")) > intFind Then
-                        intFind = dsDeletedata.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>")
+                For intGrp = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")) > intMaxSlNo Then
+                        intMaxSlNo = dsDelRows.Tables(0).Rows(intGrp).Item("TxnInsGrpSlNo")
                     End If
                 Next
             End If
 
             ' Saved for FnBuildHdrDS, which runs next.
-            intFinVal = intFind
+            intFinVal = intMaxSlNo
 
             For intOpr = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                drCHP = dsMiscDet.Tables("MiscTxnDet").NewRow
-                dsMiscDet.Tables("MiscTxnDet").Rows.Add(drCHP)
+                drMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow
+                dsMiscDet.Tables("MiscTxnDet").Rows.Add(drMiscDet)
                 strPrd = dsTranDet.Tables(0).Rows(intOpr).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(intOpr).Item("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(intOpr).Item("TxnType")
@@ -1087,9 +1087,9 @@ Public Class OM_MiscTrans_BPV
                     ' the grid row. The ledger builders and the screen then see the same value as
                     ' MiscTxnDet.
                     If Trim(dsTranDet.Tables(0).Rows(intOpr).Item("TxnInsGrpSlNo")) = "" Then
-                        .Item("TxnInsGrpSlNo") = intFind + 1
-                        dsTranDet.Tables(0).Rows(intOpr).Item("TxnInsGrpSlNo") = intFind + 1
-                        intFind = intFind + 1
+                        .Item("TxnInsGrpSlNo") = intMaxSlNo + 1
+                        dsTranDet.Tables(0).Rows(intOpr).Item("TxnInsGrpSlNo") = intMaxSlNo + 1
+                        intMaxSlNo = intMaxSlNo + 1
                     Else
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(intOpr).Item("TxnInsGrpSlNo")
                     End If
@@ -1147,8 +1147,8 @@ Public Class OM_MiscTrans_BPV
             ' The table is renamed "MiscTxndet", with a lower-case d, before serialising. XML
             ' names are case-sensitive, so this spelling is what the data layer receives.
             dsMiscDet.Tables(0).TableName = "MiscTxndet"
-            strCHPxml = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
-            Return strCHPxml
+            strMiscDet = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
+            Return strMiscDet
         Catch ex As Exception
             Throw
         End Try
@@ -1163,12 +1163,12 @@ Public Class OM_MiscTrans_BPV
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
                 Dim intMnLdgr As Integer = 0
-                Dim strvltd As String
-                Dim drvltd As DataRow
-                Dim drBltdDet As DataRow
+                Dim strLdgrXML As String
+                Dim drLdgrHdr As DataRow
+                Dim drLdgrDet As DataRow
 
                 Dim OwnDet As Integer
-                Dim OwnHdr As Integer
+                Dim intRow As Integer
 
                 Dim intMiscLdgr As Integer
                 Dim strPrd As String
@@ -1176,10 +1176,10 @@ Public Class OM_MiscTrans_BPV
                 Dim strTxnType As String
                 Dim strOprID As String
                 Dim strPrdType As String
-                Dim dsBOID1 As New DataSet
-                Dim dsBOID As New DataSet
-                Dim dsBOIDperiod As New DataSet
-                Dim dsBOIDperiod1 As New DataSet
+                Dim dsDrOprID As New DataSet
+                Dim dsCrOprID As New DataSet
+                Dim dsCrOprn As New DataSet
+                Dim dsDrOprn As New DataSet
                 Dim ds As New DataSet
 
 
@@ -1189,53 +1189,53 @@ Public Class OM_MiscTrans_BPV
             ' table with this column in place.
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", Type.GetType("System.String"))
 
-            For OwnHdr = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
 
                     ' dsOwnHdr and dsOwnDet each hold exactly one row per pass. The row is added
                     ' here and removed at the end of the pass, which is why intMnLdgr stays 0.
-                    drvltd = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                    dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drvltd)
+                    drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                    dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
 
                     ' The first table of each of these lookups must hold a row, because the
                     ' default OprID and ContraOprtnID read row 0.
-                    dsBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(OwnHdr).Item("PrdID"))
-                    dsBOID1 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(OwnHdr).Item("PrdID"))
-                    dsBOIDperiod = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                    dsBOIDperiod1 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                    dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRow).Item("PrdID"))
+                    dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow).Item("PrdID"))
+                    dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                    dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                    strPrdType = dsBOID.Tables(1).Rows(0).Item("PrdType")
+                    strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
                     With dsOwnHdr.Tables(0).Rows(intMnLdgr)
-                        .Item("BrID") = dsTranDet.Tables(0).Rows(OwnHdr).Item("BrID")
-                        .Item("PrdID") = dsTranDet.Tables(0).Rows(OwnHdr).Item("PrdID")
-                        .Item("AcctID") = dsTranDet.Tables(0).Rows(OwnHdr).Item("AcctID")
+                        .Item("BrID") = dsTranDet.Tables(0).Rows(intRow).Item("BrID")
+                        .Item("PrdID") = dsTranDet.Tables(0).Rows(intRow).Item("PrdID")
+                        .Item("AcctID") = dsTranDet.Tables(0).Rows(intRow).Item("AcctID")
                         .Item("OprBrID") = strBrId
                         ' TxnID comes from the MiscTxnDet row at the same index. This loop must
                         ' therefore walk dsTranDet in the same order as FnBuildMiscTxnDetDS did.
-                        .Item("TxnID") = dsMiscDet.Tables(0).Rows(OwnHdr).Item("TxnID")
+                        .Item("TxnID") = dsMiscDet.Tables(0).Rows(intRow).Item("TxnID")
                         .Item("FASTxnID") = strIGrp
                         .Item("InsGrpID") = strIGrp
 
                         .Item("JVNo") = ""
 
-                        .Item("TTNDAcctlsas") = dsTranDet.Tables(0).Rows(OwnHdr).Item("TTNDAcctlsas")
+                        .Item("TTNDAcctlsas") = dsTranDet.Tables(0).Rows(intRow).Item("TTNDAcctlsas")
 
-                        If dsTranDet.Tables(0).Rows(OwnHdr).Item("TxnType") = "Credit" Then
+                        If dsTranDet.Tables(0).Rows(intRow).Item("TxnType") = "Credit" Then
                             .Item("OprType") = "MISCTRANCR"
                             ' A non-blank BOID on the line overrides the configured operation ID
                             ' for its direction.
-                            If Trim(dsTranDet.Tables(0).Rows(OwnHdr).Item("BOID")) = "" Then
-                                .Item("OprID") = dsBOID.Tables(0).Rows(0).Item("OprtnId")
+                            If Trim(dsTranDet.Tables(0).Rows(intRow).Item("BOID")) = "" Then
+                                .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("OprID") = dsTranDet.Tables(0).Rows(OwnHdr).Item("BOID")
+                                .Item("OprID") = dsTranDet.Tables(0).Rows(intRow).Item("BOID")
                             End If
                         Else
                             .Item("OprType") = "MISCTRANDR"
-                            If Trim(dsTranDet.Tables(0).Rows(OwnHdr).Item("BOID")) = "" Then
-                                .Item("OprID") = dsBOID1.Tables(0).Rows(0).Item("OprtnId")
+                            If Trim(dsTranDet.Tables(0).Rows(intRow).Item("BOID")) = "" Then
+                                .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("OprID") = dsTranDet.Tables(0).Rows(OwnHdr).Item("BOID")
+                                .Item("OprID") = dsTranDet.Tables(0).Rows(intRow).Item("BOID")
                             End If
                         End If
                         .Item("BusnsDt") = dsTranMst.Tables(0).Rows(0).Item("BusnDt")
@@ -1254,7 +1254,7 @@ Public Class OM_MiscTrans_BPV
                             ' In MC, lines marked "MI" or "NI" are inserted into the ledger and
                             ' all others updated. The created-by fields end up as the modifier and
                             ' modification time on every line.
-                            If dsTranDet.Tables(0).Rows(OwnHdr).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(OwnHdr).Item("GrdRecStatus") = "NI" Then
+                            If dsTranDet.Tables(0).Rows(intRow).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intRow).Item("GrdRecStatus") = "NI" Then
                                 .Item("GrdRecStatus") = "I"
                                 .Item("CrtdDt") = dsTranMst.Tables(0).Rows(0).Item("LstModDt")
                                 .Item("CrtdBy") = dsTranMst.Tables(0).Rows(0).Item("LstModBy")
@@ -1278,10 +1278,10 @@ Public Class OM_MiscTrans_BPV
                             .Item("LstApprvdDt") = dsTranMst.Tables(0).Rows(0).Item("LstApprvdDt")
                             .Item("LstApprvdBy") = dsTranMst.Tables(0).Rows(0).Item("LstApprvdBy")
                         End If
-                        .Item("CyFK") = dsTranDet.Tables(0).Rows(OwnHdr).Item("TxnCyID")
+                        .Item("CyFK") = dsTranDet.Tables(0).Rows(intRow).Item("TxnCyID")
                         ' Links the header and detail of one Ledger element. The third line gets 3
                         ' in both rows.
-                        .Item("HdrUnqID") = OwnHdr + 1
+                        .Item("HdrUnqID") = intRow + 1
                         .Item("MnLdgrInsGrpID") = ""
                         .Item("MnLdgrInsGrpSlNo") = ""
                         .Item("FrmIDH") = "N"
@@ -1295,37 +1295,37 @@ Public Class OM_MiscTrans_BPV
                     End With
 
                     dsOwnHdr.DataSetName = "NewDataSet"
-                    strvltd = strvltd & "<Ledger>" & "<NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                    strLdgrXML = strLdgrXML & "<Ledger>" & "<NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
-                    drBltdDet = dsOwnDet.Tables("DetailLdgr").NewRow
-                    dsOwnDet.Tables("DetailLdgr").Rows.Add(drBltdDet)
+                    drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                    dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
 
-                    strPrd = dsTranDet.Tables(0).Rows(OwnHdr).Item("PrdID")
-                    strGL = dsTranDet.Tables(0).Rows(OwnHdr).Item("GLHeadID")
-                    strTxnType = dsTranDet.Tables(0).Rows(OwnHdr).Item("TxnType")
-                    strOptnTypeID = dsTranDet.Tables(0).Rows(OwnHdr).Item("OptnTypeID")
+                    strPrd = dsTranDet.Tables(0).Rows(intRow).Item("PrdID")
+                    strGL = dsTranDet.Tables(0).Rows(intRow).Item("GLHeadID")
+                    strTxnType = dsTranDet.Tables(0).Rows(intRow).Item("TxnType")
+                    strOptnTypeID = dsTranDet.Tables(0).Rows(intRow).Item("OptnTypeID")
                     strOprID = dsOwnHdr.Tables(0).Rows(intMnLdgr).Item("OprID")
                     ds = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGL, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                     With dsOwnDet.Tables(0).Rows(intMnLdgr)
                         .Item("TxnIDSubSlNo") = 1
                         .Item("OptnType") = ds.Tables(0).Rows(0).Item("OptnType")
-                        .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(OwnHdr).Item("OptnTypeID")
+                        .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intRow).Item("OptnTypeID")
                         .Item("OptnName") = ds.Tables(0).Rows(0).Item("OptnName")
                         ' OptnID here is the line's GL head ID, not the OptnId from the lookup
                         ' that MiscTxnDet uses.
-                        .Item("OptnID") = dsTranDet.Tables(0).Rows(OwnHdr).Item("GLHeadID")
+                        .Item("OptnID") = dsTranDet.Tables(0).Rows(intRow).Item("GLHeadID")
                         ' The settlement fields read the second table of FnFetchBusnsOprtnDet, so
                         ' both of its tables need a row.
                         .Item("SetlmntID") = ds.Tables(1).Rows(0).Item("SetlmntId")
                         .Item("SetlmntOptnName") = ds.Tables(1).Rows(0).Item("SetlmntName")
-                        .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(OwnHdr).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(OwnHdr).Item("DrAmt"), dsTranDet.Tables(0).Rows(OwnHdr).Item("CrAmt"))
-                        .Item("TxnID") = dsMiscDet.Tables(0).Rows(OwnHdr).Item("TxnID")
+                        .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intRow).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intRow).Item("DrAmt"), dsTranDet.Tables(0).Rows(intRow).Item("CrAmt"))
+                        .Item("TxnID") = dsMiscDet.Tables(0).Rows(intRow).Item("TxnID")
                         .Item("FASTxnID") = strIGrp
                         If strOPRTN = "NC" Or strOPRTN = "GC" Then
                             .Item("GrdRecStatus") = "I"
                         ElseIf strOPRTN = "MC" Then
-                            If dsTranDet.Tables(0).Rows(OwnHdr).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(OwnHdr).Item("GrdRecStatus") = "NI" Then
+                            If dsTranDet.Tables(0).Rows(intRow).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intRow).Item("GrdRecStatus") = "NI" Then
                                 .Item("GrdRecStatus") = "I"
                             Else
                                 .Item("GrdRecStatus") = "U"
@@ -1336,7 +1336,7 @@ Public Class OM_MiscTrans_BPV
                         ' A new line on a BRS product also gets a BRDID, drawn from the "BRS"
                         ' sequence for the login branch.
                         If strPrdType = "BRS" Then
-                            If dsTranDet.Tables(0).Rows(OwnHdr).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(OwnHdr).Item("GrdRecStatus") = "NI" Then
+                            If dsTranDet.Tables(0).Rows(intRow).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intRow).Item("GrdRecStatus") = "NI" Then
                                 .Item("BRDID") = FnSetAutoNum(strPrdType, strBrId)
                             End If
                         End If
@@ -1346,21 +1346,21 @@ Public Class OM_MiscTrans_BPV
                         ' the opposite direction: credits get the MISCTRANDR operation and debits
                         ' the MISCTRANCR one.
                         If Not Trim(dsTranDet.Tables(0).Rows(0).Item("BOID")) = "" Then
-                            If Not OwnHdr = 0 Then
+                            If Not intRow = 0 Then
                                 .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                             Else
                                 If strTxnType = "Credit" Then
-                                    .Item("ContraOprtnID") = dsBOIDperiod1.Tables(0).Rows(0).Item("OprtnId")
+                                    .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
                                 Else
-                                    .Item("ContraOprtnID") = dsBOIDperiod.Tables(0).Rows(0).Item("OprtnId")
+                                    .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                                 End If
 
                             End If
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsBOIDperiod1.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsBOIDperiod.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
 
@@ -1381,20 +1381,20 @@ Public Class OM_MiscTrans_BPV
                         .Item("TxnInFavourof") = ""
                         .Item("Realised") = ""
                         .Item("RealisedDt") = ""
-                        .Item("ValueDt") = dsTranDet.Tables(0).Rows(OwnHdr).Item("ValueDt")
+                        .Item("ValueDt") = dsTranDet.Tables(0).Rows(intRow).Item("ValueDt")
                         .Item("AvailDt") = ""
-                        .Item("Narration") = dsTranDet.Tables(0).Rows(OwnHdr).Item("Narration")
+                        .Item("Narration") = dsTranDet.Tables(0).Rows(intRow).Item("Narration")
 
-                        .Item("HdrUnqID") = OwnHdr + 1
+                        .Item("HdrUnqID") = intRow + 1
                         ' The test is against a single space, not a trimmed blank.
                         ' FnBuildMiscTxnDetDS has already filled every blank serial in dsTranDet,
                         ' so this normally takes the serial assigned there, matching the
                         ' MiscTxnDet row.
-                        If dsTranDet.Tables(0).Rows(OwnHdr).Item("TxnInsGrpSlNo") = " " Then
+                        If dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo") = " " Then
                             .Item("InsGrpSlNo") = intMiscLdgr + 1
                             intMiscLdgr = intMiscLdgr + 1
                         Else
-                            .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(OwnHdr).Item("TxnInsGrpSlNo")
+                            .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")
                         End If
                         .Item("MnLdgrInsGrpID") = ""
                         .Item("MnLdgrInsGrpSlNo") = ""
@@ -1403,8 +1403,8 @@ Public Class OM_MiscTrans_BPV
                     End With
 
                     dsOwnDet.DataSetName = "NewDataSet"
-                    strvltd = strvltd & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                    strvltd = strvltd & "</NewDataSet></Ledger>"
+                    strLdgrXML = strLdgrXML & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                    strLdgrXML = strLdgrXML & "</NewDataSet></Ledger>"
 
                     ' Emptying both tables after serialising keeps the next pass at row 0. It also
                     ' leaves them empty for FnBuildDelXMl.
@@ -1415,7 +1415,7 @@ Public Class OM_MiscTrans_BPV
 
 
             Dim StrReturn As String
-            StrReturn = strvltd
+            StrReturn = strLdgrXML
 
             Return StrReturn
         Catch ex As Exception
@@ -1432,9 +1432,9 @@ Public Class OM_MiscTrans_BPV
     ''' </summary>
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim DelXml As String
-            Dim drDeldet As DataRow
-            Dim BscsHdr As Integer
+            Dim strLdgrDelXML As String
+            Dim drDelLdgr As DataRow
+            Dim intRow As Integer
             Dim BscsDet As Integer
             Dim dsMiscDel As DataSet
             Dim intMiscLdgr As Integer
@@ -1444,55 +1444,55 @@ Public Class OM_MiscTrans_BPV
             Dim strOprID As String
             Dim strPrdType As String
             Dim ds As DataSet
-            Dim dsBOID As DataSet
-            Dim dsBOID1 As DataSet
-            Dim dsBOIDperiod As DataSet
-            Dim dsBOIDperiod1 As DataSet
+            Dim dsCrOprID As DataSet
+            Dim dsDrOprID As DataSet
+            Dim dsCrOprn As DataSet
+            Dim dsDrOprn As DataSet
             intMiscLdgr = 0
             dsMiscDel = New DataSet
-            dsBOID1 = New DataSet
-            dsBOID = New DataSet
-            dsBOIDperiod = New DataSet
-            dsBOIDperiod1 = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprn = New DataSet
+            dsDrOprn = New DataSet
             ds = New DataSet
 
-            For BscsHdr = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                drDeldet = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drDeldet)
-                dsBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(BscsHdr).Item("PrdID"))
-                dsBOID1 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(BscsHdr).Item("PrdID"))
-                dsBOIDperiod = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsBOIDperiod1 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsBOID.Tables(1).Rows(0).Item("PrdType")
+            For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
+                drDelLdgr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drDelLdgr)
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRow).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow).Item("PrdID"))
+                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intMiscLdgr)
-                    .Item("BrID") = dsTranDet.Tables(0).Rows(BscsHdr).Item("BrID")
-                    .Item("PrdID") = dsTranDet.Tables(0).Rows(BscsHdr).Item("PrdID")
-                    .Item("AcctID") = dsTranDet.Tables(0).Rows(BscsHdr).Item("AcctID")
+                    .Item("BrID") = dsTranDet.Tables(0).Rows(intRow).Item("BrID")
+                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intRow).Item("PrdID")
+                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intRow).Item("AcctID")
                     .Item("OprBrID") = strBrId
-                    .Item("TxnID") = dsTranDet.Tables(0).Rows(BscsHdr).Item("TxnIDHdr")
+                    .Item("TxnID") = dsTranDet.Tables(0).Rows(intRow).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
                     .Item("InsGrpID") = strIGrp
                     .Item("JVNo") = ""
-                    If dsTranDet.Tables(0).Rows(BscsHdr).Item("TxnType") = "Credit" Then
+                    If dsTranDet.Tables(0).Rows(intRow).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
-                        If Trim(dsTranDet.Tables(0).Rows(BscsHdr).Item("BOID")) = "" Then
-                            .Item("OprID") = dsBOID.Tables(0).Rows(0).Item("OprtnId")
+                        If Trim(dsTranDet.Tables(0).Rows(intRow).Item("BOID")) = "" Then
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(BscsHdr).Item("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intRow).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
-                        If Trim(dsTranDet.Tables(0).Rows(BscsHdr).Item("BOID")) = "" Then
-                            .Item("OprID") = dsBOID1.Tables(0).Rows(0).Item("OprtnId")
+                        If Trim(dsTranDet.Tables(0).Rows(intRow).Item("BOID")) = "" Then
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(BscsHdr).Item("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intRow).Item("BOID")
                         End If
                     End If
                     .Item("BusnsDt") = dsTranMst.Tables(0).Rows(0).Item("BusnDt")
                     .Item("GrdRecStatus") = "WH"
 
 
-                    .Item("CyFK") = dsTranDet.Tables(0).Rows(BscsHdr).Item("TxnCyID")
+                    .Item("CyFK") = dsTranDet.Tables(0).Rows(intRow).Item("TxnCyID")
                     .Item("HdrUnqID") = ""
 
                     .Item("MnLdgrInsGrpID") = ""
@@ -1508,47 +1508,47 @@ Public Class OM_MiscTrans_BPV
                 End With
 
                 dsOwnHdr.DataSetName = "NewDataSet"
-                DelXml = DelXml & "<Ledger>" & "<NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "<Ledger>" & "<NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
 
-                drDeldet = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(drDeldet)
-                strPrd = dsTranDet.Tables(0).Rows(BscsHdr).Item("PrdID")
-                strGL = dsTranDet.Tables(0).Rows(BscsHdr).Item("GLHeadID")
-                strTxnType = dsTranDet.Tables(0).Rows(BscsHdr).Item("TxnType")
-                strOptnTypeID = dsTranDet.Tables(0).Rows(BscsHdr).Item("OptnTypeID")
+                drDelLdgr = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drDelLdgr)
+                strPrd = dsTranDet.Tables(0).Rows(intRow).Item("PrdID")
+                strGL = dsTranDet.Tables(0).Rows(intRow).Item("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(intRow).Item("TxnType")
+                strOptnTypeID = dsTranDet.Tables(0).Rows(intRow).Item("OptnTypeID")
                 strOprID = dsOwnHdr.Tables(0).Rows(intMiscLdgr).Item("OprID")
                 ds = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGL, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intMiscLdgr)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = ds.Tables(0).Rows(0).Item("OptnType")
-                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(BscsHdr).Item("OptnTypeID")
+                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intRow).Item("OptnTypeID")
                     .Item("OptnName") = ds.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = ds.Tables(0).Rows(0).Item("OptnId")
                     .Item("SetlmntID") = ds.Tables(1).Rows(0).Item("SetlmntId")
                     .Item("SetlmntOptnName") = ds.Tables(1).Rows(0).Item("SetlmntName")
-                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(BscsHdr).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(BscsHdr).Item("DrAmt"), dsTranDet.Tables(0).Rows(BscsHdr).Item("CrAmt"))
-                    .Item("TxnID") = dsTranDet.Tables(0).Rows(BscsHdr).Item("TxnIDHdr")
+                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intRow).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intRow).Item("DrAmt"), dsTranDet.Tables(0).Rows(intRow).Item("CrAmt"))
+                    .Item("TxnID") = dsTranDet.Tables(0).Rows(intRow).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
                     .Item("GrdRecStatus") = "WH"
                     .Item("TokenNo") = 0
                     ' Same contra rule as FnBuildHdrDS, except that the BOID test reads row 0 of
                     ' the deleted rows, not of the grid.
                     If Not Trim(dsTranDet.Tables(0).Rows(0).Item("BOID")) = "" Then
-                        If Not BscsHdr = 0 Then
+                        If Not intRow = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsBOIDperiod1.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsBOIDperiod.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsBOIDperiod1.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsBOIDperiod.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1570,22 +1570,22 @@ Public Class OM_MiscTrans_BPV
                     .Item("RealisedDt") = ""
                     .Item("ValueDt") = ""
                     .Item("AvailDt") = ""
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(BscsHdr).Item("Narration")
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intRow).Item("Narration")
 
                     .Item("HdrUnqID") = ""
-                    .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(BscsHdr).Item("TxnInsGrpSlNo")
+                    .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strPrdType
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                DelXml = DelXml & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                DelXml = DelXml & "</NewDataSet></Ledger>"
+                strLdgrDelXML = strLdgrDelXML & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
             Dim StrReturn As String
-            StrReturn = DelXml
+            StrReturn = strLdgrDelXML
             Return StrReturn
         Catch ex As Exception
             Throw
@@ -1846,10 +1846,10 @@ Public Class OM_MiscTrans_BPV
 
     Private Function FnBuildFASDet(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim drCD9 As DataRow
+            Dim drFASDet As DataRow
             Dim strFASDet As String
-            drCD9 = dsFasDet.Tables("FASDet").NewRow
-            dsFasDet.Tables("FASDet").Rows.Add(drCD9)
+            drFASDet = dsFasDet.Tables("FASDet").NewRow
+            dsFasDet.Tables("FASDet").Rows.Add(drFASDet)
             With dsFasDet.Tables(0).Rows(0)
                 .Item("BrID") = strBrId
                 .Item("BusnDt") = dsTranMst.Tables(0).Rows(0).Item("BusnDt")
@@ -1894,12 +1894,12 @@ Public Class OM_MiscTrans_BPV
     ''' set by the calling entry method.
     ''' </summary>
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim strVoucherId As String
+        Dim strReceiptNo As String
         Dim Xml As String
         Dim strBrId As String
         Dim ArrStr1(2) As String
         Dim strURL As String = ""
-        Dim Vchr As New DataSet
+        Dim dsRptParams As New DataSet
         Try
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
@@ -1917,7 +1917,7 @@ Public Class OM_MiscTrans_BPV
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
             Dim strRpt As String = "VchrLst"
-            strVoucherId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
             Xml = objTTDepr.FnDSToXML(dsOM)
 
             Dim tempds As DataSet = New DataSet
@@ -1961,16 +1961,16 @@ Public Class OM_MiscTrans_BPV
                 ArrStr1(0) = "-1"
                 ArrStr1 = objReports.FnGetParamByOrder(strUnqID, strRpt)
                 If ArrStr1(0) = "-1" Then
-                    Vchr = objTTDepr.FnXMLToDS(ArrStr1(1))
-                    Dim ParamName(Vchr.Tables(0).Rows.Count - 1) As String
-                    Dim fielName(Vchr.Tables(0).Rows.Count - 1) As String
-                    Dim TableName(Vchr.Tables(0).Rows.Count - 1) As String
+                    dsRptParams = objTTDepr.FnXMLToDS(ArrStr1(1))
+                    Dim ParamName(dsRptParams.Tables(0).Rows.Count - 1) As String
+                    Dim fielName(dsRptParams.Tables(0).Rows.Count - 1) As String
+                    Dim TableName(dsRptParams.Tables(0).Rows.Count - 1) As String
 
-                    For i As Integer = 0 To Vchr.Tables(0).Rows.Count - 1
-                        ParamName(i) = Vchr.Tables(0).Rows(i).Item("ParameterName")
-                        TableName(i) = Vchr.Tables(0).Rows(i).Item("ParamTblName")
-                        fielName(i) = Vchr.Tables(0).Rows(i).Item("ParameterField")
-                        Xml = Vchr.Tables(0).Rows(i).Item("ParamSection")
+                    For i As Integer = 0 To dsRptParams.Tables(0).Rows.Count - 1
+                        ParamName(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterName")
+                        TableName(i) = dsRptParams.Tables(0).Rows(i).Item("ParamTblName")
+                        fielName(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterField")
+                        Xml = dsRptParams.Tables(0).Rows(i).Item("ParamSection")
                         ' ParamSection picks where each value comes from. "D" reads a field of the
                         ' criteria table, "H" an entity variable, "X" strURL (still "" here,
                         ' because the report is built afterwards) and "V" the fixed ParamValue.
@@ -1983,7 +1983,7 @@ Public Class OM_MiscTrans_BPV
                         ElseIf Xml = "X" Then
                             ParamName(i) = ParamName(i) & "=" & strURL
                         ElseIf Xml = "V" Then
-                            ParamName(i) = ParamName(i) + "=" + Vchr.Tables(0).Rows(i).Item("ParamValue")
+                            ParamName(i) = ParamName(i) + "=" + dsRptParams.Tables(0).Rows(i).Item("ParamValue")
                         End If
                     Next
                     ' The connection is closed before ViewReport, and Finally closes it again.
@@ -1991,7 +1991,7 @@ Public Class OM_MiscTrans_BPV
                     strURL = objViewReport.ViewReport(strUnqID, strRpt, strUsrID, ParamName, Nothing, Nothing)
                     ArrStr1(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVoucherId)
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo)
                     ArrStr1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     ArrStr1(0) = "0"
@@ -2040,7 +2040,7 @@ Public Class OM_MiscTrans_BPV
             Dim ArrStr1(2) As String
 
             Dim dsTransDefault As New DataSet
-            Dim ObjfasTrans As DAL.DAL_MiscTrans_BPV = objDAL
+            Dim objScrDAL As DAL.DAL_MiscTrans_BPV = objDAL
 
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
@@ -2050,7 +2050,7 @@ Public Class OM_MiscTrans_BPV
             strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
             strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
             strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            ArrStr1 = ObjfasTrans.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strVoucherId, strBusnDt, "0")
+            ArrStr1 = objScrDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strVoucherId, strBusnDt, "0")
             If ArrStr1(0) = "-1" Then
                 If strOPRTN = "V" Then
                     dsTransDefault = objTTDepr.FnXMLToDS(ArrStr1(1))
@@ -2129,7 +2129,7 @@ Public Class OM_MiscTrans_BPV
             Dim tblHeader As New DataTable(strTNameHdr)
             Dim tblControl As New DataTable("TBLCONTROL")
             Dim tblControlDef As New DataTable("TBLCONTROLDEF")
-            Dim tblBCD9 As New DataTable("FAS_tDayTrans")
+            Dim tblDayTrans As New DataTable("FAS_tDayTrans")
 
 
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -2268,12 +2268,12 @@ Public Class OM_MiscTrans_BPV
     Private Function FnSetDraft(ByVal Xmlstr As String) As String()
         Dim strkeyID As String
         Dim ArrStr(2) As String
-        Dim strDefaultDet As String
+        Dim strDraftXML As String
         Try
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             ' The draft stores dsOM as parsed from the request, so loading it with G restores the
             ' screen as it was sent.
-            strDefaultDet = objTTDepr.FnDSToXML(dsOM)
+            strDraftXML = objTTDepr.FnDSToXML(dsOM)
 
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
@@ -2285,10 +2285,10 @@ Public Class OM_MiscTrans_BPV
 
                 If strkeyID = "" Then
                     ArrStr = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, _
-                                                  strDefaultDet, strUsrID, strLogDtTime)
+                                                  strDraftXML, strUsrID, strLogDtTime)
                 Else
                     ArrStr = .FnUpdateDraft(strUnqID, strkeyID, strDispFld, _
-                                                 strDefaultDet, strUsrID, strLogDtTime)
+                                                 strDraftXML, strUsrID, strLogDtTime)
                 End If
             End With
             If ArrStr(0) = "-1" Then
@@ -2395,11 +2395,11 @@ Public Class OM_MiscTrans_BPV
     ''' </summary>
     Private Function FnBuildFASRecs(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim drCD9 As DataRow
-            Dim strOBOXMl As String
+            Dim drFASRec As DataRow
+            Dim strFASHdr As String
             For i As Integer = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                drCD9 = DsFas.Tables("TransactionDetails").NewRow
-                DsFas.Tables("TransactionDetails").Rows.Add(drCD9)
+                drFASRec = DsFas.Tables("TransactionDetails").NewRow
+                DsFas.Tables("TransactionDetails").Rows.Add(drFASRec)
 
                 With DsFas.Tables(0).Rows(i)
                     .Item("OprtngBrID") = strBrId
@@ -2420,8 +2420,8 @@ Public Class OM_MiscTrans_BPV
                     .Item("IsRvrsl") = dsTranMst.Tables(0).Rows(0).Item("IsRvrsl")
                 End With
             Next
-            strOBOXMl = objTTDepr.FnXMLInAttrFrmt(DsFas)
-            Return strOBOXMl
+            strFASHdr = objTTDepr.FnXMLInAttrFrmt(DsFas)
+            Return strFASHdr
         Catch ex As Exception
             Throw
         End Try
