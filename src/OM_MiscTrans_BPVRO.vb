@@ -145,14 +145,14 @@ Partial Public Class OM_MiscTrans_BPVRO
 
         Dim strBusnDt As String
         Dim strIbtNo As String
-        Dim dsMiscDet As DataSet
-        Dim strRtrnXML() As String
+        Dim dsTransDefault As DataSet
+        Dim strRecStatRes() As String
         Dim strResult(2) As String
-        Dim strFilterQuery(2) As String
-        Dim strDSFltered(2) As String
+        Dim strGLHeadRes(2) As String
+        Dim strIBTRes(2) As String
         Try
-            strRtrnXML = New String(2) {}
-            dsMiscDet = New DataSet
+            strRecStatRes = New String(2) {}
+            dsTransDefault = New DataSet
             Call objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
             strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
@@ -188,16 +188,16 @@ Partial Public Class OM_MiscTrans_BPVRO
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("CrAmt") = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")
                     ' On success the GL head lookup fills the first grid row's defaults. Its
                     ' status is overwritten further down when an IBT number is present.
-                    strFilterQuery = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
-                    If strFilterQuery(0) = "-1" Then
-                        dsMiscDet = objTTDepr.FnXMLToDS(strFilterQuery(1), "")
-                        dsMiscDet.Tables(0).TableName = "ITEMDET"
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("TxnType") = dsMiscDet.Tables("ITEMDET").Rows(0).Item("TxnType")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("PrdID") = dsMiscDet.Tables("ITEMDET").Rows(0).Item("PrdID")
+                    strGLHeadRes = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
+                    If strGLHeadRes(0) = "-1" Then
+                        dsTransDefault = objTTDepr.FnXMLToDS(strGLHeadRes(1), "")
+                        dsTransDefault.Tables(0).TableName = "ITEMDET"
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("TxnType") = dsTransDefault.Tables("ITEMDET").Rows(0).Item("TxnType")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("PrdID") = dsTransDefault.Tables("ITEMDET").Rows(0).Item("PrdID")
                         ' GlHeadID comes from the header field TXTtrBrID, which FnInitPage
                         ' defaults.
                         dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("GlHeadID") = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TXTtrBrID")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("AcctID") = dsMiscDet.Tables("ITEMDET").Rows(0).Item("AcctID")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("AcctID") = dsTransDefault.Tables("ITEMDET").Rows(0).Item("AcctID")
                         strResult(0) = "-1"
                         strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
@@ -212,15 +212,15 @@ Partial Public Class OM_MiscTrans_BPVRO
                         If strResult(0) = "-1" Then
                             strIbtNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
                             strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-                            strDSFltered = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIbtNo, strBusnDt)
-                            If strDSFltered(0) = "-1" Then
-                                dsMiscDet = objTTDepr.FnXMLToDS(strDSFltered(1), "")
-                                dsMiscDet.Tables(0).TableName = "ITEMDET"
+                            strIBTRes = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIbtNo, strBusnDt)
+                            If strIBTRes(0) = "-1" Then
+                                dsTransDefault = objTTDepr.FnXMLToDS(strIBTRes(1), "")
+                                dsTransDefault.Tables(0).TableName = "ITEMDET"
                                 ' FASTxnID and BusnDt are dropped from the grid rows because they
                                 ' are held on the header.
-                                dsMiscDet.Tables(0).Columns.Remove("FASTxnID")
-                                dsMiscDet.Tables(0).Columns.Remove("BusnDt")
-                                dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
+                                dsTransDefault.Tables(0).Columns.Remove("FASTxnID")
+                                dsTransDefault.Tables(0).Columns.Remove("BusnDt")
+                                dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTransDefault)
                                 strResult(0) = "-1"
                                 strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                             Else
@@ -240,16 +240,16 @@ Partial Public Class OM_MiscTrans_BPVRO
             If strResult(0) = "-1" Then
                 Call objXMLMsg.FuncGetXMLString(strResult(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
-                    Dim dsData As DataSet
-                    dsData = New Data.DataSet()
+                    Dim dsModStat As DataSet
+                    dsModStat = New Data.DataSet()
                     ' Record status (send-to-edit flag, last modifier and date) is read with the
                     ' FASTxnID just loaded, so this is skipped for new entries.
-                    strRtrnXML = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
-                    If strRtrnXML(0) = "-1" Then
-                        dsData = objTTDepr.FnXMLToDS(strRtrnXML(1), "")
-                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsData.Tables(0).Rows(0).Item("SendToEdit"))
-                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsData.Tables(0).Rows(0).Item("LstModBy"))
-                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsData.Tables(0).Rows(0).Item("LstModDt"))
+                    strRecStatRes = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
+                    If strRecStatRes(0) = "-1" Then
+                        dsModStat = objTTDepr.FnXMLToDS(strRecStatRes(1), "")
+                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsModStat.Tables(0).Rows(0).Item("SendToEdit"))
+                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsModStat.Tables(0).Rows(0).Item("LstModBy"))
+                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsModStat.Tables(0).Rows(0).Item("LstModDt"))
                     End If
                 End If
                 strResult(0) = "-1"
@@ -457,8 +457,8 @@ Partial Public Class OM_MiscTrans_BPVRO
     Public Function FnRtnListItem(ByVal purpose As String, ByVal xmlstr As String, Optional ByVal AllowOverride As Boolean = False) As String
         Try
             Dim colEntVar As New Collection
-            Dim strEntVaR As Microsoft.VisualBasic.Collection
-            strEntVaR = New Collection
+            Dim colEntVar1 As Microsoft.VisualBasic.Collection
+            colEntVar1 = New Collection
             dsOM = New DataSet
             Call objXMLMsg.FuncGetXMLString(xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -478,7 +478,7 @@ Partial Public Class OM_MiscTrans_BPVRO
 
             End Select
 
-            dsOM = objDALBSy.FnRtnListItem(strUnqID, purpose, strEntVaR, colEntVar)
+            dsOM = objDALBSy.FnRtnListItem(strUnqID, purpose, colEntVar1, colEntVar)
 
             Return objTTDepr.FnDSToXML(dsOM)
 
@@ -568,25 +568,25 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim strRes() As String
         Dim dsTranMst As DataSet
         Dim dsTranDet As DataSet
-        Dim strDsHdr As String
-        Dim strDsDet As String
-        Dim strDsFas As String
-        Dim strDsFasDet As String
-        Dim strDsDelXml As String
-        Dim strDsDelDet As String
-        Dim strDsSelRes() As String
+        Dim strMiscHdr As String
+        Dim strMiscDet As String
+        Dim strFASHdr As String
+        Dim strFASDet As String
+        Dim strDelXML As String
+        Dim strLdgrDelXML As String
+        Dim strRetVal() As String
         Dim strResult() As String
-        Dim strDsOwnHdr As String
-        Dim strCondition As String
+        Dim strLdgrXML As String
+        Dim strMsgCode As String
         Try
             strTxnFlg = "N"
             dsTranMst = New DataSet
             dsTranDet = New DataSet
             strRes = New String(2) {}
-            strDsSelRes = New String(2) {}
+            strRetVal = New String(2) {}
             strResult = New String(2) {}
-            strDsFas = ""
-            strDsFasDet = ""
+            strFASHdr = ""
+            strFASDet = ""
             Call objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             ' HDU_PK_ID is the draft key that a GC save deletes once posting succeeds.
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
@@ -620,9 +620,9 @@ Partial Public Class OM_MiscTrans_BPVRO
                     Call FnAssignToDS(dsTranMst, "REJECT", "N")
                     Call FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     Call FnInitDSForFAS()
-                    strDsFas = FnBuildFASRecs(dsTranMst, dsTranDet)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     Call FnInitFASDS()
-                    strDsFasDet = FnBuildFASDet(dsTranMst, dsTranDet)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
                     ' FnAssignToDS skips empty values. These calls therefore only make sure the
                     ' columns exist; they do not clear values already present.
@@ -649,9 +649,9 @@ Partial Public Class OM_MiscTrans_BPVRO
                 Call FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
                 Call FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 Call FnInitDSForFAS()
-                strDsFas = FnBuildFASRecs(dsTranMst, dsTranDet)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 Call FnInitFASDS()
-                strDsFasDet = FnBuildFASDet(dsTranMst, dsTranDet)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
 
             ' Fresh builder data sets are needed before every build. FnBuildHdrDS adds a BRDID
@@ -661,19 +661,19 @@ Partial Public Class OM_MiscTrans_BPVRO
             ' These three builders must run in this order. The header builder draws or reuses the
             ' group ID in strIGrp. The detail builder assigns TxnIDs and slot numbers into
             ' dsMiscDet and intFinVal. FnBuildHdrDS then reads all of those.
-            strDsHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
-            strDsDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
-            strDsOwnHdr = FnBuildHdrDS(dsTranMst, dsTranDet)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 ' strTxnFlg tells the Catch block that a transaction is open and must be rolled
                 ' back before the exception propagates.
                 strTxnFlg = "Y"
-                strRes = objDAL.FnInsertMiscTran(strUnqID, strDsHdr, strDsDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strRes = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strRes(0) = "-1" Then
                     If strOPRTN = "NC" Then
-                        Call FnInsertOffiNoteAttch(strDsHdr, strMnuID, AllowOverride)
+                        Call FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                     End If
                     ' The unauthorised-store key is rebuilt with the new group ID so it matches
                     ' the stored record. The format is IBTNo|FASTxnID|BusnDt: IBTNo "0" and group
@@ -691,7 +691,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                                 objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    strRes = objILP.FnInsertInstLdgrEntry(strUnqID, strDsOwnHdr, "", strDsFas, strDsFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strRes = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     ' For a confirm that started from a draft, the draft is deleted only after the
                     ' ledger posting succeeds. A failed delete adds P027 and leaves "0", so the
                     ' entire save rolls back.
@@ -716,26 +716,26 @@ Partial Public Class OM_MiscTrans_BPVRO
                 ' of row elements is wrapped in NewDataSet so it parses as one data set, and each
                 ' removed row becomes a WH ledger block.
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
-                    strDsDelXml = ""
-                    strDsDelDet = ""
+                    strDelXML = ""
+                    strLdgrDelXML = ""
                 Else
-                    strDsDelXml = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    strDsDelDet = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDsDelXml, ""))
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML, ""))
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
                 ' Removed rows go to FnModifyMiscTran as raw XML and to the ledger posting as WH
                 ' blocks, both within the same transaction.
-                strRes = objDAL.FnModifyMiscTran(strUnqID, strDsHdr, strDsDet, strDsDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                strRes = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strRes(0) = "-1" Then
                     StrErrMsg = strRes(1)
                     If strOPRTN = "MC" Then
-                        Call FnInsertOffiNoteAttch(strDsHdr, strMnuID, AllowOverride)
+                        Call FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                     End If
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strRes = objILP.FnInsertInstLdgrEntry(strUnqID, strDsOwnHdr, strDsDelDet, strDsFas, strDsFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strRes = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strRes(0) <> "-1" Then
                         StrErrMsg = strRes(1)
                     End If
@@ -749,15 +749,15 @@ Partial Public Class OM_MiscTrans_BPVRO
                 ' The unauthorised entry is rejected first, and the misc transaction rows are
                 ' marked only when that succeeds. Otherwise strRes keeps no status and the
                 ' transaction rolls back.
-                strDsSelRes = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
+                strRetVal = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
-                If strDsSelRes(0) = "-1" Then
-                    strRes = objDAL.FnRejectMiscTran(strUnqID, strDsHdr, strDsDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                If strRetVal(0) = "-1" Then
+                    strRes = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = strRes(1)
                 End If
             ElseIf strOPRTN = "A" Then
                 strMsgs = ""
-                strDsDelXml = ""
+                strDelXML = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     strTxnFlg = "Y"
@@ -769,13 +769,13 @@ Partial Public Class OM_MiscTrans_BPVRO
                         If strOPRTN = "A" Then
                             ' Office note attachments are written inside the approval transaction,
                             ' before the misc transaction is approved and posted.
-                            Call FnInsertOffiNoteAttch(strDsHdr, strMnuID, AllowOverride)
+                            Call FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                         End If
-                        strRes = objDAL.FnApproveMiscTran(strUnqID, strDsHdr, strDsDet, strDsDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                        strRes = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                         If strRes(0) = "-1" Then
                             StrErrMsg = strRes(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strRes = objILP.FnInsertInstLdgrEntry(strUnqID, strDsOwnHdr, "", strDsFas, strDsFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            strRes = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If strRes(0) = "-1" Then
                             strMsgs = ""
@@ -790,28 +790,28 @@ Partial Public Class OM_MiscTrans_BPVRO
                             If strRes(0) = "-1" Then
                                 ' E002 is only a message. The failed FnDeleteUnAuth result itself
                                 ' is what causes the rollback.
-                                strCondition = "P003"
+                                strMsgCode = "P003"
                             Else
-                                strCondition = "E002"
+                                strMsgCode = "E002"
                             End If
                         Else
                             StrErrMsg = strRes(1)
                         End If
                     ElseIf strRes(0) = "2" Then
-                        strCondition = "P014"
+                        strMsgCode = "P014"
                         strRes(0) = "-1"
                     ElseIf strRes(0) = "3" Then
-                        strCondition = "P007"
+                        strMsgCode = "P007"
                     ElseIf strRes(0) = "4" Then
-                        strCondition = "V040"
+                        strMsgCode = "V040"
                     ElseIf strRes(0) = "5" Then
-                        strCondition = "P008"
+                        strMsgCode = "P008"
                     End If
                 End With
-                ' If FnApprove returned a code not handled above, strCondition stays Nothing. VB
+                ' If FnApprove returned a code not handled above, strMsgCode stays Nothing. VB
                 ' compares Nothing equal to "", so no message is added.
-                If strCondition <> "" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strCondition, "PROCESS", objTTDepr.FNReadResource(strCondition, strLang, "MSG"), "")
+                If strMsgCode <> "" Then
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, "PROCESS", objTTDepr.FNReadResource(strMsgCode, strLang, "MSG"), "")
                     If strMsgs <> "" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P042", "Process", strMsgs, "")
                     End If
@@ -841,14 +841,14 @@ Partial Public Class OM_MiscTrans_BPVRO
             ' failed reject.
             If strRes(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUnqID)
-                strDsSelRes(0) = "-1"
-                strDsSelRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                strRetVal(0) = "-1"
+                strRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
                 objTxn.FuncRollbackTransaction(strUnqID)
-                strDsSelRes(0) = "0"
-                strDsSelRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                strRetVal(0) = "0"
+                strRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
-            Return strDsSelRes
+            Return strRetVal
         Catch ex As Exception
             If strTxnFlg = "Y" Then
                 objTxn.FuncRollbackTransaction(strUnqID)
@@ -859,7 +859,7 @@ Partial Public Class OM_MiscTrans_BPVRO
     End Function
 
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim strXML As String
+        Dim strMiscHdr As String
         Dim drNewRow As DataRow
         Dim dsTxnID As DataSet
         Dim dsFetchKeys As DataSet
@@ -932,8 +932,8 @@ Partial Public Class OM_MiscTrans_BPVRO
             dsMiscHdr.DataSetName = "NewDataSet"
             dsMiscHdr.Tables(0).TableName = "MiscTxnHdr"
 
-            strXML = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
-            Return strXML
+            strMiscHdr = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
+            Return strMiscHdr
         Catch ex As Exception
             Throw
         End Try
@@ -942,40 +942,40 @@ Partial Public Class OM_MiscTrans_BPVRO
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim drNewRow As DataRow
         Dim strOprID As String
-        Dim strXML As String
-        Dim strPrdDesc As String
-        Dim strPRDID As String
+        Dim strMiscDet As String
+        Dim strPrdID As String
+        Dim strGLHeadID As String
         Dim strTxnType As String
-        Dim strPrdID1 As String
+        Dim strPrdType As String
         Dim dsOprnId As DataSet
-        Dim dsTranAmt As DataSet
-        Dim dsTempXML As DataSet
-        Dim intCount, intNotPerform As Integer
+        Dim dsOprtnDet As DataSet
+        Dim dsDelRows As DataSet
+        Dim intCount, intRow As Integer
         Dim intMaxInsGRPSlNo As Integer
         Try
-            dsTranAmt = New DataSet
+            dsOprtnDet = New DataSet
             dsOprnId = New DataSet
-            dsTempXML = New DataSet
+            dsDelRows = New DataSet
             intMaxInsGRPSlNo = 0
             ' New slot numbers start after the highest TxnInsGrpSlNo in both the grid and the
             ' removed rows, so a removed slot is never reused. For example, grid rows 1 and 2 plus
             ' removed row 3 give new rows 4 and 5.
-            For intNotPerform = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 ' Blank slot numbers mark rows not yet numbered and are skipped. Any non-blank
                 ' value must convert with CInt or the build throws.
-                If Trim(dsTranDet.Tables(0).Rows(intNotPerform).Item("TxnInsGrpSlNo")) <> "" Then
-                    If CInt(dsTranDet.Tables(0).Rows(intNotPerform).Item("TxnInsGrpSlNo")) > intMaxInsGRPSlNo Then
-                        intMaxInsGRPSlNo = CInt(dsTranDet.Tables(0).Rows(intNotPerform).Item("TxnInsGrpSlNo"))
+                If Trim(dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) <> "" Then
+                    If CInt(dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) > intMaxInsGRPSlNo Then
+                        intMaxInsGRPSlNo = CInt(dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo"))
                     End If
                 End If
             Next
-            intNotPerform = 0
+            intRow = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
                 ' here get entire delete xml and get max instlmntslno for adding new rows.
-                dsTempXML = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
-                For intNotPerform = 0 To dsTempXML.Tables(0).Rows.Count - 1
-                    If CInt(dsTempXML.Tables(0).Rows(intNotPerform).Item("TxnInsGrpSlNo")) > intMaxInsGRPSlNo Then
-                        intMaxInsGRPSlNo = CInt(dsTempXML.Tables(0).Rows(intNotPerform).Item("TxnInsGrpSlNo"))
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
+                For intRow = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) > intMaxInsGRPSlNo Then
+                        intMaxInsGRPSlNo = CInt(dsDelRows.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo"))
                     End If
                 Next
             End If
@@ -986,8 +986,8 @@ Partial Public Class OM_MiscTrans_BPVRO
                 drNewRow = dsMiscDet.Tables("MiscTxnDet").NewRow()
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(drNewRow)
 
-                strPrdDesc = dsTranDet.Tables(0).Rows(intCount).Item("PrdID")
-                strPRDID = dsTranDet.Tables(0).Rows(intCount).Item("GLHeadID")
+                strPrdID = dsTranDet.Tables(0).Rows(intCount).Item("PrdID")
+                strGLHeadID = dsTranDet.Tables(0).Rows(intCount).Item("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(intCount).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intCount).Item("OptnTypeID")
                 ' For the first row, a BOID from the grid overrides the looked-up operation ID.
@@ -996,29 +996,29 @@ Partial Public Class OM_MiscTrans_BPVRO
                 If intCount = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(intCount).Item("BOID")) <> "" Then
                         strOprID = dsTranDet.Tables(0).Rows(intCount).Item("BOID")
-                        dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdDesc)
+                        dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                     ElseIf dsTranDet.Tables(0).Rows(intCount).Item("TxnType") = "Credit" Then
-                        dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdDesc)
+                        dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                         strOprID = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdDesc)
+                        dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
                         strOprID = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(intCount).Item("TxnType") = "Credit" Then
-                        dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdDesc)
+                        dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                         strOprID = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdDesc)
+                        dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
                         strOprID = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
                 ' PrdType chooses the sequence for new transaction IDs: a type "X" draws from
                 ' purpose "XTXN".
-                strPrdID1 = dsOprnId.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dsOprnId.Tables(1).Rows(0).Item("PrdType")
                 ' Option details are looked up by product, GL head, D or C, operation and option
                 ' type. The first row of the first table must exist or the indexer throws.
-                dsTranAmt = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdDesc, strPRDID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(intCount)
                     'Authorised when such record be added then get max+1 else retain
                     If Trim(dsTranDet.Tables(0).Rows(intCount).Item("TxnInsGrpSlNo")) = "" Then
@@ -1032,7 +1032,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(intCount).Item("TxnInsGrpSlNo")
                     End If
                     If Trim(dsTranDet.Tables(0).Rows(intCount).Item("TxnIDHdr")) = "" Then
-                        dsTranDet.Tables(0).Rows(intCount).Item("TxnIDHdr") = FnSetAutoNum(strPrdID1 & "TXN", strBrId)
+                        dsTranDet.Tables(0).Rows(intCount).Item("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(intCount).Item("TxnIDHdr")
                     Else
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(intCount).Item("TxnIDHdr")
@@ -1047,9 +1047,9 @@ Partial Public Class OM_MiscTrans_BPVRO
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprID
-                    .Item("OptnType") = dsTranAmt.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCount).Item("OptnTypeID")
-                    .Item("OptnID") = dsTranAmt.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsOprtnDet.Tables(0).Rows(0).Item("OptnId")
                     ' Any TxnType other than "Debit" is treated as a credit, both for the D/C flag
                     ' and for taking CrAmt as the amount.
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intCount).Item("TxnType") = "Debit", "D", "C")
@@ -1074,8 +1074,8 @@ Partial Public Class OM_MiscTrans_BPVRO
             dsMiscDet.DataSetName = "NewDataSet"
             dsMiscDet.Tables(0).TableName = "MiscTxndet"
 
-            strXML = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
-            Return strXML
+            strMiscDet = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
+            Return strMiscDet
         Catch ex As Exception
             Throw
 
@@ -1088,24 +1088,24 @@ Partial Public Class OM_MiscTrans_BPVRO
     ''' grid returns Nothing.
     ''' </summary>
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim strXML As String
+        Dim strLdgrXML As String
         Dim drNewRow As DataRow
         Dim intCount As Integer = 0
         Dim strOprID As String
-        Dim strOprType As String
+        Dim strTxnType As String
         Dim strLdgr As String
-        Dim strFlexPrdId As String
+        Dim strPrdID As String
         Dim strGlId As String
-        Dim dsTxnType, dsOprId, dsOprType, dsSubLdgr, dsPrdID As DataSet
+        Dim dsCrOprn, dsCrOprID, dsDrOprID, dsSubLdgr, dsDrOprn As DataSet
         Dim intSetNo As Integer
         Dim intMaxNo As Integer
         Try
             intSetNo = 0
             dsSubLdgr = New DataSet
-            dsOprId = New DataSet
-            dsOprType = New DataSet
-            dsTxnType = New DataSet
-            dsPrdID = New DataSet
+            dsCrOprID = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprn = New DataSet
+            dsDrOprn = New DataSet
             intMaxNo = intFinVal
             ' Created col
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", Type.GetType("System.String"))
@@ -1115,16 +1115,16 @@ Partial Public Class OM_MiscTrans_BPVRO
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drNewRow)
 
                 ' Both operation lookups run for every row because the credit and debit branches
-                ' below choose between them. dsOprId holds the MISCTRANCR lookup and dsOprType the
+                ' below choose between them. dsCrOprID holds the MISCTRANCR lookup and dsDrOprID the
                 ' MISCTRANDR one.
-                dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
-                dsOprType = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
-                ' dsTxnType holds the MISCTRANCR operation and dsPrdID the MISCTRANDR operation.
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
+                ' dsCrOprn holds the MISCTRANCR operation and dsDrOprn the MISCTRANDR operation.
                 ' They supply the contra operation on the detail row.
-                dsTxnType = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsPrdID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strLdgr = dsOprId.Tables(1).Rows(0).Item("PrdType")
+                strLdgr = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 ' Only row 0 is ever filled. Each pass adds one row, serialises it and removes it
                 ' at the end of the loop, so every block holds exactly one header row and one
                 ' detail row.
@@ -1141,14 +1141,14 @@ Partial Public Class OM_MiscTrans_BPVRO
                     If dsTranDet.Tables(0).Rows(intCount).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intCount).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCount).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intCount).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprType.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCount).Item("BOID")
                         End If
@@ -1214,16 +1214,16 @@ Partial Public Class OM_MiscTrans_BPVRO
                 End With
                 'Main tbl
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strXML = strXML & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 'Sub A/c DS
                 drNewRow = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drNewRow)
-                strFlexPrdId = dsTranDet.Tables(0).Rows(intCount).Item("PrdID")
+                strPrdID = dsTranDet.Tables(0).Rows(intCount).Item("PrdID")
                 strGlId = dsTranDet.Tables(0).Rows(intCount).Item("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(intCount).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(intCount).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intCount).Item("OptnTypeID")
                 strOprID = dsOwnHdr.Tables(0).Rows(intSetNo).Item("OprID")
-                dsSubLdgr = objDAL.FnFetchBusnsOprtnDet(strUnqID, strFlexPrdId, strGlId, IIf(strOprType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsSubLdgr = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlId, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intSetNo)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsSubLdgr.Tables(0).Rows(0).Item("OptnType")
@@ -1263,17 +1263,17 @@ Partial Public Class OM_MiscTrans_BPVRO
                             ' Credit then set debit (if other then first set contra else give to later)
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strOprType = "Credit" Then
-                                .Item("ContraOprtnID") = dsPrdID.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsTxnType.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strOprType = "Credit" Then
-                            .Item("ContraOprtnID") = dsPrdID.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsTxnType.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1307,17 +1307,17 @@ Partial Public Class OM_MiscTrans_BPVRO
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strLdgr
-                    .Item("TxnType") = IIf(strOprType = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strXML = strXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strXML = strXML & "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML & "</NewDataSet></Ledger>"
                 ' Removing the serialised rows keeps the next pass writing to row 0. Without this,
                 ' each block would also repeat every earlier row.
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strXML
+            Return strLdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1328,34 +1328,34 @@ Partial Public Class OM_MiscTrans_BPVRO
     ''' dsOwnDet must be initialised and empty when this runs.
     ''' </summary>
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim strXML As String
+        Dim strLdgrDelXML As String
         Dim drNewRow As DataRow
         Dim intCount As Integer = 0
         Dim strOprID As String
-        Dim strOprType As String
+        Dim strTxnType As String
         Dim strLdgr As String
-        Dim strFlexPrdId As String
+        Dim strPrdID As String
         Dim strGlId As String
-        Dim dsTxnType, dsOprId, dsOprType, dsSubLdgr, dsPrdID As DataSet
+        Dim dsCrOprn, dsCrOprID, dsDrOprID, dsSubLdgr, dsDrOprn As DataSet
         Dim intSetNo As Integer
         Try
             intSetNo = 0
             dsSubLdgr = New DataSet
-            dsOprId = New DataSet
-            dsOprType = New DataSet
-            dsTxnType = New DataSet
-            dsPrdID = New DataSet
+            dsCrOprID = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprn = New DataSet
+            dsDrOprn = New DataSet
             For intCount = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 'Parent A/c Hdr DS
                 drNewRow = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drNewRow)
 
-                dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
-                dsOprType = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
-                dsTxnType = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsPrdID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
+                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strLdgr = dsOprId.Tables(1).Rows(0).Item("PrdType")
+                strLdgr = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intSetNo)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCount).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(intCount).Item("PrdID")
@@ -1368,14 +1368,14 @@ Partial Public Class OM_MiscTrans_BPVRO
                     If dsTranDet.Tables(0).Rows(intCount).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intCount).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCount).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intCount).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprType.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCount).Item("BOID")
                         End If
@@ -1398,16 +1398,16 @@ Partial Public Class OM_MiscTrans_BPVRO
                 End With
                 'Main tbl
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strXML = strXML & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 'Sub A/c DS
                 drNewRow = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drNewRow)
-                strFlexPrdId = dsTranDet.Tables(0).Rows(intCount).Item("PrdID")
+                strPrdID = dsTranDet.Tables(0).Rows(intCount).Item("PrdID")
                 strGlId = dsTranDet.Tables(0).Rows(intCount).Item("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(intCount).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(intCount).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intCount).Item("OptnTypeID")
                 strOprID = dsOwnHdr.Tables(0).Rows(intSetNo).Item("OprID")
-                dsSubLdgr = objDAL.FnFetchBusnsOprtnDet(strUnqID, strFlexPrdId, strGlId, IIf(strOprType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsSubLdgr = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlId, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intSetNo)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsSubLdgr.Tables(0).Rows(0).Item("OptnType")
@@ -1426,17 +1426,17 @@ Partial Public Class OM_MiscTrans_BPVRO
                             ' Credit then set debit (if other then first set contra else give to later)
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strOprType = "Credit" Then
-                                .Item("ContraOprtnID") = dsPrdID.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsTxnType.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strOprType = "Credit" Then
-                            .Item("ContraOprtnID") = dsPrdID.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsTxnType.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1466,14 +1466,14 @@ Partial Public Class OM_MiscTrans_BPVRO
                     .Item("Ldgr") = strLdgr
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strXML = strXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strXML = strXML & "</NewDataSet></Ledger>"
+                strLdgrDelXML = strLdgrDelXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "</NewDataSet></Ledger>"
                 ' As in FnBuildHdrDS, clearing row 0 keeps each block to a single header and
                 ' detail row.
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strXML
+            Return strLdgrDelXML
         Catch ex As Exception
             Throw
         End Try
@@ -1773,7 +1773,7 @@ Partial Public Class OM_MiscTrans_BPVRO
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Dim strReceiptNo As String
         Dim strVoucherNo As String
-        Dim strScemaXML As String
+        Dim strScrXML As String
         Dim dsparamOrder As DataSet
         Dim strParamname() As String
         Dim ParamFieldName() As String
@@ -1781,7 +1781,7 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim strParamMapp As String
         Dim strReportId As String
         Dim strPrintBrId As String
-        Dim strRes As String = ""
+        Dim strURL As String = ""
         Dim strResult(2) As String
         dsparamOrder = New DataSet
         Try
@@ -1801,7 +1801,7 @@ Partial Public Class OM_MiscTrans_BPVRO
             objTxn.FuncCreateConnection(strUnqID, strConn)
             strReportId = "VchrLst"
 
-            strScemaXML = objTTDepr.FnDSToXML(dsOM)
+            strScrXML = objTTDepr.FnDSToXML(dsOM)
             Dim ds As New DataSet
             ' The second column of TBLCONTROL holds XML used as the parameter source. Its table
             ' must have at least two rows, since rows 0 and 1 are both filled with the same
@@ -1833,7 +1833,7 @@ Partial Public Class OM_MiscTrans_BPVRO
             ' False runs the business-rule validation; True skips it and goes straight to the
             ' report.
             If AllowOverride <> "True" Then
-                strResult = objbr.FnBrValidation(strMnuID, strScemaXML, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
+                strResult = objbr.FnBrValidation(strMnuID, strScrXML, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
             Else
                 strResult(0) = "-1"
             End If
@@ -1872,9 +1872,9 @@ Partial Public Class OM_MiscTrans_BPVRO
                     ' The connection is closed before the report is rendered, and Finally closes
                     ' it again.
                     objTxn.FuncCloseConnection(strUnqID)
-                    strRes = objViewReport.ViewReport(strUnqID, strReportId, strUsrID, strParamname, Nothing, Nothing)
+                    strURL = objViewReport.ViewReport(strUnqID, strReportId, strUsrID, strParamname, Nothing, Nothing)
                     strResult(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strRes
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
                     strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -1917,8 +1917,8 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim strResult() As String
         Dim dsDet As DataSet
         Dim strIbtNo As String
-        Dim strTxnId As String
-        Dim strDate As String
+        Dim strFASTxnID As String
+        Dim strBusnDt As String
         Dim strXacTyp As String
         Try
             strRes = New String(2) {}
@@ -1931,12 +1931,12 @@ Partial Public Class OM_MiscTrans_BPVRO
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") = "0"
                 End If
                 strIbtNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-                strTxnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-                strDate = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+                strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+                strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                 ' For "V" the stored rows fill the grid. For "M" the edit copy is taken from the
                 ' unauthorised store, and a failed main select ("0") still falls back to that
                 ' store.
-                strResult = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnId, strXacTyp, strDate, "0")
+                strResult = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strXacTyp, strBusnDt, "0")
                 If strResult(0) = "-1" Then
                     If strOPRTN = "V" Then
                         dsDet = objTTDepr.FnXMLToDS(strResult(1), "")
@@ -1944,13 +1944,13 @@ Partial Public Class OM_MiscTrans_BPVRO
                         dsDet.Tables(0).Columns.Remove("FASTxnID")
                         dsDet.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDet)
-                        strScrMVal = strIbtNo & "|" & strTxnId & "|" & strDate
+                        strScrMVal = strIbtNo & "|" & strFASTxnID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And strResult(0) = "-1" Then
                         ' The unauthorised key has the same IBTNo|TxnID|BusnDt format used on
                         ' save.
-                        strScrMVal = strIbtNo & "|" & strTxnId & "|" & strDate
+                        strScrMVal = strIbtNo & "|" & strFASTxnID & "|" & strBusnDt
                         strResult = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                         If strResult(0) = "-1" Then
                             strResult = FnChkRtnDS(objTTDepr.FnXMLToDS(strResult(1), ""), XMLstr)
@@ -1963,7 +1963,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                     End If
                 Else
                     If strOPRTN = "M" And strResult(0) = "0" Then
-                        strScrMVal = strIbtNo & "|" & strTxnId & "|" & strDate
+                        strScrMVal = strIbtNo & "|" & strFASTxnID & "|" & strBusnDt
                         strResult = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                         If strResult(0) = "-1" Then
                             strResult = FnChkRtnDS(objTTDepr.FnXMLToDS(strResult(1), ""), XMLstr)
@@ -2331,16 +2331,16 @@ Partial Public Class OM_MiscTrans_BPVRO
         Try
             Dim dsResponse As New DataSet
             Dim dsTemp As New DataSet
-            Dim strIBTNo As String
+            Dim strSeq As String
             With objSeqGen
                 dsTemp = objTTDepr.FnXMLToDS(.SetNextValue(strUniqueID, strCurVal, strPurpose, "", strBrID), "")
                 If dsTemp.Tables(0).Rows(0).Item("Changed") <> "0" Then
-                    strIBTNo = dsTemp.Tables(0).Rows(0).Item("Value")
+                    strSeq = dsTemp.Tables(0).Rows(0).Item("Value")
                 Else
-                    strIBTNo = strCurVal
+                    strSeq = strCurVal
                 End If
             End With
-            Return strIBTNo
+            Return strSeq
         Catch ex As Exception
             Throw
 
