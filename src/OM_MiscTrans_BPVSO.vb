@@ -168,11 +168,11 @@ Public Class OM_MiscTrans_BPVSO
                     If dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") <> "0" Then
                         StrResponse = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If StrResponse(0) = "-1" Then
-                            Dim strIBT, StrDate As String
-                            strIBT = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                            StrDate = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                            Dim strIBTNo, strBusnDt As String
+                            strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                             With objDAL
-                                StrArr = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBT, StrDate)
+                                StrArr = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
                                 If StrArr(0) = "-1" Then
                                     dsTrans = objTTDepr.FnXMLToDS(StrArr(1), "")
                                     dsTrans.Tables(0).TableName = "ITEMDET"
@@ -521,10 +521,10 @@ Public Class OM_MiscTrans_BPVSO
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Try
             strTxnFlg = "N"
-            Dim strDealDet As String
+            Dim strFASHdr As String
             Dim dsTxnMst, dsGrd, dsTranDet As DataSet
             Dim StrResponse(2), strResult(), strArrVal(2) As String
-            Dim strDelXml, strDelXml1, strEmg, StrVal, strLienFlex, strUnqTxnId, strRefTxnId As String
+            Dim strDelXml, strLdgrDelXML, strApprvDelXML, strMsgCode, strFASDet, strUnqTxnId, strRefTxnId As String
             Dim blnAgri As Boolean
             Dim StrCrtdUserId As String
             dsTxnMst = New DataSet
@@ -532,8 +532,8 @@ Public Class OM_MiscTrans_BPVSO
             strArrVal = New String(2) {}
             strResult = New String(2) {}
             Dim strBoId, strRecModStatus As String
-            strDealDet = ""
-            strLienFlex = ""
+            strFASHdr = ""
+            strFASDet = ""
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             ' HDU_PK_ID is the draft key. It is needed further on to delete the draft once a
             ' draft-based insert has posted.
@@ -567,9 +567,9 @@ Public Class OM_MiscTrans_BPVSO
                     FnAssignToDS(dsTxnMst, "REJECT", "N")
                     FnAssignToDS(dsTxnMst, "SENDTOEDIT", "N")
                     FnInitDSForFAS()
-                    strDealDet = FnBuildFASRecs(dsTxnMst, dsGrd)
+                    strFASHdr = FnBuildFASRecs(dsTxnMst, dsGrd)
                     FnInitFASDS()
-                    strLienFlex = FnBuildFASDet(dsTxnMst, dsGrd)
+                    strFASDet = FnBuildFASDet(dsTxnMst, dsGrd)
                 Else
                     ' FnAssignToDS skips blank values, so these two calls add the LSTAPPRVDBY
                     ' and LSTAPPRVDDT columns when missing but do not clear values the screen
@@ -596,26 +596,26 @@ Public Class OM_MiscTrans_BPVSO
                 FnAssignToDS(dsTxnMst, "LSTAPPRVDBY", strUsrID)
                 FnAssignToDS(dsTxnMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                strDealDet = FnBuildFASRecs(dsTxnMst, dsGrd)
+                strFASHdr = FnBuildFASRecs(dsTxnMst, dsGrd)
                 FnInitFASDS()
-                strLienFlex = FnBuildFASDet(dsTxnMst, dsGrd)
+                strFASDet = FnBuildFASDet(dsTxnMst, dsGrd)
             End If
 
             FnInitializesDS()
-            Dim strSqlDetls, strTypedet, strHdrDetls As String
+            Dim strMiscDet, strLdgrXML, strMiscHdr As String
             ' These three builders must run in this order. The header builder sets strIGrp,
             ' which the other two stamp into FASTxnID and InsGrpID. The detail builder fills
             ' TxnID, serials and dsMiscDet, which FnBuildHdrDS reads by the same row index.
-            strHdrDetls = FnBuildMiscTxnHdrDS(dsTxnMst, dsGrd)
-            strSqlDetls = FnBuildMiscTxnDetDS(dsTxnMst, dsGrd)
-            strTypedet = FnBuildHdrDS(dsTxnMst, dsGrd)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTxnMst, dsGrd)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTxnMst, dsGrd)
+            strLdgrXML = FnBuildHdrDS(dsTxnMst, dsGrd)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' Insert, modify, reject and approve each open a serializable transaction on
                 ' the strUnqID connection. strTxnFlg "Y" tells the Catch block to roll it back
                 ' on an exception.
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
                 strTxnFlg = "Y"
-                strArrVal = objDAL.FnInsertMiscTran(strUnqID, strHdrDetls, strSqlDetls, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strArrVal = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strArrVal(0) = "-1" Then
                     ' For a new entry the queue key was built earlier with FASTxnID "0". It is
                     ' rebuilt here with the number from the sequence so that the
@@ -632,7 +632,7 @@ Public Class OM_MiscTrans_BPVSO
                     ' Posting to the instrument ledger runs inside the transaction that
                     ' inserted the header and lines, with source tag "MT". Its failure status
                     ' is left in strArrVal and rolls back the insert.
-                    strArrVal = objILP.FnInsertInstLdgrEntry(strUnqID, strTypedet, "", strDealDet, strLienFlex, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArrVal = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strOPRTN = "GC" And strArrVal(0) = "-1" Then
                         ' After a draft is saved as a real entry, the draft row is deleted in
                         ' the same transaction. If that delete returns "0", strArrVal(0) stays
@@ -655,19 +655,19 @@ Public Class OM_MiscTrans_BPVSO
                 ' payloads are passed as empty strings.
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
                     strDelXml = ""
-                    strDelXml1 = ""
+                    strLdgrDelXML = ""
                 Else
                     strDelXml = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
                     ' The same deleted rows go in two forms: the raw XML to FnModifyMiscTran,
                     ' and the ledger-shaped XML from FnBuildDelXMl to FnInsertInstLdgrEntry.
                     ' FnInitializesDS has already run at this point, so the ledger tables
                     ' exist.
-                    strDelXml1 = FnBuildDelXMl(dsTxnMst, objTTDepr.FnXMLToDS(strDelXml, ""))
+                    strLdgrDelXML = FnBuildDelXMl(dsTxnMst, objTTDepr.FnXMLToDS(strDelXml, ""))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
                 strTxnFlg = "Y"
 
-                strArrVal = objDAL.FnModifyMiscTran(strUnqID, strHdrDetls, strSqlDetls, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                strArrVal = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strArrVal(0) = "-1" Then
                     StrErrMsg = strArrVal(1)
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsGrd)
@@ -675,7 +675,7 @@ Public Class OM_MiscTrans_BPVSO
                     objILP.ScrXmlCaption = Me.XMLCaption
                     ' A modify posts the new and changed lines together with the deleted-line
                     ' payload, all in the same transaction as FnModifyMiscTran.
-                    strArrVal = objILP.FnInsertInstLdgrEntry(strUnqID, strTypedet, strDelXml1, strDealDet, strLienFlex, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArrVal = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strArrVal(0) <> "-1" Then
                         StrErrMsg = strArrVal(1)
                     End If
@@ -693,13 +693,13 @@ Public Class OM_MiscTrans_BPVSO
                 ' value and the commit check rolls back.
                 strResult = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If strResult(0) = "-1" Then
-                    strArrVal = objDAL.FnRejectMiscTran(strUnqID, strHdrDetls, strSqlDetls, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    strArrVal = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = strArrVal(1)
                 End If
 
             ElseIf strOPRTN = "A" Then
                 strMsgs = ""
-                strEmg = ""
+                strApprvDelXML = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
                     strTxnFlg = "Y"
@@ -708,11 +708,11 @@ Public Class OM_MiscTrans_BPVSO
                     ' also treated as success and committed with message P014. "3", "4" and
                     ' "5" each append their own message and leave a status that rolls back.
                     If strArrVal(0) = "1" Then
-                        strArrVal = objDAL.FnApproveMiscTran(strUnqID, strHdrDetls, strSqlDetls, strEmg, strMnuID, strOPRTN, strLang, Xmlstr)
+                        strArrVal = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strApprvDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                         If strArrVal(0) = "-1" Then
                             StrErrMsg = strArrVal(1)
                             objILP.ScrXmlCaption = Me.XMLCaption
-                            strArrVal = objILP.FnInsertInstLdgrEntry(strUnqID, strTypedet, "", strDealDet, strLienFlex, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            strArrVal = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If strArrVal(0) = "-1" Then
                             strMsgs = ""
@@ -727,29 +727,29 @@ Public Class OM_MiscTrans_BPVSO
                             ' check rolls back the approval as well, and E002 is reported.
                             strArrVal = objUnAuth.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                             If strArrVal(0) = "-1" Then
-                                StrVal = "P003"
+                                strMsgCode = "P003"
                             Else
-                                StrVal = "E002"
+                                strMsgCode = "E002"
                             End If
                         Else
                             StrErrMsg = strArrVal(1)
                         End If
                     ElseIf strArrVal(0) = "2" Then
-                        StrVal = "P014"
+                        strMsgCode = "P014"
                         strArrVal(0) = "-1"
                     ElseIf strArrVal(0) = "3" Then
-                        StrVal = "P007"
+                        strMsgCode = "P007"
                     ElseIf strArrVal(0) = "4" Then
-                        StrVal = "V040"
+                        strMsgCode = "V040"
                     ElseIf strArrVal(0) = "5" Then
-                        StrVal = "P008"
+                        strMsgCode = "P008"
                     End If
                 End With
-                ' In VB an unassigned StrVal compares equal to "". When FnApprove returns "1"
+                ' In VB an unassigned strMsgCode compares equal to "". When FnApprove returns "1"
                 ' but the DAL or ledger step fails, no status message is added here and the
                 ' error text from that step is kept.
-                If StrVal <> "" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrVal, "PROCESS", objTTDepr.FNReadResource(StrVal, strLang, "MSG"), "")
+                If strMsgCode <> "" Then
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, "PROCESS", objTTDepr.FNReadResource(strMsgCode, strLang, "MSG"), "")
                     If strMsgs <> "" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P042", "Process", strMsgs, "")
                     End If
@@ -801,7 +801,7 @@ Public Class OM_MiscTrans_BPVSO
         Try
             Dim dr As DataRow
             Dim dsTmp, dsFetchTxn As New DataSet
-            Dim StrXml As String
+            Dim strMiscHdr As String
             dr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
             dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(dr)
 
@@ -862,42 +862,42 @@ Public Class OM_MiscTrans_BPVSO
             End With
             dsMiscHdr.DataSetName = "NewDataSet"
             dsMiscHdr.Tables(0).TableName = "MiscTxnHdr"
-            StrXml = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
-            Return StrXml
+            strMiscHdr = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
+            Return strMiscHdr
         Catch ex As Exception
             Throw
         End Try
     End Function
     ''' <summary>
     ''' Builds one MiscTxnDet row per grid line. Rows are added in grid order, so row index
-    ''' intDel matches between dsMiscDet and the grid.
+    ''' intRow matches between dsMiscDet and the grid.
     ''' </summary>
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
 
-            Dim Dr As DataRow
-            Dim StrXml, strOprType As String
-            Dim dsOprId, dsBusnsDetls, dsDelt As New DataSet
-            Dim intVal, intDel, lnI As Integer
-            Dim strAcctId, strAcctIdLdr, strOprId, strOptn, strTyp, strOptnTyp As String
-            intVal = 0
-            ' Before new lines are numbered, intVal becomes the highest TxnInsGrpSlNo among
+            Dim drMiscDet As DataRow
+            Dim strMiscDet, strPrdType As String
+            Dim dsOprId, dsBusnsDetls, dsDelRows As New DataSet
+            Dim intMaxSlNo, intRow, lnI As Integer
+            Dim strPrdID, strGLHeadID, strOprId, strOptn, strTxnType, strOptnTyp As String
+            intMaxSlNo = 0
+            ' Before new lines are numbered, intMaxSlNo becomes the highest TxnInsGrpSlNo among
             ' the grid rows and the deleted rows. New lines then number upward from there, so
             ' a number held by a deleted line is never given out again. Example: grid serials
-            ' 1, 3 and blank, plus deleted serial 4, give intVal 4, and the blank line gets 5.
-            For intDel = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                If Trim(dsTranDet.Tables(0).Rows(intDel)("TxnInsGrpSlNo")) <> "" Then
-                    If CInt(dsTranDet.Tables(0).Rows(intDel)("TxnInsGrpSlNo")) > intVal Then
-                        intVal = dsTranDet.Tables(0).Rows(intDel)("TxnInsGrpSlNo")
+            ' 1, 3 and blank, plus deleted serial 4, give intMaxSlNo 4, and the blank line gets 5.
+            For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
+                If Trim(dsTranDet.Tables(0).Rows(intRow)("TxnInsGrpSlNo")) <> "" Then
+                    If CInt(dsTranDet.Tables(0).Rows(intRow)("TxnInsGrpSlNo")) > intMaxSlNo Then
+                        intMaxSlNo = dsTranDet.Tables(0).Rows(intRow)("TxnInsGrpSlNo")
                     End If
                 End If
             Next
             lnI = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) <> "" Then
-                dsDelt = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
-                For intDel = 0 To dsDelt.Tables(0).Rows.Count - 1
-                    If CInt(dsDelt.Tables(0).Rows(intDel)("TxnInsGrpSlNo")) > intVal Then
-                        intVal = dsDelt.Tables(0).Rows(intDel)("TxnInsGrpSlNo")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
+                For intRow = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(intRow)("TxnInsGrpSlNo")) > intMaxSlNo Then
+                        intMaxSlNo = dsDelRows.Tables(0).Rows(intRow)("TxnInsGrpSlNo")
 
                     End If
                 Next
@@ -905,86 +905,86 @@ Public Class OM_MiscTrans_BPVSO
             ' intFinVal keeps the highest serial seen before any new numbers were assigned.
             ' FnBuildHdrDS uses it as the base for the ledger InsGrpSlNo of rows that still
             ' have no serial.
-            intFinVal = intVal
-            For intDel = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            intFinVal = intMaxSlNo
+            For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
-                Dr = dsMiscDet.Tables("MiscTxnDet").NewRow
+                drMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow
 
-                dsMiscDet.Tables("MiscTxnDet").Rows.Add(Dr)
-                strAcctId = dsTranDet.Tables(0).Rows(intDel)("PrdID")
-                strAcctIdLdr = dsTranDet.Tables(0).Rows(intDel)("GLHeadID")
-                strTyp = dsTranDet.Tables(0).Rows(intDel)("TxnType")
-                strOptnTypeID = dsTranDet.Tables(0).Rows(intDel)("OptnTypeID")
+                dsMiscDet.Tables("MiscTxnDet").Rows.Add(drMiscDet)
+                strPrdID = dsTranDet.Tables(0).Rows(intRow)("PrdID")
+                strGLHeadID = dsTranDet.Tables(0).Rows(intRow)("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(intRow)("TxnType")
+                strOptnTypeID = dsTranDet.Tables(0).Rows(intRow)("OptnTypeID")
                 ' Only the first grid line may name its own operation through BOID. In that
                 ' case the credit lookup is kept only for the product type in its second
                 ' table, and every other line resolves its operation from the MISCTRANCR or
                 ' MISCTRANDR setup for its PrdID.
-                If intDel = 0 Then
-                    If Trim(dsTranDet.Tables(0).Rows(intDel)("BOID")) <> "" Then
-                        strOprId = dsTranDet.Tables(0).Rows(intDel)("BOID")
-                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strAcctId)
+                If intRow = 0 Then
+                    If Trim(dsTranDet.Tables(0).Rows(intRow)("BOID")) <> "" Then
+                        strOprId = dsTranDet.Tables(0).Rows(intRow)("BOID")
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                     Else
-                        If dsTranDet.Tables(0).Rows(intDel)("TxnType") = "Credit" Then
-                            dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strAcctId)
+                        If dsTranDet.Tables(0).Rows(intRow)("TxnType") = "Credit" Then
+                            dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                             strOprId = dsOprId.Tables(0).Rows(0)("OprtnId")
                         Else
-                            dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strAcctId)
+                            dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
                             strOprId = dsOprId.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                 Else
-                    If dsTranDet.Tables(0).Rows(intDel)("TxnType") = "Credit" Then
-                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strAcctId)
+                    If dsTranDet.Tables(0).Rows(intRow)("TxnType") = "Credit" Then
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                         strOprId = dsOprId.Tables(0).Rows(0)("OprtnId")
                     Else
-                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strAcctId)
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
                         strOprId = dsOprId.Tables(0).Rows(0)("OprtnId")
                     End If
                 End If
                 ' The second table of the operation lookup gives the product type, which picks
                 ' the TXN sequence below.
-                strOprType = dsOprId.Tables(1).Rows(0)("PrdType")
-                dsBusnsDetls = objDAL.FnFetchBusnsOprtnDet(strUnqID, strAcctId, strAcctIdLdr, IIf(strTyp = "Debit", "D", "C"), strOprId, strOptnTypeID)
-                With dsMiscDet.Tables(0).Rows(intDel)
-                    If Trim(dsTranDet.Tables(0).Rows(intDel)("TxnInsGrpSlNo")) = "" Then
-                        .Item("TxnInsGrpSlNo") = intVal + 1
-                        dsTranDet.Tables(0).Rows(intDel)("TxnInsGrpSlNo") = intVal + 1
-                        intVal = intVal + 1
+                strPrdType = dsOprId.Tables(1).Rows(0)("PrdType")
+                dsBusnsDetls = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                With dsMiscDet.Tables(0).Rows(intRow)
+                    If Trim(dsTranDet.Tables(0).Rows(intRow)("TxnInsGrpSlNo")) = "" Then
+                        .Item("TxnInsGrpSlNo") = intMaxSlNo + 1
+                        dsTranDet.Tables(0).Rows(intRow)("TxnInsGrpSlNo") = intMaxSlNo + 1
+                        intMaxSlNo = intMaxSlNo + 1
                     Else
-                        .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(intDel)("TxnInsGrpSlNo")
+                        .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(intRow)("TxnInsGrpSlNo")
                     End If
-                    If Trim(dsTranDet.Tables(0).Rows(intDel)("TxnIDHdr")) = "" Then
+                    If Trim(dsTranDet.Tables(0).Rows(intRow)("TxnIDHdr")) = "" Then
                         ' New lines get a transaction id from the sequence named product type
                         ' plus "TXN"; for example, a PrdType of BRS uses purpose BRSTXN. The
                         ' id is also written back into the grid so the grid XML returned to
                         ' the screen carries it.
-                        dsTranDet.Tables(0).Rows(intDel)("TxnIDHdr") = FnSetAutoNum(strOprType & "TXN", strBrId)
-                        .Item("TxnID") = dsTranDet.Tables(0).Rows(intDel)("TxnIDHdr")
+                        dsTranDet.Tables(0).Rows(intRow)("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
+                        .Item("TxnID") = dsTranDet.Tables(0).Rows(intRow)("TxnIDHdr")
                     Else
-                        .Item("TxnID") = dsTranDet.Tables(0).Rows(intDel)("TxnIDHdr")
+                        .Item("TxnID") = dsTranDet.Tables(0).Rows(intRow)("TxnIDHdr")
                     End If
-                    .Item("BrId") = dsTranDet.Tables(0).Rows(intDel)("BrID")
-                    .Item("PrdId") = dsTranDet.Tables(0).Rows(intDel)("PrdID")
-                    .Item("AcctId") = dsTranDet.Tables(0).Rows(intDel)("AcctID")
-                    .Item("GlHeadId") = dsTranDet.Tables(0).Rows(intDel)("GlHeadID")
-                    If dsTranDet.Tables(0).Rows(intDel)("TxnType") = "Credit" Then
+                    .Item("BrId") = dsTranDet.Tables(0).Rows(intRow)("BrID")
+                    .Item("PrdId") = dsTranDet.Tables(0).Rows(intRow)("PrdID")
+                    .Item("AcctId") = dsTranDet.Tables(0).Rows(intRow)("AcctID")
+                    .Item("GlHeadId") = dsTranDet.Tables(0).Rows(intRow)("GlHeadID")
+                    If dsTranDet.Tables(0).Rows(intRow)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprId
                     .Item("OptnType") = dsBusnsDetls.Tables(0).Rows(0)("OptnType")
-                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intDel)("OptnTypeID")
+                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intRow)("OptnTypeID")
                     .Item("OptnID") = dsBusnsDetls.Tables(0).Rows(0)("OptnId")
-                    .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intDel)("TxnType") = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intRow)("TxnType") = "Debit", "D", "C")
                     ' A "Debit" line takes DrAmt. Any other TxnType value is treated as a
                     ' credit and takes CrAmt, and the same rule applies to TxnType "D" or "C".
-                    .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(intDel)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intDel)("DrAmt"), dsTranDet.Tables(0).Rows(intDel)("CrAmt"))
-                    .Item("TxnCyID") = dsTranDet.Tables(0).Rows(intDel)("TxnCyID")
-                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(intDel)("ValueDt")
+                    .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(intRow)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intRow)("DrAmt"), dsTranDet.Tables(0).Rows(intRow)("CrAmt"))
+                    .Item("TxnCyID") = dsTranDet.Tables(0).Rows(intRow)("TxnCyID")
+                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(intRow)("ValueDt")
                     .Item("AvailDt") = ""
                     .Item("ProcessingDt") = ""
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(intDel)("Narration")
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intRow)("Narration")
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
                     ' On a plain insert every line is marked NI. Every other path, including
@@ -992,14 +992,14 @@ Public Class OM_MiscTrans_BPVSO
                     If strOPRTN = "NC" Then
                         .Item("GrdRecStatus") = "NI"
                     Else
-                        .Item("GrdRecStatus") = dsTranDet.Tables(0).Rows(intDel)("GrdRecStatus")
+                        .Item("GrdRecStatus") = dsTranDet.Tables(0).Rows(intRow)("GrdRecStatus")
                     End If
                 End With
             Next
             dsMiscDet.DataSetName = "NewDataSet"
             dsMiscDet.Tables(0).TableName = "MiscTxndet"
-            StrXml = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
-            Return StrXml
+            strMiscDet = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
+            Return strMiscDet
         Catch ex As Exception
             Throw
         End Try
@@ -1011,10 +1011,10 @@ Public Class OM_MiscTrans_BPVSO
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim DrHdr, DrDet As DataRow
-            Dim StrXml As String
-            Dim DsPrd, DsHdr, DsDet, dsCr, dsDr, dsBusnsDtls As New DataSet
-            Dim IntInsGrp, lnHdr, intInsSlNo As Integer
-            Dim StrAcct, StrOptn, strOprId, strTyp, strAcctID As String
+            Dim strLdgrXML As String
+            Dim DsPrd, dsCrOprn, dsDrOprn, dsCr, dsDr, dsBusnsDtls As New DataSet
+            Dim intRow, lnHdr, intInsSlNo As Integer
+            Dim StrAcct, StrOptn, strOprId, strTyp, strPrd As String
             lnHdr = 0
             dsBusnsDtls = New DataSet
             dsCr = New DataSet
@@ -1025,42 +1025,42 @@ Public Class OM_MiscTrans_BPVSO
             ' recreate dsOwnDet before every call, and FnBuildDelXMl later receives a detail
             ' table that already has BRDID.
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
-            For IntInsGrp = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 DrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(DrHdr)
 
-                dsCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(IntInsGrp)("PrdID"))
-                dsDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(IntInsGrp)("PrdID"))
-                DsHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                DsDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                Dim StrPrdTyp, StrPrdID, strAcctIDLdr, StrParName, StrOprIDS, strTxnType As String
+                dsCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
+                dsDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
+                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                Dim StrPrdTyp, StrPrdID, strGLHead, StrParName, StrOprIDS, strTxnType As String
 
                 ' The product type comes from the credit-side lookup for the line's PrdID and
                 ' is used as Ldgr for both debit and credit lines.
                 StrPrdTyp = dsCr.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(lnHdr)
-                    .Item("BrID") = dsTranDet.Tables(0).Rows(IntInsGrp)("BrID")
-                    .Item("PrdID") = dsTranDet.Tables(0).Rows(IntInsGrp)("PrdID")
-                    .Item("AcctID") = dsTranDet.Tables(0).Rows(IntInsGrp)("AcctID")
+                    .Item("BrID") = dsTranDet.Tables(0).Rows(intRow)("BrID")
+                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intRow)("PrdID")
+                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intRow)("AcctID")
                     .Item("OprBrID") = strBrId
-                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(IntInsGrp)("TxnID")
+                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(intRow)("TxnID")
                     .Item("FASTxnID") = strIGrp
                     .Item("InsGrpID") = strIGrp
                     .Item("JVNo") = ""
-                    .Item("TTNDAcctlsas") = dsTranDet.Tables(0).Rows(IntInsGrp)("TTNDAcctlsas")
-                    If dsTranDet.Tables(0).Rows(IntInsGrp)("TxnType") = "Credit" Then
+                    .Item("TTNDAcctlsas") = dsTranDet.Tables(0).Rows(intRow)("TTNDAcctlsas")
+                    If dsTranDet.Tables(0).Rows(intRow)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
-                        If Trim(dsTranDet.Tables(0).Rows(IntInsGrp)("BOID")) = "" Then
+                        If Trim(dsTranDet.Tables(0).Rows(intRow)("BOID")) = "" Then
                             .Item("OprID") = dsCr.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(IntInsGrp)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intRow)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
-                        If Trim(dsTranDet.Tables(0).Rows(IntInsGrp)("BOID")) = "" Then
+                        If Trim(dsTranDet.Tables(0).Rows(intRow)("BOID")) = "" Then
                             .Item("OprID") = dsDr.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(IntInsGrp)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intRow)("BOID")
                         End If
                     End If
                     .Item("BusnsDt") = dsTranMst.Tables(0).Rows(0)("BusnDt")
@@ -1079,7 +1079,7 @@ Public Class OM_MiscTrans_BPVSO
                         ' ledger inserts "I" and all others as updates "U". The lines after
                         ' this If then set CrtdDt and CrtdBy to the modify stamp for every
                         ' line.
-                        If dsTranDet.Tables(0).Rows(IntInsGrp)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(IntInsGrp)("GrdRecStatus") = "NI" Then
+                        If dsTranDet.Tables(0).Rows(intRow)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intRow)("GrdRecStatus") = "NI" Then
                             .Item("GrdRecStatus") = "I"
                             .Item("CrtdDt") = dsTranMst.Tables(0).Rows(0)("LstModDt")
                             .Item("CrtdBy") = dsTranMst.Tables(0).Rows(0)("LstModBy")
@@ -1102,10 +1102,10 @@ Public Class OM_MiscTrans_BPVSO
                         .Item("LstApprvdDt") = dsTranMst.Tables(0).Rows(0)("LstApprvdDt")
                         .Item("LstApprvdBy") = dsTranMst.Tables(0).Rows(0)("LstApprvdBy")
                     End If
-                    .Item("CyFK") = dsTranDet.Tables(0).Rows(IntInsGrp)("TxnCyID")
+                    .Item("CyFK") = dsTranDet.Tables(0).Rows(intRow)("TxnCyID")
                     ' HdrUnqID is the 1-based grid position and is set to the same value on
                     ' the detail row, linking the two rows inside one Ledger block.
-                    .Item("HdrUnqID") = IntInsGrp + 1
+                    .Item("HdrUnqID") = intRow + 1
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("FrmIDH") = "N"
@@ -1120,37 +1120,37 @@ Public Class OM_MiscTrans_BPVSO
 
                 dsOwnHdr.DataSetName = "NewDataSet"
 
-                ' StrXml starts unassigned, and VB's & treats Nothing as an empty string. The
+                ' strLdgrXML starts unassigned, and VB's & treats Nothing as an empty string. The
                 ' result is a run of <Ledger><NewDataSet>header, detail</NewDataSet></Ledger>
                 ' blocks, one per grid line.
-                StrXml = StrXml & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 'Add DrCr Detail
                 DrDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(DrDet)
 
-                strAcctID = dsTranDet.Tables(0).Rows(IntInsGrp)("PrdID")
-                strAcctIDLdr = dsTranDet.Tables(0).Rows(IntInsGrp)("GLHeadID")
-                strTyp = dsTranDet.Tables(0).Rows(IntInsGrp)("TxnType")
-                strOptnTypeID = dsTranDet.Tables(0).Rows(IntInsGrp)("OptnTypeID")
+                strPrd = dsTranDet.Tables(0).Rows(intRow)("PrdID")
+                strGLHead = dsTranDet.Tables(0).Rows(intRow)("GLHeadID")
+                strTyp = dsTranDet.Tables(0).Rows(intRow)("TxnType")
+                strOptnTypeID = dsTranDet.Tables(0).Rows(intRow)("OptnTypeID")
                 strOprId = dsOwnHdr.Tables(0).Rows(lnHdr)("OprID")
-                dsBusnsDtls = objDAL.FnFetchBusnsOprtnDet(strUnqID, strAcctID, strAcctIDLdr, IIf(strTyp = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                dsBusnsDtls = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGLHead, IIf(strTyp = "Debit", "D", "C"), strOprId, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(lnHdr)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsBusnsDtls.Tables(0).Rows(0)("OptnType")
-                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(IntInsGrp)("OptnTypeID")
+                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intRow)("OptnTypeID")
                     .Item("OptnName") = dsBusnsDtls.Tables(0).Rows(0)("OptnName")
-                    .Item("OptnID") = dsTranDet.Tables(0).Rows(IntInsGrp)("GLHeadID")
+                    .Item("OptnID") = dsTranDet.Tables(0).Rows(intRow)("GLHeadID")
                     .Item("SetlmntID") = dsBusnsDtls.Tables(1).Rows(0)("SetlmntId")
                     .Item("SetlmntOptnName") = dsBusnsDtls.Tables(1).Rows(0)("SetlmntName")
-                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(IntInsGrp)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(IntInsGrp)("DrAmt"), dsTranDet.Tables(0).Rows(IntInsGrp)("CrAmt"))
-                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(IntInsGrp)("TxnID")
+                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intRow)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intRow)("DrAmt"), dsTranDet.Tables(0).Rows(intRow)("CrAmt"))
+                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(intRow)("TxnID")
                     .Item("FASTxnID") = strIGrp
 
                     If strOPRTN = "NC" Or strOPRTN = "GC" Then
                         .Item("GrdRecStatus") = "I"
                     ElseIf strOPRTN = "MC" Then
-                        If dsTranDet.Tables(0).Rows(IntInsGrp)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(IntInsGrp)("GrdRecStatus") = "NI" Then
+                        If dsTranDet.Tables(0).Rows(intRow)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intRow)("GrdRecStatus") = "NI" Then
                             .Item("GrdRecStatus") = "I"
                         Else
                             .Item("GrdRecStatus") = "U"
@@ -1161,7 +1161,7 @@ Public Class OM_MiscTrans_BPVSO
                     ' NI), draw a BRDID from the sequence named after the product type.
                     ' Updated lines keep the column empty.
                     If StrPrdTyp = "BRS" Then
-                        If dsTranDet.Tables(0).Rows(IntInsGrp)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(IntInsGrp)("GrdRecStatus") = "NI" Then
+                        If dsTranDet.Tables(0).Rows(intRow)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intRow)("GrdRecStatus") = "NI" Then
                             .Item("BRDID") = FnSetAutoNum(StrPrdTyp, strBrId)
                         End If
                     End If
@@ -1170,20 +1170,20 @@ Public Class OM_MiscTrans_BPVSO
                     ' no BOID, uses the opposite side's operation: a credit line gets the
                     ' MISCTRANDR operation and a debit line gets the MISCTRANCR one.
                     If Trim(dsTranDet.Tables(0).Rows(0)("BOID")) <> "" Then
-                        If IntInsGrp <> 0 Then
+                        If intRow <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTyp = "Credit" Then
-                                .Item("ContraOprtnID") = DsDet.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = DsHdr.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTyp = "Credit" Then
-                            .Item("ContraOprtnID") = DsDet.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = DsHdr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1203,18 +1203,18 @@ Public Class OM_MiscTrans_BPVSO
                     .Item("TxnInFavourof") = ""
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
-                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(IntInsGrp)("ValueDt")
+                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(intRow)("ValueDt")
                     .Item("AvailDt") = ""
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(IntInsGrp)("Narration")
-                    .Item("HdrUnqID") = IntInsGrp + 1
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intRow)("Narration")
+                    .Item("HdrUnqID") = intRow + 1
                     ' FnBuildMiscTxnDetDS has already written a serial into every blank
                     ' TxnInsGrpSlNo of this same grid DataSet. Rows therefore normally arrive
                     ' numbered, and this branch takes the stored value.
-                    If dsTranDet.Tables(0).Rows(IntInsGrp)("TxnInsGrpSlNo") = " " Then
+                    If dsTranDet.Tables(0).Rows(intRow)("TxnInsGrpSlNo") = " " Then
                         .Item("InsGrpSlNo") = intInsSlNo + 1
                         intInsSlNo = intInsSlNo + 1
                     Else
-                        .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(IntInsGrp)("TxnInsGrpSlNo")
+                        .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intRow)("TxnInsGrpSlNo")
                     End If
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
@@ -1223,8 +1223,8 @@ Public Class OM_MiscTrans_BPVSO
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                StrXml = StrXml & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                StrXml = StrXml & "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML & "</NewDataSet></Ledger>"
                 ' Each pass adds exactly one header row and one detail row, serializes them,
                 ' then removes them. This keeps lnHdr at 0 pointing to the current row and
                 ' gives every Ledger fragment a single pair. The tables are empty again when
@@ -1232,7 +1232,7 @@ Public Class OM_MiscTrans_BPVSO
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return StrXml
+            Return strLdgrXML
 
         Catch ex As Exception
             Throw
@@ -1245,10 +1245,10 @@ Public Class OM_MiscTrans_BPVSO
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim DrHdr, DrDet As DataRow
-            Dim StrXml, strTxnType, strTxnIdHdr As String
+            Dim strLdgrDelXML, strTxnType, strTxnIdHdr As String
             Dim dsCr, dsTmpDt, dsDr As New DataSet
-            Dim DsPrd, DsHdr, DsDet, dsBusnsDtls As New DataSet
-            Dim IntInsGrp, lnHdr, intInsSlNo As Integer
+            Dim DsPrd, dsCrOprn, dsDrOprn, dsBusnsDtls As New DataSet
+            Dim intRow, lnHdr, intInsSlNo As Integer
             Dim StrAcct, StrOptn As String
             lnHdr = 0
             dsCr = New DataSet
@@ -1256,39 +1256,39 @@ Public Class OM_MiscTrans_BPVSO
             dsBusnsDtls = New DataSet
             DsPrd = New DataSet
 
-            For IntInsGrp = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 DrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(DrHdr)
 
-                dsCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(IntInsGrp)("PrdID"))
-                dsDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(IntInsGrp)("PrdID"))
-                DsHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                DsDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                Dim StrPrdTyp, StrPrdID, strAcctIDLdr, StrParName, StrOprIDS As String
+                dsCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
+                dsDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
+                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                Dim StrPrdTyp, StrPrdID, strGLHead, StrParName, StrOprIDS As String
 
                 StrPrdTyp = dsCr.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(lnHdr)
-                    .Item("BrID") = dsTranDet.Tables(0).Rows(IntInsGrp)("BrID")
-                    .Item("PrdID") = dsTranDet.Tables(0).Rows(IntInsGrp)("PrdID")
-                    .Item("AcctID") = dsTranDet.Tables(0).Rows(IntInsGrp)("AcctID")
+                    .Item("BrID") = dsTranDet.Tables(0).Rows(intRow)("BrID")
+                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intRow)("PrdID")
+                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intRow)("AcctID")
                     .Item("OprBrID") = strBrId
-                    .Item("TxnID") = dsTranDet.Tables(0).Rows(IntInsGrp)("TxnIDHdr")
+                    .Item("TxnID") = dsTranDet.Tables(0).Rows(intRow)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
                     .Item("InsGrpID") = strIGrp
                     .Item("JVNo") = ""
-                    If dsTranDet.Tables(0).Rows(IntInsGrp)("TxnType") = "Credit" Then
+                    If dsTranDet.Tables(0).Rows(intRow)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
-                        If Trim(dsTranDet.Tables(0).Rows(IntInsGrp)("BOID")) = "" Then
+                        If Trim(dsTranDet.Tables(0).Rows(intRow)("BOID")) = "" Then
                             .Item("OprID") = dsCr.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(IntInsGrp)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intRow)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
-                        If Trim(dsTranDet.Tables(0).Rows(IntInsGrp)("BOID")) = "" Then
+                        If Trim(dsTranDet.Tables(0).Rows(intRow)("BOID")) = "" Then
                             .Item("OprID") = dsDr.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(IntInsGrp)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intRow)("BOID")
                         End If
                     End If
                     .Item("BusnsDt") = dsTranMst.Tables(0).Rows(0)("BusnDt")
@@ -1296,7 +1296,7 @@ Public Class OM_MiscTrans_BPVSO
                     ' detail, and with blank HdrUnqID and ValueDt. They keep their original
                     ' TxnIDHdr and TxnInsGrpSlNo so they match the rows already posted.
                     .Item("GrdRecStatus") = "WH"
-                    .Item("CyFK") = dsTranDet.Tables(0).Rows(IntInsGrp)("TxnCyID")
+                    .Item("CyFK") = dsTranDet.Tables(0).Rows(intRow)("TxnCyID")
                     .Item("HdrUnqID") = ""
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
@@ -1311,30 +1311,30 @@ Public Class OM_MiscTrans_BPVSO
 
                 dsOwnHdr.DataSetName = "NewDataSet"
 
-                StrXml = StrXml & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 'Add DrCr Detail
                 DrDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(DrDet)
 
-                Dim strAcctID, strTyp, stroprId As String
-                strAcctID = dsTranDet.Tables(0).Rows(IntInsGrp)("PrdID")
-                strAcctIDLdr = dsTranDet.Tables(0).Rows(IntInsGrp)("GLHeadID")
-                strTyp = dsTranDet.Tables(0).Rows(IntInsGrp)("TxnType")
-                strOptnTypeID = dsTranDet.Tables(0).Rows(IntInsGrp)("OptnTypeID")
+                Dim strPrd, strTyp, stroprId As String
+                strPrd = dsTranDet.Tables(0).Rows(intRow)("PrdID")
+                strGLHead = dsTranDet.Tables(0).Rows(intRow)("GLHeadID")
+                strTyp = dsTranDet.Tables(0).Rows(intRow)("TxnType")
+                strOptnTypeID = dsTranDet.Tables(0).Rows(intRow)("OptnTypeID")
 
                 stroprId = dsOwnHdr.Tables(0).Rows(lnHdr)("OprID")
-                dsBusnsDtls = objDAL.FnFetchBusnsOprtnDet(strUnqID, strAcctID, strAcctIDLdr, IIf(strTyp = "Debit", "D", "C"), stroprId, strOptnTypeID)
+                dsBusnsDtls = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGLHead, IIf(strTyp = "Debit", "D", "C"), stroprId, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(lnHdr)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsBusnsDtls.Tables(0).Rows(0)("OptnType")
-                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(IntInsGrp)("OptnTypeID")
+                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intRow)("OptnTypeID")
                     .Item("OptnName") = dsBusnsDtls.Tables(0).Rows(0)("OptnName")
                     .Item("OptnID") = dsBusnsDtls.Tables(0).Rows(0)("OptnId")
                     .Item("SetlmntID") = dsBusnsDtls.Tables(1).Rows(0)("SetlmntId")
                     .Item("SetlmntOptnName") = dsBusnsDtls.Tables(1).Rows(0)("SetlmntName")
-                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(IntInsGrp)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(IntInsGrp)("DrAmt"), dsTranDet.Tables(0).Rows(IntInsGrp)("CrAmt"))
-                    .Item("TxnID") = dsTranDet.Tables(0).Rows(IntInsGrp)("TxnIDHdr")
+                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intRow)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intRow)("DrAmt"), dsTranDet.Tables(0).Rows(intRow)("CrAmt"))
+                    .Item("TxnID") = dsTranDet.Tables(0).Rows(intRow)("TxnIDHdr")
 
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
 
@@ -1342,20 +1342,20 @@ Public Class OM_MiscTrans_BPVSO
 
                     .Item("TokenNo") = 0
                     If Trim(dsTranDet.Tables(0).Rows(0)("BOID")) <> "" Then
-                        If IntInsGrp <> 0 Then
+                        If intRow <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTyp = "Credit" Then
-                                .Item("ContraOprtnID") = DsDet.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = DsHdr.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTyp = "Credit" Then
-                            .Item("ContraOprtnID") = DsDet.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = DsHdr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1378,21 +1378,21 @@ Public Class OM_MiscTrans_BPVSO
                     .Item("RealisedDt") = ""
                     .Item("ValueDt") = ""
                     .Item("AvailDt") = ""
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(IntInsGrp)("Narration")
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intRow)("Narration")
                     .Item("HdrUnqID") = ""
-                    .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(IntInsGrp)("TxnInsGrpSlNo")
+                    .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intRow)("TxnInsGrpSlNo")
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = StrPrdTyp
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                StrXml = StrXml & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                StrXml = StrXml & "</NewDataSet></Ledger>"
+                strLdgrDelXML = strLdgrDelXML & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return StrXml
+            Return strLdgrDelXML
 
         Catch ex As Exception
             Throw
@@ -1676,9 +1676,9 @@ Public Class OM_MiscTrans_BPVSO
                 .Item("CrtdDt") = strLogDt
                 .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
             End With
-            Dim strXml As String
-            strXml = objTTDepr.FnXMLInAttrFrmt(dsFasDet)
-            Return strXml
+            Dim strFASDet As String
+            strFASDet = objTTDepr.FnXMLInAttrFrmt(dsFasDet)
+            Return strFASDet
         Catch ex As Exception
             Throw
         End Try
@@ -1714,7 +1714,7 @@ Public Class OM_MiscTrans_BPVSO
     ''' the request passes the screen rules unless AllowOverride is set.
     ''' </summary>
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim StrSql, StrKeyId, StrRVersion, strRVType, strAgniPath, strReportName, strVchNo, strBRNID, strJVID As String
+        Dim StrSql, strReceiptNo, StrRVersion, strRVType, strAgniPath, strReportName, strVchNo, strBRNID, strJVID As String
         Dim strArrDet(3), StrResponse(2) As String
         Dim arrParamVal(), arrNm() As String
         Dim dsData As New DataSet
@@ -1723,9 +1723,9 @@ Public Class OM_MiscTrans_BPVSO
         Dim strbr(2) As String
         Dim strXmlDS, strOprtn, strContent As String
         Dim dsVchr As New DataSet
-        Dim dsTmp As New DataSet
+        Dim dsRptParams As New DataSet
         Dim StrArrPrnt(2), outArray(2), strBrnCd As String
-        Dim intDel As Integer
+        Dim intParam As Integer
         Try
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -1741,36 +1741,36 @@ Public Class OM_MiscTrans_BPVSO
 
             strXmlDS = objTTDepr.FnDSToXML(dsOM)
 
-            Dim dtTmp As DataSet = New DataSet
+            Dim dsCriteria As DataSet = New DataSet
             ' The second column of TBLCONTROL row 0 holds XML that must give at least two
             ' rows, because both Rows(0) and Rows(1) are filled below.
-            dtTmp = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
-            dtTmp.Tables(0).TableName = "TBLCONTROL"
+            dsCriteria = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
+            dsCriteria.Tables(0).TableName = "TBLCONTROL"
 
-            dtTmp.Tables(0).Columns.Add("VchrDt")
-            dtTmp.Tables(0).Columns.Add("VchrType")
-            dtTmp.Tables(0).Columns.Add("FromDate")
-            dtTmp.Tables(0).Columns.Add("OptionType")
-            dtTmp.Tables(0).Columns.Add("ToDate")
-            dtTmp.Tables(0).Columns.Add("FromNo")
-            dtTmp.Tables(0).Columns.Add("ToNo")
+            dsCriteria.Tables(0).Columns.Add("VchrDt")
+            dsCriteria.Tables(0).Columns.Add("VchrType")
+            dsCriteria.Tables(0).Columns.Add("FromDate")
+            dsCriteria.Tables(0).Columns.Add("OptionType")
+            dsCriteria.Tables(0).Columns.Add("ToDate")
+            dsCriteria.Tables(0).Columns.Add("FromNo")
+            dsCriteria.Tables(0).Columns.Add("ToNo")
 
-            dtTmp.Tables(0).Rows(0)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            dtTmp.Tables(0).Rows(0)("VchrType") = "JVP"
-            dtTmp.Tables(0).Rows(0)("FromDate") = ""
-            dtTmp.Tables(0).Rows(0)("OptionType") = "ALL"
-            dtTmp.Tables(0).Rows(0)("ToDate") = ""
-            dtTmp.Tables(0).Rows(0)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            dtTmp.Tables(0).Rows(0)("ToNo") = ""
+            dsCriteria.Tables(0).Rows(0)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsCriteria.Tables(0).Rows(0)("VchrType") = "JVP"
+            dsCriteria.Tables(0).Rows(0)("FromDate") = ""
+            dsCriteria.Tables(0).Rows(0)("OptionType") = "ALL"
+            dsCriteria.Tables(0).Rows(0)("ToDate") = ""
+            dsCriteria.Tables(0).Rows(0)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsCriteria.Tables(0).Rows(0)("ToNo") = ""
 
 
-            dtTmp.Tables(0).Rows(1)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            dtTmp.Tables(0).Rows(1)("VchrType") = "JVP"
-            dtTmp.Tables(0).Rows(1)("FromDate") = ""
-            dtTmp.Tables(0).Rows(1)("OptionType") = "ALL"
-            dtTmp.Tables(0).Rows(1)("ToDate") = ""
-            dtTmp.Tables(0).Rows(1)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            dtTmp.Tables(0).Rows(1)("ToNo") = ""
+            dsCriteria.Tables(0).Rows(1)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsCriteria.Tables(0).Rows(1)("VchrType") = "JVP"
+            dsCriteria.Tables(0).Rows(1)("FromDate") = ""
+            dsCriteria.Tables(0).Rows(1)("OptionType") = "ALL"
+            dsCriteria.Tables(0).Rows(1)("ToDate") = ""
+            dsCriteria.Tables(0).Rows(1)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsCriteria.Tables(0).Rows(1)("ToNo") = ""
 
 
             If AllowOverride <> "True" Then
@@ -1783,28 +1783,28 @@ Public Class OM_MiscTrans_BPVSO
             Else
                 StrArrPrnt(0) = "-1"
                 ' Report parameters come back in order, and ParamSection picks the source: "D"
-                ' a field of dtTmp, "H" an entity variable, "V" the fixed ParamValue. Each
+                ' a field of dsCriteria, "H" an entity variable, "V" the fixed ParamValue. Each
                 ' becomes a "name=value" entry.
                 StrArrPrnt = objReports.FnGetParamByOrder(strUnqID, strReportName)
                 If StrArrPrnt(0) = "-1" Then
-                    dsTmp = objTTDepr.FnXMLToDS(StrArrPrnt(1), "")
-                    ReDim arrNm(dsTmp.Tables(0).Rows.Count - 1)
-                    ReDim arrParams(dsTmp.Tables(0).Rows.Count - 1)
-                    ReDim arrParamsTbl(dsTmp.Tables(0).Rows.Count - 1)
+                    dsRptParams = objTTDepr.FnXMLToDS(StrArrPrnt(1), "")
+                    ReDim arrNm(dsRptParams.Tables(0).Rows.Count - 1)
+                    ReDim arrParams(dsRptParams.Tables(0).Rows.Count - 1)
+                    ReDim arrParamsTbl(dsRptParams.Tables(0).Rows.Count - 1)
 
-                    For intDel = 0 To dsTmp.Tables(0).Rows.Count - 1
-                        arrNm(intDel) = dsTmp.Tables(0).Rows(intDel)("ParameterName")
-                        arrParamsTbl(intDel) = dsTmp.Tables(0).Rows(intDel)("ParamTblName")
-                        arrParams(intDel) = dsTmp.Tables(0).Rows(intDel)("ParameterField")
-                        strOprtn = dsTmp.Tables(0).Rows(intDel)("ParamSection")
+                    For intParam = 0 To dsRptParams.Tables(0).Rows.Count - 1
+                        arrNm(intParam) = dsRptParams.Tables(0).Rows(intParam)("ParameterName")
+                        arrParamsTbl(intParam) = dsRptParams.Tables(0).Rows(intParam)("ParamTblName")
+                        arrParams(intParam) = dsRptParams.Tables(0).Rows(intParam)("ParameterField")
+                        strOprtn = dsRptParams.Tables(0).Rows(intParam)("ParamSection")
                         If strOprtn = "D" Then
-                            arrNm(intDel) = arrNm(intDel) & "=" & FnGetFldValues(dtTmp, arrParamsTbl(intDel), arrParams(intDel))
+                            arrNm(intParam) = arrNm(intParam) & "=" & FnGetFldValues(dsCriteria, arrParamsTbl(intParam), arrParams(intParam))
                         ElseIf strOprtn = "H" Then
-                            arrNm(intDel) = arrNm(intDel) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, arrParams(intDel))
+                            arrNm(intParam) = arrNm(intParam) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, arrParams(intParam))
                         ElseIf strOprtn = "X" Then
-                            arrNm(intDel) = arrNm(intDel) & "=" & strContent
+                            arrNm(intParam) = arrNm(intParam) & "=" & strContent
                         ElseIf strOprtn = "V" Then
-                            arrNm(intDel) = arrNm(intDel) + "=" + dsTmp.Tables(0).Rows(intDel)("ParamValue")
+                            arrNm(intParam) = arrNm(intParam) + "=" + dsRptParams.Tables(0).Rows(intParam)("ParamValue")
                         End If
                     Next
                     ' The connection is closed before the report is rendered, so ViewReport
@@ -1813,8 +1813,8 @@ Public Class OM_MiscTrans_BPVSO
                     strReportName = objViewReport.ViewReport(strUnqID, strReportName, strUsrID, arrNm, Nothing, Nothing)
                     StrArrPrnt(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strReportName
-                    StrKeyId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & StrKeyId, "")
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     StrArrPrnt(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     StrArrPrnt(0) = "0"
@@ -1859,19 +1859,19 @@ Public Class OM_MiscTrans_BPVSO
     ''' </summary>
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Dim StrResponse(2), StrReult(2) As String
-        Dim strIBTNo As String
+        Dim strSelTxnID As String
         Dim dsTrans, dsHdu As New DataSet
         Dim strInwDtls As String()
-        Dim strSrchBusn, strSrchAcctNo, strSrchDt As String
+        Dim strIBTNo, strFASTxnID, strBusnDt As String
         Try
             With objDAL
                 objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 strTxnFlg = "Y"
                 If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")) = "" Then dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") = "0"
-                strSrchBusn = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                strSrchAcctNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-                strSrchDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-                StrReult = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strSrchAcctNo, strIBTNo, strSrchDt, "0")
+                strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
+                strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+                strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                StrReult = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strSelTxnID, strBusnDt, "0")
 
                 If StrReult(0) = "-1" Then
                     If strOPRTN = "V" Then
@@ -1880,11 +1880,11 @@ Public Class OM_MiscTrans_BPVSO
                         dsTrans.Tables(0).Columns.Remove("FASTxnID")
                         dsTrans.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTrans)
-                        strScrMVal = strSrchBusn & "|" & strSrchAcctNo & "|" & strSrchDt
+                        strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         StrReult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And StrReult(0) = "-1" Then
-                        strScrMVal = strSrchBusn & "|" & strSrchAcctNo & "|" & strSrchDt
+                        strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                         StrReult = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                         If StrReult(0) = "-1" Then
                             StrReult = FnChkRtnDS(objTTDepr.FnXMLToDS(StrReult(1), ""), XMLstr, "")
@@ -1898,7 +1898,7 @@ Public Class OM_MiscTrans_BPVSO
                 Else
 
                     If strOPRTN = "M" And StrReult(0) = "0" Then
-                        strScrMVal = strSrchBusn & "|" & strSrchAcctNo & "|" & strSrchDt
+                        strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                         StrReult = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                         If StrReult(0) = "-1" Then
                             StrReult = FnChkRtnDS(objTTDepr.FnXMLToDS(StrReult(1), ""), XMLstr, "")
@@ -2066,7 +2066,7 @@ Public Class OM_MiscTrans_BPVSO
     ''' inserted, otherwise the draft with that key is updated.
     ''' </summary>
     Private Function FnSetDraft(ByVal Xmlstr As String) As String()
-        Dim strResKey, strXmlDraft As String
+        Dim strDraftKey, strXmlDraft As String
         Dim StrResse(2) As String
         Try
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -2076,12 +2076,12 @@ Public Class OM_MiscTrans_BPVSO
             strDispFld = ""
             objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
             strTxnFlg = "Y"
-            strResKey = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
+            strDraftKey = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             With objDrafts
-                If strResKey = "" Then
+                If strDraftKey = "" Then
                     StrResse = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strXmlDraft, strUsrID, strLogDtTime)
                 Else
-                    StrResse = .FnUpdateDraft(strUnqID, strResKey, strDispFld, strXmlDraft, strUsrID, strLogDtTime)
+                    StrResse = .FnUpdateDraft(strUnqID, strDraftKey, strDispFld, strXmlDraft, strUsrID, strLogDtTime)
                 End If
             End With
             If StrResse(0) = "-1" Then
@@ -2197,13 +2197,13 @@ Public Class OM_MiscTrans_BPVSO
     ''' </summary>
     Private Function FnBuildFASRecs(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim strXMl As String
-            Dim Dr As DataRow
+            Dim strFASHdr As String
+            Dim drFASRec As DataRow
             Dim curBal(), TotBal As Double
             Dim j, x, y As Integer
             For x = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                Dr = DsFas.Tables("TransactionDetails").NewRow
-                DsFas.Tables("TransactionDetails").Rows.Add(Dr)
+                drFASRec = DsFas.Tables("TransactionDetails").NewRow
+                DsFas.Tables("TransactionDetails").Rows.Add(drFASRec)
                 With DsFas.Tables(0).Rows(x)
                     ' Every line is written with voucher type BPVSO and InitFrom "FAS". Both
                     ' DrAmt and CrAmt are copied as they are, and the availability date is the
@@ -2229,8 +2229,8 @@ Public Class OM_MiscTrans_BPVSO
                 End With
             Next
 
-            strXMl = objTTDepr.FnXMLInAttrFrmt(DsFas)
-            Return strXMl
+            strFASHdr = objTTDepr.FnXMLInAttrFrmt(DsFas)
+            Return strFASHdr
         Catch ex As Exception
             Throw
         End Try
