@@ -98,12 +98,12 @@ Public Class OM_MiscTrans_BRV
 
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
-            Dim strAcId As String
+            Dim strBusnDt As String
             Dim strIBTNo As String
-            Dim strErr(2), ArrRtn(2), strFrResvr(2) As String
+            Dim strGLHeadRes(2), ArrRtn(2), strDALRes(2) As String
 
             FnFetchFrmDB = New String(2) {}
-            Dim resDsDS As New DataSet
+            Dim dsTransDefault As New DataSet
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
             strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
@@ -129,15 +129,15 @@ Public Class OM_MiscTrans_BRV
                     dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") = "0"
                     objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", "HideKeyFlds")
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("DrAmt") = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("InstrAmt")
-                    strErr = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
-                    If strErr(0) = "-1" Then
-                        resDsDS = objTTDepr.FnXMLToDS(strErr(1), "")
-                        resDsDS.Tables.Item(0).TableName = "ITEMDET"
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("TxnType") = resDsDS.Tables("ITEMDET").Rows(0).Item("TxnType")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("PrdID") = resDsDS.Tables("ITEMDET").Rows(0).Item("PrdID")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("GlHeadID") = resDsDS.Tables("ITEMDET").Rows(0).Item("GlHeadID")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("AcctID") = resDsDS.Tables("ITEMDET").Rows(0).Item("AcctID")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("OptnTypeID") = resDsDS.Tables("ITEMDET").Rows(0).Item("OptiontypeId")
+                    strGLHeadRes = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
+                    If strGLHeadRes(0) = "-1" Then
+                        dsTransDefault = objTTDepr.FnXMLToDS(strGLHeadRes(1), "")
+                        dsTransDefault.Tables.Item(0).TableName = "ITEMDET"
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("TxnType") = dsTransDefault.Tables("ITEMDET").Rows(0).Item("TxnType")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("PrdID") = dsTransDefault.Tables("ITEMDET").Rows(0).Item("PrdID")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("GlHeadID") = dsTransDefault.Tables("ITEMDET").Rows(0).Item("GlHeadID")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("AcctID") = dsTransDefault.Tables("ITEMDET").Rows(0).Item("AcctID")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0).Item("OptnTypeID") = dsTransDefault.Tables("ITEMDET").Rows(0).Item("OptiontypeId")
                         ArrRtn(0) = "-1"
                         ArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
@@ -148,15 +148,15 @@ Public Class OM_MiscTrans_BRV
                         ArrRtn = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If ArrRtn(0) = "-1" Then
                             strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-                            strAcId = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                             With objDAL
-                                strFrResvr = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strAcId)
-                                If strFrResvr(0) = "-1" Then
-                                    resDsDS = objTTDepr.FnXMLToDS(strFrResvr(1), "")
-                                    resDsDS.Tables.Item(0).TableName = "ITEMDET"
-                                    resDsDS.Tables.Item(0).Columns.Remove("FASTxnID")
-                                    resDsDS.Tables.Item(0).Columns.Remove("BusnDt")
-                                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(resDsDS)
+                                strDALRes = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
+                                If strDALRes(0) = "-1" Then
+                                    dsTransDefault = objTTDepr.FnXMLToDS(strDALRes(1), "")
+                                    dsTransDefault.Tables.Item(0).TableName = "ITEMDET"
+                                    dsTransDefault.Tables.Item(0).Columns.Remove("FASTxnID")
+                                    dsTransDefault.Tables.Item(0).Columns.Remove("BusnDt")
+                                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTransDefault)
                                     ArrRtn(0) = "-1"
                                     ArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                                 Else
@@ -176,9 +176,9 @@ Public Class OM_MiscTrans_BRV
                 objXMLMsg.FuncGetXMLString(ArrRtn(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
                     Dim replRecStatDS As New DataSet
-                    strFrResvr = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
-                    If strFrResvr(0) = "-1" Then
-                        replRecStatDS = objTTDepr.FnXMLToDS(strFrResvr(1), "")
+                    strDALRes = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
+                    If strDALRes(0) = "-1" Then
+                        replRecStatDS = objTTDepr.FnXMLToDS(strDALRes(1), "")
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", replRecStatDS.Tables(0).Rows(0).Item("SendToEdit"))
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", replRecStatDS.Tables(0).Rows(0).Item("LstModBy"))
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", replRecStatDS.Tables(0).Rows(0).Item("LstModDt"))
@@ -427,20 +427,20 @@ Public Class OM_MiscTrans_BRV
     End Function
 
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
-        Dim ResvrDtlDs, ResvrmstDs As DataSet
-        Dim strMnuDel() As String
-        Dim strDelXml, strFasDelXml, strModQ, strIBTMst, strHdrLdgr As String
+        Dim dsTranDet, dsTranMst As DataSet
+        Dim strApprvChk() As String
+        Dim strDelXml, strLdgrDelXML, strMiscDet, strMiscHdr, strLdgrXML As String
         Dim strErr() As String
-        Dim strMsg1 As String
+        Dim strMsgCode As String
         Dim strErr1() As String
         Dim strFasDet, strFasHdr As String
         Try
             strTxnFlg = "N"
-            ResvrmstDs = New DataSet
-            ResvrDtlDs = New DataSet
+            dsTranMst = New DataSet
+            dsTranDet = New DataSet
             strErr = New String(2) {}
             strErr1 = New String(2) {}
-            strMnuDel = New String(2) {}
+            strApprvChk = New String(2) {}
             strFasHdr = ""
             strFasDet = ""
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -451,70 +451,70 @@ Public Class OM_MiscTrans_BRV
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
             strDispFld = ""
-            ResvrmstDs = dsOM.Copy
-            ResvrDtlDs = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
-            ResvrmstDs.Tables.Remove("INT_tMiscTxnDet")
-            ResvrmstDs.Tables.Remove("TBLCONTROLDEF")
-            ResvrmstDs.Tables.Remove("TBLCONTROL")
-            ResvrmstDs.Tables.Remove("TBLOMTASK")
+            dsTranMst = dsOM.Copy
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
-                strMnuDel = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If strMnuDel(0) = "0" Then
-                    FnAssignToDS(ResvrmstDs, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(ResvrmstDs, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(ResvrmstDs, "APPROVE", "Y")
-                    FnAssignToDS(ResvrmstDs, "REJECT", "N")
-                    FnAssignToDS(ResvrmstDs, "SENDTOEDIT", "N")
+                strApprvChk = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                If strApprvChk(0) = "0" Then
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     FnInitDSForFAS()
-                    strFasHdr = FnBuildFASRecs(ResvrmstDs, ResvrDtlDs)
+                    strFasHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    strFasDet = FnBuildFASDet(ResvrmstDs, ResvrDtlDs)
+                    strFasDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
-                    FnAssignToDS(ResvrmstDs, "LSTAPPRVDBY", "")
-                    FnAssignToDS(ResvrmstDs, "LSTAPPRVDDT", "")
-                    FnAssignToDS(ResvrmstDs, "APPROVE", "N")
-                    FnAssignToDS(ResvrmstDs, "REJECT", "N")
-                    FnAssignToDS(ResvrmstDs, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(ResvrmstDs, "CRTDBY", strUsrID)
-                FnAssignToDS(ResvrmstDs, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
             ElseIf strOPRTN = "MC" Then
-                FnAssignToDS(ResvrmstDs, "LSTMODBY", strUsrID)
-                FnAssignToDS(ResvrmstDs, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(ResvrmstDs, "APPROVE", "N")
-                FnAssignToDS(ResvrmstDs, "REJECT", "N")
-                FnAssignToDS(ResvrmstDs, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
             ElseIf strOPRTN = "A" Then
-                FnAssignToDS(ResvrmstDs, "APPROVE", "Y")
-                FnAssignToDS(ResvrmstDs, "REJECT", "N")
-                FnAssignToDS(ResvrmstDs, "SENDTOEDIT", "N")
-                FnAssignToDS(ResvrmstDs, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(ResvrmstDs, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                strFasHdr = FnBuildFASRecs(ResvrmstDs, ResvrDtlDs)
+                strFasHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strFasDet = FnBuildFASDet(ResvrmstDs, ResvrDtlDs)
+                strFasDet = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
             FnInitializesDS()
-            strIBTMst = FnBuildMiscTxnHdrDS(ResvrmstDs, ResvrDtlDs)
-            strModQ = FnBuildMiscTxnDetDS(ResvrmstDs, ResvrDtlDs)
-            strHdrLdgr = FnBuildHdrDS(ResvrmstDs, ResvrDtlDs)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then 'AddNew Mode
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                strErr = objDAL.FnInsertMiscTran(strUnqID, strIBTMst, strModQ, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strErr = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strErr(0) = "-1" Then
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                     dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") = strIGrp
-                    FnAssignToDS(ResvrDtlDs, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(ResvrDtlDs)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     StrErrMsg = strErr(1)
                     strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    strErr = objILP.FnInsertInstLdgrEntry(strUnqID, strHdrLdgr, "", strFasHdr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strErr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFasHdr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strOPRTN = "GC" And strErr(0) = "-1" Then
                         strErr = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
                         If strErr(0) = "0" Then
@@ -531,19 +531,19 @@ Public Class OM_MiscTrans_BRV
             ElseIf strOPRTN = "MC" Then
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
                     strDelXml = ""
-                    strFasDelXml = ""
+                    strLdgrDelXML = ""
                 Else
                     strDelXml = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    strFasDelXml = FnBuildDelXMl(ResvrmstDs, objTTDepr.FnXMLToDS(strDelXml, ""))
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXml, ""))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                strErr = objDAL.FnModifyMiscTran(strUnqID, strIBTMst, strModQ, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                strErr = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strErr(0) = "-1" Then
                     StrErrMsg = strErr(1)
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(ResvrDtlDs)
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strErr = objILP.FnInsertInstLdgrEntry(strUnqID, strHdrLdgr, strFasDelXml, strFasHdr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strErr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFasHdr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strErr(0) <> "-1" Then StrErrMsg = strErr(1)
                 Else
                     StrErrMsg = strErr(1)
@@ -553,7 +553,7 @@ Public Class OM_MiscTrans_BRV
                 strTxnFlg = "Y"
                 strErr1 = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If strErr1(0) = "-1" Then
-                    strErr = objDAL.FnRejectMiscTran(strUnqID, strIBTMst, strModQ, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    strErr = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = strErr(1)
                 End If
             ElseIf strOPRTN = "A" Then
@@ -564,37 +564,37 @@ Public Class OM_MiscTrans_BRV
                     strTxnFlg = "Y"
                     strErr = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                     If strErr(0) = "1" Then
-                        strErr = objDAL.FnApproveMiscTran(strUnqID, strIBTMst, strModQ, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                        strErr = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
                         If strErr(0) = "-1" Then
                             StrErrMsg = strErr(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strErr = objILP.FnInsertInstLdgrEntry(strUnqID, strHdrLdgr, "", strFasHdr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            strErr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFasHdr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If strErr(0) = "-1" Then
                             strMsgs = ""
                             If Not strErr(2) = "0" Then strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strErr(2).ToString, objTTDepr.FNReadResource("P042", strLang, "MSG"))
                             strErr = objUnAuth.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                             If strErr(0) = "-1" Then
-                                strMsg1 = "P003"
+                                strMsgCode = "P003"
                             Else
-                                strMsg1 = "E002"
+                                strMsgCode = "E002"
                             End If
                         Else
                             StrErrMsg = strErr(1)
                         End If
                     ElseIf strErr(0) = "2" Then
-                        strMsg1 = "P014"
+                        strMsgCode = "P014"
                         strErr(0) = "-1"
                     ElseIf strErr(0) = "3" Then
-                        strMsg1 = "P007"
+                        strMsgCode = "P007"
                     ElseIf strErr(0) = "4" Then
-                        strMsg1 = "V040"
+                        strMsgCode = "V040"
                     ElseIf strErr(0) = "5" Then
-                        strMsg1 = "P008"
+                        strMsgCode = "P008"
                     End If
                 End With
-                If strMsg1 <> "" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsg1, "PROCESS", objTTDepr.FNReadResource(strMsg1, strLang, "MSG"), "")
+                If strMsgCode <> "" Then
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, "PROCESS", objTTDepr.FNReadResource(strMsgCode, strLang, "MSG"), "")
                     If strMsgs <> "" Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P042", "Process", strMsgs, "")
                 End If
             End If
@@ -625,15 +625,15 @@ Public Class OM_MiscTrans_BRV
 
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim TxnFlowDet_DR As DataRow
-            Dim FasTxnid, TxnConfDet As New DataSet
-            TxnFlowDet_DR = dsMiscHdr.Tables("MiscTxnHdr").NewRow()
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(TxnFlowDet_DR)
+            Dim drMiscHdr As DataRow
+            Dim FasTxnid, dsKeyDet As New DataSet
+            drMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow()
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drMiscHdr)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                TxnConfDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
             End If
@@ -683,7 +683,7 @@ Public Class OM_MiscTrans_BRV
 
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim dsAcctDet, FasTxnid As New DataSet
+            Dim dsOprtnDet, dsOprID As New DataSet
             Dim dsDelRows As New DataSet
             Dim intInsGrpSlNo As Int32
             Dim cnt, j As Integer
@@ -707,9 +707,9 @@ Public Class OM_MiscTrans_BRV
             End If
             intFinVal = intInsGrpSlNo
             For j = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                Dim TxnCrdDet_DR As DataRow
-                TxnCrdDet_DR = dsMiscDet.Tables("MiscTxnDet").NewRow()
-                dsMiscDet.Tables("MiscTxnDet").Rows.Add(TxnCrdDet_DR)
+                Dim drMiscDet As DataRow
+                drMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow()
+                dsMiscDet.Tables("MiscTxnDet").Rows.Add(drMiscDet)
                 strPrdID = dsTranDet.Tables(0).Rows(j).Item("PrdID")
                 strGlHead = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
                 strTxntype = dsTranDet.Tables(0).Rows(j).Item("TxnType")
@@ -717,27 +717,27 @@ Public Class OM_MiscTrans_BRV
                 If j = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(j).Item("BOID")) <> "" Then
                         strOPRID = dsTranDet.Tables(0).Rows(j).Item("BOID")
-                        FasTxnid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                     Else
                         If dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Credit" Then
-                            FasTxnid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                            strOPRID = FasTxnid.Tables(0).Rows(0).Item("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                            strOPRID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            FasTxnid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                            strOPRID = FasTxnid.Tables(0).Rows(0).Item("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                            strOPRID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Credit" Then
-                        FasTxnid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                        strOPRID = FasTxnid.Tables(0).Rows(0).Item("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                        strOPRID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        FasTxnid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                        strOPRID = FasTxnid.Tables(0).Rows(0).Item("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                        strOPRID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
-                strPrdType = FasTxnid.Tables(1).Rows(0).Item("PrdType")
-                dsAcctDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHead, IIf(strTxntype = "Debit", "D", "C"), strOPRID, strOptnTypeID)
+                strPrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
+                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHead, IIf(strTxntype = "Debit", "D", "C"), strOPRID, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(j)
                     If Trim(dsTranDet.Tables(0).Rows(j).Item("TxnInsGrpSlNo")) = "" Then
                         .Item("TxnInsGrpSlNo") = intInsGrpSlNo + 1
@@ -759,9 +759,9 @@ Public Class OM_MiscTrans_BRV
                     .Item("GlHeadId") = dsTranDet.Tables(0).Rows(j).Item("GlHeadID")
                     If dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Credit" Then .Item("OprType") = "MISCTRANCR" Else .Item("OprType") = "MISCTRANDR"
                     .Item("OprID") = strOPRID
-                    .Item("OptnType") = dsAcctDet.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
-                    .Item("OptnID") = dsAcctDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsOprtnDet.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(j).Item("DrAmt"), dsTranDet.Tables(0).Rows(j).Item("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(j).Item("TxnCyID")
@@ -788,32 +788,32 @@ Public Class OM_MiscTrans_BRV
     End Function
 
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim OprIdDR, OprIdCr, OprType, ldgr, resDsDS As DataSet
-        Dim strHdrLdgr As String
-        Dim TxnHdrdr As DataRow
-        Dim MeMo, strPrdID, strGlhead, dtlTxnTyp As String
+        Dim OprIdDR, OprIdCr, dsCrOprn, dsDrOprn, dsOprtnDet As DataSet
+        Dim strLdgrXML As String
+        Dim drLdgrHdr As DataRow
+        Dim strPrdType, strPrdID, strGlhead, dtlTxnTyp As String
         Dim OprID As String
-        Dim vno As Integer
+        Dim intLdgrRow As Integer
         Dim InsGrpSlno As Integer
         Dim cnt As Integer
         Try
-            vno = 0
+            intLdgrRow = 0
             OprIdDR = New DataSet
             OprIdCr = New DataSet
-            OprType = New DataSet
-            ldgr = New DataSet
-            resDsDS = New DataSet
+            dsCrOprn = New DataSet
+            dsDrOprn = New DataSet
+            dsOprtnDet = New DataSet
             InsGrpSlno = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
             For cnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                TxnHdrdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(TxnHdrdr)
+                drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
                 OprIdCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(cnt).Item("PrdID"))
                 OprIdDR = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(cnt).Item("PrdID"))
-                OprType = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                ldgr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                MeMo = OprIdCr.Tables(1).Rows(0).Item("PrdType")
-                With dsOwnHdr.Tables(0).Rows(vno)
+                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = OprIdCr.Tables(1).Rows(0).Item("PrdType")
+                With dsOwnHdr.Tables(0).Rows(intLdgrRow)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(cnt).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(cnt).Item("PrdID")
                     .Item("AcctID") = dsTranDet.Tables(0).Rows(cnt).Item("AcctID")
@@ -870,7 +870,7 @@ Public Class OM_MiscTrans_BRV
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("FrmIDH") = "N"
-                    .Item("Ldgr") = MeMo
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -879,24 +879,24 @@ Public Class OM_MiscTrans_BRV
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strHdrLdgr = strHdrLdgr + "<Ledger><NewDataSet>" + WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
-                Dim detDr As DataRow
-                detDr = dsOwnDet.Tables("DetailLdgr").NewRow()
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(detDr)
+                strLdgrXML = strLdgrXML + "<Ledger><NewDataSet>" + WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                Dim drLdgrDet As DataRow
+                drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow()
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
                 strPrdID = dsTranDet.Tables(0).Rows(cnt).Item("PrdID")
                 strGlhead = dsTranDet.Tables(0).Rows(cnt).Item("GLHeadID")
                 dtlTxnTyp = dsTranDet.Tables(0).Rows(cnt).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(cnt).Item("OptnTypeID")
-                OprID = dsOwnHdr.Tables(0).Rows(vno).Item("OprID")
-                resDsDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlhead, IIf(dtlTxnTyp = "Debit", "D", "C"), OprID, strOptnTypeID)
-                With dsOwnDet.Tables(0).Rows(vno)
+                OprID = dsOwnHdr.Tables(0).Rows(intLdgrRow).Item("OprID")
+                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlhead, IIf(dtlTxnTyp = "Debit", "D", "C"), OprID, strOptnTypeID)
+                With dsOwnDet.Tables(0).Rows(intLdgrRow)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = resDsDS.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(cnt).Item("OptnTypeID")
-                    .Item("OptnName") = resDsDS.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsOprtnDet.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(cnt).Item("GLHeadID")
-                    .Item("SetlmntID") = resDsDS.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = resDsDS.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(cnt).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(cnt).Item("DrAmt"), dsTranDet.Tables(0).Rows(cnt).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(cnt).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -912,17 +912,17 @@ Public Class OM_MiscTrans_BRV
                         End If
                     End If
                     .Item("TokenNo") = 0
-                    If MeMo = "BRS" Then
-                        If dsTranDet.Tables(0).Rows(cnt).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(cnt).Item("GrdRecStatus") = "NI" Then .Item("BRDID") = FnSetAutoNum(MeMo, strBrId)
+                    If strPrdType = "BRS" Then
+                        If dsTranDet.Tables(0).Rows(cnt).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(cnt).Item("GrdRecStatus") = "NI" Then .Item("BRDID") = FnSetAutoNum(strPrdType, strBrId)
                     End If
                     If Trim(dsTranDet.Tables(0).Rows(0).Item("BOID")) <> "" Then
                         If Not cnt = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = ldgr.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = OprType.Tables(0).Rows(0).Item("OprtnId")
+                            If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
-                        If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = ldgr.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = OprType.Tables(0).Rows(0).Item("OprtnId")
+                        If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                     End If
                     .Item("TxnBrID") = ""
                     .Item("TxnPrdID") = ""
@@ -949,46 +949,46 @@ Public Class OM_MiscTrans_BRV
                     End If
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = MeMo
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnType") = IIf(dtlTxnTyp = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strHdrLdgr = strHdrLdgr + WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strHdrLdgr = strHdrLdgr + "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML + WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML + "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strHdrLdgr
+            Return strLdgrXML
         Catch ex As Exception
             Throw
         End Try
     End Function
 
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim FasTxnid, OprIdDR, OprIdCr, OprType, ldgr, resDsDS As DataSet
-        Dim strHdrLdgr As String
-        Dim TxnHdrdr As DataRow
-        Dim MeMo, strPrdID, strGlhead, dtlTxnTyp As String
+        Dim FasTxnid, OprIdDR, OprIdCr, dsCrOprn, dsDrOprn, dsOprtnDet As DataSet
+        Dim strLdgrDelXML As String
+        Dim drLdgrHdr As DataRow
+        Dim strPrdType, strPrdID, strGlhead, dtlTxnTyp As String
         Dim OprID As String
-        Dim vno As Integer
+        Dim intLdgrRow As Integer
         Dim cnt As Integer
         Try
-            vno = 0
+            intLdgrRow = 0
             FasTxnid = New DataSet
             OprIdDR = New DataSet
             OprIdCr = New DataSet
-            OprType = New DataSet
-            ldgr = New DataSet
-            resDsDS = New DataSet
+            dsCrOprn = New DataSet
+            dsDrOprn = New DataSet
+            dsOprtnDet = New DataSet
             For cnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                TxnHdrdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(TxnHdrdr)
+                drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
                 OprIdCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(cnt).Item("PrdID"))
                 OprIdDR = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(cnt).Item("PrdID"))
-                OprType = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                ldgr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                MeMo = OprIdCr.Tables(1).Rows(0).Item("PrdType")
-                With dsOwnHdr.Tables(0).Rows(vno)
+                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = OprIdCr.Tables(1).Rows(0).Item("PrdType")
+                With dsOwnHdr.Tables(0).Rows(intLdgrRow)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(cnt).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(cnt).Item("PrdID")
                     .Item("AcctID") = dsTranDet.Tables(0).Rows(cnt).Item("AcctID")
@@ -1010,7 +1010,7 @@ Public Class OM_MiscTrans_BRV
                     .Item("HdrUnqID") = ""
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = MeMo
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1019,24 +1019,24 @@ Public Class OM_MiscTrans_BRV
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strHdrLdgr = strHdrLdgr + "<Ledger><NewDataSet>" + WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
-                Dim detDr As DataRow
-                detDr = dsOwnDet.Tables("DetailLdgr").NewRow()
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(detDr)
+                strLdgrDelXML = strLdgrDelXML + "<Ledger><NewDataSet>" + WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                Dim drLdgrDet As DataRow
+                drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow()
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
                 strPrdID = dsTranDet.Tables(0).Rows(cnt).Item("PrdID")
                 strGlhead = dsTranDet.Tables(0).Rows(cnt).Item("GLHeadID")
                 dtlTxnTyp = dsTranDet.Tables(0).Rows(cnt).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(cnt).Item("OptnTypeID")
-                OprID = dsOwnHdr.Tables(0).Rows(vno).Item("OprID")
-                resDsDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlhead, IIf(dtlTxnTyp = "Debit", "D", "C"), OprID, strOptnTypeID)
-                With dsOwnDet.Tables(0).Rows(vno)
+                OprID = dsOwnHdr.Tables(0).Rows(intLdgrRow).Item("OprID")
+                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlhead, IIf(dtlTxnTyp = "Debit", "D", "C"), OprID, strOptnTypeID)
+                With dsOwnDet.Tables(0).Rows(intLdgrRow)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = resDsDS.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(cnt).Item("OptnTypeID")
-                    .Item("OptnName") = resDsDS.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = resDsDS.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = resDsDS.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = resDsDS.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsOprtnDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsOprtnDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(cnt).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(cnt).Item("DrAmt"), dsTranDet.Tables(0).Rows(cnt).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(cnt).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1046,10 +1046,10 @@ Public Class OM_MiscTrans_BRV
                         If Not cnt = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = ldgr.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = OprType.Tables(0).Rows(0).Item("OprtnId")
+                            If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
-                        If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = ldgr.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = OprType.Tables(0).Rows(0).Item("OprtnId")
+                        If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
                     End If
                     .Item("TxnBrID") = ""
                     .Item("TxnPrdID") = ""
@@ -1071,15 +1071,15 @@ Public Class OM_MiscTrans_BRV
                     .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(cnt).Item("TxnInsGrpSlNo")
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = MeMo
+                    .Item("Ldgr") = strPrdType
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strHdrLdgr = strHdrLdgr + WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strHdrLdgr = strHdrLdgr + "</NewDataSet></Ledger>"
+                strLdgrDelXML = strLdgrDelXML + WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML + "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strHdrLdgr
+            Return strLdgrDelXML
         Catch ex As Exception
             Throw
         End Try
@@ -1295,9 +1295,9 @@ Public Class OM_MiscTrans_BRV
 
     Private Function FnBuildFASDet(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim TxnFlowDet_DR As DataRow
-            TxnFlowDet_DR = dsFasDet.Tables("FASDet").NewRow()
-            dsFasDet.Tables("FASDet").Rows.Add(TxnFlowDet_DR)
+            Dim drFASDet As DataRow
+            drFASDet = dsFasDet.Tables("FASDet").NewRow()
+            dsFasDet.Tables("FASDet").Rows.Add(drFASDet)
             With dsFasDet.Tables(0).Rows(0)
                 .Item("BrID") = strBrId
                 .Item("BusnDt") = dsTranMst.Tables(0).Rows(0).Item("BusnDt")
@@ -1331,9 +1331,9 @@ Public Class OM_MiscTrans_BRV
 
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Dim ArrRtn(2) As String
-        Dim strErr(3), strErrType(2), strResult, SegIntroid, rptviewer, strBrId, strFlwCls, strType As String
-        rptviewer = ""
-        Dim IfldDs, newds, CrdDs As New DataSet
+        Dim strErr(3), strErrType(2), strReceiptNo, SegIntroid, strURL, strBrId, strScrXML, strParamSection As String
+        strURL = ""
+        Dim dsRptParams, newds, CrdDs As New DataSet
         Try
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -1346,35 +1346,35 @@ Public Class OM_MiscTrans_BRV
             strConn = objBConfg.GetCnStr
             objTxn.FuncCreateConnection(strUnqID, strConn)
             Dim strRptID As String = "VchrLst"
-            strFlwCls = objTTDepr.FnDSToXML(dsOM)
-            Dim FlwRpramDs As New DataSet
-            FlwRpramDs = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
-            FlwRpramDs.Tables(0).TableName = "TBLCONTROL"
-            FlwRpramDs.Tables(0).Columns.Add("VchrDt")
-            FlwRpramDs.Tables(0).Columns.Add("VchrType")
-            FlwRpramDs.Tables(0).Columns.Add("FromDate")
-            FlwRpramDs.Tables(0).Columns.Add("OptionType")
-            FlwRpramDs.Tables(0).Columns.Add("ToDate")
-            FlwRpramDs.Tables(0).Columns.Add("FromNo")
-            FlwRpramDs.Tables(0).Columns.Add("ToNo")
-            FlwRpramDs.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            FlwRpramDs.Tables(0).Rows(0).Item("VchrType") = "JVP"
-            FlwRpramDs.Tables(0).Rows(0).Item("FromDate") = ""
-            FlwRpramDs.Tables(0).Rows(0).Item("OptionType") = "ALL"
-            FlwRpramDs.Tables(0).Rows(0).Item("ToDate") = ""
-            FlwRpramDs.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            FlwRpramDs.Tables(0).Rows(0).Item("ToNo") = ""
-            FlwRpramDs.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            FlwRpramDs.Tables(0).Rows(1).Item("VchrType") = "JVP"
-            FlwRpramDs.Tables(0).Rows(1).Item("FromDate") = ""
-            FlwRpramDs.Tables(0).Rows(1).Item("OptionType") = "ALL"
-            FlwRpramDs.Tables(0).Rows(1).Item("ToDate") = ""
-            FlwRpramDs.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            FlwRpramDs.Tables(0).Rows(1).Item("ToNo") = ""
+            strScrXML = objTTDepr.FnDSToXML(dsOM)
+            Dim dsCriteria As New DataSet
+            dsCriteria = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
+            dsCriteria.Tables(0).TableName = "TBLCONTROL"
+            dsCriteria.Tables(0).Columns.Add("VchrDt")
+            dsCriteria.Tables(0).Columns.Add("VchrType")
+            dsCriteria.Tables(0).Columns.Add("FromDate")
+            dsCriteria.Tables(0).Columns.Add("OptionType")
+            dsCriteria.Tables(0).Columns.Add("ToDate")
+            dsCriteria.Tables(0).Columns.Add("FromNo")
+            dsCriteria.Tables(0).Columns.Add("ToNo")
+            dsCriteria.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsCriteria.Tables(0).Rows(0).Item("VchrType") = "JVP"
+            dsCriteria.Tables(0).Rows(0).Item("FromDate") = ""
+            dsCriteria.Tables(0).Rows(0).Item("OptionType") = "ALL"
+            dsCriteria.Tables(0).Rows(0).Item("ToDate") = ""
+            dsCriteria.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsCriteria.Tables(0).Rows(0).Item("ToNo") = ""
+            dsCriteria.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsCriteria.Tables(0).Rows(1).Item("VchrType") = "JVP"
+            dsCriteria.Tables(0).Rows(1).Item("FromDate") = ""
+            dsCriteria.Tables(0).Rows(1).Item("OptionType") = "ALL"
+            dsCriteria.Tables(0).Rows(1).Item("ToDate") = ""
+            dsCriteria.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsCriteria.Tables(0).Rows(1).Item("ToNo") = ""
 
 
             If AllowOverride <> "True" Then
-                ArrRtn = objbr.FnBrValidation(strMnuID, strFlwCls, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
+                ArrRtn = objbr.FnBrValidation(strMnuID, strScrXML, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
             Else
                 ArrRtn(0) = "-1"
             End If
@@ -1383,33 +1383,33 @@ Public Class OM_MiscTrans_BRV
                 ArrRtn(0) = "-1"
                 ArrRtn = objReports.FnGetParamByOrder(strUnqID, strRptID)
                 If ArrRtn(0) = "-1" Then
-                    IfldDs = objTTDepr.FnXMLToDS(ArrRtn(1), "")
-                    Dim Iproval(), fldnm(), tblnm() As String
-                    ReDim Iproval(IfldDs.Tables(0).Rows.Count - 1)
-                    ReDim fldnm(IfldDs.Tables(0).Rows.Count - 1)
-                    ReDim tblnm(IfldDs.Tables(0).Rows.Count - 1)
+                    dsRptParams = objTTDepr.FnXMLToDS(ArrRtn(1), "")
+                    Dim arrParamVal(), fldnm(), tblnm() As String
+                    ReDim arrParamVal(dsRptParams.Tables(0).Rows.Count - 1)
+                    ReDim fldnm(dsRptParams.Tables(0).Rows.Count - 1)
+                    ReDim tblnm(dsRptParams.Tables(0).Rows.Count - 1)
                     Dim r As Integer
-                    For r = 0 To IfldDs.Tables(0).Rows.Count - 1
-                        Iproval(r) = IfldDs.Tables(0).Rows(r).Item("ParameterName")
-                        tblnm(r) = IfldDs.Tables(0).Rows(r).Item("ParamTblName")
-                        fldnm(r) = IfldDs.Tables(0).Rows(r).Item("ParameterField")
-                        strType = IfldDs.Tables(0).Rows(r).Item("ParamSection")
-                        If strType = "D" Then
-                            Iproval(r) = Iproval(r) & "=" & FnGetFldValues(FlwRpramDs, tblnm(r), fldnm(r))
-                        ElseIf strType = "H" Then
-                            Iproval(r) = Iproval(r) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, fldnm(r))
-                        ElseIf strType = "X" Then
-                            Iproval(r) = Iproval(r) & "=" & SegIntroid
-                        ElseIf strType = "V" Then
-                            Iproval(r) = Iproval(r) + "=" + IfldDs.Tables(0).Rows(r).Item("ParamValue")
+                    For r = 0 To dsRptParams.Tables(0).Rows.Count - 1
+                        arrParamVal(r) = dsRptParams.Tables(0).Rows(r).Item("ParameterName")
+                        tblnm(r) = dsRptParams.Tables(0).Rows(r).Item("ParamTblName")
+                        fldnm(r) = dsRptParams.Tables(0).Rows(r).Item("ParameterField")
+                        strParamSection = dsRptParams.Tables(0).Rows(r).Item("ParamSection")
+                        If strParamSection = "D" Then
+                            arrParamVal(r) = arrParamVal(r) & "=" & FnGetFldValues(dsCriteria, tblnm(r), fldnm(r))
+                        ElseIf strParamSection = "H" Then
+                            arrParamVal(r) = arrParamVal(r) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, fldnm(r))
+                        ElseIf strParamSection = "X" Then
+                            arrParamVal(r) = arrParamVal(r) & "=" & SegIntroid
+                        ElseIf strParamSection = "V" Then
+                            arrParamVal(r) = arrParamVal(r) + "=" + dsRptParams.Tables(0).Rows(r).Item("ParamValue")
                         End If
                     Next
                     objTxn.FuncCloseConnection(strUnqID)
-                    rptviewer = objViewReport.ViewReport(strUnqID, strRptID, strUsrID, Iproval, Nothing, Nothing)
+                    strURL = objViewReport.ViewReport(strUnqID, strRptID, strUsrID, arrParamVal, Nothing, Nothing)
                     ArrRtn(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = rptviewer
-                    strResult = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strResult, "")
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     ArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     ArrRtn(0) = "0"
@@ -1443,7 +1443,7 @@ Public Class OM_MiscTrans_BRV
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Try
             Dim strErr(2), strRtn(2) As String
-            Dim strAcId, strIBTNo, strFasTxnId, strInstr As String
+            Dim strBusnDt, strIBTNo, strFasTxnId, strInstr As String
             Dim resDs As DataSet
             resDs = New DataSet
             With objDAL
@@ -1454,8 +1454,8 @@ Public Class OM_MiscTrans_BRV
                 End If
                 strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
                 strFasTxnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-                strAcId = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-                strRtn = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFasTxnId, strInstr, strAcId, "0")
+                strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+                strRtn = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFasTxnId, strInstr, strBusnDt, "0")
                 If strRtn(0) = "-1" Then
                     If strOPRTN = "V" Then
                         resDs = objTTDepr.FnXMLToDS(strRtn(1), "")
@@ -1463,11 +1463,11 @@ Public Class OM_MiscTrans_BRV
                         resDs.Tables("ITEMDET").Columns.Remove("FASTxnID")
                         resDs.Tables("ITEMDET").Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(resDs)
-                        strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strAcId
+                        strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And strRtn(0) = "-1" Then
-                        strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strAcId
+                        strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strBusnDt
                         strRtn = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                         If strRtn(0) = "-1" Then strRtn = FnChkRtnDS(objTTDepr.FnXMLToDS(strRtn(1), ""), XMLstr, "")
                     Else
@@ -1477,7 +1477,7 @@ Public Class OM_MiscTrans_BRV
                         strRtn(2) = "0"
                     End If
                 ElseIf strOPRTN = "M" And strRtn(0) = "0" Then
-                    strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strAcId
+                    strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strBusnDt
                     strRtn = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If strRtn(0) = "-1" Then strRtn = FnChkRtnDS(objTTDepr.FnXMLToDS(strRtn(1), ""), XMLstr, "")
                 End If
@@ -1609,7 +1609,7 @@ Public Class OM_MiscTrans_BRV
     Private Function FnSetDraft(ByVal Xmlstr As String) As String()
         Dim strErr(2) As String
         Dim strKeyID, strDraftXml As String
-        Dim strDrft As WELNONOFRW.FRW.TTDraft.DAL_Draft
+        Dim objDraftDAL As WELNONOFRW.FRW.TTDraft.DAL_Draft
         Try
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strDraftXml = objTTDepr.FnDSToXML(dsOM)
@@ -1620,13 +1620,13 @@ Public Class OM_MiscTrans_BRV
             strTxnFlg = "Y"
 
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
-            strDrft = objDrafts
+            objDraftDAL = objDrafts
             If strKeyID = "" Then
-                strErr = strDrft.FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strDraftXml, strUsrID, strLogDtTime)
+                strErr = objDraftDAL.FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strDraftXml, strUsrID, strLogDtTime)
             Else
-                strErr = strDrft.FnUpdateDraft(strUnqID, strKeyID, strDispFld, strDraftXml, strUsrID, strLogDtTime)
+                strErr = objDraftDAL.FnUpdateDraft(strUnqID, strKeyID, strDispFld, strDraftXml, strUsrID, strLogDtTime)
             End If
-            strDrft = Nothing
+            objDraftDAL = Nothing
 
             If strErr(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUnqID)
@@ -1648,10 +1648,10 @@ Public Class OM_MiscTrans_BRV
     Private Function FnChkRtnDS(ByVal DS As DataSet, ByVal XMLstr As String, Optional ByVal Oprtn As String = "") As String()
         Try
             Dim TmpDS As New DataSet
-            Dim strErr(2), TxnID, ResXML As String
+            Dim strErr(2), strHduPkID, ResXML As String
             Dim i As Integer
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            TxnID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
+            strHduPkID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             If DS.Tables.Count > 0 Then
                 If DS.Tables(0).Rows.Count > 0 Then
                     ResXML = DS.Tables(0).Rows(0)(0)
@@ -1661,9 +1661,9 @@ Public Class OM_MiscTrans_BRV
                         If DS.Tables(0).Rows.Count > 0 Then
                             dsOM = New DataSet
                             dsOM = DS.Copy
-                            dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = TxnID
+                            dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strHduPkID
                             strErr(0) = "-1"
-                            If strOPRTN = "U" Then strScrMVal = TxnID
+                            If strOPRTN = "U" Then strScrMVal = strHduPkID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
@@ -1713,12 +1713,12 @@ Public Class OM_MiscTrans_BRV
 
     Private Function FnBuildFASRecs(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim TxnFlowDet_DR As DataRow
+            Dim drFASRec As DataRow
             Dim intInsGrpSlNo, IntLoopCnt As Int32
 
             For IntLoopCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                TxnFlowDet_DR = DsFas.Tables("TransactionDetails").NewRow()
-                DsFas.Tables("TransactionDetails").Rows.Add(TxnFlowDet_DR)
+                drFASRec = DsFas.Tables("TransactionDetails").NewRow()
+                DsFas.Tables("TransactionDetails").Rows.Add(drFASRec)
                 With DsFas.Tables(0).Rows(IntLoopCnt)
                     .Item("OprtngBrID") = strBrId
                     .Item("VchType") = "BRV"
