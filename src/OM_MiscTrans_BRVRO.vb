@@ -175,13 +175,13 @@ Partial Public Class OM_MiscTrans_BRVRO
 #Region "User Defined Datas"
 
             Dim dsGLHeadDet As DataSet
-            Dim strTranDt As String
-            Dim strTranID As String
+            Dim strBusnDt As String
+            Dim strIBTNo As String
 
             Dim strRtnMsg(2) As String
             Dim strOprDet(2) As String
             Dim strGLandTypeDet(2) As String
-            Dim strFetchDetDet(2) As String
+            Dim strIBTLegs(2) As String
             dsGLHeadDet = New DataSet
 
 #End Region
@@ -255,13 +255,13 @@ Partial Public Class OM_MiscTrans_BRVRO
                     If dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") <> "0" Then
                         strRtnMsg = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If strRtnMsg(0) = "-1" Then
-                            strTranID = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                            strTranDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                            strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                             With objDAL
 
-                                strFetchDetDet = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTranID, strTranDt)
-                                If strFetchDetDet(0) = "-1" Then
-                                    dsGLHeadDet = objTTDepr.FnXMLToDS(strFetchDetDet(1), "")
+                                strIBTLegs = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
+                                If strIBTLegs(0) = "-1" Then
+                                    dsGLHeadDet = objTTDepr.FnXMLToDS(strIBTLegs(1), "")
 
                                     dsGLHeadDet.Tables(0).TableName = "ITEMDET"
                                     ' FASTxnID and BusnDt belong to the header, so they are
@@ -742,22 +742,22 @@ Partial Public Class OM_MiscTrans_BRVRO
     ''' </summary>
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
 
-        Dim dsMain As New DataSet
-        Dim dsDetl As New DataSet
-        Dim strDelRowXml As String
-        Dim strDelXml As String
+        Dim dsTranMst As New DataSet
+        Dim dsTranDet As New DataSet
+        Dim strDelXML As String
+        Dim strLdgrDelXML As String
         Dim strGSTKeyVal As String
         Dim strOprDet(2) As String
         Dim strRtnMsg(2) As String
         Dim strUNAuthStatus(2) As String
-        Dim strLdgrDetls As String
-        Dim strFasdetls As String
-        Dim strVchDetls As String
-        strVchDetls = ""
-        strFasdetls = ""
+        Dim strLdgrXML As String
+        Dim strFASDet As String
+        Dim strFASHdr As String
+        strFASHdr = ""
+        strFASDet = ""
 
-        Dim strStatus As String
-        Dim strShowEntList As String
+        Dim strMiscHdr As String
+        Dim strMiscDet As String
         Dim strAllowDupli As String
         Dim ErrorMsg As String
         Dim UnAuth As WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
@@ -778,16 +778,16 @@ Partial Public Class OM_MiscTrans_BRVRO
 
             strDispFld = ""
 
-            ' dsMain keeps only the header, and the builders read header fields from its
-            ' Tables(0). dsDetl is the leg grid parsed from TranDet_GrdXml.
-            dsMain = dsOM.Copy
-            dsDetl = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
+            ' dsTranMst keeps only the header, and the builders read header fields from its
+            ' Tables(0). dsTranDet is the leg grid parsed from TranDet_GrdXml.
+            dsTranMst = dsOM.Copy
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
 
 
-            dsMain.Tables.Remove("INT_tMiscTxnDet")
-            dsMain.Tables.Remove("TBLCONTROLDEF")
-            dsMain.Tables.Remove("TBLCONTROL")
-            dsMain.Tables.Remove("TBLOMTASK")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
@@ -799,49 +799,49 @@ Partial Public Class OM_MiscTrans_BRVRO
                 strUNAuthStatus = objUnAuth.FnChkApprv(strUnqID, strMnuID)
 
                 If strUNAuthStatus(0) = "0" Then
-                    FnAssignToDS(dsMain, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsMain, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsMain, "APPROVE", "Y")
-                    FnAssignToDS(dsMain, "REJECT", "N")
-                    FnAssignToDS(dsMain, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     ' Each FAS table is rebuilt just before its builder, because both builders
                     ' append rows and FnBuildFASDet writes into row 0.
                     FnInitDSForFAS()
-                    strVchDetls = FnBuildFASRecs(dsMain, dsDetl)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    strFasdetls = FnBuildFASDet(dsMain, dsDetl)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
                     ' FnAssignToDS ignores empty values, so these two lines only add the columns.
                     ' Any value already in them stays.
-                    FnAssignToDS(dsMain, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsMain, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsMain, "APPROVE", "N")
-                    FnAssignToDS(dsMain, "REJECT", "N")
-                    FnAssignToDS(dsMain, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(dsMain, "CRTDBY", strUsrID)
-                FnAssignToDS(dsMain, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
 
             ElseIf strOPRTN = "MC" Then
 
-                FnAssignToDS(dsMain, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsMain, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsMain, "APPROVE", "N")
-                FnAssignToDS(dsMain, "REJECT", "N")
-                FnAssignToDS(dsMain, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
             ElseIf strOPRTN = "A" Then
 
-                FnAssignToDS(dsMain, "APPROVE", "Y")
-                FnAssignToDS(dsMain, "REJECT", "N")
-                FnAssignToDS(dsMain, "SENDTOEDIT", "N")
-                FnAssignToDS(dsMain, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsMain, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
 
                 FnInitDSForFAS()
-                strVchDetls = FnBuildFASRecs(dsMain, dsDetl)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strFasdetls = FnBuildFASDet(dsMain, dsDetl)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
             End If
 
@@ -850,9 +850,9 @@ Partial Public Class OM_MiscTrans_BRVRO
             ' FnInitializesDS above recreates all four tables. The three builders must run in this
             ' order: FnBuildHdrDS reads strIGrp set by the header builder and reads TxnIDs from
             ' dsMiscDet by row position.
-            strStatus = FnBuildMiscTxnHdrDS(dsMain, dsDetl)
-            strShowEntList = FnBuildMiscTxnDetDS(dsMain, dsDetl)
-            strLdgrDetls = FnBuildHdrDS(dsMain, dsDetl)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
 
             '***********  INSERT **************************
@@ -862,12 +862,12 @@ Partial Public Class OM_MiscTrans_BRVRO
                 ' they draw are taken before it starts.
                 objTxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                strOprDet = objDAL.FnInsertMiscTran(strUnqID, strStatus, strShowEntList, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strOprDet = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If strOprDet(0) = "-1" Then
 
                     If strOPRTN = "NC" Then
-                        FnInsertOffiNoteAttch(strStatus, strMnuID, AllowOverride)
+                        FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                     End If
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & _
                                  strIGrp & "|" & _
@@ -878,15 +878,15 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                     ' Marking every leg "U" makes a later save of the same screen treat them as
                     ' existing legs.
-                    FnAssignToDS(dsDetl, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsDetl)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     StrErrMsg = strOprDet(1)
                     strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
 
                     'Calling to Inst_Ledg
                     objILP.ScrXmlCaption = XMLCaption
-                    strOprDet = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrDetls, "", strVchDetls, strFasdetls, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strOprDet = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     ' A confirmed draft is removed once the ledger entry succeeds. If the removal
                     ' fails, strOprDet(0) stays "0" and the whole insert rolls back.
                     If strOPRTN = "GC" And strOprDet(0) = "-1" Then
@@ -910,27 +910,27 @@ Partial Public Class OM_MiscTrans_BRVRO
                 ' The deleted-row XML is a bare row fragment. It gets a NewDataSet root before
                 ' parsing and goes to both the data layer and the ledger call.
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
-                    strDelRowXml = ""
-                    strDelXml = ""
+                    strDelXML = ""
+                    strLdgrDelXML = ""
                 Else
-                    strDelRowXml = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
-                    strDelXml = FnBuildDelXMl(dsMain, objTTDepr.FnXMLToDS(strDelRowXml, ""))
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML, ""))
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
                 strTxnFlg = "Y"
 
-                strOprDet = objDAL.FnModifyMiscTran(strUnqID, strStatus, strShowEntList, strDelRowXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                strOprDet = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 'Calling to Inst_Ledg
                 If strOprDet(0) = "-1" Then
                     StrErrMsg = strOprDet(1)
                     If strOPRTN = "MC" Then
-                        FnInsertOffiNoteAttch(strStatus, strMnuID, AllowOverride)
+                        FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                     End If
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsDetl)
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strOprDet = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrDetls, strDelXml, strVchDetls, strFasdetls, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strOprDet = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     If strOprDet(0) <> "-1" Then
                         StrErrMsg = strOprDet(1)
@@ -950,7 +950,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                 If strRtnMsg(0) = "-1" Then
 
-                    strOprDet = objDAL.FnRejectMiscTran(strUnqID, strStatus, strShowEntList, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    strOprDet = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
 
                     StrErrMsg = strOprDet(1)
 
@@ -958,7 +958,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                 ' ***************     A (Approve)     ***************
             ElseIf strOPRTN = "A" Then
-                strDelRowXml = ""
+                strDelXML = ""
                 strMsgs = ""
                 UnAuth = objUnAuth
                 objTxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
@@ -973,9 +973,9 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                 If strOprDet(0) = "1" Then
                     If strOPRTN = "A" Then
-                        FnInsertOffiNoteAttch(strStatus, strMnuID, AllowOverride)
+                        FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride)
                     End If
-                    strOprDet = objDAL.FnApproveMiscTran(strUnqID, strStatus, strShowEntList, strDelRowXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                    strOprDet = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                     If strOprDet(0) = "-1" Then
                         StrErrMsg = strOprDet(1)
@@ -983,7 +983,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                         objILP.ScrXmlCaption = XMLCaption
 
-                        strOprDet = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrDetls, "", strVchDetls, strFasdetls, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                        strOprDet = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     End If
 
@@ -1168,49 +1168,49 @@ Partial Public Class OM_MiscTrans_BRVRO
 
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
-        Dim intLandNSLno As Integer
+        Dim intRowIdx As Integer
         Dim strProdID As String
         Dim dr As DataRow
         Dim dsTranOprnType As DataSet
-        Dim strOprnTyp As String
-        Dim strOdOprnId As String
+        Dim strTxnType As String
+        Dim strOprnID As String
         Dim strQueryStr As String
         Dim strGLHeadId As String
-        Dim dsDeletedRec As DataSet
+        Dim dsDelRows As DataSet
         Dim dsDelFiltered As DataSet
         Dim intTrnSlNo As Integer
 
         'resets the field values in case of Insert to Preserve the field values for Modify & Delete
         Try
             dsTranOprnType = New DataSet
-            dsDeletedRec = New DataSet
+            dsDelRows = New DataSet
             dsDelFiltered = New DataSet
 
-            intLandNSLno = 0
+            intRowIdx = 0
 
             ' Finds the highest serial already on the grid legs. Blank serials are skipped, and
             ' legs that have a serial keep it. Example: legs numbered 1, blank and 2 give 2 here.
-            For intLandNSLno = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                If Not Trim(dsTranDet.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")) = "" Then
-                    If CInt(dsTranDet.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")) > intTrnSlNo Then
-                        intTrnSlNo = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")
+            For intRowIdx = 0 To dsTranDet.Tables(0).Rows.Count - 1
+                If Not Trim(dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")) = "" Then
+                    If CInt(dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")) > intTrnSlNo Then
+                        intTrnSlNo = dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")
                     End If
                 End If
             Next
-            intLandNSLno = 0
+            intRowIdx = 0
 
 
-            Dim dsGLHeadDet As DataSet
+            Dim dsBusnsOprtnDet As DataSet
             Dim strPrdType As String
 
             ' Serials of legs deleted in this edit also count, so a new leg never reuses the
             ' number of a removed one. Example: grid legs 1 and 2, deleted leg 3 and one new leg:
             ' the new leg gets 4, not 3.
             If Not Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) = "" Then
-                dsDeletedRec = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
-                For intLandNSLno = 0 To dsDeletedRec.Tables(0).Rows.Count - 1
-                    If CInt(dsDeletedRec.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")) > intTrnSlNo Then
-                        intTrnSlNo = dsDeletedRec.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
+                For intRowIdx = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")) > intTrnSlNo Then
+                        intTrnSlNo = dsDelRows.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")
                     End If
                 Next
             End If
@@ -1219,49 +1219,49 @@ Partial Public Class OM_MiscTrans_BRVRO
             ' FnBuildHdrDS starts its own counter from it.
             intFinVal = intTrnSlNo
 
-            For intLandNSLno = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intRowIdx = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
 
                 dr = dsMiscDet.Tables("MiscTxnDet").NewRow()
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(dr)
 
-                strProdID = dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID")
-                strGLHeadId = dsTranDet.Tables(0).Rows(intLandNSLno)("GLHeadID")
-                strOprnTyp = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType")
-                strOptnTypeID = dsTranDet.Tables(0).Rows(intLandNSLno)("OptnTypeID")
+                strProdID = dsTranDet.Tables(0).Rows(intRowIdx)("PrdID")
+                strGLHeadId = dsTranDet.Tables(0).Rows(intRowIdx)("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(intRowIdx)("TxnType")
+                strOptnTypeID = dsTranDet.Tables(0).Rows(intRowIdx)("OptnTypeID")
 
                 ' Only the first leg may take its operation from BOID. The MISCTRANCR fetch in
                 ' that branch is still needed, because the product type below is read from its
                 ' second table.
-                If intLandNSLno = 0 Then
+                If intRowIdx = 0 Then
 
-                    If Not Trim(dsTranDet.Tables(0).Rows(intLandNSLno)("BOID")) = "" Then
+                    If Not Trim(dsTranDet.Tables(0).Rows(intRowIdx)("BOID")) = "" Then
 
-                        strOdOprnId = dsTranDet.Tables(0).Rows(intLandNSLno)("BOID")
+                        strOprnID = dsTranDet.Tables(0).Rows(intRowIdx)("BOID")
                         dsTranOprnType = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strProdID)
                     Else
 
-                        If dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType") = "Credit" Then
+                        If dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Credit" Then
 
                             dsTranOprnType = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strProdID)
-                            strOdOprnId = dsTranOprnType.Tables(0).Rows(0)("OprtnId")
+                            strOprnID = dsTranOprnType.Tables(0).Rows(0)("OprtnId")
                         Else
 
                             dsTranOprnType = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strProdID)
-                            strOdOprnId = dsTranOprnType.Tables(0).Rows(0)("OprtnId")
+                            strOprnID = dsTranOprnType.Tables(0).Rows(0)("OprtnId")
 
                         End If
                     End If
 
                 Else
-                    If dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType") = "Credit" Then
+                    If dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Credit" Then
 
                         dsTranOprnType = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strProdID)
-                        strOdOprnId = dsTranOprnType.Tables(0).Rows(0)("OprtnId")
+                        strOprnID = dsTranOprnType.Tables(0).Rows(0)("OprtnId")
                     Else
 
                         dsTranOprnType = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strProdID)
-                        strOdOprnId = dsTranOprnType.Tables(0).Rows(0)("OprtnId")
+                        strOprnID = dsTranOprnType.Tables(0).Rows(0)("OprtnId")
 
                     End If
                 End If
@@ -1273,54 +1273,54 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                 ' The lookup takes "D" or "C", not the grid's "Debit"/"Credit" text. Any TxnType
                 ' other than "Debit" counts as a credit here.
-                dsGLHeadDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, CStr(strProdID), CStr(strGLHeadId), CStr(IIf(strOprnTyp = "Debit", "D", "C")), strOdOprnId, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, CStr(strProdID), CStr(strGLHeadId), CStr(IIf(strTxnType = "Debit", "D", "C")), strOprnID, strOptnTypeID)
 
 
-                With dsMiscDet.Tables(0).Rows(intLandNSLno)
+                With dsMiscDet.Tables(0).Rows(intRowIdx)
 
                     ' A leg without a serial gets the next number, and the number is written back
                     ' into dsTranDet. FnBuildHdrDS and the grid XML returned to the screen then
                     ' see the same serial. Two blank legs after a maximum of 4 become 5 and 6.
-                    If Trim(dsTranDet.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")) = "" Then
+                    If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")) = "" Then
                         .Item("TxnInsGrpSlNo") = intTrnSlNo + 1
-                        dsTranDet.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo") = intTrnSlNo + 1
+                        dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo") = intTrnSlNo + 1
                         intTrnSlNo = intTrnSlNo + 1
                     Else
-                        .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")
+                        .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")
                     End If
 
                     ' The transaction ID gets the same write-back. A new leg draws its ID from the
                     ' sequence named after its product type plus "TXN". FnBuildHdrDS later reads
                     ' that ID from dsMiscDet by row position.
-                    If Trim(dsTranDet.Tables(0).Rows(intLandNSLno)("TxnIDHdr")) = "" Then
-                        dsTranDet.Tables(0).Rows(intLandNSLno)("TxnIDHdr") = FnSetAutoNum(strPrdType + "TXN", strBrId)
-                        .Item("TxnID") = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnIDHdr")
+                    If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("TxnIDHdr")) = "" Then
+                        dsTranDet.Tables(0).Rows(intRowIdx)("TxnIDHdr") = FnSetAutoNum(strPrdType + "TXN", strBrId)
+                        .Item("TxnID") = dsTranDet.Tables(0).Rows(intRowIdx)("TxnIDHdr")
 
                     Else
-                        .Item("TxnID") = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnIDHdr")
+                        .Item("TxnID") = dsTranDet.Tables(0).Rows(intRowIdx)("TxnIDHdr")
                     End If
-                    .Item("BrId") = dsTranDet.Tables(0).Rows(intLandNSLno)("BrID")
-                    .Item("PrdId") = dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID")
-                    .Item("AcctId") = dsTranDet.Tables(0).Rows(intLandNSLno)("AcctID")
-                    .Item("GlHeadId") = dsTranDet.Tables(0).Rows(intLandNSLno)("GlHeadID")
-                    If dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType") = "Credit" Then
+                    .Item("BrId") = dsTranDet.Tables(0).Rows(intRowIdx)("BrID")
+                    .Item("PrdId") = dsTranDet.Tables(0).Rows(intRowIdx)("PrdID")
+                    .Item("AcctId") = dsTranDet.Tables(0).Rows(intRowIdx)("AcctID")
+                    .Item("GlHeadId") = dsTranDet.Tables(0).Rows(intRowIdx)("GlHeadID")
+                    If dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
-                    .Item("OprID") = strOdOprnId
-                    .Item("OptnType") = dsGLHeadDet.Tables(0).Rows(0)("OptnType")
-                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intLandNSLno)("OptnTypeID")
-                    .Item("OptnID") = dsGLHeadDet.Tables(0).Rows(0)("OptnId")
-                    .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType") = "Debit", "D", "C")
+                    .Item("OprID") = strOprnID
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intRowIdx)("OptnTypeID")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
+                    .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Debit", "D", "C")
                     ' Only the amount on the leg's own side is stored: DrAmt for a debit, CrAmt
                     ' otherwise.
-                    .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intLandNSLno)("DrAmt"), dsTranDet.Tables(0).Rows(intLandNSLno)("CrAmt"))
-                    .Item("TxnCyID") = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnCyID")
-                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(intLandNSLno)("ValueDt")
+                    .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intRowIdx)("DrAmt"), dsTranDet.Tables(0).Rows(intRowIdx)("CrAmt"))
+                    .Item("TxnCyID") = dsTranDet.Tables(0).Rows(intRowIdx)("TxnCyID")
+                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(intRowIdx)("ValueDt")
                     .Item("AvailDt") = ""
                     .Item("ProcessingDt") = ""
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(intLandNSLno)("Narration")
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intRowIdx)("Narration")
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
                     ' New-record confirms mark every leg "NI". FnBuildHdrDS treats "NI" and "MI"
@@ -1329,7 +1329,7 @@ Partial Public Class OM_MiscTrans_BRVRO
                     If strOPRTN = "NC" Then
                         .Item("GrdRecStatus") = "NI"
                     Else
-                        .Item("GrdRecStatus") = dsTranDet.Tables(0).Rows(intLandNSLno)("GrdRecStatus")
+                        .Item("GrdRecStatus") = dsTranDet.Tables(0).Rows(intRowIdx)("GrdRecStatus")
                     End If
 
                 End With
@@ -1356,29 +1356,29 @@ Partial Public Class OM_MiscTrans_BRVRO
     ''' </summary>
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim dr As DataRow
-        Dim intLandNSLno As Integer
-        Dim strOprnTyp As String
+        Dim intRowIdx As Integer
+        Dim strTxnType As String
         Dim strQueryStr As String
         Dim intHdrSlNo As Integer
-        Dim TempdsMainHdr As DataSet
-        Dim TempdsSubHdr As DataSet
-        Dim TempdsFasHdr As DataSet
-        Dim TempdsFasSubHdr As DataSet
-        Dim dsGLHeadDet As DataSet
+        Dim dsCrOprnGrp As DataSet
+        Dim dsDrOprnGrp As DataSet
+        Dim dsPrdCrOprId As DataSet
+        Dim dsPrdDrOprId As DataSet
+        Dim dsBusnsOprtnDet As DataSet
         Dim intCtr As Integer
         Dim strPrdType As String
         Dim strPrdID As String
-        Dim strBACODE As String
-        Dim strOprType As String
+        Dim strGLHeadID As String
+        Dim strOprID As String
 
         'resets the field values in case of Insert to Preserve the field values for Modify & Delete
         Try
             intHdrSlNo = 0
-            TempdsMainHdr = New DataSet
-            TempdsFasHdr = New DataSet
-            TempdsSubHdr = New DataSet
-            TempdsFasSubHdr = New DataSet
-            dsGLHeadDet = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsPrdCrOprId = New DataSet
+            dsDrOprnGrp = New DataSet
+            dsPrdDrOprId = New DataSet
+            dsBusnsOprtnDet = New DataSet
 
             intCtr = intFinVal
 
@@ -1386,7 +1386,7 @@ Partial Public Class OM_MiscTrans_BRVRO
             ' each call, because adding a column name the table already has throws.
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", Type.GetType("System.String"))
 
-            For intLandNSLno = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intRowIdx = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
                 dr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dr)
@@ -1395,38 +1395,38 @@ Partial Public Class OM_MiscTrans_BRVRO
                 ' Both product operation IDs and both general ones are looked up for every leg.
                 ' The product type below depends on the MISCTRANCR product fetch returning a
                 ' second table.
-                TempdsFasHdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID"))
-                TempdsFasSubHdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID"))
-                TempdsMainHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                TempdsSubHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = TempdsFasHdr.Tables(1).Rows(0)("PrdType")
+                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
+                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intHdrSlNo)
-                    .Item("BrID") = dsTranDet.Tables(0).Rows(intLandNSLno)("BrID")
-                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID")
-                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intLandNSLno)("AcctID")
+                    .Item("BrID") = dsTranDet.Tables(0).Rows(intRowIdx)("BrID")
+                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intRowIdx)("PrdID")
+                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intRowIdx)("AcctID")
 
 
                     .Item("OprBrID") = strBrId
-                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(intLandNSLno)("TxnID")
+                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(intRowIdx)("TxnID")
                     .Item("FASTxnID") = strIGrp
                     .Item("InsGrpID") = strIGrp
                     .Item("JVNo") = ""
-                    .Item("TTNDAcctlsas") = dsTranDet.Tables(0).Rows(intLandNSLno)("TTNDAcctlsas")
+                    .Item("TTNDAcctlsas") = dsTranDet.Tables(0).Rows(intRowIdx)("TTNDAcctlsas")
 
-                    If dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType") = "Credit" Then
+                    If dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
-                        If Trim(dsTranDet.Tables(0).Rows(intLandNSLno)("BOID")) = "" Then
-                            .Item("OprID") = TempdsFasHdr.Tables(0).Rows(0)("OprtnId")
+                        If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("BOID")) = "" Then
+                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(intLandNSLno)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intRowIdx)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
-                        If Trim(dsTranDet.Tables(0).Rows(intLandNSLno)("BOID")) = "" Then
-                            .Item("OprID") = TempdsFasSubHdr.Tables(0).Rows(0)("OprtnId")
+                        If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("BOID")) = "" Then
+                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(intLandNSLno)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intRowIdx)("BOID")
                         End If
                     End If
                     .Item("BusnsDt") = dsTranMst.Tables(0).Rows(0)("BusnDt")
@@ -1446,7 +1446,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                         ' Legs added during this edit ("MI" or "NI") go in as inserts; the rest go
                         ' in as updates.
-                        If dsTranDet.Tables(0).Rows(intLandNSLno)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intLandNSLno)("GrdRecStatus") = "NI" Then
+                        If dsTranDet.Tables(0).Rows(intRowIdx)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intRowIdx)("GrdRecStatus") = "NI" Then
                             .Item("GrdRecStatus") = "I"
                             .Item("CrtdDt") = dsTranMst.Tables(0).Rows(0)("LstModDt")
                             .Item("CrtdBy") = dsTranMst.Tables(0).Rows(0)("LstModBy")
@@ -1475,10 +1475,10 @@ Partial Public Class OM_MiscTrans_BRVRO
                         .Item("LstApprvdBy") = dsTranMst.Tables(0).Rows(0)("LstApprvdBy")
                     End If
 
-                    .Item("CyFK") = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnCyID")
+                    .Item("CyFK") = dsTranDet.Tables(0).Rows(intRowIdx)("TxnCyID")
                     ' HdrUnqID is the 1-based leg position. The detail row of the same <Ledger>
                     ' gets the same value.
-                    .Item("HdrUnqID") = intLandNSLno + 1
+                    .Item("HdrUnqID") = intRowIdx + 1
 
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
@@ -1504,32 +1504,32 @@ Partial Public Class OM_MiscTrans_BRVRO
                 dr = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(dr)
 
-                strPrdID = dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID")
-                strBACODE = dsTranDet.Tables(0).Rows(intLandNSLno)("GLHeadID")
-                strOprnTyp = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType")
-                strOptnTypeID = dsTranDet.Tables(0).Rows(intLandNSLno)("OptnTypeID")
-                strOprType = dsOwnHdr.Tables(0).Rows(intHdrSlNo)("OprID")
+                strPrdID = dsTranDet.Tables(0).Rows(intRowIdx)("PrdID")
+                strGLHeadID = dsTranDet.Tables(0).Rows(intRowIdx)("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(intRowIdx)("TxnType")
+                strOptnTypeID = dsTranDet.Tables(0).Rows(intRowIdx)("OptnTypeID")
+                strOprID = dsOwnHdr.Tables(0).Rows(intHdrSlNo)("OprID")
 
-                dsGLHeadDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, CStr(strPrdID), CStr(strBACODE), CStr(IIf(strOprnTyp = "Debit", "D", "C")), strOprType, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, CStr(strPrdID), CStr(strGLHeadID), CStr(IIf(strTxnType = "Debit", "D", "C")), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intHdrSlNo)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsGLHeadDet.Tables(0).Rows(0)("OptnType")
-                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intLandNSLno)("OptnTypeID")
-                    .Item("OptnName") = dsGLHeadDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intRowIdx)("OptnTypeID")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
                     ' OptnID here is the GL head from the grid. FnBuildDelXMl takes it from the
                     ' lookup instead.
-                    .Item("OptnID") = dsTranDet.Tables(0).Rows(intLandNSLno)("GLHeadID")
-                    .Item("SetlmntID") = dsGLHeadDet.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsGLHeadDet.Tables(1).Rows(0)("SetlmntName")
-                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intLandNSLno)("DrAmt"), dsTranDet.Tables(0).Rows(intLandNSLno)("CrAmt"))
-                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(intLandNSLno)("TxnID")
+                    .Item("OptnID") = dsTranDet.Tables(0).Rows(intRowIdx)("GLHeadID")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
+                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intRowIdx)("DrAmt"), dsTranDet.Tables(0).Rows(intRowIdx)("CrAmt"))
+                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(intRowIdx)("TxnID")
                     .Item("FASTxnID") = strIGrp
 
                     If strOPRTN = "NC" Or strOPRTN = "GC" Then
                         .Item("GrdRecStatus") = "I"
                     ElseIf strOPRTN = "MC" Then
-                        If dsTranDet.Tables(0).Rows(intLandNSLno)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intLandNSLno)("GrdRecStatus") = "NI" Then
+                        If dsTranDet.Tables(0).Rows(intRowIdx)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intRowIdx)("GrdRecStatus") = "NI" Then
 
                             .Item("GrdRecStatus") = "I"
                         Else
@@ -1541,7 +1541,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                     ' BRS legs get a BRDID only when they are new. Existing legs leave it empty.
                     If strPrdType = "BRS" Then
-                        If dsTranDet.Tables(0).Rows(intLandNSLno)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intLandNSLno)("GrdRecStatus") = "NI" Then
+                        If dsTranDet.Tables(0).Rows(intRowIdx)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intRowIdx)("GrdRecStatus") = "NI" Then
                             .Item("BRDID") = FnSetAutoNum(strPrdType, strBrId)
                         End If
                     End If
@@ -1551,21 +1551,21 @@ Partial Public Class OM_MiscTrans_BRVRO
                     ' a BOID, every leg takes the opposite side.
                     If Not Trim(dsTranDet.Tables(0).Rows(0)("BOID")) = "" Then
 
-                        If Not intLandNSLno = 0 Then
+                        If Not intRowIdx = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
-                            If strOprnTyp = "Credit" Then
-                                .Item("ContraOprtnID") = (TempdsSubHdr.Tables(0).Rows(0)("OprtnId"))
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = (dsDrOprnGrp.Tables(0).Rows(0)("OprtnId"))
                             Else
-                                .Item("ContraOprtnID") = (TempdsMainHdr.Tables(0).Rows(0)("OprtnId"))
+                                .Item("ContraOprtnID") = (dsCrOprnGrp.Tables(0).Rows(0)("OprtnId"))
                             End If
                         End If
 
                     Else
-                        If strOprnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = (TempdsSubHdr.Tables(0).Rows(0)("OprtnId"))
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = (dsDrOprnGrp.Tables(0).Rows(0)("OprtnId"))
                         Else
-                            .Item("ContraOprtnID") = (TempdsMainHdr.Tables(0).Rows(0)("OprtnId"))
+                            .Item("ContraOprtnID") = (dsCrOprnGrp.Tables(0).Rows(0)("OprtnId"))
                         End If
                     End If
 
@@ -1575,32 +1575,32 @@ Partial Public Class OM_MiscTrans_BRVRO
                     .Item("TxnJVNo") = ""
                     ' Instrument details (type, MICR, cheque number and date, drawee bank and
                     ' branch) are set only on debit legs. Credit legs carry empty strings.
-                    .Item("InstrTyp") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("InstrTyp"), "")
-                    .Item("TXTMICRNO") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("InstrNo"), "")
-                    .Item("TxnChqNo") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("ChequeNo"), "")
-                    .Item("TxnChqDt") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("InstrDt"), "")
-                    .Item("TxnDraweeBnk") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBnk"), "")
-                    .Item("TxnDraweeBrn") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBr"), "")
+                    .Item("InstrTyp") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrTyp"), "")
+                    .Item("TXTMICRNO") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrNo"), "")
+                    .Item("TxnChqNo") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("ChequeNo"), "")
+                    .Item("TxnChqDt") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrDt"), "")
+                    .Item("TxnDraweeBnk") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBnk"), "")
+                    .Item("TxnDraweeBrn") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBr"), "")
                     .Item("TxnInFavourof") = ""
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
-                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(intLandNSLno)("ValueDt")
+                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(intRowIdx)("ValueDt")
                     .Item("AvailDt") = ""
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(intLandNSLno)("Narration")
-                    .Item("HdrUnqID") = intLandNSLno + 1
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intRowIdx)("Narration")
+                    .Item("HdrUnqID") = intRowIdx + 1
                     ' Legs already numbered by FnBuildMiscTxnDetDS keep that serial. Only a serial
                     ' of exactly one space is numbered from intCtr, which starts at intFinVal.
-                    If dsTranDet.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo") = " " Then
+                    If dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo") = " " Then
                         .Item("InsGrpSlNo") = intCtr + 1
                         intCtr = intCtr + 1
                     Else
-                        .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")
+                        .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")
                     End If
 
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strPrdType
-                    .Item("TxnType") = IIf(strOprnTyp = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
 
 
@@ -1628,80 +1628,80 @@ Partial Public Class OM_MiscTrans_BRVRO
     ''' </summary>
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim dr As DataRow
-        Dim intLandNSLno As Integer
-        Dim strOprnTyp As String
+        Dim intRowIdx As Integer
+        Dim strTxnType As String
         Dim strQueryStr As String
         Dim intHdrSlNo As Integer
-        Dim TempdsMainHdr As DataSet
-        Dim TempdsSubHdr As DataSet
-        Dim TempdsFasHdr As DataSet
-        Dim TempdsFasSubHdr As DataSet
-        Dim dsGLHeadDet As DataSet
+        Dim dsCrOprnGrp As DataSet
+        Dim dsDrOprnGrp As DataSet
+        Dim dsPrdCrOprId As DataSet
+        Dim dsPrdDrOprId As DataSet
+        Dim dsBusnsOprtnDet As DataSet
         Dim dsTranOprnType As DataSet
         Dim strPrdType As String
         Dim strPrdID As String
-        Dim strBACODE As String
-        Dim strOprType As String
+        Dim strGLHeadID As String
+        Dim strOprID As String
 
 
         'resets the field values in case of Insert to Preserve the field values for Modify & Delete
 
         Try 'Try-3
             intHdrSlNo = 0
-            TempdsMainHdr = New DataSet
-            TempdsFasHdr = New DataSet
-            TempdsSubHdr = New DataSet
-            TempdsFasSubHdr = New DataSet
-            dsGLHeadDet = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsPrdCrOprId = New DataSet
+            dsDrOprnGrp = New DataSet
+            dsPrdDrOprId = New DataSet
+            dsBusnsOprtnDet = New DataSet
             dsTranOprnType = New DataSet
 
 
-            For intLandNSLno = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intRowIdx = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
                 dr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dr)
 
 
-                TempdsFasHdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID"))
-                TempdsFasSubHdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID"))
-                TempdsMainHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                TempdsSubHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = TempdsFasHdr.Tables(1).Rows(0)("PrdType")
+                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
+                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intHdrSlNo)
-                    .Item("BrID") = dsTranDet.Tables(0).Rows(intLandNSLno)("BrID")
-                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID")
-                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intLandNSLno)("AcctID")
+                    .Item("BrID") = dsTranDet.Tables(0).Rows(intRowIdx)("BrID")
+                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intRowIdx)("PrdID")
+                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intRowIdx)("AcctID")
 
 
                     .Item("OprBrID") = strBrId
                     ' Removed legs are identified by the TxnIDHdr and FASTxnID they were saved
                     ' with.
-                    .Item("TxnID") = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnIDHdr")
+                    .Item("TxnID") = dsTranDet.Tables(0).Rows(intRowIdx)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
                     ' On modify, FnBuildMiscTxnHdrDS has already set strIGrp to the header's
                     ' FASTxnID.
                     .Item("InsGrpID") = strIGrp
                     .Item("JVNo") = ""
 
-                    If dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType") = "Credit" Then
+                    If dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
-                        If Trim(dsTranDet.Tables(0).Rows(intLandNSLno)("BOID")) = "" Then
-                            .Item("OprID") = TempdsFasHdr.Tables(0).Rows(0)("OprtnId")
+                        If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("BOID")) = "" Then
+                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(intLandNSLno)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intRowIdx)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
-                        If Trim(dsTranDet.Tables(0).Rows(intLandNSLno)("BOID")) = "" Then
-                            .Item("OprID") = TempdsFasSubHdr.Tables(0).Rows(0)("OprtnId")
+                        If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("BOID")) = "" Then
+                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(intLandNSLno)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intRowIdx)("BOID")
                         End If
                     End If
                     .Item("BusnsDt") = dsTranMst.Tables(0).Rows(0)("BusnDt")
                     .Item("GrdRecStatus") = "WH"
 
-                    .Item("CyFK") = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnCyID")
+                    .Item("CyFK") = dsTranDet.Tables(0).Rows(intRowIdx)("TxnCyID")
 
                     .Item("HdrUnqID") = ""
 
@@ -1724,43 +1724,43 @@ Partial Public Class OM_MiscTrans_BRVRO
                 dr = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(dr)
 
-                strPrdID = dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID")
-                strBACODE = dsTranDet.Tables(0).Rows(intLandNSLno)("GLHeadID")
-                strOprnTyp = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType")
-                strOptnTypeID = dsTranDet.Tables(0).Rows(intLandNSLno)("OptnTypeID")
-                strOprType = dsOwnHdr.Tables(0).Rows(intHdrSlNo)("OprID")
-                dsGLHeadDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, CStr(strPrdID), CStr(strBACODE), CStr(IIf(strOprnTyp = "Debit", "D", "C")), strOprType, strOptnTypeID)
+                strPrdID = dsTranDet.Tables(0).Rows(intRowIdx)("PrdID")
+                strGLHeadID = dsTranDet.Tables(0).Rows(intRowIdx)("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(intRowIdx)("TxnType")
+                strOptnTypeID = dsTranDet.Tables(0).Rows(intRowIdx)("OptnTypeID")
+                strOprID = dsOwnHdr.Tables(0).Rows(intHdrSlNo)("OprID")
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, CStr(strPrdID), CStr(strGLHeadID), CStr(IIf(strTxnType = "Debit", "D", "C")), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intHdrSlNo)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsGLHeadDet.Tables(0).Rows(0)("OptnType")
-                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intLandNSLno)("OptnTypeID")
-                    .Item("OptnName") = dsGLHeadDet.Tables(0).Rows(0)("OptnName")
-                    .Item("OptnID") = dsGLHeadDet.Tables(0).Rows(0)("OptnId")
-                    .Item("SetlmntID") = dsGLHeadDet.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsGLHeadDet.Tables(1).Rows(0)("SetlmntName")
-                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intLandNSLno)("DrAmt"), dsTranDet.Tables(0).Rows(intLandNSLno)("CrAmt"))
-                    .Item("TxnID") = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnIDHdr")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intRowIdx)("OptnTypeID")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
+                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intRowIdx)("DrAmt"), dsTranDet.Tables(0).Rows(intRowIdx)("CrAmt"))
+                    .Item("TxnID") = dsTranDet.Tables(0).Rows(intRowIdx)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
                     .Item("GrdRecStatus") = "WH"
                     .Item("TokenNo") = 0
                     If Not Trim(dsTranDet.Tables(0).Rows(0)("BOID")) = "" Then
 
-                        If Not intLandNSLno = 0 Then
+                        If Not intRowIdx = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
-                            If strOprnTyp = "Credit" Then
-                                .Item("ContraOprtnID") = (TempdsSubHdr.Tables(0).Rows(0)("OprtnId"))
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = (dsDrOprnGrp.Tables(0).Rows(0)("OprtnId"))
                             Else
-                                .Item("ContraOprtnID") = (TempdsMainHdr.Tables(0).Rows(0)("OprtnId"))
+                                .Item("ContraOprtnID") = (dsCrOprnGrp.Tables(0).Rows(0)("OprtnId"))
                             End If
                         End If
 
                     Else
-                        If strOprnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = (TempdsSubHdr.Tables(0).Rows(0)("OprtnId"))
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = (dsDrOprnGrp.Tables(0).Rows(0)("OprtnId"))
                         Else
-                            .Item("ContraOprtnID") = (TempdsMainHdr.Tables(0).Rows(0)("OprtnId"))
+                            .Item("ContraOprtnID") = (dsCrOprnGrp.Tables(0).Rows(0)("OprtnId"))
                         End If
                     End If
 
@@ -1768,22 +1768,22 @@ Partial Public Class OM_MiscTrans_BRVRO
                     .Item("TxnPrdID") = ""
                     .Item("TxnACNo") = ""
                     .Item("TxnJVNo") = ""
-                    .Item("InstrTyp") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("InstrTyp"), "")
-                    .Item("TXTMICRNO") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("InstrNo"), "")
-                    .Item("TxnChqNo") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("ChequeNo"), "")
-                    .Item("TxnChqDt") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("InstrDt"), "")
-                    .Item("TxnDraweeBnk") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBnk"), "")
-                    .Item("TxnDraweeBrn") = IIf(strOprnTyp = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBr"), "")
+                    .Item("InstrTyp") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrTyp"), "")
+                    .Item("TXTMICRNO") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrNo"), "")
+                    .Item("TxnChqNo") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("ChequeNo"), "")
+                    .Item("TxnChqDt") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrDt"), "")
+                    .Item("TxnDraweeBnk") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBnk"), "")
+                    .Item("TxnDraweeBrn") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBr"), "")
                     .Item("TxnInFavourof") = ""
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
                     .Item("ValueDt") = ""
                     .Item("AvailDt") = ""
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(intLandNSLno)("Narration")
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intRowIdx)("Narration")
                     .Item("HdrUnqID") = ""
 
 
-                    .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intLandNSLno)("TxnInsGrpSlNo")
+                    .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strPrdType
@@ -1808,19 +1808,19 @@ Partial Public Class OM_MiscTrans_BRVRO
     ''' strFilterTyp.
     ''' </summary>
     Private Function FnFilteredDS(ByVal dsTranDet As DataSet, ByVal strFilterTyp As String) As DataSet
-        Dim a() As Object
+        Dim arrItems() As Object
         Dim FrRows() As Object
-        Dim dsArray As DataSet
+        Dim dsFiltered As DataSet
         Dim CloneDs As DataSet
         Dim intCount As Integer
-        Dim dsInt As DataTable
+        Dim dtCopy As DataTable
         Dim dr As DataRow
-        dsArray = New DataSet
+        dsFiltered = New DataSet
         CloneDs = New DataSet
-        dsInt = New DataTable
+        dtCopy = New DataTable
 
 
-        dr = dsInt.NewRow
+        dr = dtCopy.NewRow
 
         CloneDs = dsTranDet.Copy
 
@@ -1830,21 +1830,21 @@ Partial Public Class OM_MiscTrans_BRVRO
         sSchema = CloneDs.GetXmlSchema().ToString
         oXmlStrmR = New System.IO.StringReader(sSchema)
 
-        dsArray.ReadXmlSchema(oXmlStrmR)
+        dsFiltered.ReadXmlSchema(oXmlStrmR)
 
         If (CloneDs.Tables(0).DefaultView.Count <> 0) Then
-            dsInt = CloneDs.Tables(0).Copy
+            dtCopy = CloneDs.Tables(0).Copy
         End If
 
 
         FrRows = CloneDs.Tables(0).Select("TxnType = '" & strFilterTyp & "'")
 
         For intCount = 0 To FrRows.Length - 1
-            a = FrRows(intCount).ItemArray
-            dsArray.Tables(0).LoadDataRow(a, False)
+            arrItems = FrRows(intCount).ItemArray
+            dsFiltered.Tables(0).LoadDataRow(arrItems, False)
         Next
 
-        Return dsArray
+        Return dsFiltered
     End Function
 
     ''' <summary>
@@ -2096,7 +2096,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
         Dim dr As DataRow
         Dim strQueryStr As String
-        Dim intLandNSLno As Integer
+        Dim intRowIdx As Integer
 
         Try
 
@@ -2163,7 +2163,7 @@ Partial Public Class OM_MiscTrans_BRVRO
     ''' </summary>
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
 
-        Dim strCrRefNo As String
+        Dim strReceiptNo As String
         Dim strRptParams(3) As String
         Dim strViewRptUrl As String = ""
         Dim dsAppParams As New DataSet
@@ -2300,8 +2300,8 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strViewRptUrl
 
-                    strCrRefNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strCrRefNo, "")
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     strValidateRec(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     strValidateRec(0) = "0"
@@ -2358,8 +2358,8 @@ Partial Public Class OM_MiscTrans_BRVRO
         Dim strRtnMsg(2) As String
 
         Dim strIBTNo As String
-        Dim strTranDtTo As String
-        Dim strTxnInstGrpSlNo As String
+        Dim strBusnDt As String
+        Dim strFASTxnID As String
         Dim strTxnID As String
 
         Try 'Try-2
@@ -2379,10 +2379,10 @@ Partial Public Class OM_MiscTrans_BRVRO
                 End If
 
                 strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                strTxnInstGrpSlNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-                strTranDtTo = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+                strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
 
-                strOprDet = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnInstGrpSlNo, strTxnID, strTranDtTo, "0")
+                strOprDet = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strTxnID, strBusnDt, "0")
 
                 If strOprDet(0) = "-1" Then
                     ' View loads the legs into the grid and sets lock flag "Y" through
@@ -2395,8 +2395,8 @@ Partial Public Class OM_MiscTrans_BRVRO
                         dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsRes)
 
                         Me.strScrMVal = strIBTNo & "|" & _
-                                        strTxnInstGrpSlNo & "|" & _
-                                        strTranDtTo
+                                        strFASTxnID & "|" & _
+                                        strBusnDt
 
                         ' SET LOCK ON Header table...
                         Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
@@ -2409,8 +2409,8 @@ Partial Public Class OM_MiscTrans_BRVRO
                         ' The key is rebuilt from this request before the queue lookup, so it
                         ' matches the "IBTNo|FASTxnID|BusnDt" format used on save.
                         Me.strScrMVal = strIBTNo & "|" & _
-                                        strTxnInstGrpSlNo & "|" & _
-                                        strTranDtTo
+                                        strFASTxnID & "|" & _
+                                        strBusnDt
 
 
                         strOprDet = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
@@ -2428,8 +2428,8 @@ Partial Public Class OM_MiscTrans_BRVRO
                 ElseIf strOPRTN = "M" And strOprDet(0) = "0" Then
 
                     Me.strScrMVal = strIBTNo & "|" & _
-                                   strTxnInstGrpSlNo & "|" & _
-                                   strTranDtTo
+                                   strFASTxnID & "|" & _
+                                   strBusnDt
 
 
                     strOprDet = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
@@ -2829,29 +2829,29 @@ Partial Public Class OM_MiscTrans_BRVRO
 
     'below function builds the Transaction Details(Combining the two grids)
     Private Function FnBuildFASRecs(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim intLandNSLno As Integer
+        Dim intRowIdx As Integer
         Dim dr As DataRow
         Dim strQueryStr As String
 
         Try
-            For intLandNSLno = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intRowIdx = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 dr = DsFas.Tables("TransactionDetails").NewRow()
                 DsFas.Tables("TransactionDetails").Rows.Add(dr)
-                With DsFas.Tables(0).Rows(intLandNSLno)
+                With DsFas.Tables(0).Rows(intRowIdx)
                     .Item("OprtngBrID") = strBrId
                     .Item("VchType") = "BRV"
                     .Item("VchNo") = ""
-                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intLandNSLno)("PrdID")
-                    .Item("GLHeadID") = dsTranDet.Tables(0).Rows(intLandNSLno)("GLHeadId")
-                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intLandNSLno)("AcctID")
-                    .Item("AcctBrID") = dsTranDet.Tables(0).Rows(intLandNSLno)("BrID")
-                    .Item("ValDt") = dsTranDet.Tables(0).Rows(intLandNSLno)("ValueDt")
+                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intRowIdx)("PrdID")
+                    .Item("GLHeadID") = dsTranDet.Tables(0).Rows(intRowIdx)("GLHeadId")
+                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intRowIdx)("AcctID")
+                    .Item("AcctBrID") = dsTranDet.Tables(0).Rows(intRowIdx)("BrID")
+                    .Item("ValDt") = dsTranDet.Tables(0).Rows(intRowIdx)("ValueDt")
                     .Item("AvalDt") = strBusnsDt
-                    .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intLandNSLno)("TxnType") = "Debit", "D", "C")
-                    .Item("DrAmt") = dsTranDet.Tables(0).Rows(intLandNSLno)("DrAmt")
-                    .Item("CrAmt") = dsTranDet.Tables(0).Rows(intLandNSLno)("CrAmt")
+                    .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Debit", "D", "C")
+                    .Item("DrAmt") = dsTranDet.Tables(0).Rows(intRowIdx)("DrAmt")
+                    .Item("CrAmt") = dsTranDet.Tables(0).Rows(intRowIdx)("CrAmt")
                     .Item("CyID") = strCyId
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(intLandNSLno)("Narration")
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intRowIdx)("Narration")
                     .Item("InitFrom") = "FAS"
                     .Item("IsRvrsl") = dsTranMst.Tables(0).Rows(0)("IsRvrsl")
 
@@ -2874,21 +2874,21 @@ Partial Public Class OM_MiscTrans_BRVRO
     ''' row.
     ''' </summary>
     Private Function FnGenID(ByVal strUniqueID As String, ByVal strPurpose As String, ByVal strBrID As String)
-        Dim dsFASTxnID As DataSet
+        Dim dsNextVal As DataSet
         Dim dsOMTxnID As DataSet
-        Dim strFASTxnID As String
+        Dim strNextVal As String
 
         Try
-            dsFASTxnID = New DataSet
+            dsNextVal = New DataSet
             dsOMTxnID = New DataSet
             With objSeqGen
 
-                dsFASTxnID = objTTDepr.FnXMLToDS(.GetNextValue(strUniqueID, strPurpose, strBrID), "")
+                dsNextVal = objTTDepr.FnXMLToDS(.GetNextValue(strUniqueID, strPurpose, strBrID), "")
 
-                If dsFASTxnID.Tables.Count > 0 Then
-                    If dsFASTxnID.Tables(0).Rows.Count > 0 Then
-                        strFASTxnID = dsFASTxnID.Tables(0).Rows(0)("Value")
-                        Return strFASTxnID
+                If dsNextVal.Tables.Count > 0 Then
+                    If dsNextVal.Tables(0).Rows.Count > 0 Then
+                        strNextVal = dsNextVal.Tables(0).Rows(0)("Value")
+                        Return strNextVal
                     End If
                 End If
             End With
@@ -2902,11 +2902,11 @@ Partial Public Class OM_MiscTrans_BRVRO
     ''' Returns the sequence's value when Changed is not "0", otherwise the value passed in.
     ''' </summary>
     Private Function FnSetID(ByVal strUniqueID As String, ByVal strCurVal As String, ByVal strPurpose As String, ByVal strBrID As String)
-        Dim dsFASTxnID As DataSet
+        Dim dsNextVal As DataSet
         Dim dsTemp As DataSet
         Dim strNewID As String
         Try
-            dsFASTxnID = New DataSet
+            dsNextVal = New DataSet
             dsTemp = New DataSet
 
             dsTemp = objTTDepr.FnXMLToDS(objSeqGen.SetNextValue(strUniqueID, strCurVal, strPurpose, "", strBrID), "")
@@ -2931,30 +2931,30 @@ Partial Public Class OM_MiscTrans_BRVRO
     ''' comes back, the function returns Nothing.
     ''' </summary>
     Private Function FnSetAutoNum(ByVal strPurpose As String, ByVal strBrID As String)
-        Dim dsFASTxnID, dsTemp As DataSet
-        Dim strFASTxnID As String
+        Dim dsNextVal, dsTemp As DataSet
+        Dim strNextVal As String
 
         Try
-            dsFASTxnID = New DataSet
+            dsNextVal = New DataSet
             dsTemp = New DataSet
 
             With objSeqGen
 
                 ' Retrieves AutoNum
-                dsFASTxnID = objTTDepr.FnXMLToDS(.GetNextValue(strUnqID, strPurpose, strBrID), "")
+                dsNextVal = objTTDepr.FnXMLToDS(.GetNextValue(strUnqID, strPurpose, strBrID), "")
 
-                If dsFASTxnID.Tables.Count > 0 Then
-                    If dsFASTxnID.Tables(0).Rows.Count > 0 Then
-                        strFASTxnID = dsFASTxnID.Tables(0).Rows(0)("Value")
+                If dsNextVal.Tables.Count > 0 Then
+                    If dsNextVal.Tables(0).Rows.Count > 0 Then
+                        strNextVal = dsNextVal.Tables(0).Rows(0)("Value")
 
                         ' Increments AutoNum
-                        dsTemp = objTTDepr.FnXMLToDS(.SetNextValue(strUnqID, strFASTxnID, strPurpose, "", strBrID), "")
+                        dsTemp = objTTDepr.FnXMLToDS(.SetNextValue(strUnqID, strNextVal, strPurpose, "", strBrID), "")
 
                         'Below If-Else will return the Incremented value
                         If dsTemp.Tables(0).Rows(0)("Changed") = "1" Then
                             Return dsTemp.Tables(0).Rows(0)("Value")
                         Else
-                            Return strFASTxnID
+                            Return strNextVal
                         End If
                     End If
                 End If
@@ -3005,7 +3005,7 @@ Partial Public Class OM_MiscTrans_BRVRO
         Dim ColNames As DataColumnCollection
         Dim objCol As Type
         Dim dr As DataRow
-        Dim struDetlXML As String
+        Dim strApprvlXML As String
         Dim strMsg() As String
 
         Try
@@ -3054,9 +3054,9 @@ Partial Public Class OM_MiscTrans_BRVRO
 
 
             End With
-            struDetlXML = objTTDepr.FnDSToXML(dsApproval)
+            strApprvlXML = objTTDepr.FnDSToXML(dsApproval)
 
-            Return struDetlXML
+            Return strApprvlXML
         Catch ex As Exception
             Throw
         End Try
