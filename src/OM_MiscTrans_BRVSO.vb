@@ -125,8 +125,8 @@ Public Class OM_MiscTrans_BRVSO
         Dim dsTxnDet As New DataSet
         Dim strRtnDS() As String = New String(2) {}
         Dim strGrdXml As String
-        Dim strDraftDs() As String = New String(2) {}
-        Dim strUnAuthDs() As String = New String(2) {}
+        Dim strGLHeadDet() As String = New String(2) {}
+        Dim strRecStat() As String = New String(2) {}
         Try
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -155,9 +155,9 @@ Public Class OM_MiscTrans_BRVSO
                     dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") = "0"
                     objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", "HideKeyFlds")
                     dsOM.Tables("TBLCONTROL").Rows(0)("DrAmt") = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("InstrAmt")
-                    strDraftDs = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
-                    If strDraftDs(0) = "-1" Then
-                        dsTxnDet = objTTDepr.FnXMLToDS(strDraftDs(1), "")
+                    strGLHeadDet = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
+                    If strGLHeadDet(0) = "-1" Then
+                        dsTxnDet = objTTDepr.FnXMLToDS(strGLHeadDet(1), "")
                         dsTxnDet.Tables(0).TableName = "ITEMDET"
                         dsOM.Tables("INT_tMiscTxnDet").Rows(0)("TxnType") = dsTxnDet.Tables("ITEMDET").Rows(0)("TxnType")
                         dsOM.Tables("INT_tMiscTxnDet").Rows(0)("PrdID") = dsTxnDet.Tables("ITEMDET").Rows(0)("PrdID")
@@ -200,9 +200,9 @@ Public Class OM_MiscTrans_BRVSO
                 objXMLMsg.FuncGetXMLString(strRtnMsg(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
                     Dim dsRecStatus As New DataSet
-                    strUnAuthDs = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID"), strBrId, strBusnsDt)
-                    If strUnAuthDs(0) = "-1" Then
-                        dsRecStatus = objTTDepr.FnXMLToDS(strUnAuthDs(1), "")
+                    strRecStat = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID"), strBrId, strBusnsDt)
+                    If strRecStat(0) = "-1" Then
+                        dsRecStatus = objTTDepr.FnXMLToDS(strRecStat(1), "")
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStatus.Tables(0).Rows(0)("SendToEdit"))
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStatus.Tables(0).Rows(0)("LstModBy"))
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStatus.Tables(0).Rows(0)("LstModDt"))
@@ -471,15 +471,15 @@ Public Class OM_MiscTrans_BRVSO
         Dim strMiscTxnHdr As String
         Dim strMiscTxnDet As String
         Dim BusnDt As String
-        Dim strHDRMaker As String
-        Dim strFASTxnID As String = ""
-        Dim strTxnHDRMaker As String
-        Dim strAvailDt As String = ""
+        Dim strLdgrXML As String
+        Dim strFASHdr As String = ""
+        Dim strMiscHdr As String
+        Dim strFASDet As String = ""
         Dim strUnAuthCode As String
 
 
-        Dim dsTranGrd As New DataSet
-        Dim tempds As New DataSet
+        Dim dsTranDet As New DataSet
+        Dim dsTranMst As New DataSet
         Dim strRtnMsg() As String = New String(2) {}
         Dim strRtnArr() As String = New String(2) {}
         Dim strApprveRtnArr() As String = New String(2) {}
@@ -488,7 +488,7 @@ Public Class OM_MiscTrans_BRVSO
         Dim strArr() As String = New String(2) {}
 
         Dim strDelXml As String
-        Dim strModXml As String
+        Dim strLdgrDelXML As String
 
 
 
@@ -501,80 +501,80 @@ Public Class OM_MiscTrans_BRVSO
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|"
             strScrMVal &= dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             strDispFld = ""
-            tempds = dsOM.Copy
-            dsTranGrd = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
-            tempds.Tables.Remove("INT_tMiscTxnDet")
-            tempds.Tables.Remove("TBLCONTROLDEF")
-            tempds.Tables.Remove("TBLCONTROL")
-            tempds.Tables.Remove("TBLOMTASK")
+            dsTranMst = dsOM.Copy
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strRtnArr = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If strRtnArr(0) = "0" Then
 
-                    FnAssignToDS(tempds, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(tempds, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(tempds, "APPROVE", "Y")
-                    FnAssignToDS(tempds, "REJECT", "N")
-                    FnAssignToDS(tempds, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     Call FnInitDSForFAS()
-                    strFASTxnID = FnBuildFASRecs(tempds, dsTranGrd)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     Call FnInitFASDS()
-                    strAvailDt = FnBuildFASDet(tempds, dsTranGrd)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
 
                 Else
-                    FnAssignToDS(tempds, "LSTAPPRVDBY", "")
-                    FnAssignToDS(tempds, "LSTAPPRVDDT", "")
-                    FnAssignToDS(tempds, "APPROVE", "N")
-                    FnAssignToDS(tempds, "REJECT", "N")
-                    FnAssignToDS(tempds, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
                 End If
-                FnAssignToDS(tempds, "CRTDBY", strUsrID)
-                FnAssignToDS(tempds, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
 
             ElseIf strOPRTN = "MC" Then
-                FnAssignToDS(tempds, "LSTMODBY", strUsrID)
-                FnAssignToDS(tempds, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(tempds, "APPROVE", "N")
-                FnAssignToDS(tempds, "REJECT", "N")
-                FnAssignToDS(tempds, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
             ElseIf strOPRTN = "A" Then
-                FnAssignToDS(tempds, "APPROVE", "Y")
-                FnAssignToDS(tempds, "REJECT", "N")
-                FnAssignToDS(tempds, "SENDTOEDIT", "N")
-                FnAssignToDS(tempds, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(tempds, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
 
                 Call FnInitDSForFAS()
-                strFASTxnID = FnBuildFASRecs(tempds, dsTranGrd)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 Call FnInitFASDS()
-                strAvailDt = FnBuildFASDet(tempds, dsTranGrd)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
 
             End If
             Call FnInitializesDS()
 
-            strTxnHDRMaker = FnBuildMiscTxnHdrDS(tempds, dsTranGrd)
-            strMiscTxnDet = FnBuildMiscTxnDetDS(tempds, dsTranGrd)
-            strHDRMaker = FnBuildHdrDS(tempds, dsTranGrd)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscTxnDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.TTReadCommited)
                 strTxnFlg = "Y"
-                strArr = objDAL.FnInsertMiscTran(strUnqID, strTxnHDRMaker, strMiscTxnDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strArr = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscTxnDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strArr(0) = "-1" Then
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                     dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") = strIGrp
-                    FnAssignToDS(dsTranGrd, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranGrd)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     StrErrMsg = strArr(1)
                     strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
 
                     objILP.ScrXmlCaption = XMLCaption
-                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strHDRMaker, "", strFASTxnID, strAvailDt, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strOPRTN = "GC" And strArr(0) = "-1" Then
                         strArr = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
                         If strArr(0) = "0" Then
@@ -592,19 +592,19 @@ Public Class OM_MiscTrans_BRVSO
             ElseIf strOPRTN = "MC" Then
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
                     strDelXml = ""
-                    strModXml = ""
+                    strLdgrDelXML = ""
                 Else
                     strDelXml = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
-                    strModXml = FnBuildDelXMl(tempds, objTTDepr.FnXMLToDS(strDelXml, ""))
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXml, ""))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.TTReadCommited)
                 strTxnFlg = "Y"
-                strArr = objDAL.FnModifyMiscTran(strUnqID, strTxnHDRMaker, strMiscTxnDet, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                strArr = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscTxnDet, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strArr(0) = "-1" Then
                     StrErrMsg = strArr(1)
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranGrd)
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strHDRMaker, strModXml, strFASTxnID, strAvailDt, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strArr(0) <> "-1" Then
                         StrErrMsg = strArr(1)
                     End If
@@ -616,7 +616,7 @@ Public Class OM_MiscTrans_BRVSO
                 strTxnFlg = "Y"
                 strApprveRtnArr = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If strApprveRtnArr(0) = "-1" Then
-                    strArr = objDAL.FnRejectMiscTran(strUnqID, strTxnHDRMaker, strMiscTxnDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    strArr = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscTxnDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = strArr(1)
                 End If
             ElseIf strOPRTN = "A" Then
@@ -628,11 +628,11 @@ Public Class OM_MiscTrans_BRVSO
                     strArr = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
 
                     If strArr(0) = "1" Then
-                        strArr = objDAL.FnApproveMiscTran(strUnqID, strTxnHDRMaker, strMiscTxnDet, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                        strArr = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscTxnDet, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
                         If strArr(0) = "-1" Then
                             StrErrMsg = strArr(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strHDRMaker, "", strFASTxnID, strAvailDt, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If strArr(0) = "-1" Then
                             strMsgs = ""
@@ -697,21 +697,21 @@ Public Class OM_MiscTrans_BRVSO
     End Function
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim dsHdr As DataSet
-        Dim strArr As String
+        Dim strMiscHdr As String
         Try
             Dim itmRw As DataRow
-            Dim dsNewFasTxnID As DataSet
+            Dim dsKeyDet As DataSet
             Dim strFASTxnId As String
             Dim dsFasTxndet As DataSet
             dsFasTxndet = New DataSet
-            dsNewFasTxnID = New DataSet
+            dsKeyDet = New DataSet
             itmRw = dsMiscHdr.Tables("MiscTxnHdr").NewRow
             dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(itmRw)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                dsNewFasTxnID = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0)("FASTxnID")
             End If
@@ -753,49 +753,49 @@ Public Class OM_MiscTrans_BRVSO
             End With
             dsMiscHdr.DataSetName = "NewDataSet"
             dsMiscHdr.Tables(0).TableName = "MiscTxnHdr"
-            strArr = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
-            Return strArr
+            strMiscHdr = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
+            Return strMiscHdr
         Catch ex As Exception
             Throw
         End Try
     End Function
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim itmRw As DataRow
-        Dim dsNewFasTxnID As DataSet
+        Dim dsBusnsOprtnDet As DataSet
         Dim dsNewTxnID As DataSet
         Dim dsNewOprdet As DataSet
-        Dim dsDetail As DataSet
+        Dim dsDelRows As DataSet
         Dim intTxnInsGrpSlNo As Integer
         Dim intCounter As Integer
         Dim intDelDspDetCnt As Integer
         Dim intDelDspDet As Integer
-        Dim intDelIndctr As Integer
+        Dim intRowIdx As Integer
         Dim strAcctId As String
         Dim strGLHeadId As String
         Dim strPrdID As String
         Dim strTxnId As String
-        Dim strOprType As String
+        Dim strTxnType As String
         Dim strOprId As String
         Dim strPrdTyp As String
-        Dim strArr As String
+        Dim strMiscDet As String
         Try
-            dsDetail = New DataSet
+            dsDelRows = New DataSet
             dsNewOprdet = New DataSet
-            dsNewFasTxnID = New DataSet
+            dsBusnsOprtnDet = New DataSet
             intTxnInsGrpSlNo = 0
-            For intDelIndctr = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                If Trim(dsTranDet.Tables(0).Rows(intDelIndctr)("TxnInsGrpSlNo")) <> "" Then
-                    If CInt(dsTranDet.Tables(0).Rows(intDelIndctr)("TxnInsGrpSlNo")) > intTxnInsGrpSlNo Then
-                        intTxnInsGrpSlNo = dsTranDet.Tables(0).Rows(intDelIndctr)("TxnInsGrpSlNo")
+            For intRowIdx = 0 To dsTranDet.Tables(0).Rows.Count - 1
+                If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")) <> "" Then
+                    If CInt(dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")) > intTxnInsGrpSlNo Then
+                        intTxnInsGrpSlNo = dsTranDet.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")
                     End If
                 End If
             Next
-            intDelIndctr = 0
+            intRowIdx = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) <> "" Then
-                dsDetail = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
-                For intDelIndctr = 0 To dsDetail.Tables(0).Rows.Count - 1
-                    If CInt(dsDetail.Tables(0).Rows(intDelIndctr)("TxnInsGrpSlNo")) > intTxnInsGrpSlNo Then
-                        intTxnInsGrpSlNo = dsDetail.Tables(0).Rows(intDelIndctr)("TxnInsGrpSlNo")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
+                For intRowIdx = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")) > intTxnInsGrpSlNo Then
+                        intTxnInsGrpSlNo = dsDelRows.Tables(0).Rows(intRowIdx)("TxnInsGrpSlNo")
                     End If
                 Next
             End If
@@ -805,7 +805,7 @@ Public Class OM_MiscTrans_BRVSO
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(itmRw)
                 strPrdID = dsTranDet.Tables(0).Rows(intCounter)("PrdID")
                 strGLHeadId = dsTranDet.Tables(0).Rows(intCounter)("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(intCounter)("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(intCounter)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intCounter)("OptnTypeID")
                 If intCounter = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(intCounter)("BOID")) <> "" Then
@@ -830,7 +830,7 @@ Public Class OM_MiscTrans_BRVSO
                     End If
                 End If
                 strPrdTyp = dsNewOprdet.Tables(1).Rows(0)("PrdType")
-                dsNewFasTxnID = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadId, IIf(strOprType = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(intCounter)
                     If Trim(dsTranDet.Tables(0).Rows(intCounter)("TxnInsGrpSlNo")) = "" Then
                         .Item("TxnInsGrpSlNo") = intTxnInsGrpSlNo + 1
@@ -857,9 +857,9 @@ Public Class OM_MiscTrans_BRVSO
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprId
-                    .Item("OptnType") = dsNewFasTxnID.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCounter)("OptnTypeID")
-                    .Item("OptnID") = dsNewFasTxnID.Tables(0).Rows(0)("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intCounter)("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(intCounter)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intCounter)("DrAmt"), dsTranDet.Tables(0).Rows(intCounter)("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(intCounter)("TxnCyID")
@@ -879,8 +879,8 @@ Public Class OM_MiscTrans_BRVSO
             dsMiscDet.DataSetName = "NewDataSet"
             dsMiscDet.Tables(0).TableName = "MiscTxndet"
 
-            strArr = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
-            Return strArr
+            strMiscDet = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
+            Return strMiscDet
         Catch ex As Exception
             Throw
         End Try
@@ -893,35 +893,35 @@ Public Class OM_MiscTrans_BRVSO
         Dim intCounter As Integer
         Dim intInsGrpSlNo As Integer
         Dim intUnqIDCounter As Integer
-        Dim dsOprts As DataSet
+        Dim dsBusnsOprtnDet As DataSet
         Dim dsSrc As DataSet
-        Dim dsPrdOprts As DataSet
-        Dim dsPrdSrc As DataSet
+        Dim dsPrdCrOprId As DataSet
+        Dim dsCrOprnGrp As DataSet
         Dim strPrdID As String
         Dim strAcctID As String
         Dim strOptnID As String
         Dim strGlHeadID As String
         Dim strPrdType As String
-        Dim strOprType As String
+        Dim strTxnType As String
         Try
             intUnqIDCounter = 0
-            Dim dsSrcPrd As New DataSet
-            Dim dsOprtPrd As New DataSet
-            dsOprtPrd = New DataSet
-            dsSrcPrd = New DataSet
-            dsPrdOprts = New DataSet
-            dsPrdSrc = New DataSet
+            Dim dsDrOprnGrp As New DataSet
+            Dim dsPrdDrOprId As New DataSet
+            dsPrdDrOprId = New DataSet
+            dsDrOprnGrp = New DataSet
+            dsPrdCrOprId = New DataSet
+            dsCrOprnGrp = New DataSet
 
             intInsGrpSlNo = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
             For intCounter = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 itmRw = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(itmRw)
-                dsPrdOprts = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
-                dsOprtPrd = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
-                dsPrdSrc = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsSrcPrd = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsPrdOprts.Tables(1).Rows(0)("PrdType")
+                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
+                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intUnqIDCounter)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCounter)("BrID")
@@ -937,14 +937,14 @@ Public Class OM_MiscTrans_BRVSO
                     If dsTranDet.Tables(0).Rows(intCounter)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If (Trim(dsTranDet.Tables(0).Rows(intCounter)("BOID")) = "") Then
-                            .Item("OprID") = dsPrdOprts.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCounter)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If (Trim(dsTranDet.Tables(0).Rows(intCounter)("BOID")) = "") Then
-                            .Item("OprID") = dsOprtPrd.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCounter)("BOID")
                         End If
@@ -1004,19 +1004,19 @@ Public Class OM_MiscTrans_BRVSO
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(ItmRw1)
                 strPrdID = dsTranDet.Tables(0).Rows(intCounter)("PrdID")
                 strGlHeadID = dsTranDet.Tables(0).Rows(intCounter)("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(intCounter)("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(intCounter)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intCounter)("OptnTypeID")
                 strHdrOprID = dsOwnHdr.Tables(0).Rows(intUnqIDCounter)("OprID")
 
-                dsOprts = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadID, IIf(strOprType = "Debit", "D", "C"), strHdrOprID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadID, IIf(strTxnType = "Debit", "D", "C"), strHdrOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intUnqIDCounter)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprts.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCounter)("OptnTypeID")
-                    .Item("OptnName") = dsOprts.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(intCounter)("GLHeadID")
-                    .Item("SetlmntID") = dsOprts.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprts.Tables(1).Rows(0)("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intCounter)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intCounter)("DrAmt"), dsTranDet.Tables(0).Rows(intCounter)("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(intCounter)("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1039,29 +1039,29 @@ Public Class OM_MiscTrans_BRVSO
                         If intCounter <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
-                            If strOprType = "Credit" Then
-                                .Item("ContraOprtnID") = dsSrcPrd.Tables(0).Rows(0)("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsPrdSrc.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
-                        If strOprType = "Credit" Then
-                            .Item("ContraOprtnID") = dsSrcPrd.Tables(0).Rows(0)("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsPrdSrc.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
                     .Item("TxnPrdID") = ""
                     .Item("TxnACNo") = ""
                     .Item("TxnJVNo") = ""
-                    .Item("InstrTyp") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrTyp"), "")
-                    .Item("TXTMICRNO") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrNo"), "")
-                    .Item("TxnChqNo") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("ChequeNo"), "")
-                    .Item("TxnChqDt") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrDt"), "")
-                    .Item("TxnDraweeBnk") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBnk"), "")
-                    .Item("TxnDraweeBrn") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBr"), "")
+                    .Item("InstrTyp") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrTyp"), "")
+                    .Item("TXTMICRNO") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrNo"), "")
+                    .Item("TxnChqNo") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("ChequeNo"), "")
+                    .Item("TxnChqDt") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrDt"), "")
+                    .Item("TxnDraweeBnk") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBnk"), "")
+                    .Item("TxnDraweeBrn") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBr"), "")
                     .Item("TxnInFavourof") = ""
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
@@ -1078,7 +1078,7 @@ Public Class OM_MiscTrans_BRVSO
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strPrdType
-                    .Item("TxnType") = IIf(strOprType = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
                 strRtnStr = strRtnStr + WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
@@ -1099,33 +1099,33 @@ Public Class OM_MiscTrans_BRVSO
         Dim strHdrOprID As String
         Dim intCounter As Integer
         Dim intUnqIDCounter As Integer
-        Dim dsOprts As DataSet
+        Dim dsBusnsOprtnDet As DataSet
         Dim dsSrc As DataSet
-        Dim dsPrdOprts As DataSet
-        Dim dsPrdSrc As DataSet
+        Dim dsPrdCrOprId As DataSet
+        Dim dsCrOprnGrp As DataSet
         Dim strPrdID As String
         Dim strAcctID As String
         Dim strOptnID As String
         Dim strGlHeadID As String
         Dim strPrdType As String
-        Dim strOprType As String
+        Dim strTxnType As String
         Try
             intUnqIDCounter = 0
-            Dim dsSrcPrd As New DataSet
-            Dim dsOprtPrd As New DataSet
-            dsOprtPrd = New DataSet
-            dsSrcPrd = New DataSet
-            dsPrdOprts = New DataSet
-            dsPrdSrc = New DataSet
-            dsOprts = New DataSet
+            Dim dsDrOprnGrp As New DataSet
+            Dim dsPrdDrOprId As New DataSet
+            dsPrdDrOprId = New DataSet
+            dsDrOprnGrp = New DataSet
+            dsPrdCrOprId = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsBusnsOprtnDet = New DataSet
             For intCounter = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 itmRw = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(itmRw)
-                dsPrdOprts = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
-                dsOprtPrd = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
-                dsPrdSrc = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsSrcPrd = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsPrdOprts.Tables(1).Rows(0)("PrdType")
+                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
+                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intUnqIDCounter)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCounter)("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(intCounter)("PrdID")
@@ -1138,14 +1138,14 @@ Public Class OM_MiscTrans_BRVSO
                     If dsTranDet.Tables(0).Rows(intCounter)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If (Trim(dsTranDet.Tables(0).Rows(intCounter)("BOID")) = "") Then
-                            .Item("OprID") = dsPrdOprts.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCounter)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If (Trim(dsTranDet.Tables(0).Rows(intCounter)("BOID")) = "") Then
-                            .Item("OprID") = dsOprtPrd.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCounter)("BOID")
                         End If
@@ -1170,19 +1170,19 @@ Public Class OM_MiscTrans_BRVSO
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(ItmRw1)
                 strPrdID = dsTranDet.Tables(0).Rows(intCounter)("PrdID")
                 strGlHeadID = dsTranDet.Tables(0).Rows(intCounter)("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(intCounter)("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(intCounter)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intCounter)("OptnTypeID")
                 strHdrOprID = dsOwnHdr.Tables(0).Rows(intUnqIDCounter)("OprID")
 
-                dsOprts = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadID, IIf(strOprType = "Debit", "D", "C"), strHdrOprID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadID, IIf(strTxnType = "Debit", "D", "C"), strHdrOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intUnqIDCounter)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprts.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCounter)("OptnTypeID")
-                    .Item("OptnName") = dsOprts.Tables(0).Rows(0)("OptnName")
-                    .Item("OptnID") = dsOprts.Tables(0).Rows(0)("OptnId")
-                    .Item("SetlmntID") = dsOprts.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprts.Tables(1).Rows(0)("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intCounter)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intCounter)("DrAmt"), dsTranDet.Tables(0).Rows(intCounter)("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(intCounter)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
@@ -1192,29 +1192,29 @@ Public Class OM_MiscTrans_BRVSO
                         If intCounter <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
-                            If strOprType = "Credit" Then
-                                .Item("ContraOprtnID") = dsSrcPrd.Tables(0).Rows(0)("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsPrdSrc.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
-                        If strOprType = "Credit" Then
-                            .Item("ContraOprtnID") = dsSrcPrd.Tables(0).Rows(0)("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsPrdSrc.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
                     .Item("TxnPrdID") = ""
                     .Item("TxnACNo") = ""
                     .Item("TxnJVNo") = ""
-                    .Item("InstrTyp") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrTyp"), "")
-                    .Item("TXTMICRNO") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrNo"), "")
-                    .Item("TxnChqNo") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("ChequeNo"), "")
-                    .Item("TxnChqDt") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrDt"), "")
-                    .Item("TxnDraweeBnk") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBnk"), "")
-                    .Item("TxnDraweeBrn") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBr"), "")
+                    .Item("InstrTyp") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrTyp"), "")
+                    .Item("TXTMICRNO") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrNo"), "")
+                    .Item("TxnChqNo") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("ChequeNo"), "")
+                    .Item("TxnChqDt") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("InstrDt"), "")
+                    .Item("TxnDraweeBnk") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBnk"), "")
+                    .Item("TxnDraweeBrn") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0)("DrawnBr"), "")
                     .Item("TxnInFavourof") = ""
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
@@ -1240,27 +1240,27 @@ Public Class OM_MiscTrans_BRVSO
         End Try
     End Function
     Private Function FnFilteredDS(ByVal dsTranDet As DataSet, ByVal strFilterTyp As String) As DataSet
-        Dim LoadDr() As Object
+        Dim arrItems() As Object
         Dim dsFiltered As New DataSet
-        Dim dsCreditDr As New DataSet
+        Dim dsTranCopy As New DataSet
         Dim dtbTemp As New DataTable
         Dim drrow As DataRow
         Dim intCounter As Integer
-        Dim Expr() As Object
+        Dim arrRows() As Object
         drrow = dtbTemp.NewRow
-        dsCreditDr = dsTranDet.Copy
+        dsTranCopy = dsTranDet.Copy
         Dim xsd As String
         Dim sr
-        xsd = dsCreditDr.GetXmlSchema.ToString
+        xsd = dsTranCopy.GetXmlSchema.ToString
         sr = New System.IO.StringReader(xsd)
         dsFiltered.ReadXmlSchema(sr)
-        If dsCreditDr.Tables(0).DefaultView.Count <> 0 Then
-            dtbTemp = dsCreditDr.Tables(0).Copy
+        If dsTranCopy.Tables(0).DefaultView.Count <> 0 Then
+            dtbTemp = dsTranCopy.Tables(0).Copy
         End If
-        Expr = dsCreditDr.Tables(0).Select("TxnType = " & "'" & strFilterTyp & "'")
-        For intCounter = 0 To Expr.Length - 1
-            LoadDr = Expr(intCounter).ItemArray
-            dsFiltered.Tables(0).LoadDataRow(LoadDr, False)
+        arrRows = dsTranCopy.Tables(0).Select("TxnType = " & "'" & strFilterTyp & "'")
+        For intCounter = 0 To arrRows.Length - 1
+            arrItems = arrRows(intCounter).ItemArray
+            dsFiltered.Tables(0).LoadDataRow(arrItems, False)
         Next
         Return dsFiltered
     End Function
@@ -1454,7 +1454,7 @@ Public Class OM_MiscTrans_BRVSO
         Try
             itmRw = dsFasDet.Tables("FASDet").NewRow
             dsFasDet.Tables("FASDet").Rows.Add(itmRw)
-            Dim strArr As String
+            Dim strFASDet As String
             With dsFasDet.Tables(0).Rows(0)
                 .Item("BrID") = strBrId
                 .Item("BusnDt") = dsTranMst.Tables(0).Rows(0)("BusnDt")
@@ -1462,8 +1462,8 @@ Public Class OM_MiscTrans_BRVSO
                 .Item("CrtdDt") = strLogDt
                 .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
             End With
-            strArr = objTTDepr.FnXMLInAttrFrmt(dsFasDet)
-            Return strArr
+            strFASDet = objTTDepr.FnXMLInAttrFrmt(dsFasDet)
+            Return strFASDet
         Catch
             Throw
         End Try
@@ -1504,7 +1504,7 @@ Public Class OM_MiscTrans_BRVSO
         Dim strPrdID As String
         Dim strPrnBrID As String
         Dim strReportPrd As String
-        Dim strCashId As String
+        Dim strReceiptNo As String
         Dim strTxnId As String
         Dim StrTotalAmt As String
         Dim StrInWordAmt As String
@@ -1537,7 +1537,7 @@ Public Class OM_MiscTrans_BRVSO
         Dim dsReport As New DataSet
         Dim dsSelectParam As New DataSet
         Dim ArrParams() As String
-        Dim ParamName() As String
+        Dim ParamTables() As String
         Dim ParamFields() As String
         Dim ParamSection() As String
         Dim strReportURL As String
@@ -1611,15 +1611,15 @@ Public Class OM_MiscTrans_BRVSO
                     dsReport = objTTDepr.FnXMLToDS(strValidationMsg(1), "")
                     ReDim ArrParams(dsReport.Tables(0).Rows.Count - 1)
                     ReDim ParamFields(dsReport.Tables(0).Rows.Count - 1)
-                    ReDim ParamName(dsReport.Tables(0).Rows.Count - 1)
+                    ReDim ParamTables(dsReport.Tables(0).Rows.Count - 1)
                     Dim intIndex As Integer
                     For intIndex = 0 To (dsReport.Tables(0).Rows.Count - 1)
                         ArrParams(intIndex) = dsReport.Tables(0).Rows(intIndex).Item("ParameterName")
-                        ParamName(intIndex) = dsReport.Tables(0).Rows(intIndex).Item("ParamTblName")
+                        ParamTables(intIndex) = dsReport.Tables(0).Rows(intIndex).Item("ParamTblName")
                         ParamFields(intIndex) = dsReport.Tables(0).Rows(intIndex).Item("ParameterField")
                         paraDetail = dsReport.Tables(0).Rows(intIndex).Item("ParamSection")
                         If paraDetail = "D" Then
-                            ArrParams(intIndex) = ArrParams(intIndex) & "=" & FnGetFldValues(dsVchrLst, ParamName(intIndex), ParamFields(intIndex))
+                            ArrParams(intIndex) = ArrParams(intIndex) & "=" & FnGetFldValues(dsVchrLst, ParamTables(intIndex), ParamFields(intIndex))
                         ElseIf paraDetail = "H" Then
                             ArrParams(intIndex) = ArrParams(intIndex) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParamFields(intIndex))
                         ElseIf paraDetail = "X" Then
@@ -1632,8 +1632,8 @@ Public Class OM_MiscTrans_BRVSO
                     strReportURL = objViewReport.ViewReport(strUnqID, componentID, strUsrID, ArrParams, Nothing, Nothing)
                     strValidationMsg(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strReportURL
-                    strCashId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " + strCashId, "")
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " + strReceiptNo, "")
                     strValidationMsg(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     strValidationMsg(0) = "0"
@@ -1985,7 +1985,7 @@ Public Class OM_MiscTrans_BRVSO
         Dim intCounter As Integer
         Dim strAvailDt() As Double
         Try
-            Dim strArr As String
+            Dim strFASHdr As String
             For intCounter = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 itmRw = DsFas.Tables("TransactionDetails").NewRow
                 DsFas.Tables("TransactionDetails").Rows.Add(itmRw)
@@ -2008,8 +2008,8 @@ Public Class OM_MiscTrans_BRVSO
                     .Item("IsRvrsl") = dsTranMst.Tables(0).Rows(0)("IsRvrsl")
                 End With
             Next
-            strArr = objTTDepr.FnXMLInAttrFrmt(DsFas)
-            Return strArr
+            strFASHdr = objTTDepr.FnXMLInAttrFrmt(DsFas)
+            Return strFASHdr
         Catch
             Throw
         End Try
@@ -2086,15 +2086,15 @@ Public Class OM_MiscTrans_BRVSO
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
         Try
             Dim intRows As Integer
-            Dim intCols As Integer
+            Dim intRowIdx As Integer
             If Not DSet.Tables(0).Columns.Contains(ItmName) Then
                 DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
             End If
-            For intCols = 0 To DSet.Tables(0).Rows.Count - 1
+            For intRowIdx = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(intCols).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(intRowIdx).Item(ItmName) = ItmVal.ToString
                 End If
-            Next intCols
+            Next intRowIdx
         Catch
             Throw
         End Try
