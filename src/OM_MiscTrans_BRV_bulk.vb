@@ -108,7 +108,7 @@ Public Class OM_MiscTrans_BRV_bulk
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
 
-            Dim dsGLDet As DataSet, NewDs As DataSet, IBTNo, BusnsDt As String
+            Dim dsGLDet As DataSet, dsRecStat As DataSet, IBTNo, BusnsDt As String
             Dim dsret, rtnds(2), strRtn, dsGen(2), TempArr(2) As String
 
             'Create Connection
@@ -205,16 +205,16 @@ Public Class OM_MiscTrans_BRV_bulk
 
                 If strOPRTN <> "N" Then
 
-                    NewDs = New DataSet
+                    dsRecStat = New DataSet
 
                     dsGen = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
 
                     If dsGen(0) = "-1" Then
-                        NewDs = objTTDepr.FnXMLToDS(dsGen(1), "")
+                        dsRecStat = objTTDepr.FnXMLToDS(dsGen(1), "")
 
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", NewDs.Tables(0).Rows(0).Item("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", NewDs.Tables(0).Rows(0).Item("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", NewDs.Tables(0).Rows(0).Item("LstModDt"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0).Item("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0).Item("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0).Item("LstModDt"))
 
 
                     End If
@@ -513,21 +513,21 @@ Public Class OM_MiscTrans_BRV_bulk
     End Function
 
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean) As Object
-        Dim dsTranDet, dsMst As DataSet
+        Dim dsTranDet, dsTranMst As DataSet
         Dim UnAuthArr() As String
-        Dim strDelGrdXml, strDelHdrXml, tempstr, GrdDsStr, HdrDSstr, strAddGrdXml As String
+        Dim strDelGrdXml, strLdgrDelXML, tempstr, strMiscDet, strMiscHdr, strLdgrXML As String
         Dim TranArr() As String
         Dim strMsgType, ValueMsg As String
         Dim RetArr() As String
-        Dim strFasDet, FinStr, strActvty, intAdvMsg As String
+        Dim strFasDet, strFASHdr, strActvty, strPreAdvID As String
         Try
             strTxnFlg = "N"
-            dsMst = New DataSet
+            dsTranMst = New DataSet
             dsTranDet = New DataSet
             TranArr = New String(2) {}
             RetArr = New String(2) {}
             UnAuthArr = New String(2) {}
-            FinStr = ""
+            strFASHdr = ""
             strFasDet = ""
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -541,65 +541,65 @@ Public Class OM_MiscTrans_BRV_bulk
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
             strDispFld = ""
 
-            dsMst = dsOM.Copy
+            dsTranMst = dsOM.Copy
             dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
 
-            dsMst.Tables.Remove("INT_tMiscTxnDet")
-            dsMst.Tables.Remove("TBLCONTROLDEF")
-            dsMst.Tables.Remove("TBLCONTROL")
-            dsMst.Tables.Remove("TBLOMTASK")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 UnAuthArr = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If UnAuthArr(0) = "0" Then
-                    FnAssignToDS(dsMst, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsMst, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsMst, "APPROVE", "Y")
-                    FnAssignToDS(dsMst, "REJECT", "N")
-                    FnAssignToDS(dsMst, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
 
                     FnInitDSForFAS()
-                    FinStr = FnBuildFASRecs(dsMst, dsTranDet)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    strFasDet = FnBuildFASDet(dsMst, dsTranDet)
+                    strFasDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
-                    FnAssignToDS(dsMst, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsMst, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsMst, "APPROVE", "N")
-                    FnAssignToDS(dsMst, "REJECT", "N")
-                    FnAssignToDS(dsMst, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(dsMst, "CRTDBY", strUsrID)
-                FnAssignToDS(dsMst, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
             ElseIf strOPRTN = "MC" Then
-                FnAssignToDS(dsMst, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsMst, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsMst, "APPROVE", "N")
-                FnAssignToDS(dsMst, "REJECT", "N")
-                FnAssignToDS(dsMst, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
             ElseIf strOPRTN = "A" Then
-                FnAssignToDS(dsMst, "APPROVE", "Y")
-                FnAssignToDS(dsMst, "REJECT", "N")
-                FnAssignToDS(dsMst, "SENDTOEDIT", "N")
-                FnAssignToDS(dsMst, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsMst, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                FinStr = FnBuildFASRecs(dsMst, dsTranDet)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strFasDet = FnBuildFASDet(dsMst, dsTranDet)
+                strFasDet = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
 
             FnInitializesDS()
 
-            HdrDSstr = FnBuildMiscTxnHdrDS(dsMst, dsTranDet)
-            GrdDsStr = FnBuildMiscTxnDetDS(dsMst, dsTranDet)
-            strAddGrdXml = FnBuildHdrDS(dsMst, dsTranDet)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
 
-                TranArr = objDAL.FnInsertMiscTran(strUnqID, HdrDSstr, GrdDsStr, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                TranArr = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If TranArr(0) = "-1" Then
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
@@ -611,7 +611,7 @@ Public Class OM_MiscTrans_BRV_bulk
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
 
                     objILP.ScrXmlCaption = XMLCaption
-                    TranArr = objILP.FnInsertInstLdgrEntry(strUnqID, strAddGrdXml, "", FinStr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    TranArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strOPRTN = "GC" And TranArr(0) = "-1" Then
                         TranArr = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
                         If TranArr(0) = "0" Then
@@ -634,22 +634,22 @@ Public Class OM_MiscTrans_BRV_bulk
 
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
                     strDelGrdXml = ""
-                    strDelHdrXml = ""
+                    strLdgrDelXML = ""
                 Else
                     strDelGrdXml = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    strDelHdrXml = FnBuildDelXMl(dsMst, objTTDepr.FnXMLToDS(strDelGrdXml, ""))
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelGrdXml, ""))
                 End If
 
 
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                TranArr = objDAL.FnModifyMiscTran(strUnqID, HdrDSstr, GrdDsStr, strDelGrdXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                TranArr = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelGrdXml, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If TranArr(0) = "-1" Then
                     StrErrMsg = TranArr(1)
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    TranArr = objILP.FnInsertInstLdgrEntry(strUnqID, strAddGrdXml, strDelHdrXml, FinStr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    TranArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If TranArr(0) <> "-1" Then
                         StrErrMsg = TranArr(1)
                     End If
@@ -662,7 +662,7 @@ Public Class OM_MiscTrans_BRV_bulk
                 strTxnFlg = "Y"
                 RetArr = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If RetArr(0) = "-1" Then
-                    TranArr = objDAL.FnRejectMiscTran(strUnqID, HdrDSstr, GrdDsStr, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    TranArr = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = TranArr(1)
                 End If
 
@@ -677,15 +677,15 @@ Public Class OM_MiscTrans_BRV_bulk
                     TranArr = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
 
                     If TranArr(0) = "1" Then
-                        TranArr = objDAL.FnApproveMiscTran(strUnqID, HdrDSstr, GrdDsStr, strDelGrdXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                        TranArr = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelGrdXml, strMnuID, strOPRTN, strLang, Xmlstr)
                         If TranArr(0) = "-1" Then
                             StrErrMsg = TranArr(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            TranArr = objILP.FnInsertInstLdgrEntry(strUnqID, strAddGrdXml, "", FinStr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            TranArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If strOPRTN = "A" And TranArr(0) = "-1" Then
-                            intAdvMsg = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
-                            TranArr = objDAL.FnPreAdvancePayement(strUnqID, HdrDSstr, GrdDsStr, strOPRTN, intAdvMsg)
+                            strPreAdvID = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
+                            TranArr = objDAL.FnPreAdvancePayement(strUnqID, strMiscHdr, strMiscDet, strOPRTN, strPreAdvID)
                         End If
                         If TranArr(0) = "-1" Then
                             strMsgs = ""
@@ -754,21 +754,21 @@ Public Class OM_MiscTrans_BRV_bulk
 
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim drTranDet, drTranDetLst As DataRow
+            Dim drTranDet, drMiscHdr As DataRow
             Dim dsTranGL, dsInstLdgr As DataSet
             Dim NewGLRowCnt, NewLdgrRowCnt As Integer
-            Dim GenStr As String
+            Dim strMiscHdr As String
             Dim GrpId As String
-            Dim dsMst As New DataSet
+            Dim dsKeyDet As New DataSet
             dsTranGL = New DataSet
 
-            drTranDetLst = dsMiscHdr.Tables("MiscTxnHdr").NewRow()
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drTranDetLst)
+            drMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow()
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drMiscHdr)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                dsMst = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0)("FASTxnID")
             End If
@@ -814,8 +814,8 @@ Public Class OM_MiscTrans_BRV_bulk
 
             dsMiscHdr.DataSetName = "NewDataSet"
             dsMiscHdr.Tables(0).TableName = "MiscTxnHdr"
-            GenStr = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
-            Return GenStr
+            strMiscHdr = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
+            Return strMiscHdr
 
         Catch ex As Exception
             Throw
@@ -824,38 +824,38 @@ Public Class OM_MiscTrans_BRV_bulk
 
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim drTranDet, drTranDetLst As DataRow
-            Dim dsTranGL, dsGen, dsDel As DataSet
-            Dim NewGLRowCnt, NewLdgrRowCnt, TokenNo, rowCnt As Integer
-            Dim CreditBOID, DebitBOID, GrdRecStatus, PrdType, TxnType, BOID, GrpId, GenStr, PrdId, GlHead As String
-            dsTranGL = New DataSet
-            dsGen = New DataSet
+            Dim drTranDet, drMiscDet As DataRow
+            Dim dsBusnsOprtnDet, dsOprId, dsDelRows As DataSet
+            Dim intLastSlNo, NewLdgrRowCnt, TokenNo, rowCnt As Integer
+            Dim CreditBOID, DebitBOID, GrdRecStatus, PrdType, TxnType, OprId, GrpId, strMiscDet, PrdId, GlHead As String
+            dsBusnsOprtnDet = New DataSet
+            dsOprId = New DataSet
 
-            dsDel = New DataSet
-            NewGLRowCnt = 0
+            dsDelRows = New DataSet
+            intLastSlNo = 0
             For rowCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 If Trim(dsTranDet.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")) <> "" Then
-                    If CInt(dsTranDet.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")) > NewGLRowCnt Then
-                        NewGLRowCnt = dsTranDet.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")
+                    If CInt(dsTranDet.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")) > intLastSlNo Then
+                        intLastSlNo = dsTranDet.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")
                     End If
                 End If
             Next
             'Below code is used to get the count of Old Deleted records
             rowCnt = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsDel = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
 
-                For rowCnt = 0 To dsDel.Tables(0).Rows.Count - 1
-                    If CInt(dsDel.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")) > NewGLRowCnt Then
-                        NewGLRowCnt = dsDel.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")
+                For rowCnt = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")) > intLastSlNo Then
+                        intLastSlNo = dsDelRows.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")
                     End If
                 Next
             End If
 
-            intFinVal = NewGLRowCnt
+            intFinVal = intLastSlNo
             For rowCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                drTranDetLst = dsMiscDet.Tables("MiscTxnDet").NewRow()
-                dsMiscDet.Tables("MiscTxnDet").Rows.Add(drTranDetLst)
+                drMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow()
+                dsMiscDet.Tables("MiscTxnDet").Rows.Add(drMiscDet)
 
                 PrdId = dsTranDet.Tables(0).Rows(rowCnt)("PrdID")
                 GlHead = dsTranDet.Tables(0).Rows(rowCnt)("GLHeadID")
@@ -864,36 +864,36 @@ Public Class OM_MiscTrans_BRV_bulk
 
                 If rowCnt = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(rowCnt)("BOID")) <> "" Then
-                        BOID = dsTranDet.Tables(0).Rows(rowCnt)("BOID")
-                        dsGen = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdId)
+                        OprId = dsTranDet.Tables(0).Rows(rowCnt)("BOID")
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdId)
                     Else
                         If dsTranDet.Tables(0).Rows(rowCnt)("TxnType") = "Credit" Then
-                            dsGen = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdId)
-                            BOID = dsGen.Tables(0).Rows(0).Item("OprtnId")
+                            dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdId)
+                            OprId = dsOprId.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            dsGen = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", PrdId)
-                            BOID = dsGen.Tables(0).Rows(0).Item("OprtnId")
+                            dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", PrdId)
+                            OprId = dsOprId.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(rowCnt)("TxnType") = "Credit" Then
-                        dsGen = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdId)
-                        BOID = dsGen.Tables(0).Rows(0).Item("OprtnId")
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdId)
+                        OprId = dsOprId.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        dsGen = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", PrdId)
-                        BOID = dsGen.Tables(0).Rows(0).Item("OprtnId")
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", PrdId)
+                        OprId = dsOprId.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
-                PrdType = dsGen.Tables(1).Rows(0).Item("PrdType")
-                dsTranGL = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdId, GlHead, IIf(TxnType = "Debit", "D", "C"), BOID, strOptnTypeID)
+                PrdType = dsOprId.Tables(1).Rows(0).Item("PrdType")
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdId, GlHead, IIf(TxnType = "Debit", "D", "C"), OprId, strOptnTypeID)
 
 
                 With dsMiscDet.Tables(0).Rows(rowCnt)
                     If Trim(dsTranDet.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")) = "" Then
 
-                        .Item("TxnInsGrpSlNo") = NewGLRowCnt + 1
-                        dsTranDet.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo") = NewGLRowCnt + 1
-                        NewGLRowCnt = NewGLRowCnt + 1
+                        .Item("TxnInsGrpSlNo") = intLastSlNo + 1
+                        dsTranDet.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo") = intLastSlNo + 1
+                        intLastSlNo = intLastSlNo + 1
                     Else
 
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(rowCnt)("TxnInsGrpSlNo")
@@ -913,10 +913,10 @@ Public Class OM_MiscTrans_BRV_bulk
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
-                    .Item("OprID") = BOID
-                    .Item("OptnType") = dsTranGL.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OprID") = OprId
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(rowCnt)("OptnTypeID")
-                    .Item("OptnID") = dsTranGL.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(rowCnt)("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(rowCnt)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(rowCnt)("DrAmt"), dsTranDet.Tables(0).Rows(rowCnt)("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(rowCnt)("TxnCyID")
@@ -937,8 +937,8 @@ Public Class OM_MiscTrans_BRV_bulk
             Next
             dsMiscDet.DataSetName = "NewDataSet"
             dsMiscDet.Tables(0).TableName = "MiscTxndet"
-            GenStr = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
-            Return GenStr
+            strMiscDet = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
+            Return strMiscDet
 
         Catch ex As Exception
             Throw
@@ -954,7 +954,7 @@ Public Class OM_MiscTrans_BRV_bulk
 
             Dim drHeadLdgr, dr As DataRow
             Dim GrpId, PrdId, AcId, OptnType, OptnId, OprId, SetlmntId As String, rowCnt, VchNo As Integer
-            Dim dsTranGL, dsInstLdgr, dsBrsId, dsPO, dsDD, dsGrp, dsTemplate As DataSet
+            Dim dsBusnsOprtnDet, dsCrOprnGrp, dsDrOprnGrp, dsPrdDrOprId, dsDD, dsPrdCrOprId, dsTemplate As DataSet
             Dim TxnId, SlNo As Integer
             Dim DetRow As Integer
             Dim rtnStr As String
@@ -967,11 +967,11 @@ Public Class OM_MiscTrans_BRV_bulk
             Dim TransactionDate As String
             Dim OptnTypeID As String
             rowCnt = 0
-            dsPO = New DataSet
-            dsGrp = New DataSet
-            dsInstLdgr = New DataSet
-            dsBrsId = New DataSet
-            dsTranGL = New DataSet
+            dsPrdDrOprId = New DataSet
+            dsPrdCrOprId = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsDrOprnGrp = New DataSet
+            dsBusnsOprtnDet = New DataSet
             SlNo = intFinVal
 
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
@@ -982,11 +982,11 @@ Public Class OM_MiscTrans_BRV_bulk
 
 
                 'Code to Create Operator and Operation
-                dsGrp = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
-                dsPO = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
-                dsInstLdgr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsBrsId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                PrdType = dsGrp.Tables(1).Rows(0).Item("PrdType")
+                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
+                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                PrdType = dsPrdCrOprId.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(rowCnt)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(DetRow)("BrID")
@@ -1002,14 +1002,14 @@ Public Class OM_MiscTrans_BRV_bulk
                     If dsTranDet.Tables(0).Rows(DetRow)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(DetRow)("BOID")) = "" Then
-                            .Item("OprID") = dsGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(DetRow)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(DetRow)("BOID")) = "" Then
-                            .Item("OprID") = dsPO.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(DetRow)("BOID")
                         End If
@@ -1079,15 +1079,15 @@ Public Class OM_MiscTrans_BRV_bulk
                 OprId = dsOwnHdr.Tables(0).Rows(rowCnt)("OprID")
 
 
-                dsTranGL = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdId, GLHead, IIf(TxnType = "Debit", "D", "C"), OprId, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdId, GLHead, IIf(TxnType = "Debit", "D", "C"), OprId, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(rowCnt)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsTranGL.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(DetRow)("OptnTypeID")
-                    .Item("OptnName") = dsTranGL.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(DetRow)("GLHeadID")
-                    .Item("SetlmntID") = dsTranGL.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsTranGL.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(DetRow)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(DetRow)("DrAmt"), dsTranDet.Tables(0).Rows(DetRow)("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(DetRow)("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1114,17 +1114,17 @@ Public Class OM_MiscTrans_BRV_bulk
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If TxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsBrsId.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsInstLdgr.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                             End If
 
                         End If
                     Else
                         If TxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsBrsId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsInstLdgr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
 
                     End If
@@ -1178,7 +1178,7 @@ Public Class OM_MiscTrans_BRV_bulk
 
             Dim drHeadLdgr, dr As DataRow
             Dim GrpId, PrdId, AcId, OptnType, OptnId, OprId, SetlmntId As String, rowCnt, VchNo As Integer
-            Dim dsTranGL, dsInstLdgr, dsBrsId, dsPO, dsDD, dsGrp, dsTemplate As DataSet
+            Dim dsBusnsOprtnDet, dsCrOprnGrp, dsDrOprnGrp, dsPrdDrOprId, dsDD, dsPrdCrOprId, dsTemplate As DataSet
             Dim TxnId, SlNo As Integer
             Dim DetRow As Integer
             Dim rtnStr As String
@@ -1187,11 +1187,11 @@ Public Class OM_MiscTrans_BRV_bulk
 
             Dim dsMst As New DataSet
             rowCnt = 0
-            dsPO = New DataSet
-            dsGrp = New DataSet
-            dsInstLdgr = New DataSet
-            dsBrsId = New DataSet
-            dsTranGL = New DataSet
+            dsPrdDrOprId = New DataSet
+            dsPrdCrOprId = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsDrOprnGrp = New DataSet
+            dsBusnsOprtnDet = New DataSet
             For DetRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
                 drHeadLdgr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
@@ -1199,11 +1199,11 @@ Public Class OM_MiscTrans_BRV_bulk
 
 
                 'Code to Create Operator and Operation
-                dsGrp = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
-                dsPO = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
-                dsInstLdgr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsBrsId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                PrdType = dsGrp.Tables(1).Rows(0).Item("PrdType")
+                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
+                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                PrdType = dsPrdCrOprId.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(rowCnt)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(DetRow)("BrID")
@@ -1218,14 +1218,14 @@ Public Class OM_MiscTrans_BRV_bulk
                     If dsTranDet.Tables(0).Rows(DetRow)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(DetRow)("BOID")) = "" Then
-                            .Item("OprID") = dsGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(DetRow)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(DetRow)("BOID")) = "" Then
-                            .Item("OprID") = dsPO.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(DetRow)("BOID")
                         End If
@@ -1262,15 +1262,15 @@ Public Class OM_MiscTrans_BRV_bulk
                 OprId = dsOwnHdr.Tables(0).Rows(rowCnt)("OprID")
 
 
-                dsTranGL = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdId, GLHead, IIf(TxnType = "Debit", "D", "C"), OprId, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdId, GLHead, IIf(TxnType = "Debit", "D", "C"), OprId, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(rowCnt)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsTranGL.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(DetRow)("OptnTypeID")
-                    .Item("OptnName") = dsTranGL.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = dsTranGL.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = dsTranGL.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsTranGL.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(DetRow)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(DetRow)("DrAmt"), dsTranDet.Tables(0).Rows(DetRow)("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(DetRow)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1281,17 +1281,17 @@ Public Class OM_MiscTrans_BRV_bulk
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If TxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsBrsId.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsInstLdgr.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                             End If
 
                         End If
                     Else
                         If TxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsBrsId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsInstLdgr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
 
                     End If
@@ -1633,7 +1633,7 @@ Public Class OM_MiscTrans_BRV_bulk
     End Function
 
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim strVchNo, dtpDate, Report, ErrArry As String, dsReport, validationDS, dstemp As DataSet
+        Dim strReceiptNo, dtpDate, Report, ErrArry As String, dsReport, validationDS, dstemp As DataSet
         Dim RtnStr As String, ParamArry(), Fieldnames(), ModParams(), tableArry(), ErrPosition(), TempArr(2) As String
         Dim dsAdd, dsGen, dsGrd As DataSet
         Dim strRecStat, FromValDt, ToValDt As String
@@ -1745,8 +1745,8 @@ Public Class OM_MiscTrans_BRV_bulk
                     Report = objViewReport.ViewReport(strUnqID, Report, strUsrID, ParamArry, Nothing, Nothing)
                     RetArr(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = Report
-                    strVchNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVchNo, "")
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     RetArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     RetArr(0) = "0"
@@ -1782,37 +1782,37 @@ Public Class OM_MiscTrans_BRV_bulk
 
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Try
-            Dim dsGen As DataSet
+            Dim dsGrdRows As DataSet
             Dim rtnds(2), arr(2), stat As String
-            Dim objOM As DAL_MiscTrans_BRV_bulk
-            Dim strTranDate, TranId, Instr, strBranchID, IBTNo As String
+            Dim objScrDAL As DAL_MiscTrans_BRV_bulk
+            Dim strBusnDt, strFASTxnID, Instr, strBranchID, IBTNo As String
             Dim dsFilteredDs, dsGLSelect, GLHeadDs As DataSet
-            objOM = objDAL
-            dsGen = New DataSet
+            objScrDAL = objDAL
+            dsGrdRows = New DataSet
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
 
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")) = "" Then dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") = "0"
 
             IBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-            TranId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            strTranDate = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            rtnds = objOM.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, TranId, Instr, strTranDate, "0")
+            strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            rtnds = objScrDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, Instr, strBusnDt, "0")
 
             If rtnds(0) = "-1" Then
                 If strOPRTN = "V" Then
-                    dsGen = objTTDepr.FnXMLToDS(rtnds(1), "")
-                    dsGen.Tables(0).TableName = "ITEMDET"
-                    dsGen.Tables(0).Columns.Remove("FASTxnID")
-                    dsGen.Tables(0).Columns.Remove("BusnDt")
+                    dsGrdRows = objTTDepr.FnXMLToDS(rtnds(1), "")
+                    dsGrdRows.Tables(0).TableName = "ITEMDET"
+                    dsGrdRows.Tables(0).Columns.Remove("FASTxnID")
+                    dsGrdRows.Tables(0).Columns.Remove("BusnDt")
 
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGen)
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrdRows)
 
-                    strScrMVal = IBTNo & "|" & TranId & "|" & strTranDate
+                    strScrMVal = IBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     rtnds(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And rtnds(0) = "-1" Then
-                    strScrMVal = IBTNo & "|" & TranId & "|" & strTranDate
+                    strScrMVal = IBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     rtnds = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If rtnds(0) = "-1" Then
                         rtnds = FnChkRtnDS(objTTDepr.FnXMLToDS(rtnds(1), ""), XMLstr, "")
@@ -1826,7 +1826,7 @@ Public Class OM_MiscTrans_BRV_bulk
             Else
 
                 If strOPRTN = "M" And rtnds(0) = "0" Then
-                    strScrMVal = IBTNo & "|" & TranId & "|" & strTranDate
+                    strScrMVal = IBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     rtnds = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If rtnds(0) = "-1" Then
                         rtnds = FnChkRtnDS(objTTDepr.FnXMLToDS(rtnds(1), ""), XMLstr, "")
@@ -2049,10 +2049,10 @@ Public Class OM_MiscTrans_BRV_bulk
     'Purpose														'To check and return the dataset
     Private Function FnChkRtnDS(ByVal DS As DataSet, ByVal XMLstr As String, Optional ByVal Oprtn As String = "") As String()
         Try
-            Dim rtnds(2), DrDrId As String, dsTemp As DataSet, intFinYrId As Integer
+            Dim rtnds(2), strHDUKey As String, dsTemp As DataSet, intFinYrId As Integer
             dsTemp = New DataSet
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            DrDrId = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
+            strHDUKey = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             Dim xmlSt As String
             If DS.Tables.Count > 0 Then
                 If DS.Tables(0).Rows.Count > 0 Then
@@ -2063,9 +2063,9 @@ Public Class OM_MiscTrans_BRV_bulk
                         If DS.Tables(0).Rows.Count > 0 Then
                             dsOM = New DataSet
                             dsOM = DS.Copy()
-                            dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = DrDrId
+                            dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strHDUKey
                             rtnds(0) = "-1"
-                            If strOPRTN = "U" Then strScrMVal = DrDrId
+                            If strOPRTN = "U" Then strScrMVal = strHDUKey
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
@@ -2316,11 +2316,11 @@ Public Class OM_MiscTrans_BRV_bulk
 
     'Purpose															To Set the fields enable when operation is new or copy
     Private Function FnSetTaskGrp(ByVal dsOM As DataSet) As DataSet
-        Dim strTNameHdr As String
+        Dim strSubTaskTag As String
         Try
             Dim tblName As String = "INT_tMiscTxnDet"
             If strOPRTN = "N" Or strOPRTN = "NC" Then
-                objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", strTNameHdr & "HideKeyFlds")
+                objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", strSubTaskTag & "HideKeyFlds")
             End If
             Return dsOM
         Catch ex As Exception
