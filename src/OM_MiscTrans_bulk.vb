@@ -109,16 +109,16 @@ Partial Public Class OM_MiscTrans_bulk
         End Set
     End Property
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
-        Dim dsdum As DataSet
+        Dim dsItemDet As DataSet
         Dim strBusnDt, strIBTNo As String
         Dim arrRecStat() As String
         Dim arrValues(2) As String
-        Dim arrValues1(2) As String
+        Dim arrIBTLegs(2) As String
         Dim arrGLHead(2) As String
         Dim dsRecStat As DataSet
         Try
             ReDim arrRecStat(2)
-            dsdum = New DataSet
+            dsItemDet = New DataSet
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
             strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
@@ -145,11 +145,11 @@ Partial Public Class OM_MiscTrans_bulk
                     objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", "HideKeyFlds")
                     arrGLHead = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
                     If arrGLHead(0) = "-1" Then
-                        dsdum = objTTDepr.FnXMLToDS(arrGLHead(1), "")
-                        dsdum.Tables(0).TableName = "ITEMDET"
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("TxnType") = dsdum.Tables("ITEMDET").Rows(0)("TxnType")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("PrdID") = dsdum.Tables("ITEMDET").Rows(0)("PrdID")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("GlHeadID") = dsdum.Tables("ITEMDET").Rows(0)("GlHeadID")
+                        dsItemDet = objTTDepr.FnXMLToDS(arrGLHead(1), "")
+                        dsItemDet.Tables(0).TableName = "ITEMDET"
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("TxnType") = dsItemDet.Tables("ITEMDET").Rows(0)("TxnType")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("PrdID") = dsItemDet.Tables("ITEMDET").Rows(0)("PrdID")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("GlHeadID") = dsItemDet.Tables("ITEMDET").Rows(0)("GlHeadID")
                         arrValues(0) = "-1"
                         arrValues(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
@@ -162,13 +162,13 @@ Partial Public Class OM_MiscTrans_bulk
                             strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
                             strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                             With objDAL
-                                arrValues1 = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
-                                If arrValues1(0) = "-1" Then
-                                    dsdum = objTTDepr.FnXMLToDS(arrValues1(1), "")
-                                    dsdum.Tables(0).TableName = "ITEMDET"
-                                    dsdum.Tables(0).Columns.Remove("FASTxnID")
-                                    dsdum.Tables(0).Columns.Remove("BusnDt")
-                                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsdum)
+                                arrIBTLegs = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
+                                If arrIBTLegs(0) = "-1" Then
+                                    dsItemDet = objTTDepr.FnXMLToDS(arrIBTLegs(1), "")
+                                    dsItemDet.Tables(0).TableName = "ITEMDET"
+                                    dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                                    dsItemDet.Tables(0).Columns.Remove("BusnDt")
+                                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
                                     arrValues(0) = "-1"
                                     arrValues(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                                 Else
@@ -437,25 +437,25 @@ Partial Public Class OM_MiscTrans_bulk
         End Try
     End Function
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean) ''No Draft, Direct Insert
-        Dim dsDum, dsDet As DataSet
+        Dim dsTranMst, dsTranDet As DataSet
         Dim arrds() As String
         Dim DelRowXML, strLdgrDelXML As String
-        Dim strHdrDS, strIHdrXML, strDetailXML As String
-        Dim strFASDetXml As String
+        Dim strMiscHdr, strLdgrXML, strMiscDet As String
+        Dim strFASHdr As String
         Dim arrVals() As String
         Dim strErrCode As String
         Dim arrVal() As String
-        Dim strPVoucherVals As String
-        Dim strMyXML As String
+        Dim strPreAdvID As String
+        Dim strFASDet As String
         Try
             strTxnFlg = "N"
-            dsDum = New DataSet
-            dsDet = New DataSet
+            dsTranMst = New DataSet
+            dsTranDet = New DataSet
             ReDim arrVals(2)
             ReDim arrVal(2)
             ReDim arrds(2)
-            strFASDetXml = ""
-            strMyXML = ""
+            strFASHdr = ""
+            strFASDet = ""
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             strTxnId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
@@ -464,73 +464,73 @@ Partial Public Class OM_MiscTrans_bulk
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             strDispFld = ""
-            dsDum = dsOM.Copy
-            dsDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
+            dsTranMst = dsOM.Copy
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
 
-            dsDum.Tables.Remove("INT_tMiscTxnDet")
-            dsDum.Tables.Remove("TBLCONTROLDEF")
-            dsDum.Tables.Remove("TBLCONTROL")
-            dsDum.Tables.Remove("TBLOMTASK")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
             If strOPRTN = "NC" Or strOPRTN = "GC" Then 'New
                 arrds = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If arrds(0) = "0" Then ''Express Approve
-                    FnAssignToDS(dsDum, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsDum, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsDum, "APPROVE", "Y")
-                    FnAssignToDS(dsDum, "REJECT", "N")
-                    FnAssignToDS(dsDum, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     FnInitDSForFAS()
-                    strFASDetXml = FnBuildFASRecs(dsDum, dsDet)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    strMyXML = FnBuildFASDet(dsDum, dsDet)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
-                    FnAssignToDS(dsDum, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsDum, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsDum, "APPROVE", "N")
-                    FnAssignToDS(dsDum, "REJECT", "N")
-                    FnAssignToDS(dsDum, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(dsDum, "CRTDBY", strUsrID)
-                FnAssignToDS(dsDum, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
             ElseIf strOPRTN = "MC" Then
-                FnAssignToDS(dsDum, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsDum, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsDum, "APPROVE", "N")
-                FnAssignToDS(dsDum, "REJECT", "N")
-                FnAssignToDS(dsDum, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
             ElseIf strOPRTN = "A" Then
-                FnAssignToDS(dsDum, "APPROVE", "Y")
-                FnAssignToDS(dsDum, "REJECT", "N")
-                FnAssignToDS(dsDum, "SENDTOEDIT", "N")
-                FnAssignToDS(dsDum, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsDum, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                strFASDetXml = FnBuildFASRecs(dsDum, dsDet)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strMyXML = FnBuildFASDet(dsDum, dsDet)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
             FnInitializesDS() ''Sets DS Format
-            strHdrDS = FnBuildMiscTxnHdrDS(dsDum, dsDet)
-            strDetailXML = FnBuildMiscTxnDetDS(dsDum, dsDet)
-            strIHdrXML = FnBuildHdrDS(dsDum, dsDet)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                arrVals = objDAL.FnInsertMiscTran(strUnqID, strHdrDS, strDetailXML, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                arrVals = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If arrVals(0) = "-1" Then
                     If strOPRTN = "NC" Then
-                        FnInsertOffiNoteAttch(strHdrDS, strMnuID, AllowOverride) 'For Officer Note
+                        FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride) 'For Officer Note
                     End If
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                     dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") = strIGrp
-                    FnAssignToDS(dsDet, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsDet)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     StrErrMsg = arrVals(1)
                     strMsgs = TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    arrVals = objILP.FnInsertInstLdgrEntry(strUnqID, strIHdrXML, "", strFASDetXml, strMyXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    arrVals = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strOPRTN = "GC" And arrVals(0) = "-1" Then
                         arrVals = objDrafts.FnDeleteDraft(strUnqID, strKeyID) 'draft delete
                         If arrVals(0) = "0" Then
@@ -550,19 +550,19 @@ Partial Public Class OM_MiscTrans_bulk
                     strLdgrDelXML = ""
                 Else
                     DelRowXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
-                    strLdgrDelXML = FnBuildDelXMl(dsDum, objTTDepr.FnXMLToDS(DelRowXML, ""))
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(DelRowXML, ""))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                arrVals = objDAL.FnModifyMiscTran(strUnqID, strHdrDS, strDetailXML, DelRowXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                arrVals = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, DelRowXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If arrVals(0) = "-1" Then
                     StrErrMsg = arrVals(1)
                     If strOPRTN = "MC" Then
-                        FnInsertOffiNoteAttch(strHdrDS, strMnuID, AllowOverride) 'For Officer Note
+                        FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride) 'For Officer Note
                     End If
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsDet)
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    arrVals = objILP.FnInsertInstLdgrEntry(strUnqID, strIHdrXML, strLdgrDelXML, strFASDetXml, strMyXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    arrVals = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If arrVals(0) <> "-1" Then
                         StrErrMsg = arrVals(1)
                     End If
@@ -574,7 +574,7 @@ Partial Public Class OM_MiscTrans_bulk
                 strTxnFlg = "Y"
                 arrVal = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If arrVal(0) = "-1" Then
-                    arrVals = objDAL.FnRejectMiscTran(strUnqID, strHdrDS, strDetailXML, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    arrVals = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = arrVals(1)
                 End If
             ElseIf strOPRTN = "A" Then 'Approve
@@ -586,16 +586,16 @@ Partial Public Class OM_MiscTrans_bulk
                     arrVals = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                     If arrVals(0) = "1" Then
                         If strOPRTN = "A" Then
-                            FnInsertOffiNoteAttch(strHdrDS, strMnuID, AllowOverride) 'For Officer Note
+                            FnInsertOffiNoteAttch(strMiscHdr, strMnuID, AllowOverride) 'For Officer Note
                         End If
-                        arrVals = objDAL.FnApproveMiscTran(strUnqID, strHdrDS, strDetailXML, DelRowXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                        arrVals = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, DelRowXML, strMnuID, strOPRTN, strLang, Xmlstr)
                         If arrVals(0) = "-1" Then
                             StrErrMsg = arrVals(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            arrVals = objILP.FnInsertInstLdgrEntry(strUnqID, strIHdrXML, "", strFASDetXml, strMyXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            arrVals = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                             If strOPRTN = "A" And arrVals(0) = "-1" Then
-                                strPVoucherVals = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
-                                arrVals = objDAL.FnPreAdvancePayement(strUnqID, strHdrDS, strDetailXML, strOPRTN, strPVoucherVals)
+                                strPreAdvID = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
+                                arrVals = objDAL.FnPreAdvancePayement(strUnqID, strMiscHdr, strMiscDet, strOPRTN, strPreAdvID)
                             End If
                         End If
                         If arrVals(0) = "-1" Then
@@ -662,10 +662,10 @@ Partial Public Class OM_MiscTrans_bulk
     End Function
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim drHRow As DataRow
-        Dim dsDetTbl, dsOdataSet As DataSet
+        Dim dsKeyDet, dsOdataSet As DataSet
         Try
             dsOdataSet = New DataSet
-            dsDetTbl = New DataSet
+            dsKeyDet = New DataSet
             drHRow = dsMiscHdr.Tables("MiscTxnHdr").NewRow
             dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drHRow)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
@@ -673,7 +673,7 @@ Partial Public Class OM_MiscTrans_bulk
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             Else
                 If strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                    dsDetTbl = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
+                    dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
                     strTxnId = ""
                     strIGrp = dsTranMst.Tables(0).Rows(0)("FASTxnID")
                 End If
@@ -724,36 +724,36 @@ Partial Public Class OM_MiscTrans_bulk
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim drDetRow As DataRow
         Dim intRow As Integer
-        Dim intCnt As Integer
+        Dim intLastSlNo As Integer
         Dim intCount As Integer
         Dim strPrdID, strGLHeadId, strOprID, strPrdType, strTxnType As String
         Dim dsOprtnTbl, dsOptnTbl As DataSet
-        Dim dsDelDT As DataSet
+        Dim dsDelRows As DataSet
 
         Try
             dsOptnTbl = New DataSet
             dsOprtnTbl = New DataSet
-            dsDelDT = New DataSet
+            dsDelRows = New DataSet
 
 
-            intCnt = 0
+            intLastSlNo = 0
             For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 If Trim(dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) <> "" Then
-                    If CInt(dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) > intCnt Then
-                        intCnt = dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")
+                    If CInt(dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) > intLastSlNo Then
+                        intLastSlNo = dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")
                     End If
                 End If
             Next
             intRow = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsDelDT = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
-                For intRow = 0 To dsDelDT.Tables(0).Rows.Count - 1
-                    If CInt(dsDelDT.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) > intCnt Then
-                        intCnt = dsDelDT.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
+                For intRow = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) > intLastSlNo Then
+                        intLastSlNo = dsDelRows.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")
                     End If
                 Next
             End If
-            intFinVal = intCnt
+            intFinVal = intLastSlNo
             For intCount = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drDetRow = dsMiscDet.Tables("MiscTxnDet").NewRow
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(drDetRow)
@@ -787,9 +787,9 @@ Partial Public Class OM_MiscTrans_bulk
                 dsOptnTbl = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(intCount)
                     If Trim(dsTranDet.Tables(0).Rows(intCount)("TxnInsGrpSlNo")) = "" Then
-                        .Item("TxnInsGrpSlNo") = intCnt + 1
-                        dsTranDet.Tables(0).Rows(intCount)("TxnInsGrpSlNo") = intCnt + 1
-                        intCnt = intCnt + 1
+                        .Item("TxnInsGrpSlNo") = intLastSlNo + 1
+                        dsTranDet.Tables(0).Rows(intCount)("TxnInsGrpSlNo") = intLastSlNo + 1
+                        intLastSlNo = intLastSlNo + 1
                     Else
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(intCount)("TxnInsGrpSlNo")
                     End If
@@ -841,18 +841,18 @@ Partial Public Class OM_MiscTrans_bulk
         Dim drOwnDRow As DataRow
         Dim intCount As Integer
         Dim intCntr As Integer
-        Dim dsOptnTbl, dsCreOprTbl, dsDebOprTbl, dsCreOptnTbl, dsDebOptnTbl As DataSet
-        Dim str, strPrd, strGLH, strTT, strPrdType, strOprt As String
-        Dim intVal As Integer
+        Dim dsOptnTbl, dsCreOprTbl, dsDebOprTbl, dsCrOprnGrp, dsDrOprnGrp As DataSet
+        Dim strLdgrXML, strPrdID, strGLHeadID, strTxnType, strPrdType, strOprID As String
+        Dim intLastSlNo As Integer
         Try
             intCntr = 0
             dsDebOprTbl = New DataSet
             dsCreOprTbl = New DataSet
-            dsCreOptnTbl = New DataSet
-            dsDebOptnTbl = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsDrOprnGrp = New DataSet
             dsOptnTbl = New DataSet
 
-            intVal = intFinVal
+            intLastSlNo = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
 
             For intCount = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -863,8 +863,8 @@ Partial Public Class OM_MiscTrans_bulk
                 dsCreOprTbl = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCount)("PrdID"))
                 dsDebOprTbl = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCount)("PrdID"))
 
-                dsCreOptnTbl = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDebOptnTbl = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strPrdType = dsCreOprTbl.Tables(1).Rows(0)("PrdType")
 
@@ -942,16 +942,16 @@ Partial Public Class OM_MiscTrans_bulk
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                str = str & "<Ledger>" & "<NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML & "<Ledger>" & "<NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 drOwnDRow = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drOwnDRow)
-                strPrd = CStr(dsTranDet.Tables(0).Rows(intCount)("PrdID"))
-                strGLH = CStr(dsTranDet.Tables(0).Rows(intCount)("GLHeadID"))
-                strTT = CStr(dsTranDet.Tables(0).Rows(intCount)("TxnType"))
+                strPrdID = CStr(dsTranDet.Tables(0).Rows(intCount)("PrdID"))
+                strGLHeadID = CStr(dsTranDet.Tables(0).Rows(intCount)("GLHeadID"))
+                strTxnType = CStr(dsTranDet.Tables(0).Rows(intCount)("TxnType"))
                 strOptnTypeID = CStr(dsTranDet.Tables(0).Rows(intCount)("OptnTypeID"))
-                strOprt = CStr(dsOwnHdr.Tables(0).Rows(intCntr)("OprID"))
-                dsOptnTbl = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGLH, IIf(strTT = "Debit", "D", "C"), strOprt, strOptnTypeID)
+                strOprID = CStr(dsOwnHdr.Tables(0).Rows(intCntr)("OprID"))
+                dsOptnTbl = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intCntr)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsOptnTbl.Tables(0).Rows(0)("OptnType")
@@ -982,17 +982,17 @@ Partial Public Class OM_MiscTrans_bulk
                         If intCount <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
-                            If strTT = "Credit" Then
-                                .Item("ContraOprtnID") = dsDebOptnTbl.Tables(0).Rows(0)("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCreOptnTbl.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
-                        If strTT = "Credit" Then
-                            .Item("ContraOprtnID") = dsDebOptnTbl.Tables(0).Rows(0)("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCreOptnTbl.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1012,23 +1012,23 @@ Partial Public Class OM_MiscTrans_bulk
 
                     .Item("HdrUnqID") = intCount + 1
                     If dsTranDet.Tables(0).Rows(intCount)("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = intVal + 1
-                        intVal = intVal + 1
+                        .Item("InsGrpSlNo") = intLastSlNo + 1
+                        intLastSlNo = intLastSlNo + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intCount)("TxnInsGrpSlNo")
                     End If
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strPrdType
-                    .Item("TxnType") = IIf(strTT = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                str = str & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet>" & "</Ledger>"
+                strLdgrXML = strLdgrXML & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet>" & "</Ledger>"
 
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            FnBuildHdrDS = str
+            FnBuildHdrDS = strLdgrXML
             FnBuildHdrDS = FnBuildHdrDS
         Catch ex As Exception
             Throw
@@ -1040,15 +1040,15 @@ Partial Public Class OM_MiscTrans_bulk
         Dim intCount As Integer
         Dim intCntr As Integer
         Dim strPrdType As String
-        Dim dsCreOprTbl, dsDebOprTbl, dsCreOptnTbl, dsDebOptnTbl As DataSet
-        Dim str, strPrd, strGLH, strTT, strOprt As String
+        Dim dsCreOprTbl, dsDebOprTbl, dsCrOprnGrp, dsDrOprnGrp As DataSet
+        Dim strLdgrDelXML, strPrdID, strGLHeadID, strTxnType, strOprID As String
         Dim dsOptnTbl As DataSet
         Try
             intCntr = 0
             dsDebOprTbl = New DataSet
             dsCreOprTbl = New DataSet
-            dsCreOptnTbl = New DataSet
-            dsDebOptnTbl = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsDrOprnGrp = New DataSet
             dsOptnTbl = New DataSet
             For intCount = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
@@ -1058,8 +1058,8 @@ Partial Public Class OM_MiscTrans_bulk
                 dsCreOprTbl = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCount)("PrdID"))
                 dsDebOprTbl = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCount)("PrdID"))
 
-                dsCreOptnTbl = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDebOptnTbl = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strPrdType = dsCreOprTbl.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCntr)
@@ -1101,16 +1101,16 @@ Partial Public Class OM_MiscTrans_bulk
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                str = str & "<Ledger>" & "<NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "<Ledger>" & "<NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 drOwnDRow = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drOwnDRow)
-                strPrd = CStr(dsTranDet.Tables(0).Rows(intCount)("PrdID"))
-                strGLH = CStr(dsTranDet.Tables(0).Rows(intCount)("GLHeadID"))
-                strTT = CStr(dsTranDet.Tables(0).Rows(intCount)("TxnType"))
+                strPrdID = CStr(dsTranDet.Tables(0).Rows(intCount)("PrdID"))
+                strGLHeadID = CStr(dsTranDet.Tables(0).Rows(intCount)("GLHeadID"))
+                strTxnType = CStr(dsTranDet.Tables(0).Rows(intCount)("TxnType"))
                 strOptnTypeID = CStr(dsTranDet.Tables(0).Rows(intCount)("OptnTypeID"))
-                strOprt = CStr(dsOwnHdr.Tables(0).Rows(intCntr)("OprID"))
-                dsOptnTbl = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGLH, IIf(strTT = "Debit", "D", "C"), strOprt, strOptnTypeID)
+                strOprID = CStr(dsOwnHdr.Tables(0).Rows(intCntr)("OprID"))
+                dsOptnTbl = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intCntr)
                     .Item("TxnIDSubSlNo") = 1
@@ -1130,17 +1130,17 @@ Partial Public Class OM_MiscTrans_bulk
                         If intCount <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
-                            If strTT = "Credit" Then
-                                .Item("ContraOprtnID") = dsDebOptnTbl.Tables(0).Rows(0)("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCreOptnTbl.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
-                        If strTT = "Credit" Then
-                            .Item("ContraOprtnID") = dsDebOptnTbl.Tables(0).Rows(0)("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCreOptnTbl.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1164,12 +1164,12 @@ Partial Public Class OM_MiscTrans_bulk
                     .Item("Ldgr") = strPrdType
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                str = str & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet>" & "</Ledger>"
+                strLdgrDelXML = strLdgrDelXML & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet>" & "</Ledger>"
 
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            FnBuildDelXMl = str
+            FnBuildDelXMl = strLdgrDelXML
             FnBuildDelXMl = FnBuildDelXMl
         Catch ex As Exception
             Throw
@@ -1432,13 +1432,13 @@ Partial Public Class OM_MiscTrans_bulk
         End Try
     End Function
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim strRecieptVoucher As String
+        Dim strReceiptNo As String
         Dim strXmlParam As String
         Dim strDSXML As String
         Dim strReportId As String
         Dim strResult As String
         Dim strOprBrID As String
-        Dim arrValues12(2) As String
+        Dim arrValues(2) As String
         Dim strParamVals(), ParamFlds(), ParamTbls() As String
         Dim dsParam As DataSet
         Dim intCount As Integer
@@ -1484,18 +1484,18 @@ Partial Public Class OM_MiscTrans_bulk
 
 
             If AllowOverride <> "True" Then
-                arrValues12 = objbr.FnBrValidation(strMnuID, strDSXML, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
+                arrValues = objbr.FnBrValidation(strMnuID, strDSXML, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
             Else
-                arrValues12(0) = "-1"
+                arrValues(0) = "-1"
             End If
 
 
-            If CDbl(arrValues12(0)) <> 0 Then
-                arrValues12(0) = "-1"
+            If CDbl(arrValues(0)) <> 0 Then
+                arrValues(0) = "-1"
                 'fetching the reportQuery
-                arrValues12 = objReports.FnGetParamByOrder(strUnqID, strReportId)
-                If arrValues12(0) = "-1" Then
-                    dsParam = objTTDepr.FnXMLToDS(arrValues12(1), "")
+                arrValues = objReports.FnGetParamByOrder(strUnqID, strReportId)
+                If arrValues(0) = "-1" Then
+                    dsParam = objTTDepr.FnXMLToDS(arrValues(1), "")
                     ReDim strParamVals(dsParam.Tables(0).Rows.Count - 1)
                     ReDim ParamFlds(dsParam.Tables(0).Rows.Count - 1)
                     ReDim ParamTbls(dsParam.Tables(0).Rows.Count - 1)
@@ -1516,18 +1516,18 @@ Partial Public Class OM_MiscTrans_bulk
                     Next
                     objTxn.FuncCloseConnection(strUnqID)
                     strResult = objViewReport.ViewReport(strUnqID, strReportId, strUsrID, strParamVals, Nothing, Nothing)
-                    arrValues12(0) = "-1"
+                    arrValues(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strResult
-                    strRecieptVoucher = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strRecieptVoucher, "")
-                    arrValues12(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
+                    arrValues(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
-                    arrValues12(0) = "0"
+                    arrValues(0) = "0"
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "Validation", objTTDepr.FNReadResource("V002", strLang, "MSG"), "")
-                    arrValues12(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    arrValues(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 End If
             End If
-            Fnprint = arrValues12
+            Fnprint = arrValues
         Finally
             objTxn.FuncCloseConnection(strUnqID)
         End Try
@@ -1551,35 +1551,35 @@ Partial Public Class OM_MiscTrans_bulk
     End Function
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Dim arrValues, arrValues1 As String()
-        Dim dsdum As DataSet
+        Dim dsGrdRows As DataSet
         Try
 
             'initialise
             ReDim arrValues(2)
             ReDim arrValues1(2)
-            dsdum = New DataSet
+            dsGrdRows = New DataSet
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")) = "" Then
                 dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") = "0"
             End If
             'For Validation and Modify
-            Dim strIBNNo As String = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
+            Dim strIBTNo As String = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
             Dim strFasTxnId As String = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
             Dim strBusnDt As String = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             arrValues1 = objDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFasTxnId, Nothing, strBusnDt, "0")
             If arrValues1(0) = "-1" Then
                 If strOPRTN = "V" Then
-                    dsdum = objTTDepr.FnXMLToDS(arrValues1(1), "")
-                    dsdum.Tables(0).TableName = "ITEMDET"
-                    dsdum.Tables(0).Columns.Remove("FASTxnID")
-                    dsdum.Tables(0).Columns.Remove("BusnDt")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsdum)
-                    strScrMVal = strIBNNo & "|" & strFasTxnId & "|" & strBusnDt
+                    dsGrdRows = objTTDepr.FnXMLToDS(arrValues1(1), "")
+                    dsGrdRows.Tables(0).TableName = "ITEMDET"
+                    dsGrdRows.Tables(0).Columns.Remove("FASTxnID")
+                    dsGrdRows.Tables(0).Columns.Remove("BusnDt")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrdRows)
+                    strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     arrValues1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And arrValues1(0) = "-1" Then
-                    strScrMVal = strIBNNo & "|" & strFasTxnId & "|" & strBusnDt
+                    strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strBusnDt
                     arrValues1 = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If arrValues1(0) = "-1" Then
                         arrValues1 = FnChkRtnDS(objTTDepr.FnXMLToDS(arrValues1(1), ""), XMLstr, "")
@@ -1592,7 +1592,7 @@ Partial Public Class OM_MiscTrans_bulk
                 End If
                 'For Modify
             ElseIf strOPRTN = "M" And arrValues1(0) = "0" Then
-                strScrMVal = strIBNNo & "|" & strFasTxnId & "|" & strBusnDt
+                strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strBusnDt
                 arrValues1 = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If arrValues1(0) = "-1" Then
                     arrValues1 = FnChkRtnDS(objTTDepr.FnXMLToDS(arrValues1(1), ""), XMLstr, "")
@@ -1941,14 +1941,14 @@ Partial Public Class OM_MiscTrans_bulk
         End Try
     End Function
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
-        Dim intVal As Integer
+        Dim intRowIdx As Integer
         Try
             If Not DSet.Tables(0).Columns.Contains(ItmName) Then
                 DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
             End If
-            For intVal = 0 To DSet.Tables(0).Rows.Count - 1
+            For intRowIdx = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(intVal)(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(intRowIdx)(ItmName) = ItmVal.ToString
                 End If
             Next
         Catch ex As Exception
