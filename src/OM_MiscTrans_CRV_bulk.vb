@@ -156,13 +156,13 @@ Public Class OM_MiscTrans_CRV_bulk
     ''' </summary>
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
-            Dim strDisField As String
-            Dim strHK As String
+            Dim strIBTNo As String
+            Dim strBusnDt As String
             Dim strGrpID As String
             Dim strArr() As String = New String(2) {}
-            Dim strArray() As String = New String(2) {}
+            Dim strRecStat() As String = New String(2) {}
             Dim DsFetch As New DataSet
-            Dim strMT() As String = New String(2) {}
+            Dim strLookupRtn() As String = New String(2) {}
 
             'Control shifted into Originating Key
             'Date:03/08/2011
@@ -201,11 +201,11 @@ Public Class OM_MiscTrans_CRV_bulk
                     ' In new mode, the debit amount shown starts as the header cash amount.
                     dsOM.Tables("TBLCONTROL").Rows(0)("DrAmt") = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")
 
-                    strMT = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
+                    strLookupRtn = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
                     ' Defaults for the first detail line come from the menu's GL head. At least
                     ' one detail row and one result row must exist.
-                    If strMT(0) = "-1" Then
-                        DsFetch = objTTDepr.FnXMLToDS(strMT(1), "")
+                    If strLookupRtn(0) = "-1" Then
+                        DsFetch = objTTDepr.FnXMLToDS(strLookupRtn(1), "")
 
 
                         DsFetch.Tables(0).TableName = "ITEMDET"
@@ -229,13 +229,13 @@ Public Class OM_MiscTrans_CRV_bulk
 
                         strArr = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If strArr(0) = "-1" Then
-                            strDisField = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                            strHK = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                            strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                             With objDAL
-                                strMT = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strDisField, strHK)
-                                If strMT(0) = "-1" Then
+                                strLookupRtn = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
+                                If strLookupRtn(0) = "-1" Then
 
-                                    DsFetch = objTTDepr.FnXMLToDS(strMT(1), "")
+                                    DsFetch = objTTDepr.FnXMLToDS(strLookupRtn(1), "")
                                     DsFetch.Tables(0).TableName = "ITEMDET"
                                     ' Columns.Remove throws if a column is absent, so the IBT
                                     ' lookup must return FASTxnID and BusnDt.
@@ -268,9 +268,9 @@ Public Class OM_MiscTrans_CRV_bulk
                     ' For existing records, status is found by FASTxnID as group id and is read
                     ' from SendToEdit, LstModBy and LstModDt.
                     strGrpID = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-                    strArray = objDAL.FnFetchRecStat(strUnqID, strGrpID, strBrId, strBusnsDt)
-                    If strArray(0) = "-1" Then
-                        DsFetch = objTTDepr.FnXMLToDS(strArray(1), "")
+                    strRecStat = objDAL.FnFetchRecStat(strUnqID, strGrpID, strBrId, strBusnsDt)
+                    If strRecStat(0) = "-1" Then
+                        DsFetch = objTTDepr.FnXMLToDS(strRecStat(1), "")
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", DsFetch.Tables(0).Rows(0)("SendToEdit"))
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", DsFetch.Tables(0).Rows(0)("LstModBy"))
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", DsFetch.Tables(0).Rows(0)("LstModDt"))
@@ -609,24 +609,24 @@ Public Class OM_MiscTrans_CRV_bulk
     End Function
 
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
-        Dim str() As String
+        Dim strUnAuthStatus() As String
         Dim strArr() As String = New String(2) {}
-        Dim ExpDelStr, ExpDelXml As String
+        Dim strDelXML, strLdgrDelXML As String
         Dim strFasRecs, strFasDet As String
-        Dim DsFetchNxt As DataSet
-        Dim StrLstAppBy, strLstAppDT, strSndToEdt, strRej As String
+        Dim dsTranMst As DataSet
+        Dim strMiscDet, strLdgrXML, strSndToEdt, strMiscHdr As String
         Dim strArrMsg() As String
         Dim strErrMsgID As String
-        Dim DsFetch As DataSet
+        Dim dsTranDet As DataSet
 
         Try
             strTxnFlg = "N"
 
-            DsFetchNxt = New DataSet
-            DsFetch = New DataSet
+            dsTranMst = New DataSet
+            dsTranDet = New DataSet
             strArr = New String(2) {}
             strArrMsg = New String(2) {}
-            str = New String(2) {}
+            strUnAuthStatus = New String(2) {}
             strFasRecs = ""
             strFasDet = ""
 
@@ -645,19 +645,19 @@ Public Class OM_MiscTrans_CRV_bulk
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             strDispFld = ""
 
-            ' DsFetchNxt keeps only the header table once the four screen tables below are
+            ' dsTranMst keeps only the header table once the four screen tables below are
             ' removed. Every builder reads the header as dsTranMst.Tables(0), so the header must
             ' be the table left at index 0.
-            DsFetchNxt = dsOM.Copy
-            ' DsFetch holds the grid's detail lines. The builders write assigned serial numbers
+            dsTranMst = dsOM.Copy
+            ' dsTranDet holds the grid's detail lines. The builders write assigned serial numbers
             ' and transaction ids back into its rows. That is why it is serialised back into
             ' TranDet_GrdXml after a successful insert or modify: the screen then carries those
             ' ids.
-            DsFetch = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
-            DsFetchNxt.Tables.Remove("INT_tMiscTxnDet")
-            DsFetchNxt.Tables.Remove("TBLCONTROLDEF")
-            DsFetchNxt.Tables.Remove("TBLCONTROL")
-            DsFetchNxt.Tables.Remove("TBLOMTASK")
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
@@ -665,62 +665,62 @@ Public Class OM_MiscTrans_CRV_bulk
                 ' A FnChkApprv result of "0" is handled as auto-approval: the record is stamped
                 ' "Auto", approved at once, and its FAS records are built now. Any other result
                 ' leaves it pending with SendToEdit "Y" for a checker.
-                str = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If str(0) = "0" Then
-                    FnAssignToDS(DsFetchNxt, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(DsFetchNxt, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(DsFetchNxt, "APPROVE", "Y")
-                    FnAssignToDS(DsFetchNxt, "REJECT", "N")
-                    FnAssignToDS(DsFetchNxt, "SENDTOEDIT", "N")
+                strUnAuthStatus = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                If strUnAuthStatus(0) = "0" Then
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     'Inserting in FAS Tables.
                     'Date:27-SEP-2011
                     FnInitDSForFAS()
                     ' FnBuildFASRecs fills rows from index 0, so DsFas must be freshly created by
                     ' FnInitDSForFAS just before it. FnBuildFASDet likewise needs a fresh dsFasDet
                     ' from FnInitFASDS.
-                    strFasRecs = FnBuildFASRecs(DsFetchNxt, DsFetch)
+                    strFasRecs = FnBuildFASRecs(dsTranMst, dsTranDet)
                     'Initializing datasets used
                     FnInitFASDS()
-                    strFasDet = FnBuildFASDet(DsFetchNxt, DsFetch)
+                    strFasDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
 
                 Else
                     ' FnAssignToDS skips empty values, so these two calls only make sure the
                     ' columns exist. Their cells stay as they were, which is DBNull when a column
                     ' is new.
-                    FnAssignToDS(DsFetchNxt, "LSTAPPRVDBY", "")
-                    FnAssignToDS(DsFetchNxt, "LSTAPPRVDDT", "")
-                    FnAssignToDS(DsFetchNxt, "APPROVE", "N")
-                    FnAssignToDS(DsFetchNxt, "REJECT", "N")
-                    FnAssignToDS(DsFetchNxt, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
                 End If
-                FnAssignToDS(DsFetchNxt, "CRTDBY", strUsrID)
-                FnAssignToDS(DsFetchNxt, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
 
             ElseIf strOPRTN = "MC" Then
-                FnAssignToDS(DsFetchNxt, "LSTMODBY", strUsrID)
-                FnAssignToDS(DsFetchNxt, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
 
-                FnAssignToDS(DsFetchNxt, "APPROVE", "N")
-                FnAssignToDS(DsFetchNxt, "REJECT", "N")
-                FnAssignToDS(DsFetchNxt, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
 
             ElseIf strOPRTN = "A" Then
 
-                FnAssignToDS(DsFetchNxt, "APPROVE", "Y")
-                FnAssignToDS(DsFetchNxt, "REJECT", "N")
-                FnAssignToDS(DsFetchNxt, "SENDTOEDIT", "N")
-                FnAssignToDS(DsFetchNxt, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(DsFetchNxt, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 'Inserting in FAS Tables.
                 'Date:27-SEP-2011
                 FnInitDSForFAS()
-                strFasRecs = FnBuildFASRecs(DsFetchNxt, DsFetch)
+                strFasRecs = FnBuildFASRecs(dsTranMst, dsTranDet)
                 'Initializing datasets used
                 FnInitFASDS()
-                strFasDet = FnBuildFASDet(DsFetchNxt, DsFetch)
+                strFasDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
             End If
 
@@ -732,18 +732,18 @@ Public Class OM_MiscTrans_CRV_bulk
             ' Order matters here. FnBuildMiscTxnHdrDS sets strIGrp, which the other two builders
             ' stamp on every row. FnBuildMiscTxnDetDS sets intFinVal and fills the TxnIDs in
             ' dsMiscDet, which FnBuildHdrDS reads row by row at the same index.
-            strRej = FnBuildMiscTxnHdrDS(DsFetchNxt, DsFetch)
-            StrLstAppBy = FnBuildMiscTxnDetDS(DsFetchNxt, DsFetch)
-            ' The three results are passed by position. strRej carries the MiscTxnHdr XML,
-            ' StrLstAppBy the MiscTxnDet XML, and strLstAppDT the instant-ledger XML.
-            strLstAppDT = FnBuildHdrDS(DsFetchNxt, DsFetch)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            ' The three results are passed by position. strMiscHdr carries the MiscTxnHdr XML,
+            ' strMiscDet the MiscTxnDet XML, and strLdgrXML the instant-ledger XML.
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' The transaction begins only after all XML is built, so sequence numbers from
                 ' FnSetAutoNum are drawn before it starts.
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                strArr = objDAL.FnInsertMiscTran(strUnqID, strRej, StrLstAppBy, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strArr = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strArr(0) = "-1" Then
                     ' After the insert, the record key switches from the screen's FASTxnID to the
                     ' new group id. The pending approval entry and the returned screen then both
@@ -755,8 +755,8 @@ Public Class OM_MiscTrans_CRV_bulk
                     dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") = strIGrp
                     ' Marking every grid row "U" makes the returned grid read as existing lines if
                     ' the screen is submitted again.
-                    FnAssignToDS(DsFetch, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(DsFetch)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     StrErrMsg = strArr(1)
                     'phase 2 changes
                     strMsgs = TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
@@ -764,7 +764,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     objILP.ScrXmlCaption = XMLCaption
                     ' The ledger result decides the commit below. Anything other than "-1" rolls
                     ' back the master insert as well.
-                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLstAppDT, "", strFasRecs, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFasRecs, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strOPRTN = "GC" And strArr(0) = "-1" Then
                         'Delete Draft Records.
                         'Date:03/09/2011
@@ -785,26 +785,26 @@ Public Class OM_MiscTrans_CRV_bulk
                 ' wrapping them in NewDataSet lets them parse. An empty value means no removed
                 ' lines are passed on.
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
-                    ExpDelStr = ""
-                    ExpDelXml = ""
+                    strDelXML = ""
+                    strLdgrDelXML = ""
 
                 Else
-                    ExpDelStr = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
                     ' FnBuildDelXMl reuses dsOwnHdr and dsOwnDet, which FnBuildHdrDS left with no
                     ' rows. It must therefore run after FnBuildHdrDS and before anything else adds
                     ' rows to them.
-                    ExpDelXml = FnBuildDelXMl(DsFetchNxt, objTTDepr.FnXMLToDS(ExpDelStr, ""))
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML, ""))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                ' The raw removed rows in ExpDelStr go to the master modify. Their ledger form in
-                ' ExpDelXml, with rows flagged "WH", goes to ledger posting.
-                strArr = objDAL.FnModifyMiscTran(strUnqID, strRej, StrLstAppBy, ExpDelStr, strMnuID, strOPRTN, strLang, Xmlstr)
+                ' The raw removed rows in strDelXML go to the master modify. Their ledger form in
+                ' strLdgrDelXML, with rows flagged "WH", goes to ledger posting.
+                strArr = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strArr(0) = "-1" Then
                     StrErrMsg = strArr(1)
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(DsFetch)
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLstAppDT, ExpDelXml, strFasRecs, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFasRecs, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strArr(0) <> "-1" Then StrErrMsg = strArr(1)
                 Else
                     StrErrMsg = strArr(1)
@@ -817,13 +817,13 @@ Public Class OM_MiscTrans_CRV_bulk
                 ' initialisation. The rollback branch below then runs, and no message is set here.
                 strArrMsg = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If strArrMsg(0) = "-1" Then
-                    strArr = objDAL.FnRejectMiscTran(strUnqID, strRej, StrLstAppBy, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    strArr = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = strArr(1)
                 End If
             ElseIf strOPRTN = "A" Then
                 strMsgs = ""
 
-                ExpDelStr = ""
+                strDelXML = ""
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
                 ' FnApprove result codes work as follows. "1" proceeds with approval and posting.
@@ -833,19 +833,19 @@ Public Class OM_MiscTrans_CRV_bulk
                 strArr = objUnAuth.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                 'Checking the result of approve function and insert corresponding record
                 If strArr(0) = "1" Then
-                    strArr = objDAL.FnApproveMiscTran(strUnqID, strRej, StrLstAppBy, ExpDelStr, strMnuID, strOPRTN, strLang, Xmlstr)
+                    strArr = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                     If strArr(0) = "-1" Then
                         StrErrMsg = strArr(1)
                         objILP.ScrXmlCaption = XMLCaption
-                        strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLstAppDT, "", strFasRecs, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                        strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFasRecs, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     End If
                     'Auto Auth and Insufficient Balance
                     If strOPRTN = "A" And strArr(0) = "-1" Then
-                        Dim PreAdv As String
-                        PreAdv = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
+                        Dim strPreAdvID As String
+                        strPreAdvID = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
                         ' The pre-advance call runs after a successful ledger posting and its result
                         ' replaces strArr, so its outcome is what the checks below see.
-                        strArr = objDAL.FnPreAdvancePayement(strUnqID, strRej, StrLstAppBy, strOPRTN, PreAdv)
+                        strArr = objDAL.FnPreAdvancePayement(strUnqID, strMiscHdr, strMiscDet, strOPRTN, strPreAdvID)
                     End If
                     If strArr(0) = "-1" Then
                         strMsgs = ""
@@ -940,7 +940,7 @@ Public Class OM_MiscTrans_CRV_bulk
 
         Try
             Dim dCpy As New DataSet
-            Dim dsFasStat As New DataSet
+            Dim dsKeyDet As New DataSet
             Dim drMiscTH As DataRow
             drMiscTH = dsMiscHdr.Tables("MiscTxnHdr").NewRow
             dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drMiscTH)
@@ -948,7 +948,7 @@ Public Class OM_MiscTrans_CRV_bulk
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                dsFasStat = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0)("FASTxnID")
             End If
@@ -1005,10 +1005,10 @@ Public Class OM_MiscTrans_CRV_bulk
     ''' </summary>
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim dFQ As New DataSet
+            Dim dsDelRows As New DataSet
             Dim drMiscT As DataRow
-            Dim dsOpertype As New DataSet
-            Dim strOpIDHdr As String
+            Dim dsBusnsOprtnDet As New DataSet
+            Dim strOprID As String
             Dim strTxnType As String
             Dim strPrdType As String
             Dim strPrdID As String
@@ -1016,27 +1016,27 @@ Public Class OM_MiscTrans_CRV_bulk
             Dim dsOpID As New DataSet
             Dim index As Integer
 
-            Dim intUpVal As Integer = 0
+            Dim intLastSlNo As Integer = 0
             For index = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 If Trim(dsTranDet.Tables(0).Rows(index)("TxnInsGrpSlNo")) <> "" Then
-                    If CInt(dsTranDet.Tables(0).Rows(index)("TxnInsGrpSlNo")) > intUpVal Then
-                        intUpVal = dsTranDet.Tables(0).Rows(index)("TxnInsGrpSlNo")
+                    If CInt(dsTranDet.Tables(0).Rows(index)("TxnInsGrpSlNo")) > intLastSlNo Then
+                        intLastSlNo = dsTranDet.Tables(0).Rows(index)("TxnInsGrpSlNo")
                     End If
                 End If
             Next
             index = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) <> "" Then
-                dFQ = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
-                For index = 0 To dFQ.Tables(0).Rows.Count - 1
-                    If CInt(dFQ.Tables(0).Rows(index)("TxnInsGrpSlNo")) > intUpVal Then
-                        intUpVal = dFQ.Tables(0).Rows(index)("TxnInsGrpSlNo")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
+                For index = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(index)("TxnInsGrpSlNo")) > intLastSlNo Then
+                        intLastSlNo = dsDelRows.Tables(0).Rows(index)("TxnInsGrpSlNo")
                     End If
                 Next
             End If
 
             ' intFinVal carries the highest existing serial into FnBuildHdrDS. It is taken before
             ' new lines are numbered below.
-            intFinVal = intUpVal
+            intFinVal = intLastSlNo
 
             For index = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drMiscT = dsMiscDet.Tables("MiscTxnDet").NewRow
@@ -1050,7 +1050,7 @@ Public Class OM_MiscTrans_CRV_bulk
                 ' generic credit or debit operation.
                 If index = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(index)("BOID")) <> "" Then
-                        strOpIDHdr = dsTranDet.Tables(0).Rows(index)("BOID")
+                        strOprID = dsTranDet.Tables(0).Rows(index)("BOID")
                         dsOpID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                     Else
                         ' TxnType must be exactly "Debit" or "Credit". The operation choice tests
@@ -1058,19 +1058,19 @@ Public Class OM_MiscTrans_CRV_bulk
                         ' gets the debit operation but a "C" flag.
                         If dsTranDet.Tables(0).Rows(index)("TxnType") = "Credit" Then
                             dsOpID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                            strOpIDHdr = dsOpID.Tables(0).Rows(0)("OprtnId")
+                            strOprID = dsOpID.Tables(0).Rows(0)("OprtnId")
                         Else
                             dsOpID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                            strOpIDHdr = dsOpID.Tables(0).Rows(0)("OprtnId")
+                            strOprID = dsOpID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(index)("TxnType") = "Credit" Then
                         dsOpID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                        strOpIDHdr = dsOpID.Tables(0).Rows(0)("OprtnId")
+                        strOprID = dsOpID.Tables(0).Rows(0)("OprtnId")
                     Else
                         dsOpID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                        strOpIDHdr = dsOpID.Tables(0).Rows(0)("OprtnId")
+                        strOprID = dsOpID.Tables(0).Rows(0)("OprtnId")
                     End If
                 End If
 
@@ -1078,15 +1078,15 @@ Public Class OM_MiscTrans_CRV_bulk
                 ' PrdType comes from the second table of the operation lookup. It also prefixes
                 ' the sequence purpose for new transaction ids.
                 strPrdType = dsOpID.Tables(1).Rows(0)("PrdType")
-                dsOpertype = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOpIDHdr, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(index)
                     ' Blank serials are numbered from the running maximum and written back to the
                     ' grid row.
                     If Trim(dsTranDet.Tables(0).Rows(index)("TxnInsGrpSlNo")) = "" Then
-                        .Item("TxnInsGrpSlNo") = intUpVal + 1
-                        dsTranDet.Tables(0).Rows(index)("TxnInsGrpSlNo") = intUpVal + 1
-                        intUpVal = intUpVal + 1
+                        .Item("TxnInsGrpSlNo") = intLastSlNo + 1
+                        dsTranDet.Tables(0).Rows(index)("TxnInsGrpSlNo") = intLastSlNo + 1
+                        intLastSlNo = intLastSlNo + 1
                     Else
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(index)("TxnInsGrpSlNo")
                     End If
@@ -1107,10 +1107,10 @@ Public Class OM_MiscTrans_CRV_bulk
                         .Item("OprType") = "MISCTRANCR"
                     Else : .Item("OprType") = "MISCTRANDR"
                     End If
-                    .Item("OprID") = strOpIDHdr
-                    .Item("OptnType") = dsOpertype.Tables(0).Rows(0)("OptnType")
+                    .Item("OprID") = strOprID
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(index)("OptnTypeID")
-                    .Item("OptnID") = dsOpertype.Tables(0).Rows(0)("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(index)("TxnType") = "Debit", "D", "C")
                     ' The amount comes from DrAmt for debit lines and from CrAmt otherwise; the
                     ' other column is ignored.
@@ -1151,24 +1151,24 @@ Public Class OM_MiscTrans_CRV_bulk
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
         Try
-            Dim dsOpertype As New DataSet
+            Dim dsBusnsOprtnDet As New DataSet
             Dim drOwnlHdr As DataRow
             Dim drOwnlDet As DataRow
-            Dim dsFetchOpID As New DataSet
-            Dim dsOPID As New DataSet
-            Dim dsFetchOpnId1 As New DataSet
-            Dim dsFetchOpnId2 As New DataSet
-            Dim strPrdType As String
+            Dim dsPrdCrOprId As New DataSet
+            Dim dsPrdDrOprId As New DataSet
+            Dim dsCrOprnGrp As New DataSet
+            Dim dsDrOprnGrp As New DataSet
+            Dim strPrdID As String
             Dim strGLHeadID As String
-            ' strFinVal starts at the highest serial found by FnBuildMiscTxnDetDS. This method
+            ' intLastSlNo starts at the highest serial found by FnBuildMiscTxnDetDS. This method
             ' needs a freshly initialised dsOwnDet, because it adds the BRDID column and a second
             ' add would throw.
-            Dim strFinVal As Integer = intFinVal
-            Dim strOpIDHdr As String
+            Dim intLastSlNo As Integer = intFinVal
+            Dim strOprID As String
             Dim strTxnType As String
             Dim loopvar As Integer
             Dim strLdgr As String
-            Dim NewDataSetXML As String
+            Dim strLdgrXML As String
 
             'Adding column in dataset
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
@@ -1178,11 +1178,11 @@ Public Class OM_MiscTrans_CRV_bulk
 
                 ' Four lookups run per line. The ledger type always comes from the credit lookup,
                 ' whatever the line's side.
-                dsFetchOpID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
-                dsOPID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
-                dsFetchOpnId1 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsFetchOpnId2 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strLdgr = dsFetchOpID.Tables(1).Rows(0)("PrdType")
+                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
+                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strLdgr = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
 
                 ' Rows(0) is reused on every pass: the row is added, filled, serialised, and
                 ' removed at the end of the loop. Each fragment therefore holds exactly one header
@@ -1206,7 +1206,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     If dsTranDet.Tables(0).Rows(loopvar)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(loopvar)("BOID")) = "" Then
-                            .Item("OprID") = dsFetchOpID.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(loopvar)("BOID")
                         End If
@@ -1214,7 +1214,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(loopvar)("BOID")) = "" Then
-                            .Item("OprID") = dsOPID.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(loopvar)("BOID")
                         End If
@@ -1278,25 +1278,25 @@ Public Class OM_MiscTrans_CRV_bulk
                 dsOwnHdr.DataSetName = "NewDataSet"
                 ' GetTagValue takes the content inside NewDataSet, so the header and detail rows
                 ' end up under one shared NewDataSet wrapper.
-                NewDataSetXML &= "<Ledger><NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML &= "<Ledger><NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 drOwnlDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drOwnlDet)
 
-                strPrdType = dsTranDet.Tables(0).Rows(loopvar)("PrdID")
+                strPrdID = dsTranDet.Tables(0).Rows(loopvar)("PrdID")
                 strGLHeadID = dsTranDet.Tables(0).Rows(loopvar)("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(loopvar)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(loopvar)("OptnTypeID")
-                strOpIDHdr = dsOwnHdr.Tables(0).Rows(0)("OprID")
-                dsOpertype = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdType, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOpIDHdr, strOptnTypeID)
+                strOprID = dsOwnHdr.Tables(0).Rows(0)("OprID")
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(0)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOpertype.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(loopvar)("OptnTypeID")
-                    .Item("OptnName") = dsOpertype.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(loopvar)("GLHeadID")
-                    .Item("SetlmntID") = dsOpertype.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOpertype.Tables(1).Rows(0)("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(loopvar)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(loopvar)("DrAmt"), dsTranDet.Tables(0).Rows(loopvar)("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(loopvar)("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1331,16 +1331,16 @@ Public Class OM_MiscTrans_CRV_bulk
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsFetchOpnId2.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsFetchOpnId1.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsFetchOpnId2.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsFetchOpnId1.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
 
@@ -1361,11 +1361,11 @@ Public Class OM_MiscTrans_CRV_bulk
                     .Item("AvailDt") = ""
                     .Item("Narration") = dsTranDet.Tables(0).Rows(loopvar)("Narration")
                     .Item("HdrUnqID") = loopvar + 1
-                    ' A serial of a single space takes the next number after strFinVal; any other
+                    ' A serial of a single space takes the next number after intLastSlNo; any other
                     ' value is copied.
                     If dsTranDet.Tables(0).Rows(loopvar)("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = strFinVal + 1
-                        strFinVal = strFinVal + 1
+                        .Item("InsGrpSlNo") = intLastSlNo + 1
+                        intLastSlNo = intLastSlNo + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(loopvar)("TxnInsGrpSlNo")
                     End If
@@ -1377,14 +1377,14 @@ Public Class OM_MiscTrans_CRV_bulk
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                NewDataSetXML &= TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                NewDataSetXML &= "</NewDataSet></Ledger>"
+                strLdgrXML &= TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML &= "</NewDataSet></Ledger>"
                 ' Removing the rows leaves both datasets empty, which the next pass and
                 ' FnBuildDelXMl rely on.
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            FnBuildHdrDS = NewDataSetXML
+            FnBuildHdrDS = strLdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1401,31 +1401,31 @@ Public Class OM_MiscTrans_CRV_bulk
 
         Try
 
-            Dim dsOpertype As New DataSet
+            Dim dsBusnsOprtnDet As New DataSet
             Dim drOwnlHdr As DataRow
             Dim drOwnlDet As DataRow
             Dim dCpy As New DataSet
-            Dim dsFetchOpID As New DataSet
-            Dim dsOPID As New DataSet
-            Dim dsFetchOpnId1 As New DataSet
-            Dim dsFetchOpnId2 As New DataSet
-            Dim strPrdType As String
+            Dim dsPrdCrOprId As New DataSet
+            Dim dsPrdDrOprId As New DataSet
+            Dim dsCrOprnGrp As New DataSet
+            Dim dsDrOprnGrp As New DataSet
+            Dim strPrdID As String
             Dim strGLHeadID As String
-            Dim strOpIDHdr As String
+            Dim strOprID As String
             Dim strTxnType As String
             Dim loopvar As Integer
             Dim strLdgr As String
-            Dim NewDataSetXML As String
+            Dim strLdgrDelXML As String
 
             For loopvar = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drOwnlHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drOwnlHdr)
 
-                dsFetchOpID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
-                dsOPID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
-                dsFetchOpnId1 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsFetchOpnId2 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strLdgr = dsFetchOpID.Tables(1).Rows(0)("PrdType")
+                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
+                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strLdgr = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(0)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(loopvar)("BrID")
@@ -1439,7 +1439,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     If dsTranDet.Tables(0).Rows(loopvar)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(loopvar)("BOID")) = "" Then
-                            .Item("OprID") = dsFetchOpID.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(loopvar)("BOID")
                         End If
@@ -1447,7 +1447,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(loopvar)("BOID")) = "" Then
-                            .Item("OprID") = dsOPID.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(loopvar)("BOID")
                         End If
@@ -1470,25 +1470,25 @@ Public Class OM_MiscTrans_CRV_bulk
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                NewDataSetXML &= "<Ledger><NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML &= "<Ledger><NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 drOwnlDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drOwnlDet)
 
-                strPrdType = dsTranDet.Tables(0).Rows(loopvar)("PrdID")
+                strPrdID = dsTranDet.Tables(0).Rows(loopvar)("PrdID")
                 strGLHeadID = dsTranDet.Tables(0).Rows(loopvar)("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(loopvar)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(loopvar)("OptnTypeID")
-                strOpIDHdr = dsOwnHdr.Tables(0).Rows(0)("OprID")
-                dsOpertype = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdType, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOpIDHdr, strOptnTypeID)
+                strOprID = dsOwnHdr.Tables(0).Rows(0)("OprID")
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(0)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOpertype.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(loopvar)("OptnTypeID")
-                    .Item("OptnName") = dsOpertype.Tables(0).Rows(0)("OptnName")
-                    .Item("OptnID") = dsOpertype.Tables(0).Rows(0)("OptnId")
-                    .Item("SetlmntID") = dsOpertype.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOpertype.Tables(1).Rows(0)("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(loopvar)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(loopvar)("DrAmt"), dsTranDet.Tables(0).Rows(loopvar)("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(loopvar)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
@@ -1501,16 +1501,16 @@ Public Class OM_MiscTrans_CRV_bulk
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsFetchOpnId2.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsFetchOpnId1.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsFetchOpnId2.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsFetchOpnId1.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
 
@@ -1538,12 +1538,12 @@ Public Class OM_MiscTrans_CRV_bulk
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                NewDataSetXML &= TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                NewDataSetXML &= "</NewDataSet></Ledger>"
+                strLdgrDelXML &= TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML &= "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            FnBuildDelXMl = NewDataSetXML
+            FnBuildDelXMl = strLdgrDelXML
 
         Catch ex As Exception
             Throw
@@ -1560,24 +1560,24 @@ Public Class OM_MiscTrans_CRV_bulk
     ''' </summary>
     Private Function FnFilteredDS(ByVal dsTranDet As DataSet, ByVal strFilterTyp As String) As DataSet
         Dim insertArr() As Object
-        Dim dsFilObj As New DataSet
+        Dim dsFiltered As New DataSet
         Dim dsCopy As New DataSet
         Dim dtTrnsSchema As New DataTable
         Dim drResult() As Object
         Dim drnew As DataRow = dtTrnsSchema.NewRow
         dsCopy = dsTranDet.Copy()
-        Dim strOldXmlSchema As Object
-        strOldXmlSchema = New System.IO.StringReader(dsCopy.GetXmlSchema().ToString())
-        dsFilObj.ReadXmlSchema(strOldXmlSchema)
+        Dim objSchemaReader As Object
+        objSchemaReader = New System.IO.StringReader(dsCopy.GetXmlSchema().ToString())
+        dsFiltered.ReadXmlSchema(objSchemaReader)
         If (dsCopy.Tables(0).DefaultView.Count <> 0) Then
             dtTrnsSchema = dsCopy.Tables(0).Copy
         End If
         drResult = dsCopy.Tables(0).Select("TxnType = '" & strFilterTyp & "'")
         For i As Integer = 0 To drResult.Length - 1
             insertArr = drResult(i).ItemArray
-            dsFilObj.Tables(0).LoadDataRow(insertArr, False)
+            dsFiltered.Tables(0).LoadDataRow(insertArr, False)
         Next
-        Return dsFilObj
+        Return dsFiltered
     End Function
     ''' <summary>
     ''' Must run before each build, because the builders add rows and columns to these datasets.
@@ -1835,7 +1835,7 @@ Public Class OM_MiscTrans_CRV_bulk
     ''' </summary>
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Dim strRepName As String
-        Dim StrVchNo1 As String
+        Dim strReceiptNo As String
         Dim ReportUrl As String
         Dim Ds As DataSet
         Dim DsOC As DataSet
@@ -1952,8 +1952,8 @@ Public Class OM_MiscTrans_CRV_bulk
                     strArrbr(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = ReportUrl
                     'Date:23_July_2012
-                    StrVchNo1 = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & StrVchNo1, "")
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     strArrbr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     strArrbr(0) = "0"
@@ -2003,15 +2003,15 @@ Public Class OM_MiscTrans_CRV_bulk
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Dim StrArr() As String
         Dim StrArrTxn() As String
-        Dim StrValDate, StrIBTNo, StrGrpID, StrHK As String
+        Dim strBusnDt, StrIBTNo, StrGrpID, StrHK As String
         Dim dsFetch As DataSet
-        Dim objMiscTran As DAL_MiscTrans_CRV_bulk
+        Dim objScrDAL As DAL_MiscTrans_CRV_bulk
 
         Try
             StrArr = New String(2) {}
             StrArrTxn = New String(2) {}
             dsFetch = New DataSet
-            objMiscTran = objDAL
+            objScrDAL = objDAL
 
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
@@ -2020,8 +2020,8 @@ Public Class OM_MiscTrans_CRV_bulk
             End If
             StrIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
             StrGrpID = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            StrValDate = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            StrArrTxn = objMiscTran.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, StrGrpID, StrHK, StrValDate, "0")
+            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            StrArrTxn = objScrDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, StrGrpID, StrHK, strBusnDt, "0")
             If StrArrTxn(0) = "-1" Then
                 If strOPRTN = "V" Then
                     dsFetch = objTTDepr.FnXMLToDS(StrArrTxn(1), "")
@@ -2029,12 +2029,12 @@ Public Class OM_MiscTrans_CRV_bulk
                     dsFetch.Tables(0).Columns.Remove("FASTxnID")
                     dsFetch.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsFetch)
-                    strScrMVal = StrIBTNo & "|" & StrGrpID & "|" & StrValDate
+                    strScrMVal = StrIBTNo & "|" & StrGrpID & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     StrArrTxn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf (strOPRTN = "M" And StrArrTxn(0) = "-1") Then
 
-                    strScrMVal = StrIBTNo & "|" & StrGrpID & "|" & StrValDate
+                    strScrMVal = StrIBTNo & "|" & StrGrpID & "|" & strBusnDt
                     StrArrTxn = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
                     If StrArrTxn(0) = "-1" Then
@@ -2048,7 +2048,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     StrArrTxn(2) = "0"
                 End If
             ElseIf (strOPRTN = "M" And StrArrTxn(0) = "0") Then
-                strScrMVal = StrIBTNo & "|" & StrGrpID & "|" & StrValDate
+                strScrMVal = StrIBTNo & "|" & StrGrpID & "|" & strBusnDt
                 StrArrTxn = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
                 If StrArrTxn(0) = "-1" Then
@@ -2240,13 +2240,13 @@ Public Class OM_MiscTrans_CRV_bulk
     ''' </summary>
     Private Function FnSetDraft(ByVal Xmlstr As String) As String()
         Dim StrArr() As String
-        Dim retXMLstr As String
+        Dim strDraftXML As String
         Dim strDraftID As String
         Try
             StrArr = New String(2) {}
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            retXMLstr = objTTDepr.FnDSToXML(dsOM)
+            strDraftXML = objTTDepr.FnDSToXML(dsOM)
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & _
                 dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
@@ -2256,9 +2256,9 @@ Public Class OM_MiscTrans_CRV_bulk
             strDraftID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             With objDrafts
                 If strDraftID = "" Then
-                    StrArr = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, retXMLstr, strUsrID, strLogDtTime)
+                    StrArr = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strDraftXML, strUsrID, strLogDtTime)
                 Else
-                    StrArr = .FnUpdateDraft(strUnqID, strDraftID, strDispFld, retXMLstr, strUsrID, strLogDtTime)
+                    StrArr = .FnUpdateDraft(strUnqID, strDraftID, strDispFld, strDraftXML, strUsrID, strLogDtTime)
                 End If
             End With
 
