@@ -457,16 +457,16 @@ Public Class OM_MiscTrans_CPV
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Dim RtnArr(2), RtnArr1(2), RtnArr2(2) As String
         Dim dsTranDet, dsTranMst As DataSet
-        Dim strApprvSts, strRejectSts, strApproveRejet, strUnqNo As String
+        Dim strApprvSts, strRejectSts, strLdgrXML, strUnqNo As String
         Dim UdtTran As WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
-        Dim strOSApprv, strXMLHdr, strXMLDet, strXMLDelRows, strXMLDelLdgr As String
-        Dim strOSAuthLst, strTmpInsGrpID, strMomRowId As String
+        Dim strFASHdr, strXMLHdr, strXMLDet, strXMLDelRows, strXMLDelLdgr As String
+        Dim strFASDet, strTmpInsGrpID, strMomRowId As String
         Try
             strTxnFlg = "N"
             dsTranMst = New DataSet
             dsTranDet = New DataSet
-            strOSApprv = ""
-            strOSAuthLst = ""
+            strFASHdr = ""
+            strFASDet = ""
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
@@ -492,9 +492,9 @@ Public Class OM_MiscTrans_CPV
                     FnAssignToDS(dsTranMst, "REJECT", "N")
                     FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     FnInitDSForFAS()
-                    strOSApprv = FnBuildFASRecs(dsTranMst, dsTranDet)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    strOSAuthLst = FnBuildFASDet(dsTranMst, dsTranDet)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
                     FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
                     FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
@@ -517,14 +517,14 @@ Public Class OM_MiscTrans_CPV
                 FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
                 FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                strOSApprv = FnBuildFASRecs(dsTranMst, dsTranDet)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strOSAuthLst = FnBuildFASDet(dsTranMst, dsTranDet)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
             FnInitializesDS() 'Initialize the header, detail and ledger datasets
             strXMLHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
             strXMLDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet) 'Build the XML string for the detail dataset
-            strApproveRejet = FnBuildHdrDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
 
             If (strOPRTN = "NC") Or (strOPRTN = "GC") Then
@@ -543,7 +543,7 @@ Public Class OM_MiscTrans_CPV
                     strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "") 'Insert Into Inst Ldgr
                     objILP.ScrXmlCaption = XMLCaption
-                    RtnArr = objILP.FnInsertInstLdgrEntry(strUnqID, strApproveRejet, , strOSApprv, strOSAuthLst, "MT", strLang, StrErrMsg, AllowOverride)
+                    RtnArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, , strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
 
                     If strOPRTN = "GC" And RtnArr(0) = "-1" Then
                         RtnArr = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
@@ -576,7 +576,7 @@ Public Class OM_MiscTrans_CPV
                     StrErrMsg = RtnArr(1)
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    RtnArr = objILP.FnInsertInstLdgrEntry(strUnqID, strApproveRejet, strXMLDelLdgr, strOSApprv, strOSAuthLst, "MT", strLang, StrErrMsg, AllowOverride)
+                    RtnArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strXMLDelLdgr, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                     If RtnArr(0) <> "-1" Then
                         StrErrMsg = RtnArr(1)
                     End If
@@ -603,7 +603,7 @@ Public Class OM_MiscTrans_CPV
                     If RtnArr(0) = "-1" Then
                         StrErrMsg = RtnArr(1)
                         objILP.ScrXmlCaption = XMLCaption
-                        RtnArr = objILP.FnInsertInstLdgrEntry(strUnqID, strApproveRejet, , strOSApprv, strOSAuthLst, "MT", strLang, StrErrMsg, AllowOverride)
+                        RtnArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, , strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                     End If
                     If RtnArr(0) = "-1" Then
                         strMsgs = ""
@@ -726,14 +726,14 @@ Public Class OM_MiscTrans_CPV
 
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim rowDetRow As DataRow
-        Dim dsTmpMst, dsTmpDet, dsSubID As DataSet
+        Dim dsTmpBusOpd, dsDelRows, dsOprID As DataSet
         Dim intCtr, intSubIDCount, intLstSubID, intNewDataCount, intNewDataIns As Integer
         Dim strPrdId, strGlHead, strXMLDet, strAcctID, strOprtnID, strSIngleDRCR, strOprTyp As String
         Dim strPrdType As String
         Try
-            dsTmpMst = New DataSet
-            dsSubID = New DataSet
-            dsTmpDet = New DataSet
+            dsTmpBusOpd = New DataSet
+            dsOprID = New DataSet
+            dsDelRows = New DataSet
             intSubIDCount = 0
             For intCtr = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo")) <> "" Then
@@ -744,10 +744,10 @@ Public Class OM_MiscTrans_CPV
             Next
             intCtr = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsTmpDet = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
-                For intCtr = 0 To dsTmpDet.Tables(0).Rows.Count - 1
-                    If CInt(dsTmpDet.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo")) > intSubIDCount Then
-                        intSubIDCount = CInt(dsTmpDet.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo"))
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
+                For intCtr = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo")) > intSubIDCount Then
+                        intSubIDCount = CInt(dsDelRows.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo"))
                     End If
                 Next
             End If
@@ -763,29 +763,29 @@ Public Class OM_MiscTrans_CPV
                 If intNewDataCount = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(intNewDataCount).Item("BOID")) <> "" Then
                         strOprtnID = dsTranDet.Tables(0).Rows(intNewDataCount).Item("BOID")
-                        dsSubID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                     Else
                         If dsTranDet.Tables(0).Rows(intNewDataCount).Item("TxnType") = "Credit" Then
-                            dsSubID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                            strOprtnID = dsSubID.Tables(0).Rows(0).Item("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                            strOprtnID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            dsSubID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                            strOprtnID = dsSubID.Tables(0).Rows(0).Item("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                            strOprtnID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(intNewDataCount).Item("TxnType") = "Credit" Then
-                        dsSubID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                        strOprtnID = dsSubID.Tables(0).Rows(0).Item("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        strOprtnID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        dsSubID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                        strOprtnID = dsSubID.Tables(0).Rows(0).Item("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                        strOprtnID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
 
-                strPrdType = dsSubID.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
 
-                dsTmpMst = objDAL.FnFetchBusnsOprtnDet(strUnqID, _
+                dsTmpBusOpd = objDAL.FnFetchBusnsOprtnDet(strUnqID, _
                                                       strPrdId, strGlHead, IIf(strOprTyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(intNewDataCount)
@@ -812,9 +812,9 @@ Public Class OM_MiscTrans_CPV
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprtnID
-                    .Item("OptnType") = dsTmpMst.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsTmpBusOpd.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intNewDataCount).Item("OptnTypeID")
-                    .Item("OptnID") = dsTmpMst.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsTmpBusOpd.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intNewDataCount).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(intNewDataCount).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intNewDataCount).Item("DrAmt"), dsTranDet.Tables(0).Rows(intNewDataCount).Item("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(intNewDataCount).Item("TxnCyID")
@@ -844,12 +844,12 @@ Public Class OM_MiscTrans_CPV
         Dim rowOwnHdr, rowOwnDet As DataRow
         Dim intCtrHdr, intCtrAd, intLoop, intLstInsGrp As Integer
         Dim strGlHead, strPrdID, strATyp, strPrdType, strOprtnID As String
-        Dim dsTmpMst, dsTmpPRd, dsTmpOprt, dsTmpBusOpd, dsTmpGlhead, dsTmpLC, dsTranMstTmp As DataSet
-        Dim strApproveRejet As String
+        Dim dsTmpMst, dsCrOprID, dsCrOprnGrp, dsTmpBusOpd, dsDrOprnGrp, dsTmpLC, dsDrOprID As DataSet
+        Dim strLdgrXML As String
         Try
             intCtrHdr = 0
-            dsTranMstTmp = New DataSet
-            dsTmpPRd = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
             dsTmpMst = New DataSet
             dsTmpBusOpd = New DataSet
             dsTmpLC = New DataSet
@@ -861,11 +861,11 @@ Public Class OM_MiscTrans_CPV
                 rowOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(rowOwnHdr)
 
-                dsTmpPRd = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
-                dsTranMstTmp = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
-                dsTmpOprt = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsTmpGlhead = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsTmpPRd.Tables(1).Rows(0).Item("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCtrHdr)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("BrID")
 
@@ -880,14 +880,14 @@ Public Class OM_MiscTrans_CPV
                     If dsTranDet.Tables(0).Rows(intCtrAd).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtrAd).Item("BOID")) = "" Then
-                            .Item("OprID") = dsTmpPRd.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtrAd).Item("BOID")) = "" Then
-                            .Item("OprID") = dsTranMstTmp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("BOID")
                         End If
@@ -944,7 +944,7 @@ Public Class OM_MiscTrans_CPV
                 End With
 
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strApproveRejet = strApproveRejet & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 rowOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(rowOwnDet)
@@ -985,15 +985,15 @@ Public Class OM_MiscTrans_CPV
                         If Not intCtrAd = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf strATyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsTmpGlhead.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsTmpOprt.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
                         If strATyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsTmpGlhead.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsTmpOprt.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1023,13 +1023,13 @@ Public Class OM_MiscTrans_CPV
                     .Item("TxnType") = IIf(strATyp = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strApproveRejet = strApproveRejet & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strApproveRejet = strApproveRejet & "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML & "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
 
-            FnBuildHdrDS = strApproveRejet
+            FnBuildHdrDS = strLdgrXML
             Return FnBuildHdrDS
 
         Catch ex As Exception
@@ -1041,14 +1041,14 @@ Public Class OM_MiscTrans_CPV
         Dim rowOwnHdr, rowOwnDet As DataRow
         Dim intCtrHdr, intCtrAd, intLoop, intLstInsGrp As Integer
         Dim strGlHead, strPrdID, strATyp, strPrdType, strOprtnID As String
-        Dim dsTmpMst, dsTmpPRd, dsTmpOprt, dsTmpBusOpd, dsTmpGlhead, dsTmpLC, dsTranMstTmp As DataSet
-        Dim strApproveRejet As String
+        Dim dsTmpMst, dsCrOprID, dsCrOprnGrp, dsTmpBusOpd, dsDrOprnGrp, dsTmpLC, dsDrOprID As DataSet
+        Dim strLdgrDelXML As String
         Try
             intCtrHdr = 0
-            dsTmpPRd = New DataSet
-            dsTmpOprt = New DataSet
-            dsTmpGlhead = New DataSet
-            dsTranMstTmp = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsDrOprnGrp = New DataSet
+            dsDrOprID = New DataSet
             dsTmpMst = New DataSet
             dsTmpBusOpd = New DataSet
             dsTmpLC = New DataSet
@@ -1057,11 +1057,11 @@ Public Class OM_MiscTrans_CPV
                 rowOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(rowOwnHdr)
 
-                dsTmpPRd = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
-                dsTranMstTmp = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
-                dsTmpOprt = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsTmpGlhead = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsTmpPRd.Tables(1).Rows(0).Item("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCtrHdr)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("BrID")
 
@@ -1075,14 +1075,14 @@ Public Class OM_MiscTrans_CPV
                     If dsTranDet.Tables(0).Rows(intCtrAd).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtrAd).Item("BOID")) = "" Then
-                            .Item("OprID") = dsTmpPRd.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtrAd).Item("BOID")) = "" Then
-                            .Item("OprID") = dsTranMstTmp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("BOID")
                         End If
@@ -1107,7 +1107,7 @@ Public Class OM_MiscTrans_CPV
 
 
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strApproveRejet = strApproveRejet & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 rowOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(rowOwnDet)
@@ -1137,15 +1137,15 @@ Public Class OM_MiscTrans_CPV
                         If Not intCtrAd = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf strATyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsTmpGlhead.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsTmpOprt.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
                         If strATyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsTmpGlhead.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsTmpOprt.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1169,13 +1169,13 @@ Public Class OM_MiscTrans_CPV
                     .Item("Ldgr") = strPrdType
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strApproveRejet = strApproveRejet & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strApproveRejet = strApproveRejet & "</NewDataSet></Ledger>"
+                strLdgrDelXML = strLdgrDelXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
 
-            FnBuildDelXMl = strApproveRejet
+            FnBuildDelXMl = strLdgrDelXML
             Return FnBuildDelXMl
 
         Catch ex As Exception
@@ -1424,7 +1424,7 @@ Public Class OM_MiscTrans_CPV
     Private Function FnBuildFASDet(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim intLoopCtr As Integer
         Dim rowDetRow As DataRow
-        Dim strXMlDet As String
+        Dim strFASDet As String
         Dim arrTrnAmtDr(), arrTrnAmtCr() As Double
         Dim intDrTltCnt, intCrTltCnt As Integer
         Try
@@ -1439,8 +1439,8 @@ Public Class OM_MiscTrans_CPV
                 .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
             End With
 
-            strXMlDet = objTTDepr.FnXMLInAttrFrmt(dsFasDet)
-            FnBuildFASDet = strXMlDet
+            strFASDet = objTTDepr.FnXMLInAttrFrmt(dsFasDet)
+            FnBuildFASDet = strFASDet
             Return FnBuildFASDet
         Catch ex As Exception
             Throw
@@ -1479,10 +1479,10 @@ Public Class OM_MiscTrans_CPV
 #Region "FnPrint"
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Dim RtnArr(2), RtnArr1(3), RtnArr2(2) As String
-        Dim strUnqNo, strVchNo, strQuote, strRptTxnId, strRptBrId As String
+        Dim strUnqNo, strReceiptNo, strParamSection, strRptTxnId, strRptBrId As String
         Dim rptURL As String = ""
-        Dim dsTmpGrd, dsTempMstr, dsCntlText As DataSet
-        dsTmpGrd = New DataSet
+        Dim dsParamDefs, dsTempMstr, dsCntlText As DataSet
+        dsParamDefs = New DataSet
         dsTempMstr = New DataSet
         dsCntlText = New DataSet
         Dim ArrRtn() As String = New String(2) {}
@@ -1546,25 +1546,25 @@ Public Class OM_MiscTrans_CPV
                 RtnArr = objReports.FnGetParamByOrder(strUnqID, strRptName)
 
                 If RtnArr(0) = "-1" Then
-                    dsTmpGrd = objTTDepr.FnXMLToDS(RtnArr(1), "")
-                    Dim ParamName(dsTmpGrd.Tables(0).Rows.Count - 1), ParamField(dsTmpGrd.Tables(0).Rows.Count - 1) As String
-                    Dim ParamTable(dsTmpGrd.Tables(0).Rows.Count - 1) As String
-                    For i As Integer = 0 To dsTmpGrd.Tables(0).Rows.Count - 1
+                    dsParamDefs = objTTDepr.FnXMLToDS(RtnArr(1), "")
+                    Dim ParamName(dsParamDefs.Tables(0).Rows.Count - 1), ParamField(dsParamDefs.Tables(0).Rows.Count - 1) As String
+                    Dim ParamTable(dsParamDefs.Tables(0).Rows.Count - 1) As String
+                    For i As Integer = 0 To dsParamDefs.Tables(0).Rows.Count - 1
 
-                        ParamName(i) = dsTmpGrd.Tables(0).Rows(i).Item("ParameterName")
-                        ParamTable(i) = dsTmpGrd.Tables(0).Rows(i).Item("ParamTblName")
-                        ParamField(i) = dsTmpGrd.Tables(0).Rows(i).Item("ParameterField")
-                        strQuote = dsTmpGrd.Tables(0).Rows(i).Item("ParamSection")
+                        ParamName(i) = dsParamDefs.Tables(0).Rows(i).Item("ParameterName")
+                        ParamTable(i) = dsParamDefs.Tables(0).Rows(i).Item("ParamTblName")
+                        ParamField(i) = dsParamDefs.Tables(0).Rows(i).Item("ParameterField")
+                        strParamSection = dsParamDefs.Tables(0).Rows(i).Item("ParamSection")
 
-                        If strQuote = "D" Then
+                        If strParamSection = "D" Then
                             ParamName(i) = ParamName(i) & "=" & FnGetFldValues(dsParams, ParamTable(i), ParamField(i))
-                        ElseIf strQuote = "H" Then
+                        ElseIf strParamSection = "H" Then
                             ParamName(i) = ParamName(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParamField(i))
-                        ElseIf strQuote = "X" Then
+                        ElseIf strParamSection = "X" Then
                             strRptTxnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                             ParamName(i) = ParamName(i) & "=" & strRptTxnId
-                        ElseIf strQuote = "V" Then 'Value Conetent from Database
-                            ParamName(i) = ParamName(i) + "=" + dsTmpGrd.Tables(0).Rows(i).Item("ParamValue")
+                        ElseIf strParamSection = "V" Then 'Value Conetent from Database
+                            ParamName(i) = ParamName(i) + "=" + dsParamDefs.Tables(0).Rows(i).Item("ParamValue")
                         End If
 
                     Next
@@ -1575,8 +1575,8 @@ Public Class OM_MiscTrans_CPV
 
                     RtnArr(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = rptURL
-                    strVchNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVchNo)
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo)
                     RtnArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                 Else
@@ -1982,7 +1982,7 @@ Public Class OM_MiscTrans_CPV
     Private Function FnBuildFASRecs(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim rowSpl As DataRow
         Dim intLoopCtr As Integer
-        Dim strXML As String
+        Dim strFASHdr As String
         Dim arrTrnAmtDr(), arrTrnAmtCr() As Double
         Dim intDrTltCnt, intCrTltCnt As Integer
         Try
@@ -2009,8 +2009,8 @@ Public Class OM_MiscTrans_CPV
                 End With
             Next
 
-            strXML = objTTDepr.FnXMLInAttrFrmt(DsFas)
-            FnBuildFASRecs = strXML
+            strFASHdr = objTTDepr.FnXMLInAttrFrmt(DsFas)
+            FnBuildFASRecs = strFASHdr
             Return FnBuildFASRecs
         Catch ex As Exception
             Throw
