@@ -190,8 +190,8 @@ Public Class OM_MiscTrans_CPVSO
 
         Try
 
-            Dim strKeyNo, strVal As String
-            Dim ArrStrTemp(2), strDetArr(2), strReqValArr(2), strChkIBTArr(2) As String
+            Dim strIBTNo, strBusnDt As String
+            Dim ArrStrTemp(2), strRecStatArr(2), strIBTLinesArr(2), strDefLineArr(2) As String
             Dim Ds As New DataSet
 
             'Reading values from current XML string
@@ -236,9 +236,9 @@ Public Class OM_MiscTrans_CPVSO
                     dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("CrAmt") = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")
                     ' When FnGetGLHead_BVP returns "-1", its first row prefills the first detail
                     ' row. Either way the response XML is built from dsOM.
-                    strChkIBTArr = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
-                    If strChkIBTArr(0) = "-1" Then
-                        Ds = objTTDepr.FnXMLToDS(strChkIBTArr(1), "")
+                    strDefLineArr = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
+                    If strDefLineArr(0) = "-1" Then
+                        Ds = objTTDepr.FnXMLToDS(strDefLineArr(1), "")
                         Ds.Tables(0).TableName = "ITEMDET"
                         dsOM.Tables("INT_tMiscTxnDet").Rows(0)("TxnType") = Ds.Tables("ITEMDET").Rows(0)("TxnType")
                         dsOM.Tables("INT_tMiscTxnDet").Rows(0)("PrdID") = Ds.Tables("ITEMDET").Rows(0)("PrdID")
@@ -257,12 +257,12 @@ Public Class OM_MiscTrans_CPVSO
                     If dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("IBTNo") <> "0" Then
                         ArrStrTemp = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If ArrStrTemp(0) = "-1" Then
-                            strKeyNo = dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("IBTNo")
-                            strVal = dsOM.Tables.Item(strTNameHdr).Rows(0).Item("BusnDt")
-                            Dim objDAL_ As DAL_MiscTrans_CPVSO = objDAL
-                            strReqValArr = objDAL_.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strKeyNo, strVal)
-                            If strReqValArr(0) = "-1" Then
-                                Ds = objTTDepr.FnXMLToDS(strReqValArr(1), "")
+                            strIBTNo = dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("IBTNo")
+                            strBusnDt = dsOM.Tables.Item(strTNameHdr).Rows(0).Item("BusnDt")
+                            Dim objScrDAL As DAL_MiscTrans_CPVSO = objDAL
+                            strIBTLinesArr = objScrDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
+                            If strIBTLinesArr(0) = "-1" Then
+                                Ds = objTTDepr.FnXMLToDS(strIBTLinesArr(1), "")
                                 Ds.Tables(0).TableName = "ITEMDET"
                                 ' FASTxnID and BusnDt are dropped from the grid rows because the
                                 ' header already carries them.
@@ -275,7 +275,7 @@ Public Class OM_MiscTrans_CPVSO
                                 ArrStrTemp(0) = "0"
                                 ArrStrTemp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                             End If
-                            objDAL_ = Nothing
+                            objScrDAL = Nothing
                         End If
                     Else
                         ArrStrTemp(0) = "-1"
@@ -291,16 +291,16 @@ Public Class OM_MiscTrans_CPVSO
             If ArrStrTemp(0) = "-1" Then
                 objXMLMsg.FuncGetXMLString(ArrStrTemp(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
-                    Dim DsTranMst As New DataSet
+                    Dim dsRecStat As New DataSet
                     ' For an existing record, SendToEdit, LstModBy and LstModDt from
                     ' FnFetchRecStat go into the entity collection. A failed lookup leaves those
                     ' entries as they were.
-                    strDetArr = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables.Item(strTNameHdr).Rows(0).Item(("FASTxnID")), strBrId, strBusnsDt)
-                    If strDetArr(0) = "-1" Then
-                        DsTranMst = objTTDepr.FnXMLToDS(strDetArr(1), "")
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", DsTranMst.Tables(0).Rows(0).Item("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", DsTranMst.Tables(0).Rows(0).Item("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", DsTranMst.Tables(0).Rows(0).Item("LstModDt"))
+                    strRecStatArr = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables.Item(strTNameHdr).Rows(0).Item(("FASTxnID")), strBrId, strBusnsDt)
+                    If strRecStatArr(0) = "-1" Then
+                        dsRecStat = objTTDepr.FnXMLToDS(strRecStatArr(1), "")
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0).Item("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0).Item("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0).Item("LstModDt"))
                     End If
                 End If
                 ArrStrTemp(0) = "-1"
@@ -670,7 +670,7 @@ Public Class OM_MiscTrans_CPVSO
     ''' </summary>
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Dim DsTranMst, DsTranDet As DataSet
-        Dim strMiscHdr, strMiscDet, strOwnHdr, strDet, strRecomAud As String
+        Dim strMiscHdr, strMiscDet, strLdgrXML, strDelXML, strLdgrDelXML As String
         Dim ArrStrTemp, arrChkRS, strApprvlDet As String()
         Dim ActionDescription As String
         Try
@@ -682,7 +682,7 @@ Public Class OM_MiscTrans_CPVSO
             arrChkRS = New String(2) {}
             strApprvlDet = New String(2) {}
             Dim strFASRecs As String = ""
-            Dim strRecomProd As String = ""
+            Dim strFASDet As String = ""
 
             'Reading values from current XML string
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -724,7 +724,7 @@ Public Class OM_MiscTrans_CPVSO
                     Call FnInitDSForFAS()
                     strFASRecs = FnBuildFASRecs(DsTranMst, DsTranDet)
                     Call FnInitFASDS()
-                    strRecomProd = FnBuildFASDet(DsTranMst, DsTranDet)
+                    strFASDet = FnBuildFASDet(DsTranMst, DsTranDet)
                 Else
                     ' FnAssignToDS writes nothing for an empty value. These blank assignments only
                     ' make sure the columns exist; they do not clear values carried in from the
@@ -754,7 +754,7 @@ Public Class OM_MiscTrans_CPVSO
                 strFASRecs = FnBuildFASRecs(DsTranMst, DsTranDet)
 
                 Call FnInitFASDS()
-                strRecomProd = FnBuildFASDet(DsTranMst, DsTranDet)
+                strFASDet = FnBuildFASDet(DsTranMst, DsTranDet)
             End If
 
 
@@ -768,7 +768,7 @@ Public Class OM_MiscTrans_CPVSO
 
             strMiscDet = FnBuildMiscTxnDetDS(DsTranMst, DsTranDet)
          
-            strOwnHdr = FnBuildHdrDS(DsTranMst, DsTranDet)
+            strLdgrXML = FnBuildHdrDS(DsTranMst, DsTranDet)
 
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
@@ -790,7 +790,7 @@ Public Class OM_MiscTrans_CPVSO
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    ArrStrTemp = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, "", strFASRecs, strRecomProd, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    ArrStrTemp = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     ' A GC confirm also deletes the draft it came from, inside the same
                     ' transaction. If that delete returns "0", the whole insert is rolled back and
                     ' P027 is reported.
@@ -817,26 +817,26 @@ Public Class OM_MiscTrans_CPVSO
             ElseIf strOPRTN = "MC" Then
 
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
-                    strDet = ""
-                    strRecomAud = ""
+                    strDelXML = ""
+                    strLdgrDelXML = ""
                 Else
                     ' TranDet_DelRows holds bare row elements, and wrapping them in NewDataSet
                     ' lets FnXMLToDS parse them. The same wrapped XML goes to FnModifyMiscTran
                     ' and, as ledger blocks, to FnInsertInstLdgrEntry.
-                    strDet = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    strRecomAud = FnBuildDelXMl(DsTranMst, objTTDepr.FnXMLToDS(strDet, ""))
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
+                    strLdgrDelXML = FnBuildDelXMl(DsTranMst, objTTDepr.FnXMLToDS(strDelXML, ""))
                 End If
 
 
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                ArrStrTemp = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDet, strMnuID, strOPRTN, strLang, Xmlstr)
+                ArrStrTemp = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If ArrStrTemp(0) = "-1" Then
                     StrErrMsg = ArrStrTemp(1)
 
                     dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(DsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    ArrStrTemp = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, strRecomAud, strFASRecs, strRecomProd, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    ArrStrTemp = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If ArrStrTemp(0) <> "-1" Then
                         StrErrMsg = ArrStrTemp(1)
 
@@ -864,7 +864,7 @@ Public Class OM_MiscTrans_CPVSO
             ElseIf strOPRTN = "A" Then
                 strMsgs = ""
 
-                strDet = ""
+                strDelXML = ""
                 Dim objUnAuth_ As TTUnAuthorized = objUnAuth
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
@@ -873,11 +873,11 @@ Public Class OM_MiscTrans_CPVSO
                 ' P007, V040 or P008 and roll back, because element 0 is not "-1".
                 ArrStrTemp = objUnAuth_.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                 If ArrStrTemp(0) = "1" Then
-                    ArrStrTemp = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDet, strMnuID, strOPRTN, strLang, Xmlstr)
+                    ArrStrTemp = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                     If ArrStrTemp(0) = "-1" Then
                         StrErrMsg = ArrStrTemp(1)
                         objILP.ScrXmlCaption = XMLCaption
-                        ArrStrTemp = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, "", strFASRecs, strRecomProd, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                        ArrStrTemp = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     End If
                     If ArrStrTemp(0) = "-1" Then
@@ -966,7 +966,7 @@ Public Class OM_MiscTrans_CPVSO
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim DrMiscTxnHdr As DataRow
         Dim ds As DataSet = New DataSet
-        Dim oprtnID As DataSet = New DataSet()
+        Dim dsKeyDet As DataSet = New DataSet()
         Dim X As Integer
         Dim strMiscTxnHdrDS As String
 
@@ -982,7 +982,7 @@ Public Class OM_MiscTrans_CPVSO
 
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
 
-                oprtnID = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
                 strTxnId = ""
 
                 strIGrp = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1048,14 +1048,14 @@ Public Class OM_MiscTrans_CPVSO
 
         Dim DrMiscTxnDet As DataRow
         Dim X As Integer, j As Integer
-        Dim strMiscTxnDetDS, strOprtnId, strOprtn, strPrdType, strGLHead, strAcctBrType As String
-        Dim oprtnID, dsBusnsDet, dsDeletedData As DataSet
+        Dim strMiscTxnDetDS, strOprtnId, strTxnType, strPrdID, strGLHead, strPrdType As String
+        Dim dsOprID, dsBusnsDet, dsDelRows As DataSet
 
 
         Try
             dsBusnsDet = New DataSet
-            oprtnID = New DataSet
-            dsDeletedData = New DataSet
+            dsOprID = New DataSet
+            dsDelRows = New DataSet
 
             ' New serials continue after the highest TxnInsGrpSlNo found in both current and
             ' deleted rows, so a number held by a deleted row is not handed out again in this
@@ -1075,10 +1075,10 @@ Public Class OM_MiscTrans_CPVSO
             ' Deleted rows are converted with CType without the blank check used above, so each
             ' deleted row must carry a numeric TxnInsGrpSlNo or the conversion throws.
             If Trim(dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsDeletedData = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
-                For X = 0 To dsDeletedData.Tables(0).Rows.Count - 1
-                    If CType(dsDeletedData.Tables(0).Rows(X).Item("TxnInsGrpSlNo"), Integer) > intTxnSlno Then
-                        intTxnSlno = CType(dsDeletedData.Tables(0).Rows(X).Item("TxnInsGrpSlNo"), Integer)
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
+                For X = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CType(dsDelRows.Tables(0).Rows(X).Item("TxnInsGrpSlNo"), Integer) > intTxnSlno Then
+                        intTxnSlno = CType(dsDelRows.Tables(0).Rows(X).Item("TxnInsGrpSlNo"), Integer)
                     End If
                 Next
             End If
@@ -1091,42 +1091,42 @@ Public Class OM_MiscTrans_CPVSO
                 DrMiscTxnDet = dsMiscDet.Tables("MiscTxnDet").NewRow()
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(DrMiscTxnDet)
                 strGLHead = dsTranDet.Tables(0).Rows(X).Item("GLHeadID")
-                strPrdType = dsTranDet.Tables(0).Rows(X).Item("PrdID")
-                strOprtn = dsTranDet.Tables(0).Rows(X).Item("TxnType")
+                strPrdID = dsTranDet.Tables(0).Rows(X).Item("PrdID")
+                strTxnType = dsTranDet.Tables(0).Rows(X).Item("TxnType")
 
                 strOptnTypeID = dsTranDet.Tables(0).Rows(X).Item("OptnTypeID")
 
                 ' Only the first grid row may take its operation id from BOID; later rows always
-                ' look it up by TxnType. When BOID is used, oprtnID is still fetched (always with
+                ' look it up by TxnType. When BOID is used, dsOprID is still fetched (always with
                 ' MISCTRANCR) because its second table supplies PrdType below.
                 If (X = 0) Then
                     If Trim(dsTranDet.Tables(0).Rows(X).Item("BOID")) <> "" Then
                         strOprtnId = dsTranDet.Tables(0).Rows(X).Item("BOID")
-                        oprtnID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdType)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                     Else
                         If dsTranDet.Tables(0).Rows(X).Item("TxnType") = "Credit" Then
-                            oprtnID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdType)
-                            strOprtnId = oprtnID.Tables(0).Rows(0).Item("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                            strOprtnId = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            oprtnID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdType)
-                            strOprtnId = oprtnID.Tables(0).Rows(0).Item("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                            strOprtnId = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
                 Else
                     If dsTranDet.Tables(0).Rows(X).Item("TxnType") = "Credit" Then
-                        oprtnID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdType)
-                        strOprtnId = oprtnID.Tables(0).Rows(0).Item("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                        strOprtnId = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        oprtnID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdType)
-                        strOprtnId = oprtnID.Tables(0).Rows(0).Item("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                        strOprtnId = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
 
                 ' PrdType becomes the sequence prefix for new transaction ids; a PrdType of BRS
                 ' gives the purpose "BRSTXN".
-                strAcctBrType = oprtnID.Tables(1).Rows(0).Item("PrdType")
-                dsBusnsDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdType, strGLHead, IIf(strOprtn = "Debit", "D", "C"), strOprtnId, strOptnTypeID)
+                strPrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
+                dsBusnsDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHead, IIf(strTxnType = "Debit", "D", "C"), strOprtnId, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(X)
                     ' Blank serials are numbered in grid order and written back to DsTranDet,
@@ -1142,7 +1142,7 @@ Public Class OM_MiscTrans_CPVSO
                     ' written back to the grid row, so a later save of the same grid reuses it
                     ' instead of drawing a new one.
                     If Trim(dsTranDet.Tables(0).Rows(X).Item("TxnIDHdr")) = "" Then
-                        dsTranDet.Tables(0).Rows(X).Item("TxnIDHdr") = FnSetAutoNum(strAcctBrType & "TXN", strBrId)
+                        dsTranDet.Tables(0).Rows(X).Item("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(X).Item("TxnIDHdr")
                     Else
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(X).Item("TxnIDHdr")
@@ -1174,7 +1174,7 @@ Public Class OM_MiscTrans_CPVSO
                     ' NC rows are all marked NI. Other operations keep the grid's own status,
                     ' which FnBuildHdrDS maps for MC (MI or NI becomes I, anything else becomes
                     ' U).
-                    If strOPRTN = "NC" Then
+                    If strTxnType = "NC" Then
                         .Item("GrdRecStatus") = "NI"
 
                     Else
@@ -1201,34 +1201,34 @@ Public Class OM_MiscTrans_CPVSO
     ''' </summary>
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
-        Dim DrMiscTxnDet, DrMiscHdr As DataRow
-        Dim X As Integer, j As Integer
-        Dim strRecomAud, strRecomHdr, strRecomDet, strOprtnId, strOprtn, strPrdType, strGLHead, strAcctBrType, strDateDiff As String
-        Dim oprtnlID, dsBusnsDet, dsId, dsAcctbrId, dsAcctbrDet, dsAcctbrHdr As DataSet
+        Dim DrLdgrHdr, DrLdgrDet As DataRow
+        Dim intLstInsGrp As Integer, j As Integer
+        Dim strLdgrXML, strRecomHdr, strRecomDet, strOprtnId, strTxnType, strPrdID, strGLHead, strPrdType, strDateDiff As String
+        Dim oprtnlID, dsBusnsDet, dsCrOprID, dsDrOprID, dsCrOprnGrp, dsDrOprnGrp As DataSet
 
         Dim intJ As Integer = 0
 
         Try
             dsBusnsDet = New DataSet
-            dsId = New DataSet
-            dsAcctbrId = New DataSet
-            dsAcctbrDet = New DataSet
-            dsAcctbrHdr = New DataSet
-            X = intFinVal
+            dsCrOprID = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsDrOprnGrp = New DataSet
+            intLstInsGrp = intFinVal
             dsOwnDet.Tables.Item("DetailLdgr").Columns.Add("BRDID", GetType(System.String))
             For j = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
-                DrMiscTxnDet = dsOwnHdr.Tables("HeaderLdgr").NewRow()
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(DrMiscTxnDet)
+                DrLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(DrLdgrHdr)
 
                 ' Both directions and both FnFetchOprnId lookups are fetched for every row,
                 ' because OprID and ContraOprtnID need the side opposite the row's TxnType as well
                 ' as its own. PrdType is always taken from the credit lookup.
-                dsId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
-                dsAcctbrId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
-                dsAcctbrDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsAcctbrHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strAcctBrType = dsId.Tables(1).Rows(0).Item("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intJ)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(j).Item("BrID")
@@ -1245,14 +1245,14 @@ Public Class OM_MiscTrans_CPVSO
                     If dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(j).Item("BOID")) = "" Then
-                            .Item("OprID") = dsId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(j).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(j).Item("BOID")) = "" Then
-                            .Item("OprID") = dsAcctbrId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(j).Item("BOID")
                         End If
@@ -1261,7 +1261,7 @@ Public Class OM_MiscTrans_CPVSO
 
                     .Item("BusnsDt") = dsTranMst.Tables(0).Rows(0).Item("BusnDt")
                     .Item("IsRvrsl") = dsTranMst.Tables(0).Rows(0).Item("IsRvrsl")
-                    If strOPRTN = "NC" Or strOPRTN = "GC" Then
+                    If strTxnType = "NC" Or strTxnType = "GC" Then
                         .Item("GrdRecStatus") = "I"
                         .Item("CrtdDt") = dsTranMst.Tables(0).Rows(0).Item("CrtdDt")
                         .Item("CrtdBy") = dsTranMst.Tables(0).Rows(0).Item("CrtdBy")
@@ -1271,7 +1271,7 @@ Public Class OM_MiscTrans_CPVSO
                         .Item("Reject") = dsTranMst.Tables(0).Rows(0).Item("Reject")
                         .Item("SendToEdit") = dsTranMst.Tables(0).Rows(0).Item("SendToEdit")
 
-                    ElseIf strOPRTN = "MC" Then
+                    ElseIf strTxnType = "MC" Then
                         If dsTranDet.Tables(0).Rows(j).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(j).Item("GrdRecStatus") = "NI" Then
                             .Item("GrdRecStatus") = "I"
                             .Item("CrtdDt") = dsTranMst.Tables(0).Rows(0).Item("LstModDt")
@@ -1288,7 +1288,7 @@ Public Class OM_MiscTrans_CPVSO
                         .Item("LstModBy") = dsTranMst.Tables(0).Rows(0).Item("LstModBy")
                         .Item("Approve") = dsTranMst.Tables(0).Rows(0).Item("Approve")
                         .Item("SendToEdit") = dsTranMst.Tables(0).Rows(0).Item("SendToEdit")
-                    ElseIf strOPRTN = "A" Then
+                    ElseIf strTxnType = "A" Then
                         .Item("Approve") = dsTranMst.Tables(0).Rows(0).Item("Approve")
                         .Item("Reject") = dsTranMst.Tables(0).Rows(0).Item("Reject")
                         .Item("SendToEdit") = dsTranMst.Tables(0).Rows(0).Item("SendToEdit")
@@ -1305,7 +1305,7 @@ Public Class OM_MiscTrans_CPVSO
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("FrmIDH") = "N"
-                    .Item("Ldgr") = strAcctBrType
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1327,17 +1327,17 @@ Public Class OM_MiscTrans_CPVSO
                 ' holding one header row and one detail row. GetTagValue strips the outer
                 ' NewDataSet so both rows share the block. Two grid rows give two consecutive
                 ' Ledger blocks.
-                strRecomAud = strRecomAud + "<Ledger><NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML + "<Ledger><NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
-                DrMiscHdr = dsOwnDet.Tables("DetailLdgr").NewRow()
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(DrMiscHdr)
-                strPrdType = dsTranDet.Tables(0).Rows(j).Item("PrdID")
+                DrLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow()
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(DrLdgrDet)
+                strPrdID = dsTranDet.Tables(0).Rows(j).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
-                strOprtn = dsTranDet.Tables(0).Rows(j).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(j).Item("TxnType")
 
                 strOptnTypeID = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
                 strOprtnId = dsOwnHdr.Tables(0).Rows(intJ).Item("OprID")
-                dsBusnsDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdType, strGLHead, IIf(strOprtn = "Debit", "D", "C"), strOprtnId, strOptnTypeID)
+                dsBusnsDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHead, IIf(strTxnType = "Debit", "D", "C"), strOprtnId, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intJ)
                     .Item("TxnIDSubSlNo") = 1
@@ -1350,10 +1350,10 @@ Public Class OM_MiscTrans_CPVSO
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(j).Item("DrAmt"), dsTranDet.Tables(0).Rows(j).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(j).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
-                    If strOPRTN = "NC" Or strOPRTN = "GC" Then
+                    If strTxnType = "NC" Or strTxnType = "GC" Then
                         .Item("GrdRecStatus") = "I"
 
-                    ElseIf strOPRTN = "MC" Then
+                    ElseIf strTxnType = "MC" Then
                         If dsTranDet.Tables(0).Rows(j).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(j).Item("GrdRecStatus") = "NI" Then
                             .Item("GrdRecStatus") = "I"
                         Else
@@ -1363,9 +1363,9 @@ Public Class OM_MiscTrans_CPVSO
                     End If
                     .Item("TokenNo") = 0
 
-                    If strAcctBrType = "BRS" Then
+                    If strPrdType = "BRS" Then
                         If dsTranDet.Tables(0).Rows(j).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(j).Item("GrdRecStatus") = "NI" Then
-                            .Item("BRDID") = FnSetAutoNum(strAcctBrType, strBrId)
+                            .Item("BRDID") = FnSetAutoNum(strPrdType, strBrId)
                         End If
                     End If
 
@@ -1378,17 +1378,17 @@ Public Class OM_MiscTrans_CPVSO
                         If (j <> 0) Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strOprtn = "Credit" Then
-                                .Item("ContraOprtnID") = dsAcctbrHdr.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsAcctbrDet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strOprtn = "Credit" Then
-                            .Item("ContraOprtnID") = dsAcctbrHdr.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsAcctbrDet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
@@ -1412,8 +1412,8 @@ Public Class OM_MiscTrans_CPVSO
                     ' Only an exact single space counts as blank here; FnBuildMiscTxnDetDS has
                     ' already numbered rows whose serial trims to empty.
                     If dsTranDet.Tables(0).Rows(j).Item("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = X + 1
-                        X = X + 1
+                        .Item("InsGrpSlNo") = intLstInsGrp + 1
+                        intLstInsGrp = intLstInsGrp + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(j).Item("TxnInsGrpSlNo")
                     End If
@@ -1421,19 +1421,19 @@ Public Class OM_MiscTrans_CPVSO
 
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strAcctBrType
-                    .Item("TxnType") = IIf(strOprtn = "Debit", "D", "C")
+                    .Item("Ldgr") = strPrdType
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                strRecomAud = strRecomAud + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strRecomAud = strRecomAud + "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML + "</NewDataSet></Ledger>"
                 ' Removing the single rows keeps intJ = 0 pointing at the current row on the next
                 ' pass.
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strRecomAud
+            Return strLdgrXML
 
         Catch ex As Exception
             Throw
@@ -1447,31 +1447,31 @@ Public Class OM_MiscTrans_CPVSO
     ''' </summary>
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
-        Dim DrMiscTxnDet, DrMiscHdr As DataRow
+        Dim DrLdgrHdr, DrLdgrDet As DataRow
         Dim X As Integer, j As Integer
-        Dim strRecomAud, strRecomHdr, strRecomDet, strOprtnId, strOprtn, strPrdType, strGLHead, strAcctBrType, strDateDiff As String
-        Dim oprtnlID, dsBusnsDet, dsId, dsAcctbrId, dsAcctbrDet, dsAcctbrHdr As DataSet
+        Dim strLdgrDelXML, strRecomHdr, strRecomDet, strOprtnId, strTxnType, strPrdID, strGLHead, strPrdType, strDateDiff As String
+        Dim oprtnlID, dsBusnsDet, dsCrOprID, dsDrOprID, dsCrOprnGrp, dsDrOprnGrp As DataSet
 
         Dim intJ As Integer = 0
 
         Try
             oprtnlID = New DataSet
             dsBusnsDet = New DataSet
-            dsId = New DataSet
-            dsAcctbrId = New DataSet
-            dsAcctbrDet = New DataSet
-            dsAcctbrHdr = New DataSet
+            dsCrOprID = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsDrOprnGrp = New DataSet
 
             For j = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
-                DrMiscTxnDet = dsOwnHdr.Tables("HeaderLdgr").NewRow()
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(DrMiscTxnDet)
+                DrLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(DrLdgrHdr)
 
-                dsId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
-                dsAcctbrId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
-                dsAcctbrDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsAcctbrHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strAcctBrType = dsId.Tables(1).Rows(0).Item("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intJ)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(j).Item("BrID")
@@ -1486,14 +1486,14 @@ Public Class OM_MiscTrans_CPVSO
                     If dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(j).Item("BOID")) = "" Then
-                            .Item("OprID") = dsId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(j).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(j).Item("BOID")) = "" Then
-                            .Item("OprID") = dsAcctbrId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(j).Item("BOID")
                         End If
@@ -1508,7 +1508,7 @@ Public Class OM_MiscTrans_CPVSO
                     .Item("HdrUnqID") = ""
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strAcctBrType
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1521,17 +1521,17 @@ Public Class OM_MiscTrans_CPVSO
                 Call FnInitOwnDetlDS()
 
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strRecomAud = strRecomAud + "<Ledger><NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML + "<Ledger><NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
-                DrMiscHdr = dsOwnDet.Tables("DetailLdgr").NewRow()
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(DrMiscHdr)
-                strPrdType = dsTranDet.Tables(0).Rows(j).Item("PrdID")
+                DrLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow()
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(DrLdgrDet)
+                strPrdID = dsTranDet.Tables(0).Rows(j).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
-                strOprtn = dsTranDet.Tables(0).Rows(j).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(j).Item("TxnType")
 
                 strOptnTypeID = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
                 strOprtnId = dsOwnHdr.Tables(0).Rows(intJ).Item("OprID")
-                dsBusnsDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdType, strGLHead, IIf(strOprtn = "Debit", "D", "C"), strOprtnId, strOptnTypeID)
+                dsBusnsDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHead, IIf(strTxnType = "Debit", "D", "C"), strOprtnId, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intJ)
                     .Item("TxnIDSubSlNo") = 1
@@ -1552,17 +1552,17 @@ Public Class OM_MiscTrans_CPVSO
                         If (j <> 0) Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strOprtn = "Credit" Then
-                                .Item("ContraOprtnID") = dsAcctbrHdr.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsAcctbrDet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strOprtn = "Credit" Then
-                            .Item("ContraOprtnID") = dsAcctbrHdr.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsAcctbrDet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
@@ -1584,17 +1584,17 @@ Public Class OM_MiscTrans_CPVSO
                     .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(j).Item("TxnInsGrpSlNo")
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strAcctBrType
+                    .Item("Ldgr") = strPrdType
                 End With
 
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                strRecomAud = strRecomAud + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strRecomAud = strRecomAud + "</NewDataSet></Ledger>"
+                strLdgrDelXML = strLdgrDelXML + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML + "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strRecomAud
+            Return strLdgrDelXML
 
         Catch ex As Exception
             Throw
@@ -1607,7 +1607,7 @@ Public Class OM_MiscTrans_CPVSO
     ''' </summary>
     Private Function FnFilteredDS(ByVal dsTranDet As DataSet, ByVal strFilterTyp As String) As DataSet
 
-        Dim filetredDS, dsXXFilter As DataSet
+        Dim filetredDS, dsTranDetCopy As DataSet
         Dim rowMatch()
         Dim DtViwFlter As DataTable
         Dim currentRow As DataRow
@@ -1615,19 +1615,19 @@ Public Class OM_MiscTrans_CPVSO
         Dim rowval() As Object, I As Integer
 
         filetredDS = New DataSet
-        dsXXFilter = New DataSet
+        dsTranDetCopy = New DataSet
         DtViwFlter = New DataTable
 
         currentRow = DtViwFlter.NewRow()
-        dsXXFilter = dsTranDet.Copy()
+        dsTranDetCopy = dsTranDet.Copy()
 
-        reader = New System.IO.StringReader(dsXXFilter.GetXmlSchema().ToString())
+        reader = New System.IO.StringReader(dsTranDetCopy.GetXmlSchema().ToString())
         filetredDS.ReadXmlSchema(reader)
-        If (dsXXFilter.Tables(0).DefaultView.Count <> 0) Then
-            DtViwFlter = dsXXFilter.Tables(0).Copy
+        If (dsTranDetCopy.Tables(0).DefaultView.Count <> 0) Then
+            DtViwFlter = dsTranDetCopy.Tables(0).Copy
 
         End If
-        rowMatch = dsXXFilter.Tables(0).Select("TxnType = '" & strFilterTyp & "'")
+        rowMatch = dsTranDetCopy.Tables(0).Select("TxnType = '" & strFilterTyp & "'")
         For I = 0 To rowMatch.Length - 1
             rowval = rowMatch(I).ItemArray()
             filetredDS.Tables(0).LoadDataRow(rowval, False)
@@ -1923,11 +1923,11 @@ Public Class OM_MiscTrans_CPVSO
     ''' Uses the strUnqID set by the calling entry point; it is not rebuilt here.
     ''' </summary>
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim dsView, dsRecType, dsMstViw As New DataSet
+        Dim dsParamDefs, dsRecType, dsMstViw As New DataSet
         Dim drMstViw As DataRow
         Dim strVchrID, strBodyAuth, strBrID, strFromdt, strVchrType As String
         Dim strTskID, strtOPRTN, strDateFormat As String
-        Dim strPDFFileName, receiptNo, strVchampont1, vchnumber, strampt As String
+        Dim strPDFFileName, strReceiptNo, strVchampont1, vchnumber, strampt As String
         Dim StrFileName As String = ""
         Dim arrAmount() As Integer
         Dim ArrStrTemp(2), arrVchrNo(3), arrViewDet(2), strVal(2), strTemp, ArrParam(), ArrParamName, strReportName, ArrParamFldName(), ArrParamTblName(), strParam, strReturn As String
@@ -1953,34 +1953,34 @@ Public Class OM_MiscTrans_CPVSO
 
             strReportName = "VchrLst"
             strParam = objTTDepr.FnDSToXML(dsOM)
-            Dim dsmst As New DataSet()
+            Dim dsParams As New DataSet()
             ' Report input comes from the XML in the second column of TBLCONTROL, taken by
             ' position. It must parse to a table with at least two rows, since rows 0 and 1 are
             ' both filled.
-            dsmst = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
-            dsmst.Tables(0).TableName = "TBLCONTROL"
-            dsmst.Tables(0).Columns.Add("VchrDt")
-            dsmst.Tables(0).Columns.Add("VchrType")
-            dsmst.Tables(0).Columns.Add("FromDate")
-            dsmst.Tables(0).Columns.Add("OptionType")
-            dsmst.Tables(0).Columns.Add("ToDate")
-            dsmst.Tables(0).Columns.Add("FromNo")
-            dsmst.Tables(0).Columns.Add("ToNo")
-            dsmst.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            dsmst.Tables(0).Rows(0).Item("VchrType") = "JVP"
-            dsmst.Tables(0).Rows(0).Item("FromDate") = ""
-            dsmst.Tables(0).Rows(0).Item("OptionType") = "ALL"
-            dsmst.Tables(0).Rows(0).Item("ToDate") = ""
+            dsParams = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
+            dsParams.Tables(0).TableName = "TBLCONTROL"
+            dsParams.Tables(0).Columns.Add("VchrDt")
+            dsParams.Tables(0).Columns.Add("VchrType")
+            dsParams.Tables(0).Columns.Add("FromDate")
+            dsParams.Tables(0).Columns.Add("OptionType")
+            dsParams.Tables(0).Columns.Add("ToDate")
+            dsParams.Tables(0).Columns.Add("FromNo")
+            dsParams.Tables(0).Columns.Add("ToNo")
+            dsParams.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsParams.Tables(0).Rows(0).Item("VchrType") = "JVP"
+            dsParams.Tables(0).Rows(0).Item("FromDate") = ""
+            dsParams.Tables(0).Rows(0).Item("OptionType") = "ALL"
+            dsParams.Tables(0).Rows(0).Item("ToDate") = ""
             ' FromNo is the current FASTxnID, with no ToNo or date range.
-            dsmst.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            dsmst.Tables(0).Rows(0).Item("ToNo") = ""
-            dsmst.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            dsmst.Tables(0).Rows(1).Item("VchrType") = "JVP"
-            dsmst.Tables(0).Rows(1).Item("FromDate") = ""
-            dsmst.Tables(0).Rows(1).Item("OptionType") = "ALL"
-            dsmst.Tables(0).Rows(1).Item("ToDate") = ""
-            dsmst.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            dsmst.Tables(0).Rows(1).Item("ToNo") = ""
+            dsParams.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsParams.Tables(0).Rows(0).Item("ToNo") = ""
+            dsParams.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsParams.Tables(0).Rows(1).Item("VchrType") = "JVP"
+            dsParams.Tables(0).Rows(1).Item("FromDate") = ""
+            dsParams.Tables(0).Rows(1).Item("OptionType") = "ALL"
+            dsParams.Tables(0).Rows(1).Item("ToDate") = ""
+            dsParams.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsParams.Tables(0).Rows(1).Item("ToNo") = ""
 
             ' Business-rule validation is skipped when AllowOverride is True. A result of 0 (the
             ' string "0" compares equal) is returned untouched and nothing is printed.
@@ -1996,27 +1996,27 @@ Public Class OM_MiscTrans_CPVSO
                 ArrStrTemp = objReports.FnGetParamByOrder(strUnqID, strReportName)
 
                 If ArrStrTemp(0) = "-1" Then
-                    dsView = objTTDepr.FnXMLToDS(ArrStrTemp(1), "")
-                    ArrParam = New String(dsView.Tables(0).Rows.Count - 1) {}
-                    ArrParamFldName = New String(dsView.Tables(0).Rows.Count - 1) {}
-                    ArrParamTblName = New String(dsView.Tables(0).Rows.Count - 1) {}
-                    For i As Integer = 0 To dsView.Tables(0).Rows.Count - 1
-                        ArrParam(i) = dsView.Tables(0).Rows(i).Item("ParameterName")
-                        ArrParamTblName(i) = dsView.Tables(0).Rows(i).Item("ParamTblName")
-                        ArrParamFldName(i) = dsView.Tables(0).Rows(i).Item("ParameterField")
-                        strParam = dsView.Tables(0).Rows(i).Item("ParamSection")
-                        ' Each report parameter becomes "Name=Value". D takes the value from dsmst
+                    dsParamDefs = objTTDepr.FnXMLToDS(ArrStrTemp(1), "")
+                    ArrParam = New String(dsParamDefs.Tables(0).Rows.Count - 1) {}
+                    ArrParamFldName = New String(dsParamDefs.Tables(0).Rows.Count - 1) {}
+                    ArrParamTblName = New String(dsParamDefs.Tables(0).Rows.Count - 1) {}
+                    For i As Integer = 0 To dsParamDefs.Tables(0).Rows.Count - 1
+                        ArrParam(i) = dsParamDefs.Tables(0).Rows(i).Item("ParameterName")
+                        ArrParamTblName(i) = dsParamDefs.Tables(0).Rows(i).Item("ParamTblName")
+                        ArrParamFldName(i) = dsParamDefs.Tables(0).Rows(i).Item("ParameterField")
+                        strParam = dsParamDefs.Tables(0).Rows(i).Item("ParamSection")
+                        ' Each report parameter becomes "Name=Value". D takes the value from dsParams
                         ' by table and field, H from the session entity collection, and V from
                         ' ParamValue. Example: a D parameter P1 mapped to TBLCONTROL.FromNo with
                         ' FASTxnID 1045 becomes "P1=1045".
                         If strParam = "D" Then
-                            ArrParam(i) = ArrParam(i) & "=" & FnGetFldValues(dsmst, ArrParamTblName(i), ArrParamFldName(i))
+                            ArrParam(i) = ArrParam(i) & "=" & FnGetFldValues(dsParams, ArrParamTblName(i), ArrParamFldName(i))
                         ElseIf strParam = "H" Then
                             ArrParam(i) = ArrParam(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ArrParamFldName(i))
                         ElseIf strParam = "X" Then
                             ArrParam(i) = ArrParam(i) & "=" & strReturn
                         ElseIf strParam = "V" Then
-                            ArrParam(i) = ArrParam(i) + "=" + dsView.Tables(0).Rows(i).Item("ParamValue")
+                            ArrParam(i) = ArrParam(i) + "=" + dsParamDefs.Tables(0).Rows(i).Item("ParamValue")
                         End If
                     Next
                     ' The connection is closed before ViewReport, and Finally closes it again.
@@ -2024,8 +2024,8 @@ Public Class OM_MiscTrans_CPVSO
                     StrFileName = objViewReport.ViewReport(strUnqID, strReportName, strUsrID, ArrParam, Nothing, Nothing)
                     ArrStrTemp(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = StrFileName
-                    receiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & receiptNo, "")
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     ArrStrTemp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     ArrStrTemp(0) = "0"
@@ -2062,14 +2062,14 @@ Public Class OM_MiscTrans_CPVSO
     End Function
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
 
-        Dim strID, strVchrDt, IBTReqNo As String
+        Dim strFASTxnID, strBusnDt, strIBTNo As String
         Dim ArrStrTemp(2), strGrdVal(2) As String
         Dim Ds As New DataSet
         Dim dr As DataRow
 
 
         Try
-            Dim objDAL_ As DAL_MiscTrans_CPVSO = objDAL
+            Dim objScrDAL As DAL_MiscTrans_CPVSO = objDAL
 
             'Reading values from current XML string
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -2080,10 +2080,10 @@ Public Class OM_MiscTrans_CPVSO
                     dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("IBTNo") = "0"
             End Select
 
-            IBTReqNo = dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("IBTNo")
-            strID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            strVchrDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            strGrdVal = objDAL_.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strID, Nothing, strVchrDt, "0")
+            strIBTNo = dsOM.Tables.Item("TBLCONTROL").Rows(0).Item("IBTNo")
+            strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            strGrdVal = objScrDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, Nothing, strBusnDt, "0")
             If strGrdVal(0) = "-1" Then
 
                 ' V shows the saved record, while M loads the pending copy stored under
@@ -2091,7 +2091,7 @@ Public Class OM_MiscTrans_CPVSO
                 ' store, so a voucher that exists only as a pending record can be opened for
                 ' modify.
                 If strOPRTN = "V" Then
-                    strScrMVal = IBTReqNo & "|" & strID & "|" & strVchrDt
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     Ds = objTTDepr.FnXMLToDS(strGrdVal(1), "")
                     Ds.Tables(0).TableName = "ITEMDET"
                     Ds.Tables(0).Columns.Remove(("FASTxnID"))
@@ -2100,7 +2100,7 @@ Public Class OM_MiscTrans_CPVSO
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     strGrdVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And strGrdVal(0) = "-1" Then
-                    strScrMVal = IBTReqNo & "|" & strID & "|" & strVchrDt
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
 
                     strGrdVal = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If strGrdVal(0) = "-1" Then
@@ -2116,7 +2116,7 @@ Public Class OM_MiscTrans_CPVSO
             Else
                 If (strOPRTN = "M" And strGrdVal(0) = "0") Then
 
-                    strScrMVal = IBTReqNo & "|" & strID & "|" & strVchrDt
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     strGrdVal = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If strGrdVal(0) = "-1" Then
                         strGrdVal = FnChkRtnDS(objTTDepr.FnXMLToDS(strGrdVal(1), ""), XMLstr, "")
@@ -2435,7 +2435,7 @@ Public Class OM_MiscTrans_CPVSO
         Dim DrFAS As DataRow
         Dim X As Integer
         Dim arrAmount(), dblDrAMt As Double
-        Dim strFASDetailsDS As String
+        Dim strFASHdr As String
         Try
 
 
@@ -2466,9 +2466,9 @@ Public Class OM_MiscTrans_CPVSO
                 End With
             Next
 
-            strFASDetailsDS = objTTDepr.FnXMLInAttrFrmt(DsFas)
+            strFASHdr = objTTDepr.FnXMLInAttrFrmt(DsFas)
 
-            Return strFASDetailsDS
+            Return strFASHdr
         Catch ex As Exception
             Throw
         End Try
