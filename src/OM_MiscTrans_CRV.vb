@@ -167,9 +167,9 @@ Public Class OM_MiscTrans_CRV
                         strRes = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If strRes(0) = "-1" Then
 
-                            Dim strVchNo As String = CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo"))
-                            Dim strVchPrdwsDt As String = CStr(dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt"))
-                            strGetXML = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strVchNo, strVchPrdwsDt)
+                            Dim strIBTNo As String = CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo"))
+                            Dim strBusnDt As String = CStr(dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt"))
+                            strGetXML = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
                             If strGetXML(0) = "-1" Then
                                 dsTb = objTTDepr.FnXMLToDS(strGetXML(1))
                                 dsTb.Tables(0).TableName = "ITEMDET"
@@ -507,16 +507,16 @@ Public Class OM_MiscTrans_CRV
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean) As Object
         Dim dsTranDet As DataSet, dsTranMst As DataSet
         Dim strArrXML(2) As String, strErrCode As String
-        Dim strTxnDtl As String, strHdrDtl As String, strHdrXML As String, strFASXml As String, strFASDetXml As String
+        Dim strMiscDet As String, strLdgrXML As String, strMiscHdr As String, strFASHdr As String, strFASDetXml As String
         Dim arrChkApprv(2) As String
         Dim arrQue(2) As String
         Dim strRelatedRec As String, strDelXml As String
-        Dim strDeleteTran As String
+        Dim strLdgrDelXML As String
         Try
             strTxnFlg = "N"
             dsTranMst = New DataSet
             dsTranDet = New DataSet
-            strFASXml = ""
+            strFASHdr = ""
             strFASDetXml = ""
             Call objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = CStr(dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID"))
@@ -540,7 +540,7 @@ Public Class OM_MiscTrans_CRV
                     Call FnAssignToDS(dsTranMst, "REJECT", "N")
                     Call FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     Call FnInitDSForFAS()
-                    strFASXml = FnBuildFASRecs(dsTranMst, dsTranDet)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     Call FnInitFASDS()
                     strFASDetXml = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
@@ -566,19 +566,19 @@ Public Class OM_MiscTrans_CRV
                 Call FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
                 Call FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 Call FnInitDSForFAS()
-                strFASXml = FnBuildFASRecs(dsTranMst, dsTranDet)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 Call FnInitFASDS()
                 strFASDetXml = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
             Call FnInitializesDS()
-            strHdrXML = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
-            strTxnDtl = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
-            strHdrDtl = FnBuildHdrDS(dsTranMst, dsTranDet)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
             'if new condition
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                 strTxnFlg = "Y"
-                strArrXML = objDAL.FnInsertMiscTran(strUnqID, strHdrXML, strTxnDtl, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strArrXML = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strArrXML(0) = "-1" Then
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                     dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") = strIGrp
@@ -588,7 +588,7 @@ Public Class OM_MiscTrans_CRV
                     strMsgs = TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    strArrXML = objILP.FnInsertInstLdgrEntry(strUnqID, strHdrDtl, "", strFASXml, strFASDetXml, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArrXML = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDetXml, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strOPRTN = "GC" And strArrXML(0) = "-1" Then
                         strArrXML = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
                         If strArrXML(0) = "0" Then
@@ -607,19 +607,19 @@ Public Class OM_MiscTrans_CRV
             ElseIf strOPRTN = "MC" Then
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
                     strDelXml = ""
-                    strDeleteTran = ""
+                    strLdgrDelXML = ""
                 Else
                     strDelXml = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    strDeleteTran = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXml))
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXml))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                 strTxnFlg = "Y"
-                strArrXML = objDAL.FnModifyMiscTran(strUnqID, strHdrXML, strTxnDtl, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                strArrXML = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strArrXML(0) = "-1" Then
                     StrErrMsg = strArrXML(1)
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strArrXML = objILP.FnInsertInstLdgrEntry(strUnqID, strHdrDtl, strDeleteTran, strFASXml, strFASDetXml, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArrXML = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDetXml, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strArrXML(0) <> "-1" Then
                         StrErrMsg = strArrXML(1)
                     End If
@@ -631,7 +631,7 @@ Public Class OM_MiscTrans_CRV
                 strTxnFlg = "Y"
                 arrQue = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If arrQue(0) = "-1" Then
-                    strArrXML = objDAL.FnRejectMiscTran(strUnqID, strHdrXML, strTxnDtl, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    strArrXML = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = strArrXML(1)
                 End If
             ElseIf strOPRTN = "A" Then
@@ -642,11 +642,11 @@ Public Class OM_MiscTrans_CRV
                     strTxnFlg = "Y"
                     strArrXML = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                     If strArrXML(0) = "1" Then
-                        strArrXML = objDAL.FnApproveMiscTran(strUnqID, strHdrXML, strTxnDtl, strRelatedRec, strMnuID, strOPRTN, strLang, Xmlstr)
+                        strArrXML = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strRelatedRec, strMnuID, strOPRTN, strLang, Xmlstr)
                         If strArrXML(0) = "-1" Then
                             StrErrMsg = strArrXML(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strArrXML = objILP.FnInsertInstLdgrEntry(strUnqID, strHdrDtl, "", strFASXml, strFASDetXml, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            strArrXML = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDetXml, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If strArrXML(0) = "-1" Then
                             strMsgs = ""
@@ -710,7 +710,7 @@ Public Class OM_MiscTrans_CRV
     End Function
 
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim drnew As DataRow, ds1, ds As New DataSet
+        Dim drnew As DataRow, dsKeyDet, ds As New DataSet
         Try
 
             drnew = dsMiscHdr.Tables("MiscTxnHdr").NewRow()
@@ -721,7 +721,7 @@ Public Class OM_MiscTrans_CRV
                 strTxnId = ""
                 strIGrp = CStr(FnSetAutoNum("IGRP", strBrId))
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                ds1 = objDAL.FnFetchKeyDet(strUnqID, CStr(dsTranMst.Tables(0).Rows(0).Item("FASTxnID")))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, CStr(dsTranMst.Tables(0).Rows(0).Item("FASTxnID")))
                 strTxnId = ""
                 strIGrp = CStr(dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
             End If
@@ -769,10 +769,10 @@ Public Class OM_MiscTrans_CRV
     End Function
 
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim ds, dsGetOprid, dsTmpDelDet As New DataSet
+        Dim ds, dsGetOprid, dsDelRows As New DataSet
         Dim dtrNew As DataRow
         Dim i, MaxVal, intCtr As Integer
-        Dim strTxnTyp, strOprTyp, strInstID, strPrdTyp, strGLHead As String
+        Dim strTxnTyp, strOprtnID, strGLHead, strPrdTyp, strPrdID As String
         Try
             MaxVal = 0
             For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -784,10 +784,10 @@ Public Class OM_MiscTrans_CRV
             Next
             i = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsTmpDelDet = objTTDepr.FnXMLToDS("<NewDataSet>" & CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) & "</NewDataSet>")
-                For i = 0 To dsTmpDelDet.Tables(0).Rows.Count - 1
-                    If CInt(dsTmpDelDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")) > MaxVal Then
-                        MaxVal = CInt(dsTmpDelDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo"))
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) & "</NewDataSet>")
+                For i = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(i).Item("TxnInsGrpSlNo")) > MaxVal Then
+                        MaxVal = CInt(dsDelRows.Tables(0).Rows(i).Item("TxnInsGrpSlNo"))
                     End If
                 Next
             End If
@@ -798,34 +798,34 @@ Public Class OM_MiscTrans_CRV
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(dtrNew)
 
 
-                strGLHead = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
-                strInstID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("GLHeadID"))
+                strPrdID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
+                strGLHead = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("GLHeadID"))
                 strTxnTyp = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("TxnType"))
                 strOptnTypeID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("OptnTypeID"))
                 If intCtr = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("BOID")) <> "" Then
-                        strOprTyp = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("BOID"))
-                        dsGetOprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strGLHead)
+                        strOprtnID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("BOID"))
+                        dsGetOprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                     ElseIf dsTranDet.Tables(0).Rows(intCtr).Item("TxnType") = "Credit" Then
-                        dsGetOprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strGLHead)
-                        strOprTyp = CStr(dsGetOprid.Tables(0).Rows(0).Item("OprtnId"))
+                        dsGetOprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                        strOprtnID = CStr(dsGetOprid.Tables(0).Rows(0).Item("OprtnId"))
                     Else
-                        dsGetOprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strGLHead)
-                        strOprTyp = CStr(dsGetOprid.Tables(0).Rows(0).Item("OprtnId"))
+                        dsGetOprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                        strOprtnID = CStr(dsGetOprid.Tables(0).Rows(0).Item("OprtnId"))
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(intCtr).Item("TxnType") = "Credit" Then
-                        dsGetOprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strGLHead)
-                        strOprTyp = CStr(dsGetOprid.Tables(0).Rows(0).Item("OprtnId"))
+                        dsGetOprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                        strOprtnID = CStr(dsGetOprid.Tables(0).Rows(0).Item("OprtnId"))
                     Else
-                        dsGetOprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strGLHead)
-                        strOprTyp = CStr(dsGetOprid.Tables(0).Rows(0).Item("OprtnId"))
+                        dsGetOprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                        strOprtnID = CStr(dsGetOprid.Tables(0).Rows(0).Item("OprtnId"))
                     End If
                 End If
 
 
                 strPrdTyp = CStr(dsGetOprid.Tables(1).Rows(0).Item("PrdType"))
-                ds = objDAL.FnFetchBusnsOprtnDet(strUnqID, strGLHead, strInstID, CStr(IIf(strTxnTyp = "Debit", "D", "C")), strOprTyp, strOptnTypeID)
+                ds = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHead, CStr(IIf(strTxnTyp = "Debit", "D", "C")), strOprtnID, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(intCtr)
                     If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo")) = "" Then
                         .Item("TxnInsGrpSlNo") = MaxVal + 1
@@ -849,7 +849,7 @@ Public Class OM_MiscTrans_CRV
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
-                    .Item("OprID") = strOprTyp
+                    .Item("OprID") = strOprtnID
                     .Item("OptnType") = ds.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCtr).Item("OptnTypeID")
                     .Item("OptnID") = ds.Tables(0).Rows(0).Item("OptnId")
@@ -878,30 +878,30 @@ Public Class OM_MiscTrans_CRV
     End Function
 
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim drnew1, drnew As DataRow, ds, ds1, dsOprHead, dsOpr, dsOprn As DataSet
-        Dim intCtr, intPos, i As Integer, strGLHead, strInstID, strTxnTyp, strOMInstID As String
+        Dim drnew1, drnew As DataRow, ds, dsCrOprID, dsDrOprnGrp, dsDrOprID, dsCrOprnGrp As DataSet
+        Dim intCtr, intPos, intLstInsGrp As Integer, strPrdID, strGLHead, strTxnTyp, strOprtnID As String
         Dim strPrdType As String
-        Dim strHdrXML As String
+        Dim strLdgrXML As String
         Try
             intPos = 0                  'when no records present
-            dsOpr = New DataSet
-            ds1 = New DataSet
-            dsOprn = New DataSet
-            dsOprHead = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsDrOprnGrp = New DataSet
             ds = New DataSet
-            i = intFinVal
+            intLstInsGrp = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
             For intCtr = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drnew = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drnew)
 
-                ds1 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
-                dsOpr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
-                dsOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
 
-                dsOprHead = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strPrdType = CStr(ds1.Tables(1).Rows(0).Item("PrdType"))
+                strPrdType = CStr(dsCrOprID.Tables(1).Rows(0).Item("PrdType"))
 
                 With dsOwnHdr.Tables(0).Rows(intPos)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCtr).Item("BrID")
@@ -916,14 +916,14 @@ Public Class OM_MiscTrans_CRV
                     If dsTranDet.Tables(0).Rows(intCtr).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("BOID")) = "" Then 'when dont have BOID from main screen take from table
-                            .Item("OprID") = ds1.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("BOID")) = "" Then 'when dont have BOID from main screen take from table
-                            .Item("OprID") = dsOpr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr).Item("BOID")
                         End If
@@ -978,18 +978,18 @@ Public Class OM_MiscTrans_CRV
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
 
-                strHdrXML = strHdrXML & "<Ledger><NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML & "<Ledger><NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 'Insert Detailledger
                 drnew1 = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drnew1)
 
-                strGLHead = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
-                strInstID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("GLHeadID"))
+                strPrdID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
+                strGLHead = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("GLHeadID"))
                 strTxnTyp = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("TxnType"))
                 strOptnTypeID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("OptnTypeID"))
-                strOMInstID = CStr(dsOwnHdr.Tables(0).Rows(intPos).Item("OprID"))
-                ds = objDAL.FnFetchBusnsOprtnDet(strUnqID, strGLHead, strInstID, CStr(IIf(strTxnTyp = "Debit", "D", "C")), strOMInstID, strOptnTypeID)
+                strOprtnID = CStr(dsOwnHdr.Tables(0).Rows(intPos).Item("OprID"))
+                ds = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHead, CStr(IIf(strTxnTyp = "Debit", "D", "C")), strOprtnID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intPos)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = ds.Tables(0).Rows(0).Item("OptnType")
@@ -1020,15 +1020,15 @@ Public Class OM_MiscTrans_CRV
                         If intCtr <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf strTxnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsOprHead.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsOprn.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
                         If strTxnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsOprHead.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsOprn.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1047,8 +1047,8 @@ Public Class OM_MiscTrans_CRV
                     .Item("Narration") = dsTranDet.Tables(0).Rows(intCtr).Item("Narration")
                     .Item("HdrUnqID") = intCtr + 1
                     If dsTranDet.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = i + 1
-                        i = i + 1
+                        .Item("InsGrpSlNo") = intLstInsGrp + 1
+                        intLstInsGrp = intLstInsGrp + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo")
                     End If
@@ -1059,40 +1059,40 @@ Public Class OM_MiscTrans_CRV
                     .Item("TxnType") = IIf(strTxnTyp = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strHdrXML = strHdrXML & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strHdrXML
+            Return strLdgrXML
         Catch ex As Exception
             Throw
         End Try
     End Function
 
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim drnew1, drnew As DataRow, ds, ds1, dsOprHead, dsOpr, dsOprn, dsOprnDet As DataSet
-        Dim intCtr, intPos As Integer, strGLHead, strInstID, strTxnTyp, strOMInstID As String
+        Dim drnew1, drnew As DataRow, ds, dsCrOprID, dsDrOprnGrp, dsDrOprID, dsCrOprnGrp, dsOprnDet As DataSet
+        Dim intCtr, intPos As Integer, strPrdID, strGLHead, strTxnTyp, strOprtnID As String
         Dim strPrdType As String
-        Dim strHdrXML As String
+        Dim strLdgrDelXML As String
         Try
             intPos = 0                  'when no records present
-            ds1 = New DataSet
+            dsCrOprID = New DataSet
             dsOprnDet = New DataSet
-            dsOprn = New DataSet
-            dsOpr = New DataSet
-            dsOprHead = New DataSet
+            dsCrOprnGrp = New DataSet
+            dsDrOprID = New DataSet
+            dsDrOprnGrp = New DataSet
             ds = New DataSet
             For intCtr = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drnew = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drnew)
 
-                ds1 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
-                dsOpr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
-                dsOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
 
-                dsOprHead = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strPrdType = CStr(ds1.Tables(1).Rows(0).Item("PrdType"))
+                strPrdType = CStr(dsCrOprID.Tables(1).Rows(0).Item("PrdType"))
 
                 With dsOwnHdr.Tables(0).Rows(intPos)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCtr).Item("BrID")
@@ -1107,14 +1107,14 @@ Public Class OM_MiscTrans_CRV
                     If dsTranDet.Tables(0).Rows(intCtr).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("BOID")) = "" Then 'when dont have BOID from main screen take from table
-                            .Item("OprID") = ds1.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("BOID")) = "" Then 'when dont have BOID from main screen take from table
-                            .Item("OprID") = dsOpr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr).Item("BOID")
                         End If
@@ -1136,18 +1136,18 @@ Public Class OM_MiscTrans_CRV
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
 
-                strHdrXML = strHdrXML & "<Ledger><NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "<Ledger><NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 'Insert Detailledger
                 drnew1 = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drnew1)
 
-                strGLHead = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
-                strInstID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("GLHeadID"))
+                strPrdID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
+                strGLHead = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("GLHeadID"))
                 strTxnTyp = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("TxnType"))
                 strOptnTypeID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("OptnTypeID"))
-                strOMInstID = CStr(dsOwnHdr.Tables(0).Rows(intPos).Item("OprID"))
-                ds = objDAL.FnFetchBusnsOprtnDet(strUnqID, strGLHead, strInstID, CStr(IIf(strTxnTyp = "Debit", "D", "C")), strOMInstID, strOptnTypeID)
+                strOprtnID = CStr(dsOwnHdr.Tables(0).Rows(intPos).Item("OprID"))
+                ds = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHead, CStr(IIf(strTxnTyp = "Debit", "D", "C")), strOprtnID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intPos)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = ds.Tables(0).Rows(0).Item("OptnType")
@@ -1165,15 +1165,15 @@ Public Class OM_MiscTrans_CRV
                         If intCtr <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf strTxnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsOprHead.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsOprn.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
                         If strTxnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsOprHead.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsOprn.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
                         End If
 
                     End If
@@ -1199,11 +1199,11 @@ Public Class OM_MiscTrans_CRV
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strHdrXML = strHdrXML & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet></Ledger>"
+                strLdgrDelXML = strLdgrDelXML & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strHdrXML
+            Return strLdgrDelXML
         Catch ex As Exception
             Throw
         End Try
@@ -1475,12 +1475,12 @@ Public Class OM_MiscTrans_CRV
 #End Region
 #Region "Print"
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean) As Object
-        Dim dsRes, dsAcctDt, dsAcctLvl As New DataSet, iCtr As Integer
-        Dim strMsgReturn(2) As String, arrQue(3) As String, strVchID As String
+        Dim dsParamDefs, dsAcctDt, dsAcctLvl As New DataSet, iCtr As Integer
+        Dim strMsgReturn(2) As String, arrQue(3) As String, strReceiptNo As String
         Dim strArrXml(2) As String
-        Dim strQueTxt As String, strBrID As String, strRepID As String, strParam As String, strParamSec As String, strXMLData As String
+        Dim strRptURL As String, strBrID As String, strRepID As String, strParam As String, strParamSec As String, strXMLData As String
         Dim strRes(2) As String
-        strQueTxt = ""
+        strRptURL = ""
 
         Try
             Call objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -1495,33 +1495,33 @@ Public Class OM_MiscTrans_CRV
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
             strRepID = "VchrLst"
-            strVchID = CStr(dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"))
+            strReceiptNo = CStr(dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"))
             strParam = objTTDepr.FnDSToXML(dsOM)
 
-            Dim TDSde As New DataSet
-            TDSde = objTTDepr.FnXMLToDS(CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item(1)))
-            TDSde.Tables(0).TableName = "TBLCONTROL"
-            TDSde.Tables(0).Columns.Add("VchrDt")
-            TDSde.Tables(0).Columns.Add("VchrType")
-            TDSde.Tables(0).Columns.Add("FromDate")
-            TDSde.Tables(0).Columns.Add("OptionType")
-            TDSde.Tables(0).Columns.Add("ToDate")
-            TDSde.Tables(0).Columns.Add("FromNo")
-            TDSde.Tables(0).Columns.Add("ToNo")
-            TDSde.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            TDSde.Tables(0).Rows(0).Item("VchrType") = "JVP"
-            TDSde.Tables(0).Rows(0).Item("FromDate") = ""
-            TDSde.Tables(0).Rows(0).Item("OptionType") = "ALL"
-            TDSde.Tables(0).Rows(0).Item("ToDate") = ""
-            TDSde.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            TDSde.Tables(0).Rows(0).Item("ToNo") = ""
-            TDSde.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            TDSde.Tables(0).Rows(1).Item("VchrType") = "JVP"
-            TDSde.Tables(0).Rows(1).Item("FromDate") = ""
-            TDSde.Tables(0).Rows(1).Item("OptionType") = "ALL"
-            TDSde.Tables(0).Rows(1).Item("ToDate") = ""
-            TDSde.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            TDSde.Tables(0).Rows(1).Item("ToNo") = ""
+            Dim dsParams As New DataSet
+            dsParams = objTTDepr.FnXMLToDS(CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item(1)))
+            dsParams.Tables(0).TableName = "TBLCONTROL"
+            dsParams.Tables(0).Columns.Add("VchrDt")
+            dsParams.Tables(0).Columns.Add("VchrType")
+            dsParams.Tables(0).Columns.Add("FromDate")
+            dsParams.Tables(0).Columns.Add("OptionType")
+            dsParams.Tables(0).Columns.Add("ToDate")
+            dsParams.Tables(0).Columns.Add("FromNo")
+            dsParams.Tables(0).Columns.Add("ToNo")
+            dsParams.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsParams.Tables(0).Rows(0).Item("VchrType") = "JVP"
+            dsParams.Tables(0).Rows(0).Item("FromDate") = ""
+            dsParams.Tables(0).Rows(0).Item("OptionType") = "ALL"
+            dsParams.Tables(0).Rows(0).Item("ToDate") = ""
+            dsParams.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsParams.Tables(0).Rows(0).Item("ToNo") = ""
+            dsParams.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsParams.Tables(0).Rows(1).Item("VchrType") = "JVP"
+            dsParams.Tables(0).Rows(1).Item("FromDate") = ""
+            dsParams.Tables(0).Rows(1).Item("OptionType") = "ALL"
+            dsParams.Tables(0).Rows(1).Item("ToDate") = ""
+            dsParams.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsParams.Tables(0).Rows(1).Item("ToNo") = ""
             If AllowOverride <> CBool("True") Then
                 strMsgReturn = objbr.FnBrValidation(strMnuID, strParam, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
             Else
@@ -1533,31 +1533,31 @@ Public Class OM_MiscTrans_CRV
             strMsgReturn(0) = "-1"
             strMsgReturn = objReports.FnGetParamByOrder(strUnqID, strRepID)
             If strMsgReturn(0) = "-1" Then
-                dsRes = objTTDepr.FnXMLToDS(strMsgReturn(1))
-                Dim strrepeterfld(dsRes.Tables(0).Rows.Count - 1) As String, strrepeterTbl(dsRes.Tables(0).Rows.Count - 1) As String, strrepeterSec(dsRes.Tables(0).Rows.Count - 1) As String
-                For iCtr = 0 To dsRes.Tables(0).Rows.Count - 1
-                    strrepeterfld(iCtr) = CStr(dsRes.Tables(0).Rows(iCtr).Item("ParameterName"))
-                    strrepeterTbl(iCtr) = CStr(dsRes.Tables(0).Rows(iCtr).Item("ParamTblName"))
-                    strrepeterSec(iCtr) = CStr(dsRes.Tables(0).Rows(iCtr).Item("ParameterField"))
-                    strParamSec = CStr(dsRes.Tables(0).Rows(iCtr).Item("ParamSection"))
+                dsParamDefs = objTTDepr.FnXMLToDS(strMsgReturn(1))
+                Dim arrParamName(dsParamDefs.Tables(0).Rows.Count - 1) As String, arrParamTbl(dsParamDefs.Tables(0).Rows.Count - 1) As String, arrParamFld(dsParamDefs.Tables(0).Rows.Count - 1) As String
+                For iCtr = 0 To dsParamDefs.Tables(0).Rows.Count - 1
+                    arrParamName(iCtr) = CStr(dsParamDefs.Tables(0).Rows(iCtr).Item("ParameterName"))
+                    arrParamTbl(iCtr) = CStr(dsParamDefs.Tables(0).Rows(iCtr).Item("ParamTblName"))
+                    arrParamFld(iCtr) = CStr(dsParamDefs.Tables(0).Rows(iCtr).Item("ParameterField"))
+                    strParamSec = CStr(dsParamDefs.Tables(0).Rows(iCtr).Item("ParamSection"))
                     If strParamSec = "D" Then
-                        strrepeterfld(iCtr) = strrepeterfld(iCtr) & "=" & FnGetFldValues(TDSde, strrepeterTbl(iCtr), strrepeterSec(iCtr))
+                        arrParamName(iCtr) = arrParamName(iCtr) & "=" & FnGetFldValues(dsParams, arrParamTbl(iCtr), arrParamFld(iCtr))
 
                     ElseIf strParamSec = "H" Then
-                        strrepeterfld(iCtr) = strrepeterfld(iCtr) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strrepeterSec(iCtr))
+                        arrParamName(iCtr) = arrParamName(iCtr) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, arrParamFld(iCtr))
                     ElseIf strParamSec = "X" Then
-                        strrepeterfld(iCtr) = strrepeterfld(iCtr) & "=" & strXMLData
+                        arrParamName(iCtr) = arrParamName(iCtr) & "=" & strXMLData
                     ElseIf strParamSec = "V" Then
-                        strrepeterfld(iCtr) = strrepeterfld(iCtr) + "=" + dsRes.Tables(0).Rows(iCtr).Item("ParamValue")
+                        arrParamName(iCtr) = arrParamName(iCtr) + "=" + dsParamDefs.Tables(0).Rows(iCtr).Item("ParamValue")
                     End If
 
                 Next
 
                 objTxn.FuncCloseConnection(strUnqID)
-                strQueTxt = objViewReport.ViewReport(strUnqID, strRepID, strUsrID, strrepeterfld, Nothing, Nothing)
+                strRptURL = objViewReport.ViewReport(strUnqID, strRepID, strUsrID, arrParamName, Nothing, Nothing)
                 strMsgReturn(0) = "-1"
-                dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strQueTxt
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVchID, "")
+                dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strRptURL
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                 strMsgReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
                 strMsgReturn(0) = "0"
@@ -1592,10 +1592,10 @@ Public Class OM_MiscTrans_CRV
 #Region "Fetch Detail"
 
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
-        Dim strArrXML(2) As String, arrQue(2) As String, dsGrid As New DataSet, strBusnsDt As String, strVchId As String
-        Dim strIBTNo As String, strInstID As String
+        Dim strArrXML(2) As String, arrQue(2) As String, dsGrid As New DataSet, strBusnDt As String, strVchId As String
+        Dim strIBTNo As String, strFASTxnID As String
         Try
-            Dim objDAL_HO As DAL_MiscTrans_CRV = objDAL
+            Dim objScrDAL As DAL_MiscTrans_CRV = objDAL
 
             Call objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
@@ -1604,10 +1604,10 @@ Public Class OM_MiscTrans_CRV
             End If
             strIBTNo = CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo"))
 
-            strInstID = CStr(dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"))
+            strFASTxnID = CStr(dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"))
 
-            strBusnsDt = CStr(dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt"))
-            strArrXML = objDAL_HO.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strInstID, strVchId, strBusnsDt, "0")
+            strBusnDt = CStr(dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt"))
+            strArrXML = objScrDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strVchId, strBusnDt, "0")
             If strArrXML(0) = "-1" Then
                 If strOPRTN = "V" Then
                     dsGrid = objTTDepr.FnXMLToDS(strArrXML(1))
@@ -1615,12 +1615,12 @@ Public Class OM_MiscTrans_CRV
                     dsGrid.Tables(0).Columns.Remove("FASTxnID")
                     dsGrid.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrid)
-                    strScrMVal = strIBTNo & "|" & strInstID & "|" & strBusnsDt
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     strArrXML(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And strArrXML(0) = "-1" Then
                     'Start Checking for status in Unauth file
-                    strScrMVal = strIBTNo & "|" & strInstID & "|" & strBusnsDt
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     strArrXML = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If strArrXML(0) = "-1" Then
                         strArrXML = FnChkRtnDS(objTTDepr.FnXMLToDS(strArrXML(1)), XMLstr, "")
@@ -1633,7 +1633,7 @@ Public Class OM_MiscTrans_CRV
                     strArrXML(2) = "0"
                 End If
             ElseIf strOPRTN = "M" And strArrXML(0) = "0" Then
-                strScrMVal = strIBTNo & "|" & strInstID & "|" & strBusnsDt
+                strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                 strArrXML = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If strArrXML(0) = "-1" Then
                     strArrXML = FnChkRtnDS(objTTDepr.FnXMLToDS(strArrXML(1)), XMLstr, "")
