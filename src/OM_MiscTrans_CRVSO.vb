@@ -112,10 +112,10 @@ Public Class OM_MiscTrans_CRVSO
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
 
         Try
-            Dim strTxnDt, IBTNo As String
-            Dim OptDs, BldGetGLHead_BVPDS As New DataSet()
-            Dim DsView1 As DataSet
-            Dim aryDFRslt(2), aryRslt(2), aaryDelRslt(2), aryUnAuthRslt(2) As String
+            Dim strBusnDt, strIBTNo As String
+            Dim dsIBTLines, BldGetGLHead_BVPDS As New DataSet()
+            Dim dsRecStat As DataSet
+            Dim aryDFRslt(2), aryRslt(2), aryIBTRslt(2), aryRecStatRslt(2) As String
 
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -162,15 +162,15 @@ Public Class OM_MiscTrans_CRVSO
                     If dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") <> "0" Then
                         aryRslt = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If aryRslt(0) = "-1" Then
-                            IBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                            strTxnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt") ' IBTNO NOT SENT
-                            aaryDelRslt = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, IBTNo, strTxnDt)
-                            If aaryDelRslt(0) = "-1" Then
-                                OptDs = objTTDepr.FnXMLToDS(aaryDelRslt(1), "")
-                                OptDs.Tables(0).TableName = "ITEMDET"
-                                OptDs.Tables(0).Columns.Remove("FASTxnID")
-                                OptDs.Tables(0).Columns.Remove("BusnDt")
-                                dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(OptDs)
+                            strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt") ' IBTNO NOT SENT
+                            aryIBTRslt = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
+                            If aryIBTRslt(0) = "-1" Then
+                                dsIBTLines = objTTDepr.FnXMLToDS(aryIBTRslt(1), "")
+                                dsIBTLines.Tables(0).TableName = "ITEMDET"
+                                dsIBTLines.Tables(0).Columns.Remove("FASTxnID")
+                                dsIBTLines.Tables(0).Columns.Remove("BusnDt")
+                                dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsIBTLines)
                                 aryRslt(0) = "-1"
                                 aryRslt(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                             Else
@@ -188,13 +188,13 @@ Public Class OM_MiscTrans_CRVSO
             If aryRslt(0) = "-1" Then
                 objXMLMsg.FuncGetXMLString(aryRslt(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
-                    DsView1 = New DataSet()
-                    aryUnAuthRslt = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID"), strBrId, strBusnsDt)
-                    If aryUnAuthRslt(0) = "-1" Then
-                        DsView1 = objTTDepr.FnXMLToDS(aryUnAuthRslt(1), "")
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", DsView1.Tables(0).Rows(0)("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", DsView1.Tables(0).Rows(0)("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", DsView1.Tables(0).Rows(0)("LstModDt"))
+                    dsRecStat = New DataSet()
+                    aryRecStatRslt = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID"), strBrId, strBusnsDt)
+                    If aryRecStatRslt(0) = "-1" Then
+                        dsRecStat = objTTDepr.FnXMLToDS(aryRecStatRslt(1), "")
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0)("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0)("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0)("LstModDt"))
                     End If
                 End If
                 aryRslt(0) = "-1"
@@ -455,15 +455,15 @@ Public Class OM_MiscTrans_CRVSO
         Try
             strTxnFlg = "N"
             Dim DsTranMst, DsTranDet As DataSet
-            Dim aryRslt(2), aryAppRslt(2), aryUnAuthDet(2) As String
+            Dim aryRslt(2), aryAppRslt(2), aryChkApprv(2) As String
             Dim Action As String
-            Dim strHdrStr, strDetStr, strOTM, strCrtdBy, strCrtdDt, strfasdetstr, strmiscDet1, strDelXML, strDelLdgrXML As String
-            Dim objMiscTrans As TTUnAuthorized
+            Dim strMiscDet, strMiscHdr, strLdgrXML, strCrtdBy, strCrtdDt, strFASHdr, strFASDet, strDelXML, strDelLdgrXML As String
+            Dim objTTUnAuth As TTUnAuthorized
 
             DsTranMst = New DataSet()
             DsTranDet = New DataSet()
-            strfasdetstr = ""
-            strmiscDet1 = ""
+            strFASHdr = ""
+            strFASDet = ""
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
@@ -484,17 +484,17 @@ Public Class OM_MiscTrans_CRVSO
             DsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
-                aryUnAuthDet = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If aryUnAuthDet(0) = "0" Then
+                aryChkApprv = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                If aryChkApprv(0) = "0" Then
                     Call FnAssignToDS(DsTranMst, "LSTAPPRVDBY", "Auto")
                     Call FnAssignToDS(DsTranMst, "LSTAPPRVDDT", strLogDtTime)
                     Call FnAssignToDS(DsTranMst, "APPROVE", "Y")
                     Call FnAssignToDS(DsTranMst, "REJECT", "N")
                     Call FnAssignToDS(DsTranMst, "SENDTOEDIT", "N")
                     Call FnInitDSForFAS()
-                    strfasdetstr = FnBuildFASRecs(DsTranMst, DsTranDet)
+                    strFASHdr = FnBuildFASRecs(DsTranMst, DsTranDet)
                     Call FnInitFASDS()
-                    strmiscDet1 = FnBuildFASDet(DsTranMst, DsTranDet)
+                    strFASDet = FnBuildFASDet(DsTranMst, DsTranDet)
                 Else
                     Call FnAssignToDS(DsTranMst, "LSTAPPRVDBY", "")
                     Call FnAssignToDS(DsTranMst, "LSTAPPRVDDT", "")
@@ -517,20 +517,20 @@ Public Class OM_MiscTrans_CRVSO
                 Call FnAssignToDS(DsTranMst, "LSTAPPRVDBY", strUsrID)
                 Call FnAssignToDS(DsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 Call FnInitDSForFAS()
-                strfasdetstr = FnBuildFASRecs(DsTranMst, DsTranDet)
+                strFASHdr = FnBuildFASRecs(DsTranMst, DsTranDet)
                 Call FnInitFASDS()
-                strmiscDet1 = FnBuildFASDet(DsTranMst, DsTranDet)
+                strFASDet = FnBuildFASDet(DsTranMst, DsTranDet)
             End If
 
             FnInitializesDS()
-            strDetStr = FnBuildMiscTxnHdrDS(DsTranMst, DsTranDet)
-            strHdrStr = FnBuildMiscTxnDetDS(DsTranMst, DsTranDet)
-            strOTM = FnBuildHdrDS(DsTranMst, DsTranDet)
+            strMiscHdr = FnBuildMiscTxnHdrDS(DsTranMst, DsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(DsTranMst, DsTranDet)
+            strLdgrXML = FnBuildHdrDS(DsTranMst, DsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                aryRslt = objDAL.FnInsertMiscTran(strUnqID, strDetStr, strHdrStr, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                aryRslt = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If aryRslt(0) = "-1" Then
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & strIGrp & "|"
                     strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
@@ -543,7 +543,7 @@ Public Class OM_MiscTrans_CRVSO
 
                     objILP.ScrXmlCaption = XMLCaption
 
-                    aryRslt = objILP.FnInsertInstLdgrEntry(strUnqID, strOTM, "", strfasdetstr, strmiscDet1, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    aryRslt = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     If strOPRTN = "GC" And aryRslt(0) = "-1" Then
                         aryRslt = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
@@ -570,13 +570,13 @@ Public Class OM_MiscTrans_CRVSO
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
 
-                aryRslt = objDAL.FnModifyMiscTran(strUnqID, strDetStr, strHdrStr, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                aryRslt = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If aryRslt(0) = "-1" Then
                     StrErrMsg = aryRslt(1)
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(DsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
 
-                    aryRslt = objILP.FnInsertInstLdgrEntry(strUnqID, strOTM, strDelLdgrXML, strfasdetstr, strmiscDet1, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    aryRslt = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strDelLdgrXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     If aryRslt(0) <> "-1" Then
                         StrErrMsg = aryRslt(1)
@@ -590,23 +590,23 @@ Public Class OM_MiscTrans_CRVSO
 
                 aryAppRslt = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If aryAppRslt(0) = "-1" Then
-                    aryRslt = objDAL.FnRejectMiscTran(strUnqID, strDetStr, strHdrStr, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    aryRslt = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = aryRslt(1)
                 End If
             ElseIf strOPRTN = "A" Then
                 strMsgs = ""
                 strDelXML = ""
-                objMiscTrans = objUnAuth
+                objTTUnAuth = objUnAuth
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                aryRslt = objMiscTrans.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
+                aryRslt = objTTUnAuth.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
 
                 If aryRslt(0) = "1" Then
-                    aryRslt = objDAL.FnApproveMiscTran(strUnqID, strDetStr, strHdrStr, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                    aryRslt = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                     If aryRslt(0) = "-1" Then
                         StrErrMsg = aryRslt(1)
                         objILP.ScrXmlCaption = XMLCaption
-                        aryRslt = objILP.FnInsertInstLdgrEntry(strUnqID, strOTM, "", strfasdetstr, strmiscDet1, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                        aryRslt = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     End If
                     If aryRslt(0) = "-1" Then
                         strMsgs = ""
@@ -630,7 +630,7 @@ Public Class OM_MiscTrans_CRVSO
                 ElseIf aryRslt(0) = "5" Then
                     Action = "P008" ' "The User Who Gave Send To Edit instructions, Cannot Authorise it."
                 End If
-                objMiscTrans = Nothing
+                objTTUnAuth = Nothing
                 If Action <> "" Then
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, Action, "PROCESS", objTTDepr.FNReadResource(Action, strLang, "MSG"), "")
                     If strMsgs <> "" Then
@@ -674,8 +674,8 @@ Public Class OM_MiscTrans_CRVSO
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim drNewRow As DataRow
-            Dim DsMFXAutodet, dsMFX As New DataSet
-            Dim strDetailStr As String
+            Dim dsKeyDet, dsMFX As New DataSet
+            Dim strMiscHdr As String
 
             drNewRow = dsMiscHdr.Tables("MiscTxnHdr").NewRow()
             dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drNewRow)
@@ -684,7 +684,7 @@ Public Class OM_MiscTrans_CRVSO
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                DsMFXAutodet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0)("FASTxnID")
             End If
@@ -725,9 +725,9 @@ Public Class OM_MiscTrans_CRVSO
             End With
             dsMiscHdr.DataSetName = "NewDataSet"
             dsMiscHdr.Tables(0).TableName = "MiscTxnHdr"
-            strDetailStr = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
+            strMiscHdr = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
 
-            Return strDetailStr
+            Return strMiscHdr
         Catch ex As Exception
             Throw
         End Try
@@ -740,8 +740,8 @@ Public Class OM_MiscTrans_CRVSO
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim drNewRow As DataRow
-            Dim DsDelMaxDDs, DsMFXAutodet3, dsMFX1 As New DataSet
-            Dim strDetailStr, strPrdId, strGLHeadId1, strTxnType, strOprId, strOprType As String
+            Dim dsDelRows, dsOprID, dsBusOprtnDet As New DataSet
+            Dim strMiscDet, strPrdId, strGLHeadId, strTxnType, strOprId, strPrdType As String
             Dim inti As Integer
             Dim inti1 As Integer
             Dim intCntr As Integer = 0
@@ -756,9 +756,9 @@ Public Class OM_MiscTrans_CRVSO
             inti = 0
 
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows")) <> "" Then
-                DsDelMaxDDs = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
-                For inti = 0 To DsDelMaxDDs.Tables(0).Rows.Count - 1
-                    If CInt(DsDelMaxDDs.Tables(0).Rows(inti)("TxnInsGrpSlNo")) > intCntr Then intCntr = DsDelMaxDDs.Tables(0).Rows(inti)("TxnInsGrpSlNo")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
+                For inti = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CInt(dsDelRows.Tables(0).Rows(inti)("TxnInsGrpSlNo")) > intCntr Then intCntr = dsDelRows.Tables(0).Rows(inti)("TxnInsGrpSlNo")
                 Next
             End If
             intFinVal = intCntr
@@ -767,34 +767,34 @@ Public Class OM_MiscTrans_CRVSO
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(drNewRow)
 
                 strPrdId = dsTranDet.Tables(0).Rows(inti1)("PrdID")
-                strGLHeadId1 = dsTranDet.Tables(0).Rows(inti1)("GLHeadID")
+                strGLHeadId = dsTranDet.Tables(0).Rows(inti1)("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(inti1)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(inti1)("OptnTypeID")
                 If inti1 = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(inti1)("BOID")) <> "" Then
                         strOprId = dsTranDet.Tables(0).Rows(inti1)("BOID")
-                        DsMFXAutodet3 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                     Else
                         If dsTranDet.Tables(0).Rows(inti1)("TxnType") = "Credit" Then
-                            DsMFXAutodet3 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                            strOprId = DsMFXAutodet3.Tables(0).Rows(0)("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                            strOprId = dsOprID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            DsMFXAutodet3 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                            strOprId = DsMFXAutodet3.Tables(0).Rows(0)("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                            strOprId = dsOprID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(inti1)("TxnType") = "Credit" Then
-                        DsMFXAutodet3 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                        strOprId = DsMFXAutodet3.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        strOprId = dsOprID.Tables(0).Rows(0)("OprtnId")
                     Else
-                        DsMFXAutodet3 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                        strOprId = DsMFXAutodet3.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                        strOprId = dsOprID.Tables(0).Rows(0)("OprtnId")
                     End If
                 End If
 
-                strOprType = DsMFXAutodet3.Tables(1).Rows(0)("PrdType")
-                dsMFX1 = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId1, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                strPrdType = dsOprID.Tables(1).Rows(0)("PrdType")
+                dsBusOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(inti1)
                     If Trim(dsTranDet.Tables(0).Rows(inti1)("TxnInsGrpSlNo")) = "" Then
@@ -805,7 +805,7 @@ Public Class OM_MiscTrans_CRVSO
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(inti1)("TxnInsGrpSlNo")
                     End If
                     If Trim(dsTranDet.Tables(0).Rows(inti1)("TxnIDHdr")) = "" Then
-                        dsTranDet.Tables(0).Rows(inti1)("TxnIDHdr") = FnSetAutoNum(strOprType & "TXN", strBrId)
+                        dsTranDet.Tables(0).Rows(inti1)("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(inti1)("TxnIDHdr")
                     Else
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(inti1)("TxnIDHdr")
@@ -820,9 +820,9 @@ Public Class OM_MiscTrans_CRVSO
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprId
-                    .Item("OptnType") = dsMFX1.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(inti1)("OptnTypeID")
-                    .Item("OptnID") = dsMFX1.Tables(0).Rows(0)("OptnId")
+                    .Item("OptnID") = dsBusOprtnDet.Tables(0).Rows(0)("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(inti1)("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(inti1)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(inti1)("DrAmt"), dsTranDet.Tables(0).Rows(inti1)("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(inti1)("TxnCyID")
@@ -841,8 +841,8 @@ Public Class OM_MiscTrans_CRVSO
             Next
             dsMiscDet.DataSetName = "NewDataSet"
             dsMiscDet.Tables(0).TableName = "MiscTxndet"
-            strDetailStr = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
-            Return strDetailStr
+            strMiscDet = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
+            Return strMiscDet
         Catch ex As Exception
             Throw
         End Try
@@ -854,55 +854,55 @@ Public Class OM_MiscTrans_CRVSO
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim drNewRow, drNewRow1 As DataRow
-            Dim dsMFX, dsMFX1, dsMFX2 As New DataSet
-            Dim dsMFX3, dsMFX4 As New DataSet
+            Dim dsBusOprtnDet, dsCrOprID, dsDrOprID As New DataSet
+            Dim dsCrOprnGrp, dsDrOprnGrp As New DataSet
             Dim intCntDr As Integer
-            Dim strPrdId, strGLHeadId, strTxnType, strOprType As String
-            Dim StrOthLdg As String
-            Dim dsCntr As Integer
+            Dim strPrdId, strGLHeadId, strTxnType, strPrdType As String
+            Dim strLdgrXML As String
+            Dim intCtr As Integer
             Dim inti As Integer
-            Dim strOprAcctID, n As String
+            Dim strOprId, strResult As String
             Dim intSlNo As Integer
 
             intCntDr = 0
 
             intSlNo = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
-            For dsCntr = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intCtr = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drNewRow = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drNewRow)
 
-                dsMFX1 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(dsCntr)("PrdID"))
-                dsMFX2 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(dsCntr)("PrdID"))
-                dsMFX3 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsMFX4 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strOprType = dsMFX1.Tables(1).Rows(0)("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtr)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtr)("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0)("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intCntDr)
-                    .Item("BrID") = dsTranDet.Tables(0).Rows(dsCntr)("BrID")
-                    .Item("PrdID") = dsTranDet.Tables(0).Rows(dsCntr)("PrdID")
-                    .Item("AcctID") = dsTranDet.Tables(0).Rows(dsCntr)("AcctID")
+                    .Item("BrID") = dsTranDet.Tables(0).Rows(intCtr)("BrID")
+                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intCtr)("PrdID")
+                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intCtr)("AcctID")
                     .Item("OprBrID") = strBrId
 
 
-                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(dsCntr)("TxnID")
+                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(intCtr)("TxnID")
                     .Item("FASTxnID") = strIGrp
                     .Item("InsGrpID") = strIGrp
                     .Item("JVNo") = ""
-                    .Item("TTNDAcctlsas") = dsTranDet.Tables(0).Rows(dsCntr)("TTNDAcctlsas")
-                    If dsTranDet.Tables(0).Rows(dsCntr)("TxnType") = "Credit" Then
+                    .Item("TTNDAcctlsas") = dsTranDet.Tables(0).Rows(intCtr)("TTNDAcctlsas")
+                    If dsTranDet.Tables(0).Rows(intCtr)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
-                        If Trim(dsTranDet.Tables(0).Rows(dsCntr)("BOID")) = "" Then
-                            .Item("OprID") = dsMFX1.Tables(0).Rows(0)("OprtnId")
+                        If Trim(dsTranDet.Tables(0).Rows(intCtr)("BOID")) = "" Then
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(dsCntr)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
-                        If Trim(dsTranDet.Tables(0).Rows(dsCntr)("BOID")) = "" Then
-                            .Item("OprID") = dsMFX2.Tables(0).Rows(0)("OprtnId")
+                        If Trim(dsTranDet.Tables(0).Rows(intCtr)("BOID")) = "" Then
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(dsCntr)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr)("BOID")
                         End If
                     End If
 
@@ -921,7 +921,7 @@ Public Class OM_MiscTrans_CRVSO
                         .Item("Reject") = dsTranMst.Tables(0).Rows(0)("Reject")
                         .Item("SendToEdit") = dsTranMst.Tables(0).Rows(0)("SendToEdit")
                     ElseIf strOPRTN = "MC" Then
-                        If dsTranDet.Tables(0).Rows(dsCntr)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(dsCntr)("GrdRecStatus") = "NI" Then
+                        If dsTranDet.Tables(0).Rows(intCtr)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intCtr)("GrdRecStatus") = "NI" Then
                             .Item("GrdRecStatus") = "I"
                             .Item("CrtdDt") = dsTranMst.Tables(0).Rows(0)("LstModDt")
                             .Item("CrtdBy") = dsTranMst.Tables(0).Rows(0)("LstModBy")
@@ -943,12 +943,12 @@ Public Class OM_MiscTrans_CRVSO
                         .Item("LstApprvdDt") = dsTranMst.Tables(0).Rows(0)("LstApprvdDt")
                         .Item("LstApprvdBy") = dsTranMst.Tables(0).Rows(0)("LstApprvdBy")
                     End If
-                    .Item("CyFK") = dsTranDet.Tables(0).Rows(dsCntr)("TxnCyID")
-                    .Item("HdrUnqID") = dsCntr + 1
+                    .Item("CyFK") = dsTranDet.Tables(0).Rows(intCtr)("TxnCyID")
+                    .Item("HdrUnqID") = intCtr + 1
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("FrmIDH") = "N"
-                    .Item("Ldgr") = strOprType
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -958,60 +958,60 @@ Public Class OM_MiscTrans_CRVSO
                 End With
 
                 dsOwnHdr.DataSetName = "NewDataSet"
-                StrOthLdg = StrOthLdg & "<Ledger>" & "<NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML & "<Ledger>" & "<NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
 
                 drNewRow1 = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drNewRow1)
-                strPrdId = dsTranDet.Tables(0).Rows(dsCntr)("PrdID")
-                strGLHeadId = dsTranDet.Tables(0).Rows(dsCntr)("GLHeadID")
-                strTxnType = dsTranDet.Tables(0).Rows(dsCntr)("TxnType")
-                strOptnTypeID = dsTranDet.Tables(0).Rows(dsCntr)("OptnTypeID")
-                strOprAcctID = dsOwnHdr.Tables(0).Rows(intCntDr)("OprID")
+                strPrdId = dsTranDet.Tables(0).Rows(intCtr)("PrdID")
+                strGLHeadId = dsTranDet.Tables(0).Rows(intCtr)("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(intCtr)("TxnType")
+                strOptnTypeID = dsTranDet.Tables(0).Rows(intCtr)("OptnTypeID")
+                strOprId = dsOwnHdr.Tables(0).Rows(intCntDr)("OprID")
 
-                dsMFX = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprAcctID, strOptnTypeID)
+                dsBusOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intCntDr)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsMFX.Tables(0).Rows(0)("OptnType")
-                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(dsCntr)("OptnTypeID")
-                    .Item("OptnName") = dsMFX.Tables(0).Rows(0)("OptnName")
-                    .Item("OptnID") = dsTranDet.Tables(0).Rows(dsCntr)("GLHeadID")
-                    .Item("SetlmntID") = dsMFX.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsMFX.Tables(1).Rows(0)("SetlmntName")
-                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(dsCntr)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(dsCntr)("DrAmt"), dsTranDet.Tables(0).Rows(dsCntr)("CrAmt"))
-                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(dsCntr)("TxnID")
+                    .Item("OptnType") = dsBusOprtnDet.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCtr)("OptnTypeID")
+                    .Item("OptnName") = dsBusOprtnDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnID") = dsTranDet.Tables(0).Rows(intCtr)("GLHeadID")
+                    .Item("SetlmntID") = dsBusOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusOprtnDet.Tables(1).Rows(0)("SetlmntName")
+                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intCtr)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intCtr)("DrAmt"), dsTranDet.Tables(0).Rows(intCtr)("CrAmt"))
+                    .Item("TxnID") = dsMiscDet.Tables(0).Rows(intCtr)("TxnID")
                     .Item("FASTxnID") = strIGrp
                     If strOPRTN = "NC" Or strOPRTN = "GC" Then
                         .Item("GrdRecStatus") = "I"
                     ElseIf strOPRTN = "MC" Then
-                        If dsTranDet.Tables(0).Rows(dsCntr)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(dsCntr)("GrdRecStatus") = "NI" Then
+                        If dsTranDet.Tables(0).Rows(intCtr)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intCtr)("GrdRecStatus") = "NI" Then
                             .Item("GrdRecStatus") = "I"
                         Else
                             .Item("GrdRecStatus") = "U"
                         End If
                     End If
                     .Item("TokenNo") = 0
-                    If strOprType = "BRS" Then
-                        If dsTranDet.Tables(0).Rows(dsCntr)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(dsCntr)("GrdRecStatus") = "NI" Then
-                            .Item("BRDID") = FnSetAutoNum(strOprType, strBrId)
+                    If strPrdType = "BRS" Then
+                        If dsTranDet.Tables(0).Rows(intCtr)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intCtr)("GrdRecStatus") = "NI" Then
+                            .Item("BRDID") = FnSetAutoNum(strPrdType, strBrId)
                         End If
                     End If
                     If Trim(dsTranDet.Tables(0).Rows(0)("BOID")) <> "" Then
-                        If Not (dsCntr = 0) Then
+                        If Not (intCtr = 0) Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsMFX4.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsMFX3.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsMFX4.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsMFX3.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
 
@@ -1026,32 +1026,32 @@ Public Class OM_MiscTrans_CRVSO
                     .Item("TxnInFavourof") = ""
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
-                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(dsCntr)("ValueDt")
+                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(intCtr)("ValueDt")
                     .Item("AvailDt") = ""
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(dsCntr)("Narration")
-                    .Item("HdrUnqID") = dsCntr + 1
-                    If dsTranDet.Tables(0).Rows(dsCntr)("TxnInsGrpSlNo") = " " Then
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intCtr)("Narration")
+                    .Item("HdrUnqID") = intCtr + 1
+                    If dsTranDet.Tables(0).Rows(intCtr)("TxnInsGrpSlNo") = " " Then
                         .Item("InsGrpSlNo") = intSlNo + 1
                         intSlNo = intSlNo + 1
                     Else
-                        .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(dsCntr)("TxnInsGrpSlNo")
+                        .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intCtr)("TxnInsGrpSlNo")
                     End If
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strOprType
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                StrOthLdg = StrOthLdg + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                StrOthLdg = StrOthLdg & "</NewDataSet>" & "</Ledger>"
+                strLdgrXML = strLdgrXML + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML & "</NewDataSet>" & "</Ledger>"
 
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
 
             Next
-            n = StrOthLdg
-            Return n
+            strResult = strLdgrXML
+            Return strResult
         Catch ex As Exception
             Throw
         End Try
@@ -1064,57 +1064,57 @@ Public Class OM_MiscTrans_CRVSO
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim drNewRow, drNewRow1 As DataRow
-            Dim dsMFX, dsMFX1, dsMFX2 As New DataSet
-            Dim dsMFX3, dsMFX4 As New DataSet
+            Dim dsBusOprtnDet, dsCrOprID, dsDrOprID As New DataSet
+            Dim dsCrOprnGrp, dsDrOprnGrp As New DataSet
             Dim intCntDr As Integer
-            Dim strPrdId, strGLHeadId, strTxnType, strOprType As String
-            Dim StrOthLdg As String
-            Dim dsCntr As Integer
+            Dim strPrdId, strGLHeadId, strTxnType, strPrdType As String
+            Dim strLdgrDelXML As String
+            Dim intCtr As Integer
             Dim inti As Integer
-            Dim strOprAcctID, n As String
+            Dim strOprId, strResult As String
             intCntDr = 0
 
-            For dsCntr = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intCtr = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drNewRow = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drNewRow)
-                dsMFX1 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(dsCntr)("PrdID"))
-                dsMFX2 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(dsCntr)("PrdID"))
-                dsMFX3 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsMFX4 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strOprType = dsMFX1.Tables(1).Rows(0)("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtr)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtr)("PrdID"))
+                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCntDr)
-                    .Item("BrID") = dsTranDet.Tables(0).Rows(dsCntr)("BrID")
-                    .Item("PrdID") = dsTranDet.Tables(0).Rows(dsCntr)("PrdID")
-                    .Item("AcctID") = dsTranDet.Tables(0).Rows(dsCntr)("AcctID")
+                    .Item("BrID") = dsTranDet.Tables(0).Rows(intCtr)("BrID")
+                    .Item("PrdID") = dsTranDet.Tables(0).Rows(intCtr)("PrdID")
+                    .Item("AcctID") = dsTranDet.Tables(0).Rows(intCtr)("AcctID")
                     .Item("OprBrID") = strBrId
-                    .Item("TxnID") = dsTranDet.Tables(0).Rows(dsCntr)("TxnIDHdr")
+                    .Item("TxnID") = dsTranDet.Tables(0).Rows(intCtr)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
                     .Item("InsGrpID") = strIGrp
                     .Item("JVNo") = ""
-                    If dsTranDet.Tables(0).Rows(dsCntr)("TxnType") = "Credit" Then
+                    If dsTranDet.Tables(0).Rows(intCtr)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
-                        If Trim(dsTranDet.Tables(0).Rows(dsCntr)("BOID")) = "" Then
-                            .Item("OprID") = dsMFX1.Tables(0).Rows(0)("OprtnId")
+                        If Trim(dsTranDet.Tables(0).Rows(intCtr)("BOID")) = "" Then
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(dsCntr)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
-                        If Trim(dsTranDet.Tables(0).Rows(dsCntr)("BOID")) = "" Then
-                            .Item("OprID") = dsMFX2.Tables(0).Rows(0)("OprtnId")
+                        If Trim(dsTranDet.Tables(0).Rows(intCtr)("BOID")) = "" Then
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("OprID") = dsTranDet.Tables(0).Rows(dsCntr)("BOID")
+                            .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr)("BOID")
                         End If
                     End If
                     .Item("BusnsDt") = dsTranMst.Tables(0).Rows(0)("BusnDt")
 
                     .Item("GrdRecStatus") = "WH"
 
-                    .Item("CyFK") = dsTranDet.Tables(0).Rows(dsCntr)("TxnCyID")
+                    .Item("CyFK") = dsTranDet.Tables(0).Rows(intCtr)("TxnCyID")
                     .Item("HdrUnqID") = ""
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strOprType
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1124,47 +1124,47 @@ Public Class OM_MiscTrans_CRVSO
                 End With
 
                 dsOwnHdr.DataSetName = "NewDataSet"
-                StrOthLdg = StrOthLdg & "<Ledger>" & "<NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "<Ledger>" & "<NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 drNewRow1 = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drNewRow1)
-                strPrdId = dsTranDet.Tables(0).Rows(dsCntr)("PrdID")
-                strGLHeadId = dsTranDet.Tables(0).Rows(dsCntr)("GLHeadID")
-                strTxnType = dsTranDet.Tables(0).Rows(dsCntr)("TxnType")
-                strOptnTypeID = dsTranDet.Tables(0).Rows(dsCntr)("OptnTypeID")
-                strOprAcctID = dsOwnHdr.Tables(0).Rows(intCntDr)("OprID")
+                strPrdId = dsTranDet.Tables(0).Rows(intCtr)("PrdID")
+                strGLHeadId = dsTranDet.Tables(0).Rows(intCtr)("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(intCtr)("TxnType")
+                strOptnTypeID = dsTranDet.Tables(0).Rows(intCtr)("OptnTypeID")
+                strOprId = dsOwnHdr.Tables(0).Rows(intCntDr)("OprID")
 
-                dsMFX = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprAcctID, strOptnTypeID)
+                dsBusOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intCntDr)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsMFX.Tables(0).Rows(0)("OptnType")
-                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(dsCntr)("OptnTypeID")
-                    .Item("OptnName") = dsMFX.Tables(0).Rows(0)("OptnName")
-                    .Item("OptnID") = dsMFX.Tables(0).Rows(0)("OptnId")
-                    .Item("SetlmntID") = dsMFX.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsMFX.Tables(1).Rows(0)("SetlmntName")
-                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(dsCntr)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(dsCntr)("DrAmt"), dsTranDet.Tables(0).Rows(dsCntr)("CrAmt"))
-                    .Item("TxnID") = dsTranDet.Tables(0).Rows(dsCntr)("TxnIDHdr")
+                    .Item("OptnType") = dsBusOprtnDet.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCtr)("OptnTypeID")
+                    .Item("OptnName") = dsBusOprtnDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnID") = dsBusOprtnDet.Tables(0).Rows(0)("OptnId")
+                    .Item("SetlmntID") = dsBusOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusOprtnDet.Tables(1).Rows(0)("SetlmntName")
+                    .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intCtr)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intCtr)("DrAmt"), dsTranDet.Tables(0).Rows(intCtr)("CrAmt"))
+                    .Item("TxnID") = dsTranDet.Tables(0).Rows(intCtr)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
                     .Item("GrdRecStatus") = "WH"
                     .Item("TokenNo") = 0
 
                     If Trim(dsTranDet.Tables(0).Rows(0)("BOID")) <> "" Then
-                        If Not (dsCntr = 0) Then
+                        If Not (intCtr = 0) Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsMFX4.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsMFX3.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsMFX4.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsMFX3.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
                         End If
 
                     End If
@@ -1181,26 +1181,26 @@ Public Class OM_MiscTrans_CRVSO
                     .Item("RealisedDt") = ""
                     .Item("ValueDt") = ""
                     .Item("AvailDt") = ""
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(dsCntr)("Narration")
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intCtr)("Narration")
                     .Item("HdrUnqID") = ""
 
-                    .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(dsCntr)("TxnInsGrpSlNo")
+                    .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intCtr)("TxnInsGrpSlNo")
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strOprType
+                    .Item("Ldgr") = strPrdType
 
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                StrOthLdg = StrOthLdg + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                StrOthLdg = StrOthLdg & "</NewDataSet>" & "</Ledger>"
+                strLdgrDelXML = strLdgrDelXML + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "</NewDataSet>" & "</Ledger>"
 
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
 
             Next
-            n = StrOthLdg
-            Return n
+            strResult = strLdgrDelXML
+            Return strResult
         Catch ex As Exception
             Throw
         End Try
@@ -1520,11 +1520,11 @@ Public Class OM_MiscTrans_CRVSO
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
 
         Dim strReportName As String
-        Dim vchrno, strURL As String
+        Dim strReceiptNo, strURL As String
         Dim aryret(3), aryRslt(2), aryRefNos(2) As String
-        Dim DsView1, DsView2, dsVchrSelLst As New DataSet()
+        Dim DsView1, dsParamDefs, dsVchrSelLst As New DataSet()
         Dim ParameterFields(), ParToColnName(), ParToTblName() As String
-        Dim sef As Integer
+        Dim intParam As Integer
         Dim strParamXML, Branchid, strOfflineReportPath As String
         Dim strFileName, strProjectPath As String
         Dim strXmlDs As String
@@ -1594,25 +1594,25 @@ Public Class OM_MiscTrans_CRVSO
                 aryRslt(0) = "-1"
                 aryRslt = objReports.FnGetParamByOrder(strUnqID, strReportName)
                 If aryRslt(0) = "-1" Then
-                    DsView2 = objTTDepr.FnXMLToDS(aryRslt(1), "")
-                    ReDim ParameterFields(DsView2.Tables(0).Rows.Count - 1)
-                    ReDim ParToColnName(DsView2.Tables(0).Rows.Count - 1)
-                    ReDim ParToTblName(DsView2.Tables(0).Rows.Count - 1)
+                    dsParamDefs = objTTDepr.FnXMLToDS(aryRslt(1), "")
+                    ReDim ParameterFields(dsParamDefs.Tables(0).Rows.Count - 1)
+                    ReDim ParToColnName(dsParamDefs.Tables(0).Rows.Count - 1)
+                    ReDim ParToTblName(dsParamDefs.Tables(0).Rows.Count - 1)
 
-                    For sef = 0 To DsView2.Tables(0).Rows.Count - 1
-                        ParameterFields(sef) = DsView2.Tables(0).Rows(sef)("ParameterName")
-                        ParToTblName(sef) = DsView2.Tables(0).Rows(sef)("ParamTblName")
-                        ParToColnName(sef) = DsView2.Tables(0).Rows(sef)("ParameterField")
-                        strXmlDs = DsView2.Tables(0).Rows(sef)("ParamSection")
+                    For intParam = 0 To dsParamDefs.Tables(0).Rows.Count - 1
+                        ParameterFields(intParam) = dsParamDefs.Tables(0).Rows(intParam)("ParameterName")
+                        ParToTblName(intParam) = dsParamDefs.Tables(0).Rows(intParam)("ParamTblName")
+                        ParToColnName(intParam) = dsParamDefs.Tables(0).Rows(intParam)("ParameterField")
+                        strXmlDs = dsParamDefs.Tables(0).Rows(intParam)("ParamSection")
 
                         If strXmlDs = "D" Then
-                            ParameterFields(sef) = ParameterFields(sef) & "=" & FnGetFldValues(dsVchrSelLst, ParToTblName(sef), ParToColnName(sef))
+                            ParameterFields(intParam) = ParameterFields(intParam) & "=" & FnGetFldValues(dsVchrSelLst, ParToTblName(intParam), ParToColnName(intParam))
                         ElseIf strXmlDs = "H" Then
-                            ParameterFields(sef) = ParameterFields(sef) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParToColnName(sef))
+                            ParameterFields(intParam) = ParameterFields(intParam) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParToColnName(intParam))
                         ElseIf strXmlDs = "X" Then
-                            ParameterFields(sef) = ParameterFields(sef) & "=" & strParamXML
+                            ParameterFields(intParam) = ParameterFields(intParam) & "=" & strParamXML
                         ElseIf strXmlDs = "V" Then
-                            ParameterFields(sef) = ParameterFields(sef) & "=" + (DsView2.Tables(0).Rows(sef)("ParamValue"))
+                            ParameterFields(intParam) = ParameterFields(intParam) & "=" + (dsParamDefs.Tables(0).Rows(intParam)("ParamValue"))
                         End If
                     Next
 
@@ -1620,8 +1620,8 @@ Public Class OM_MiscTrans_CRVSO
                     strURL = objViewReport.ViewReport(strUnqID, strReportName, strUsrID, ParameterFields, Nothing, Nothing)
                     aryRslt(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strURL
-                    vchrno = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & vchrno & "", "")
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo & "", "")
                     aryRslt(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     aryRslt(0) = "0"
@@ -1670,31 +1670,31 @@ Public Class OM_MiscTrans_CRVSO
 
         Try
             Dim strAry(2), aryDFRslt(2) As String
-            Dim DsView2 As New DataSet()
-            Dim Jdaa As DAL_MiscTrans_CRVSO
-            Jdaa = objDAL
-            Dim strIBTNo, Busndt, strFasTxnID, strSelTxnId As String
+            Dim dsGrid As New DataSet()
+            Dim objScrDAL As DAL_MiscTrans_CRVSO
+            objScrDAL = objDAL
+            Dim strIBTNo, strBusnDt, strFasTxnID, strSelTxnId As String
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema) ' Setting the data in respective data set.
 
             strTxnFlg = "Y"
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")) = "" Then dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") = "0"
             strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
             strFasTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            Busndt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            aryDFRslt = Jdaa.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFasTxnID, strSelTxnId, Busndt, "0")
+            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            aryDFRslt = objScrDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFasTxnID, strSelTxnId, strBusnDt, "0")
             If aryDFRslt(0) = "-1" Then
                 If strOPRTN = "V" Then
-                    DsView2 = objTTDepr.FnXMLToDS(aryDFRslt(1), "")
-                    DsView2.Tables(0).TableName = "ITEMDET"
-                    DsView2.Tables(0).Columns.Remove("FASTxnID")
-                    DsView2.Tables(0).Columns.Remove("BusnDt")
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(DsView2)
+                    dsGrid = objTTDepr.FnXMLToDS(aryDFRslt(1), "")
+                    dsGrid.Tables(0).TableName = "ITEMDET"
+                    dsGrid.Tables(0).Columns.Remove("FASTxnID")
+                    dsGrid.Tables(0).Columns.Remove("BusnDt")
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrid)
 
-                    strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & Busndt
+                    strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     aryDFRslt(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And aryDFRslt(0) = "-1" Then
-                    strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & Busndt
+                    strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & strBusnDt
                     aryDFRslt = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If aryDFRslt(0) = "-1" Then
                         aryDFRslt = FnChkRtnDS(objTTDepr.FnXMLToDS(aryDFRslt(1), ""), XMLstr)
@@ -1706,7 +1706,7 @@ Public Class OM_MiscTrans_CRVSO
                     aryDFRslt(2) = "0"
                 End If
             ElseIf strOPRTN = "M" And aryDFRslt(0) = "0" Then
-                strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & Busndt
+                strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & strBusnDt
                 aryDFRslt = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If aryDFRslt(0) = "-1" Then
                     aryDFRslt = FnChkRtnDS(objTTDepr.FnXMLToDS(aryDFRslt(1), ""), XMLstr)
@@ -1860,25 +1860,25 @@ Public Class OM_MiscTrans_CRVSO
 
     Private Function FnSetDraft(ByVal Xmlstr As String) As String()
         Try
-            Dim gstrKeyId As String
+            Dim strDraftID As String
             Dim ary(2) As String
-            Dim xmlCurrStr As String
+            Dim strDraftXml As String
             Dim objDrf1 As DAL_Draft
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            xmlCurrStr = objTTDepr.FnDSToXML(dsOM)
+            strDraftXml = objTTDepr.FnDSToXML(dsOM)
 
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             strDispFld = ""
             objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
             strTxnFlg = "Y"
-            gstrKeyId = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
+            strDraftID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             objDrf1 = objDrafts
-            If gstrKeyId = "" Then
-                ary = objDrf1.FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, xmlCurrStr, strUsrID, strLogDtTime)
+            If strDraftID = "" Then
+                ary = objDrf1.FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strDraftXml, strUsrID, strLogDtTime)
             Else
-                ary = objDrf1.FnUpdateDraft(strUnqID, gstrKeyId, strDispFld, xmlCurrStr, strUsrID, strLogDtTime)
+                ary = objDrf1.FnUpdateDraft(strUnqID, strDraftID, strDispFld, strDraftXml, strUsrID, strLogDtTime)
             End If
             objDrf1 = Nothing
             If ary(0) = "-1" Then
@@ -1905,9 +1905,9 @@ Public Class OM_MiscTrans_CRVSO
         Try
             Dim DsView2 As New DataSet()
             Dim aryAryRslt(2) As String
-            Dim gstrKeyId As String
+            Dim strDocID As String
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            gstrKeyId = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
+            strDocID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
 
             If DS.Tables.Count > 0 Then
                 If DS.Tables(0).Rows.Count > 0 Then
@@ -1918,9 +1918,9 @@ Public Class OM_MiscTrans_CRVSO
                         If DS.Tables(0).Rows.Count > 0 Then
                             dsOM = New DataSet
                             dsOM = DS.Copy
-                            dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = gstrKeyId
+                            dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strDocID
                             aryAryRslt(0) = "-1"
-                            If strOPRTN = "U" Then strScrMVal = gstrKeyId
+                            If strOPRTN = "U" Then strScrMVal = strDocID
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
@@ -1979,7 +1979,7 @@ Public Class OM_MiscTrans_CRVSO
             Dim drNewRow As DataRow
             Dim dblAryTotlDebit() As Double
             Dim intLoop, intCntr As Integer
-            Dim strDetailStr As String
+            Dim strFASHdr As String
 
             For intCntr = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drNewRow = DsFas.Tables("TransactionDetails").NewRow()
@@ -2004,8 +2004,8 @@ Public Class OM_MiscTrans_CRVSO
                     .Item("IsRvrsl") = dsTranMst.Tables(0).Rows(0)("IsRvrsl")
                 End With
             Next
-            strDetailStr = objTTDepr.FnXMLInAttrFrmt(DsFas)
-            Return strDetailStr
+            strFASHdr = objTTDepr.FnXMLInAttrFrmt(DsFas)
+            Return strFASHdr
         Catch
             Throw
         End Try
