@@ -489,14 +489,14 @@ Public Class OM_ServiceTaxTxn
 	Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
 		Try
 			strTxnFlg = "N"
-			Dim dsMiscInst As New DataSet
-			Dim dsGrd As New DataSet
+			Dim dsTranMst As New DataSet
+			Dim dsTranDet As New DataSet
 			Dim arrstrTranInst(2) As String
-			Dim strUnqID1, strDelVchXML As String
+			Dim strDelXML, strLdgrDelXML As String
 			Dim strArrRetValues(2) As String
-			Dim strXMLDel As String = ""
+			Dim strFASDet As String = ""
 			Dim strUnAthOprtn As String = ""
-			Dim strFASXML As String = ""
+			Dim strFASHdr As String = ""
 
 			objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 			strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
@@ -507,71 +507,71 @@ Public Class OM_ServiceTaxTxn
 			strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 			strDispFld = ""
 
-			dsMiscInst = dsOM.Copy
-			dsGrd = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
+			dsTranMst = dsOM.Copy
+			dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
 
-			dsMiscInst.Tables.Remove("INT_tMiscTxnDet")
-			dsMiscInst.Tables.Remove("TBLCONTROLDEF")
-			dsMiscInst.Tables.Remove("TBLCONTROL")
-			dsMiscInst.Tables.Remove("TBLOMTASK")
+			dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+			dsTranMst.Tables.Remove("TBLCONTROLDEF")
+			dsTranMst.Tables.Remove("TBLCONTROL")
+			dsTranMst.Tables.Remove("TBLOMTASK")
 			If strOPRTN = "NC" Or strOPRTN = "GC" Then
 				Dim strArrMapStaus() As String
 				'Need to check the process flow for all the maps in Document StatusCheck Map
 				strArrMapStaus = objUnAuth.FnChkApprv(strUnqID, strMnuID)
 				If strArrMapStaus(0) = "0" Then
-					FnAssignToDS(dsMiscInst, "LSTAPPRVDBY", "Auto")
-					FnAssignToDS(dsMiscInst, "LSTAPPRVDDT", strLogDtTime)
-					FnAssignToDS(dsMiscInst, "APPROVE", "Y")
-					FnAssignToDS(dsMiscInst, "REJECT", "N")
-					FnAssignToDS(dsMiscInst, "SENDTOEDIT", "N")
+					FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+					FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+					FnAssignToDS(dsTranMst, "APPROVE", "Y")
+					FnAssignToDS(dsTranMst, "REJECT", "N")
+					FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
 					FnInitDSForFAS()
-					strFASXML = FnBuildFASRecs(dsMiscInst, dsGrd)
+					strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
 					FnInitFASDS()
-					strXMLDel = FnBuildFASDet(dsMiscInst, dsGrd)
+					strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 				Else
-					FnAssignToDS(dsMiscInst, "LSTAPPRVDBY", "")
-					FnAssignToDS(dsMiscInst, "LSTAPPRVDDT", "")
-					FnAssignToDS(dsMiscInst, "APPROVE", "N")
-					FnAssignToDS(dsMiscInst, "REJECT", "N")
-					FnAssignToDS(dsMiscInst, "SENDTOEDIT", "Y")
+					FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+					FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+					FnAssignToDS(dsTranMst, "APPROVE", "N")
+					FnAssignToDS(dsTranMst, "REJECT", "N")
+					FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 				End If
-				FnAssignToDS(dsMiscInst, "CRTDBY", strUsrID)
-				FnAssignToDS(dsMiscInst, "CRTDDT", strLogDtTime)
+				FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+				FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
 			ElseIf strOPRTN = "MC" Then
-				FnAssignToDS(dsMiscInst, "LSTMODBY", strUsrID)
-				FnAssignToDS(dsMiscInst, "LSTMODDT", strLogDtTime)
-				FnAssignToDS(dsMiscInst, "APPROVE", "N")
-				FnAssignToDS(dsMiscInst, "REJECT", "N")
-				FnAssignToDS(dsMiscInst, "SENDTOEDIT", "Y")
+				FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+				FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+				FnAssignToDS(dsTranMst, "APPROVE", "N")
+				FnAssignToDS(dsTranMst, "REJECT", "N")
+				FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 			ElseIf strOPRTN = "A" Then
-				FnAssignToDS(dsMiscInst, "APPROVE", "Y")
-				FnAssignToDS(dsMiscInst, "REJECT", "N")
-				FnAssignToDS(dsMiscInst, "SENDTOEDIT", "N")
-				FnAssignToDS(dsMiscInst, "LSTAPPRVDBY", strUsrID)
-				FnAssignToDS(dsMiscInst, "LSTAPPRVDDT", strLogDtTime)
+				FnAssignToDS(dsTranMst, "APPROVE", "Y")
+				FnAssignToDS(dsTranMst, "REJECT", "N")
+				FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+				FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+				FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
 				FnInitDSForFAS()
-				strFASXML = FnBuildFASRecs(dsMiscInst, dsGrd)
+				strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
 				FnInitFASDS()
-				strXMLDel = FnBuildFASDet(dsMiscInst, dsGrd)
+				strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 			End If
 			FnInitializesDS()
-			Dim strHdrXML As String = FnBuildMiscTxnHdrDS(dsMiscInst, dsGrd)
-			Dim strGridXML As String = FnBuildMiscTxnDetDS(dsMiscInst, dsGrd)
-			Dim strVOuchNar As String = FnBuildHdrDS(dsMiscInst, dsGrd)
+			Dim strMiscHdr As String = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+			Dim strMiscDet As String = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+			Dim strLdgrXML As String = FnBuildHdrDS(dsTranMst, dsTranDet)
 			If strOPRTN = "NC" Or strOPRTN = "GC" Then
 				objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
 				strTxnFlg = "Y"
-				arrstrTranInst = objDAL.FnInsertMiscTran(strUnqID, strHdrXML, strGridXML, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+				arrstrTranInst = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
 				If arrstrTranInst(0) = "-1" Then
 					strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 					dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") = strIGrp
-					FnAssignToDS(dsGrd, "GrdRecStatus", "U")
-					dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsGrd)
+					FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+					dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 					StrErrMsg = arrstrTranInst(1)
 					strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
 					StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
 					objILP.ScrXmlCaption = XMLCaption
-					arrstrTranInst = objILP.FnInsertInstLdgrEntry(strUnqID, strVOuchNar, "", strFASXML, strXMLDel, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+					arrstrTranInst = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 					If strOPRTN = "GC" And arrstrTranInst(0) = "-1" Then
 						arrstrTranInst = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
 						If arrstrTranInst(0) = "0" Then
@@ -589,20 +589,20 @@ Public Class OM_ServiceTaxTxn
 				End If
 			ElseIf strOPRTN = "MC" Then
 				If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
-					strUnqID1 = ""
-					strDelVchXML = ""
+					strDelXML = ""
+					strLdgrDelXML = ""
 				Else
-					strUnqID1 = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-					strDelVchXML = FnBuildDelXMl(dsMiscInst, objTTDepr.FnXMLToDS(strUnqID1, ""))
+					strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
+					strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML, ""))
 				End If
 				objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
 				strTxnFlg = "Y"
-				arrstrTranInst = objDAL.FnModifyMiscTran(strUnqID, strHdrXML, strGridXML, strUnqID1, strMnuID, strOPRTN, strLang, Xmlstr)
+				arrstrTranInst = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
 				If arrstrTranInst(0) = "-1" Then
 					StrErrMsg = arrstrTranInst(1)
-					dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsGrd)
+					dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 					objILP.ScrXmlCaption = XMLCaption
-					arrstrTranInst = objILP.FnInsertInstLdgrEntry(strUnqID, strVOuchNar, strDelVchXML, strFASXML, strXMLDel, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+					arrstrTranInst = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 					If Not arrstrTranInst(0) = "-1" Then
 						StrErrMsg = arrstrTranInst(1)
 					End If
@@ -614,24 +614,24 @@ Public Class OM_ServiceTaxTxn
 				strTxnFlg = "Y"
 				strArrRetValues = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
 				If strArrRetValues(0) = "-1" Then
-					arrstrTranInst = objDAL.FnRejectMiscTran(strUnqID, strHdrXML, strGridXML, "", strMnuID, strOPRTN, strLang, Xmlstr)
+					arrstrTranInst = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
 					StrErrMsg = arrstrTranInst(1)
 				End If
 			ElseIf strOPRTN = "A" Then
 				strMsgs = ""
 				Dim strRtnVal As String
-				strUnqID1 = ""
+				strDelXML = ""
 				Dim objUA As TTUnAuthorized = objUnAuth
 				objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
 				strTxnFlg = "Y"
 				arrstrTranInst = objUA.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
 
 				If arrstrTranInst(0) = "1" Then
-					arrstrTranInst = objDAL.FnApproveMiscTran(strUnqID, strHdrXML, strGridXML, strUnqID1, strMnuID, strOPRTN, strLang, Xmlstr)
+					arrstrTranInst = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
 					If arrstrTranInst(0) = "-1" Then
 						StrErrMsg = arrstrTranInst(1)
 						objILP.ScrXmlCaption = XMLCaption
-						arrstrTranInst = objILP.FnInsertInstLdgrEntry(strUnqID, strVOuchNar, "", strFASXML, strXMLDel, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+						arrstrTranInst = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 					End If
 					If arrstrTranInst(0) = "-1" Then
 						strMsgs = ""
@@ -770,8 +770,8 @@ Public Class OM_ServiceTaxTxn
 			End With
 			dsMiscHdr.DataSetName = "NewDataSet"
 			dsMiscHdr.Tables(0).TableName = "MiscTxnHdr"
-			Dim strHdrXML As String = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
-			Return strHdrXML
+			Dim strMiscHdr As String = objTTDepr.FnXMLInAttrFrmt(dsMiscHdr)
+			Return strMiscHdr
 		Catch exp As Exception
 			Throw
 		End Try
@@ -780,11 +780,11 @@ Public Class OM_ServiceTaxTxn
 	Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 		Try
 			Dim Detdr As DataRow
-			Dim dsAutoNo As New DataSet
-			Dim dsKeyFldDet As New DataSet
-			Dim dsDelDtlDet As New DataSet
+			Dim dsOprID As New DataSet
+			Dim dsBusnsOprtnDet As New DataSet
+			Dim dsDelRows As New DataSet
 			Dim i, intRowAffected As Integer
-			Dim strComGrpID, strBranchGlhdID, strTranType, strOptnType, strOpID, strPrdType, strGlhdID, strAcctID As String
+			Dim strComGrpID, strBranchGlhdID, strTranType, strPrdType, strOpID, strPrdID, strGlhdID, strAcctID As String
 			Dim intFinOprMapID, intMaxCount As Integer
 			Dim Strdelbrdid As String
 			Dim intdr, intcr As Integer
@@ -798,10 +798,10 @@ Public Class OM_ServiceTaxTxn
 			Next
 			i = 0
 			If Not Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) = "" Then
-				dsDelDtlDet = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
-				For i = 0 To dsDelDtlDet.Tables(0).Rows.Count - 1
-					If CType(dsDelDtlDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo"), Integer) > intMaxCount Then
-						intMaxCount = dsDelDtlDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
+				dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
+				For i = 0 To dsDelRows.Tables(0).Rows.Count - 1
+					If CType(dsDelRows.Tables(0).Rows(i).Item("TxnInsGrpSlNo"), Integer) > intMaxCount Then
+						intMaxCount = dsDelRows.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
 					End If
 				Next
 			End If
@@ -809,35 +809,35 @@ Public Class OM_ServiceTaxTxn
 			For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
 				Detdr = dsMiscDet.Tables("MiscTxnDet").NewRow
 				dsMiscDet.Tables("MiscTxnDet").Rows.Add(Detdr)
-				strPrdType = dsTranDet.Tables(0).Rows(i).Item("PrdID")
+				strPrdID = dsTranDet.Tables(0).Rows(i).Item("PrdID")
 				strGlhdID = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
 				strTranType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
 				strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
 				If i = 0 Then
 					If Not (Trim(dsTranDet.Tables(0).Rows(i).Item("BOID"))) = "" Then
 						strOpID = dsTranDet.Tables(0).Rows(i).Item("BOID")
-						dsAutoNo = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdType)
+						dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
 					Else
 						If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
-							dsAutoNo = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdType)
-							strOpID = dsAutoNo.Tables(0).Rows(0).Item("OprtnId")
+							dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+							strOpID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
 						Else
-							dsAutoNo = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdType)
-							strOpID = dsAutoNo.Tables(0).Rows(0).Item("OprtnId")
+							dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+							strOpID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
 						End If
 					End If
 				Else
 					If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
-						dsAutoNo = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdType)
-						strOpID = dsAutoNo.Tables(0).Rows(0).Item("OprtnId")
+						dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+						strOpID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
 					Else
-						dsAutoNo = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdType)
-						strOpID = dsAutoNo.Tables(0).Rows(0).Item("OprtnId")
+						dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+						strOpID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
 					End If
 				End If
 
-				strOptnType = dsAutoNo.Tables(1).Rows(0).Item("PrdType")
-				dsKeyFldDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdType, strGlhdID, IIf(strTranType = "Debit", "D", "C"), strOpID, strOptnTypeID)
+				strPrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
+				dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlhdID, IIf(strTranType = "Debit", "D", "C"), strOpID, strOptnTypeID)
 
 				With dsMiscDet.Tables(0).Rows(i)
 					If Trim(dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")) = "" Then
@@ -848,7 +848,7 @@ Public Class OM_ServiceTaxTxn
 						.Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
 					End If
 					If Trim(dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")) = "" Then
-						dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr") = FnSetAutoNum(strOptnType & "TXN", strBrId)
+						dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
 						.Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
 					Else
 						.Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
@@ -863,9 +863,9 @@ Public Class OM_ServiceTaxTxn
 						.Item("OprType") = "MISCTRANDR"
 					End If
 					.Item("OprID") = strOpID
-					.Item("OptnType") = dsKeyFldDet.Tables(0).Rows(0).Item("OptnType")
+					.Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
 					.Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-					.Item("OptnID") = dsKeyFldDet.Tables(0).Rows(0).Item("OptnId")
+					.Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
 					.Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", "D", "C")
 					.Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i).Item("DrAmt"), dsTranDet.Tables(0).Rows(i).Item("CrAmt"))
 					.Item("TxnCyID") = dsTranDet.Tables(0).Rows(i).Item("TxnCyID")
@@ -884,8 +884,8 @@ Public Class OM_ServiceTaxTxn
 			Next
 			dsMiscDet.DataSetName = "NewDataSet"
 			dsMiscDet.Tables(0).TableName = "MiscTxndet"
-			Dim strGridXML As String = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
-			Return strGridXML
+			Dim strMiscDet As String = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
+			Return strMiscDet
 		Catch exp As Exception
 			Throw
 		End Try
@@ -895,11 +895,11 @@ Public Class OM_ServiceTaxTxn
 		Try
 			Dim OWNHDR As DataRow
 			Dim OWNDet As DataRow
-			Dim LdgrDat As DataSet
-			Dim LdgrDat1 As DataSet
-			Dim LdgrDat2 As DataSet
-			Dim LdgrDat3 As DataSet
-			Dim dsGenDet As DataSet
+			Dim dsDrOprID As DataSet
+			Dim dsCrOprID As DataSet
+			Dim dsCrOprnID As DataSet
+			Dim dsDrOprnID As DataSet
+			Dim dsBusnsOprtnDet As DataSet
 			Dim i As Integer
 			Dim j As Integer = 0
 			Dim strBRSID As String
@@ -909,29 +909,29 @@ Public Class OM_ServiceTaxTxn
 			Dim strGlHeadID As String
 			Dim strOprID As String
 			Dim strType As String
-			Dim strOperations As String
+			Dim strLdgrXML As String
 			Dim StrXml As String
-			Dim strOurCurValue As Integer
+			Dim intInsGrpSlNo As Integer
 			Dim strPrdType, strOptnType, strTranType, strMnlId As String
 
-			LdgrDat = New DataSet
-			LdgrDat1 = New DataSet
-			LdgrDat2 = New DataSet
-			LdgrDat3 = New DataSet
-			dsGenDet = New DataSet
-			strOurCurValue = intFinVal
+			dsDrOprID = New DataSet
+			dsCrOprID = New DataSet
+			dsCrOprnID = New DataSet
+			dsDrOprnID = New DataSet
+			dsBusnsOprtnDet = New DataSet
+			intInsGrpSlNo = intFinVal
 
 			dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
 			For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
 				OWNHDR = dsOwnHdr.Tables("HeaderLdgr").NewRow
 				dsOwnHdr.Tables("HeaderLdgr").Rows.Add(OWNHDR)
-				LdgrDat1 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-				LdgrDat = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+				dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+				dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
 
-				LdgrDat2 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-				LdgrDat3 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-				strPrdType = LdgrDat1.Tables(1).Rows(0).Item("PrdType")
+				dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+				dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+				strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 				With dsOwnHdr.Tables(0).Rows(j)
 					.Item("BrID") = dsTranDet.Tables(0).Rows(i).Item("BrID")
 					.Item("PrdID") = dsTranDet.Tables(0).Rows(i).Item("PrdID")
@@ -944,14 +944,14 @@ Public Class OM_ServiceTaxTxn
 					If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
 						.Item("OprType") = "MISCTRANCR"
 						If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-							.Item("OprID") = LdgrDat1.Tables(0).Rows(0).Item("OprtnId")
+							.Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
 						Else
 							.Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
 						End If
 					Else
 						.Item("OprType") = "MISCTRANDR"
 						If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-							.Item("OprID") = LdgrDat.Tables(0).Rows(0).Item("OprtnId")
+							.Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
 						Else
 							.Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
 						End If
@@ -1007,7 +1007,7 @@ Public Class OM_ServiceTaxTxn
 
 				End With
 				dsOwnHdr.DataSetName = "NewDataSet"
-				strOperations += "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+				strLdgrXML += "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
 				OWNDet = dsOwnDet.Tables("DetailLdgr").NewRow
 				dsOwnDet.Tables("DetailLdgr").Rows.Add(OWNDet)
@@ -1017,16 +1017,16 @@ Public Class OM_ServiceTaxTxn
 				strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
 				strOprID = dsOwnHdr.Tables(0).Rows(j).Item("OprID")
 
-				dsGenDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadID, IIf(strType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+				dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadID, IIf(strType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 				With dsOwnDet.Tables(0).Rows(j)
 					.Item("TxnIDSubSlNo") = 1
-					.Item("OptnType") = dsGenDet.Tables(0).Rows(0).Item("OptnType")
+					.Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
 					.Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-					.Item("OptnName") = dsGenDet.Tables(0).Rows(0).Item("OptnName")
+					.Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
 
 					.Item("OptnID") = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-					.Item("SetlmntID") = dsGenDet.Tables(1).Rows(0).Item("SetlmntId")
-					.Item("SetlmntOptnName") = dsGenDet.Tables(1).Rows(0).Item("SetlmntName")
+					.Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+					.Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
 					.Item("Amount") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i).Item("DrAmt"), dsTranDet.Tables(0).Rows(i).Item("CrAmt"))
 					.Item("TxnID") = dsMiscDet.Tables(0).Rows(i).Item("TxnID")
 					.Item("FASTxnID") = strIGrp
@@ -1051,16 +1051,16 @@ Public Class OM_ServiceTaxTxn
 							.Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
 						Else
 							If strType = "Credit" Then
-								.Item("ContraOprtnID") = LdgrDat3.Tables(0).Rows(0).Item("OprtnId")
+								.Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
 							Else
-								.Item("ContraOprtnID") = LdgrDat2.Tables(0).Rows(0).Item("OprtnId")
+								.Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
 							End If
 						End If
 					Else
 						If strType = "Credit" Then
-							.Item("ContraOprtnID") = LdgrDat3.Tables(0).Rows(0).Item("OprtnId")
+							.Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
 						Else
-							.Item("ContraOprtnID") = LdgrDat2.Tables(0).Rows(0).Item("OprtnId")
+							.Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
 						End If
 					End If
 					.Item("TxnBrID") = ""
@@ -1076,8 +1076,8 @@ Public Class OM_ServiceTaxTxn
 					.Item("HdrUnqID") = i + 1
 
 					If dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo") = " " Then
-						.Item("InsGrpSlNo") = strOurCurValue + 1
-						strOurCurValue = strOurCurValue + 1
+						.Item("InsGrpSlNo") = intInsGrpSlNo + 1
+						intInsGrpSlNo = intInsGrpSlNo + 1
 					Else
 						.Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
 					End If
@@ -1087,13 +1087,13 @@ Public Class OM_ServiceTaxTxn
 					.Item("TxnType") = IIf(strType = "Debit", "D", "C")
 				End With
 				dsOwnDet.DataSetName = "NewDataSet"
-				strOperations += clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-				strOperations += "</NewDataSet></Ledger>"
+				strLdgrXML += clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+				strLdgrXML += "</NewDataSet></Ledger>"
 
 				dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
 				dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
 			Next
-			StrXml = strOperations
+			StrXml = strLdgrXML
 			Return StrXml
 		Catch exp As Exception
 			Throw
@@ -1104,11 +1104,11 @@ Public Class OM_ServiceTaxTxn
 		Try
 			Dim OWNHDR As DataRow
 			Dim OWNDet As DataRow
-			Dim LdgrDat As DataSet
-			Dim LdgrDat1 As DataSet
-			Dim LdgrDat2 As DataSet
-			Dim LdgrDat3 As DataSet
-			Dim dsGenDet As DataSet
+			Dim dsDrOprID As DataSet
+			Dim dsCrOprID As DataSet
+			Dim dsCrOprnID As DataSet
+			Dim dsDrOprnID As DataSet
+			Dim dsBusnsOprtnDet As DataSet
 			Dim i As Integer
 			Dim j As Integer = 0
 			Dim strBRSID As String
@@ -1118,24 +1118,24 @@ Public Class OM_ServiceTaxTxn
 			Dim strGlHeadID As String
 			Dim strOprID As String
 			Dim strType As String
-			Dim strOperations As String
+			Dim strLdgrDelXML As String
 			Dim StrXml As String
 			Dim strOurCurValue As Integer
 			Dim strPrdType, strOptnType, strTranType, strMnlId As String
-			LdgrDat = New DataSet
-			LdgrDat1 = New DataSet
-			LdgrDat2 = New DataSet
-			LdgrDat3 = New DataSet
-			dsGenDet = New DataSet
+			dsDrOprID = New DataSet
+			dsCrOprID = New DataSet
+			dsCrOprnID = New DataSet
+			dsDrOprnID = New DataSet
+			dsBusnsOprtnDet = New DataSet
 
 			For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
 				OWNHDR = dsOwnHdr.Tables("HeaderLdgr").NewRow
 				dsOwnHdr.Tables("HeaderLdgr").Rows.Add(OWNHDR)
-				LdgrDat1 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-				LdgrDat = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-				LdgrDat2 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-				LdgrDat3 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-				strPrdType = LdgrDat1.Tables(1).Rows(0).Item("PrdType")
+				dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+				dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+				dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+				dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+				strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 				With dsOwnHdr.Tables(0).Rows(j)
 					.Item("BrID") = dsTranDet.Tables(0).Rows(i).Item("BrID")
 					.Item("PrdID") = dsTranDet.Tables(0).Rows(i).Item("PrdID")
@@ -1148,14 +1148,14 @@ Public Class OM_ServiceTaxTxn
 					If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
 						.Item("OprType") = "MISCTRANCR"
 						If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-							.Item("OprID") = LdgrDat1.Tables(0).Rows(0).Item("OprtnId")
+							.Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
 						Else
 							.Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
 						End If
 					Else
 						.Item("OprType") = "MISCTRANDR"
 						If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-							.Item("OprID") = LdgrDat.Tables(0).Rows(0).Item("OprtnId")
+							.Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
 						Else
 							.Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
 						End If
@@ -1177,7 +1177,7 @@ Public Class OM_ServiceTaxTxn
 
 				End With
 				dsOwnHdr.DataSetName = "NewDataSet"
-				strOperations += "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+				strLdgrDelXML += "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
 				OWNDet = dsOwnDet.Tables("DetailLdgr").NewRow
 				dsOwnDet.Tables("DetailLdgr").Rows.Add(OWNDet)
@@ -1187,15 +1187,15 @@ Public Class OM_ServiceTaxTxn
 				strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
 				strOprID = dsOwnHdr.Tables(0).Rows(j).Item("OprID")
 
-				dsGenDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadID, IIf(strType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+				dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadID, IIf(strType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 				With dsOwnDet.Tables(0).Rows(j)
 					.Item("TxnIDSubSlNo") = 1
-					.Item("OptnType") = dsGenDet.Tables(0).Rows(0).Item("OptnType")
+					.Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
 					.Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-					.Item("OptnName") = dsGenDet.Tables(0).Rows(0).Item("OptnName")
-					.Item("OptnID") = dsGenDet.Tables(0).Rows(0).Item("OptnId")
-					.Item("SetlmntID") = dsGenDet.Tables(1).Rows(0).Item("SetlmntId")
-					.Item("SetlmntOptnName") = dsGenDet.Tables(1).Rows(0).Item("SetlmntName")
+					.Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
+					.Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
+					.Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+					.Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
 					.Item("Amount") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i).Item("DrAmt"), dsTranDet.Tables(0).Rows(i).Item("CrAmt"))
 					.Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
 					.Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1206,16 +1206,16 @@ Public Class OM_ServiceTaxTxn
 							.Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
 						Else
 							If strType = "Credit" Then
-								.Item("ContraOprtnID") = LdgrDat3.Tables(0).Rows(0).Item("OprtnId")
+								.Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
 							Else
-								.Item("ContraOprtnID") = LdgrDat2.Tables(0).Rows(0).Item("OprtnId")
+								.Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
 							End If
 						End If
 					Else
 						If strType = "Credit" Then
-							.Item("ContraOprtnID") = LdgrDat3.Tables(0).Rows(0).Item("OprtnId")
+							.Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
 						Else
-							.Item("ContraOprtnID") = LdgrDat2.Tables(0).Rows(0).Item("OprtnId")
+							.Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
 						End If
 					End If
 					.Item("TxnBrID") = ""
@@ -1245,13 +1245,13 @@ Public Class OM_ServiceTaxTxn
 					.Item("Ldgr") = strPrdType
 				End With
 				dsOwnDet.DataSetName = "NewDataSet"
-				strOperations += clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-				strOperations += "</NewDataSet></Ledger>"
+				strLdgrDelXML += clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+				strLdgrDelXML += "</NewDataSet></Ledger>"
 
 				dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
 				dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
 			Next
-			StrXml = strOperations
+			StrXml = strLdgrDelXML
 			Return StrXml
 		Catch exp As Exception
 			Throw
@@ -1560,16 +1560,16 @@ Public Class OM_ServiceTaxTxn
 
 	Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
 		Dim LdgrDat As New DataSet
-		Dim dsTranMst As New DataSet
+		Dim dsRptParams As New DataSet
 		Dim dsGenDet As New DataSet
 		Dim LdgrDat3 As DataSet
 		Dim dsview As DataSet
 		Dim dsTranMst1 As DataSet
-		Dim strOperations As String
+		Dim strReportURL As String
 		Dim arrstrNew(3) As String
 		Dim arrstrTranInst(2) As String
 		Dim dsOld As New DataSet
-		Dim StrVNo As String = ""
+		Dim strReceiptNo As String = ""
 		Dim arrstrViewStr(2) As String
 		Dim StrArrPrint(2) As String
 		Dim strRepParamArr() As String
@@ -1631,16 +1631,16 @@ Public Class OM_ServiceTaxTxn
 				arrstrNew(0) = "-1"
 				arrstrNew = objReports.FnGetParamByOrder(strUnqID, strRptId)
 				If arrstrNew(0) = "-1" Then
-					dsTranMst = objTTDepr.FnXMLToDS(arrstrNew(1), "")
-					ReDim strRepParamArr(dsTranMst.Tables(0).Rows.Count - 1)
-					ReDim strRepFldArr(dsTranMst.Tables(0).Rows.Count - 1)
-					ReDim strRepTblArr(dsTranMst.Tables(0).Rows.Count - 1)
+					dsRptParams = objTTDepr.FnXMLToDS(arrstrNew(1), "")
+					ReDim strRepParamArr(dsRptParams.Tables(0).Rows.Count - 1)
+					ReDim strRepFldArr(dsRptParams.Tables(0).Rows.Count - 1)
+					ReDim strRepTblArr(dsRptParams.Tables(0).Rows.Count - 1)
 					Dim i As Integer
-					For i = 0 To dsTranMst.Tables(0).Rows.Count - 1
-						strRepParamArr(i) = dsTranMst.Tables(0).Rows(i).Item("ParameterName")
-						strRepTblArr(i) = dsTranMst.Tables(0).Rows(i).Item("ParamTblName")
-						strRepFldArr(i) = dsTranMst.Tables(0).Rows(i).Item("ParameterField")
-						StrInput = dsTranMst.Tables(0).Rows(i).Item("ParamSection")
+					For i = 0 To dsRptParams.Tables(0).Rows.Count - 1
+						strRepParamArr(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterName")
+						strRepTblArr(i) = dsRptParams.Tables(0).Rows(i).Item("ParamTblName")
+						strRepFldArr(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterField")
+						StrInput = dsRptParams.Tables(0).Rows(i).Item("ParamSection")
 
 						If StrInput = "D" Then
 							strRepParamArr(i) = strRepParamArr(i) & "=" & FnGetFldValues(dstblcont, strRepTblArr(i), strRepFldArr(i))
@@ -1649,16 +1649,16 @@ Public Class OM_ServiceTaxTxn
 						ElseIf StrInput = "X" Then
 							strRepParamArr(i) = strRepParamArr(i) & "=" & strimg
 						ElseIf StrInput = "V" Then
-							strRepParamArr(i) = strRepParamArr(i) + "=" + dsTranMst.Tables(0).Rows(i).Item("ParamValue")
+							strRepParamArr(i) = strRepParamArr(i) + "=" + dsRptParams.Tables(0).Rows(i).Item("ParamValue")
 						End If
 					Next i
 
 					objTxn.FuncCloseConnection(strUnqID)
-					strOperations = objViewReport.ViewReport(strUnqID, strRptId, strUsrID, strRepParamArr, Nothing, Nothing)
+					strReportURL = objViewReport.ViewReport(strUnqID, strRptId, strUsrID, strRepParamArr, Nothing, Nothing)
 					arrstrNew(0) = "-1"
-					dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strOperations
-					StrVNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
-					StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & StrVNo & "", "")
+					dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strReportURL
+					strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+					StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo & "", "")
 					arrstrNew(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 				Else
 					arrstrNew(0) = "0"
@@ -1697,10 +1697,10 @@ Public Class OM_ServiceTaxTxn
 			Dim strArrVIEW(2) As String
 			Dim strArrRetStatus(2) As String
 
-			Dim strTxnId, strMiscSys, strBusnsDt, strDispFld As String
+			Dim strFASTxnID, strIBTNo, strBusnDt, strDispFld As String
 			Dim dsTemp As New DataSet
 
-			Dim objDALBnkSweep As DAL_ServiceTaxTxn = objDAL
+			Dim objScrDAL As DAL_ServiceTaxTxn = objDAL
 
 			objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 			strTxnFlg = "Y"
@@ -1708,11 +1708,11 @@ Public Class OM_ServiceTaxTxn
 			If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")) = "" Then
 				dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") = "0"
 			End If
-			strMiscSys = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-			strTxnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-			strBusnsDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+			strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
+			strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+			strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
-			strArrVIEW = objDALBnkSweep.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnId, strDispFld, strBusnsDt, "0")
+			strArrVIEW = objScrDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strDispFld, strBusnDt, "0")
 			If strArrVIEW(0) = "-1" Then
 				If strOPRTN = "V" Then
 					dsTemp = objTTDepr.FnXMLToDS(strArrVIEW(1), "")
@@ -1720,12 +1720,12 @@ Public Class OM_ServiceTaxTxn
 					dsTemp.Tables(0).Columns.Remove("FASTxnID")
 					dsTemp.Tables(0).Columns.Remove("BusnDt")
 					dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTemp)
-					strScrMVal = strMiscSys & "|" & strTxnId & "|" & strBusnsDt
+					strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
 					Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
 					strArrVIEW(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 				ElseIf strOPRTN = "M" And strArrVIEW(0) = "-1" Then
 
-					strScrMVal = strMiscSys & "|" & strTxnId & "|" & strBusnsDt
+					strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
 					strArrVIEW = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
 					If strArrVIEW(0) = "-1" Then
@@ -1739,7 +1739,7 @@ Public Class OM_ServiceTaxTxn
 				End If
 			ElseIf strOPRTN = "M" And strArrVIEW(0) = "0" Then
 
-				strScrMVal = strMiscSys & "|" & strTxnId & "|" & strBusnsDt
+				strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
 				strArrVIEW = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 				If strArrVIEW(0) = "-1" Then
 					strArrVIEW = FnChkRtnDS(objTTDepr.FnXMLToDS(strArrVIEW(1), ""), XMLstr)
