@@ -530,26 +530,26 @@ Public Class OM_ServiceTaxTxnCPV
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Try
             strTxnFlg = "N"
-            Dim dsTranHdr As DataSet
+            Dim dsTranMst As DataSet
             Dim dsTranDet As DataSet
             Dim strInputs() As String
-            Dim strMiscHdr As String
+            Dim strLdgrXML As String
             Dim strMiscDet As String
-            Dim strFASDetXML As String
             Dim strFASHdr As String
-            Dim strHdr As String
+            Dim strFASDet As String
+            Dim strMiscHdr As String
             Dim strChkDtls() As String
-            Dim strMiscDels As String
+            Dim strDelXML As String
             Dim strMiscresults() As String
-            Dim strFASDels As String
+            Dim strLdgrDelXML As String
             Dim strUserMsgID As String
-            dsTranHdr = New DataSet
+            dsTranMst = New DataSet
             dsTranDet = New DataSet
             ReDim strInputs(2)
             ReDim strMiscresults(2)
             ReDim strChkDtls(2)
-            strFASDetXML = ""
             strFASHdr = ""
+            strFASDet = ""
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             strTxnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
@@ -560,14 +560,14 @@ Public Class OM_ServiceTaxTxnCPV
 
             ' The builders read the header through Tables(0). This relies on these four being the
             ' only other tables in the request.
-            dsTranHdr = dsOM.Copy
+            dsTranMst = dsOM.Copy
             ' The grid rows arrive as XML inside TBLCONTROL.TranDet_GrdXml and become dsTranDet,
             ' with one row per ledger line.
             dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
-            dsTranHdr.Tables.Remove("INT_tMiscTxnDet")
-            dsTranHdr.Tables.Remove("TBLCONTROLDEF")
-            dsTranHdr.Tables.Remove("TBLCONTROL")
-            dsTranHdr.Tables.Remove("TBLOMTASK")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
 
                 ' When FnChkApprv returns "0", the voucher is stamped approved by "Auto" and its
@@ -575,50 +575,50 @@ Public Class OM_ServiceTaxTxnCPV
                 ' as unauthorised after posting.
                 strChkDtls = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If strChkDtls(0) = "0" Then
-                    FnAssignToDS(dsTranHdr, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsTranHdr, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsTranHdr, "APPROVE", "Y")
-                    FnAssignToDS(dsTranHdr, "REJECT", "N")
-                    FnAssignToDS(dsTranHdr, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
 
 
                     ' Each FAS dataset is reset right before its builder runs. The builders fill
                     ' rows from index 0.
                     FnInitDSForFAS()
-                    strFASDetXML = FnBuildFASRecs(dsTranHdr, dsTranDet)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    strFASHdr = FnBuildFASDet(dsTranHdr, dsTranDet)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
                     ' FnAssignToDS skips empty values. These "" assignments only make sure the
                     ' columns exist and do not clear values already in the header.
-                    FnAssignToDS(dsTranHdr, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsTranHdr, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsTranHdr, "APPROVE", "N")
-                    FnAssignToDS(dsTranHdr, "REJECT", "N")
-                    FnAssignToDS(dsTranHdr, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
                 End If
-                FnAssignToDS(dsTranHdr, "CRTDBY", strUsrID)
-                FnAssignToDS(dsTranHdr, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
             ElseIf strOPRTN = "MC" Then
-                FnAssignToDS(dsTranHdr, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsTranHdr, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsTranHdr, "APPROVE", "N")
-                FnAssignToDS(dsTranHdr, "REJECT", "N")
-                FnAssignToDS(dsTranHdr, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
             ElseIf strOPRTN = "A" Then
-                FnAssignToDS(dsTranHdr, "APPROVE", "Y")
-                FnAssignToDS(dsTranHdr, "REJECT", "N")
-                FnAssignToDS(dsTranHdr, "SENDTOEDIT", "N")
-                FnAssignToDS(dsTranHdr, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsTranHdr, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 ' Approval builds the FAS postings the same way as an auto-approved new voucher
                 ' does.
                 FnInitDSForFAS()
-                strFASDetXML = FnBuildFASRecs(dsTranHdr, dsTranDet)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strFASHdr = FnBuildFASDet(dsTranHdr, dsTranDet)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
             ' All four voucher and ledger datasets are recreated here. FnBuildHdrDS adds a BRDID
             ' column to dsOwnDet, and adding it to a table that already has it throws.
@@ -626,16 +626,16 @@ Public Class OM_ServiceTaxTxnCPV
 
             ' Order matters here. FnBuildMiscTxnHdrDS sets strIGrp. FnBuildMiscTxnDetDS then
             ' assigns the TxnIDs and intFinVal. FnBuildHdrDS reads all three of them.
-            strHdr = FnBuildMiscTxnHdrDS(dsTranHdr, dsTranDet)
-            strMiscDet = FnBuildMiscTxnDetDS(dsTranHdr, dsTranDet)
-            strMiscHdr = FnBuildHdrDS(dsTranHdr, dsTranDet)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
 
                 ' The new group id was already drawn from the sequence in FnBuildMiscTxnHdrDS,
                 ' before this transaction begins.
                 objTxn.FuncBeginTransaction(strUnqID, 4096)
                 strTxnFlg = "Y"
-                strInputs = objDAL.FnInsertMiscTran(strUnqID, strHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strInputs = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If strInputs(0) = "-1" Then
                     ' After the insert, the queue key and FASTxnID carry the new group id, so the
@@ -649,7 +649,7 @@ Public Class OM_ServiceTaxTxnCPV
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    strInputs = objILP.FnInsertInstLdgrEntry(strUnqID, strMiscHdr, "", strFASDetXML, strFASHdr, "MT", _
+                    strInputs = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", _
                                                              strLang, StrErrMsg, AllowOverride, "", Nothing)
                     ' A confirmed draft is deleted only after ledger posting has succeeded. If the
                     ' draft delete fails, strInputs(0) is "0" and the whole save rolls back with
@@ -672,26 +672,26 @@ Public Class OM_ServiceTaxTxnCPV
                 ' turns each one into ledger rows marked "WH", which are posted along with the new
                 ' rows.
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
-                    strMiscDels = ""
-                    strFASDels = ""
+                    strDelXML = ""
+                    strLdgrDelXML = ""
                 Else
 
-                    strMiscDels = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
 
                     ' This runs after FnBuildHdrDS, which leaves dsOwnHdr and dsOwnDet empty, so
                     ' this builder also starts at row 0.
-                    strFASDels = FnBuildDelXMl(dsTranHdr, objTTDepr.FnXMLToDS(strMiscDels, ""))
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML, ""))
 
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, 4096)
                 strTxnFlg = "Y"
-                strInputs = objDAL.FnModifyMiscTran(strUnqID, strHdr, strMiscDet, strMiscDels, strMnuID, strOPRTN, strLang, Xmlstr)
+                strInputs = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strInputs(0) = "-1" Then
                     StrErrMsg = strInputs(1)
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strInputs = objILP.FnInsertInstLdgrEntry(strUnqID, strMiscHdr, strFASDels, strFASDetXML, strFASHdr, "MT", _
+                    strInputs = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", _
                                                              strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strInputs(0) <> "-1" Then
                         StrErrMsg = strInputs(1)
@@ -709,12 +709,12 @@ Public Class OM_ServiceTaxTxnCPV
                 ' slots and the check at the end rolls back.
                 strMiscresults = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If strMiscresults(0) = "-1" Then
-                    strInputs = objDAL.FnRejectMiscTran(strUnqID, strHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    strInputs = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = strInputs(1)
                 End If
             ElseIf strOPRTN = "A" Then
                 strMsgs = ""
-                strMiscDels = ""
+                strDelXML = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, 4096)
                     strTxnFlg = "Y"
@@ -723,11 +723,11 @@ Public Class OM_ServiceTaxTxnCPV
                     ' P007, V040 and P008 and roll back, since strInputs(0) is then not "-1".
                     strInputs = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                     If strInputs(0) = "1" Then
-                        strInputs = objDAL.FnApproveMiscTran(strUnqID, strHdr, strMiscDet, strMiscDels, strMnuID, strOPRTN, strLang, Xmlstr)
+                        strInputs = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                         If strInputs(0) = "-1" Then
                             StrErrMsg = strInputs(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strInputs = objILP.FnInsertInstLdgrEntry(strUnqID, strMiscHdr, "", strFASDetXML, strFASHdr, "MT", _
+                            strInputs = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", _
                                                                  strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                         End If
@@ -904,15 +904,15 @@ Public Class OM_ServiceTaxTxnCPV
         Dim drDetRow As DataRow
         Dim strFieldName As String
         Dim dsOprID As DataSet
-        Dim dsAcctOprnID As DataSet
+        Dim dsBusnsOprtnDet As DataSet
         Dim dsTxnID As DataSet
         Dim strPrdType As String
         Dim strOprID As String
         Dim strGLHeadID As String
         Dim strPrdID As String
         Dim strTxnTyp As String
-        Dim drDetRows As Int32
-        Dim dsDelXML As DataSet
+        Dim intRow As Int32
+        Dim dsDelRows As DataSet
         Dim inCnt As Integer
         Dim intSLNO As Int32
         Dim strAcctOprnID As String
@@ -920,7 +920,7 @@ Public Class OM_ServiceTaxTxnCPV
         Try
             dsTxnID = New DataSet
             dsOprID = New DataSet
-            dsDelXML = New DataSet
+            dsDelRows = New DataSet
             intSLNO = 0
             ' New serial numbers go above the highest one in use, including rows deleted in this
             ' edit, so a deleted row's number is never handed out again. Example: kept rows 1 and
@@ -935,31 +935,31 @@ Public Class OM_ServiceTaxTxnCPV
             Next
             inCnt = 0
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
-                dsDelXML = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
-                For inCnt = 0 To dsDelXML.Tables(0).Rows.Count - 1
-                    If CType(dsDelXML.Tables(0).Rows(inCnt).Item("TxnInsGrpSlNo"), Integer) > intSLNO Then
-                        intSLNO = CType(dsDelXML.Tables(0).Rows(inCnt).Item("TxnInsGrpSlNo"), Integer)
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>", "")
+                For inCnt = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If CType(dsDelRows.Tables(0).Rows(inCnt).Item("TxnInsGrpSlNo"), Integer) > intSLNO Then
+                        intSLNO = CType(dsDelRows.Tables(0).Rows(inCnt).Item("TxnInsGrpSlNo"), Integer)
                     End If
                 Next
             End If
             ' intFinVal keeps the highest serial number found before any new row was numbered (3
             ' in the example above). FnBuildHdrDS starts its own counter from it.
             intFinVal = intSLNO
-            For drDetRows = 0 To dsTranDet.Tables(0).Rows.Count - 1
+            For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drDetRow = dsMiscDet.Tables("MiscTxnDet").NewRow
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(drDetRow)
-                strPrdID = dsTranDet.Tables(0).Rows(drDetRows).Item("PrdID")
-                strGLHeadID = dsTranDet.Tables(0).Rows(drDetRows).Item("GLHeadID")
-                strTxnTyp = dsTranDet.Tables(0).Rows(drDetRows).Item("TxnType")
-                strOptnTypeID = dsTranDet.Tables(0).Rows(drDetRows).Item("OptnTypeID")
+                strPrdID = dsTranDet.Tables(0).Rows(intRow).Item("PrdID")
+                strGLHeadID = dsTranDet.Tables(0).Rows(intRow).Item("GLHeadID")
+                strTxnTyp = dsTranDet.Tables(0).Rows(intRow).Item("TxnType")
+                strOptnTypeID = dsTranDet.Tables(0).Rows(intRow).Item("OptnTypeID")
                 ' For the first row, a BOID from the grid is used as the operation id. The credit
                 ' lookup still runs, because its second table supplies PrdType. Later rows always
                 ' take their id from the debit or credit lookup.
-                If drDetRows = 0 Then
-                    If Not Trim(dsTranDet.Tables(0).Rows(drDetRows).Item("BOID")) = "" Then
-                        strOprID = dsTranDet.Tables(0).Rows(drDetRows).Item("BOID")
+                If intRow = 0 Then
+                    If Not Trim(dsTranDet.Tables(0).Rows(intRow).Item("BOID")) = "" Then
+                        strOprID = dsTranDet.Tables(0).Rows(intRow).Item("BOID")
                         dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                    ElseIf dsTranDet.Tables(0).Rows(drDetRows).Item("TxnType") = "Credit" Then
+                    ElseIf dsTranDet.Tables(0).Rows(intRow).Item("TxnType") = "Credit" Then
                         dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                         strOprID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
 
@@ -969,7 +969,7 @@ Public Class OM_ServiceTaxTxnCPV
                         strOprID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 Else
-                    If dsTranDet.Tables(0).Rows(drDetRows).Item("TxnType") = "Credit" Then
+                    If dsTranDet.Tables(0).Rows(intRow).Item("TxnType") = "Credit" Then
                         dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                         strOprID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
 
@@ -983,49 +983,49 @@ Public Class OM_ServiceTaxTxnCPV
                 ' sequence below.
                 strPrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
 
-                dsAcctOprnID = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
-                With dsMiscDet.Tables(0).Rows(drDetRows)
-                    If Trim(dsTranDet.Tables(0).Rows(drDetRows).Item("TxnInsGrpSlNo")) = "" Then
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                With dsMiscDet.Tables(0).Rows(intRow)
+                    If Trim(dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")) = "" Then
                         .Item("TxnInsGrpSlNo") = intSLNO + 1
-                        dsTranDet.Tables(0).Rows(drDetRows).Item("TxnInsGrpSlNo") = intSLNO + 1
+                        dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo") = intSLNO + 1
                         intSLNO = intSLNO + 1
                     Else
-                        .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(drDetRows).Item("TxnInsGrpSlNo")
+                        .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")
                     End If
 
 
                     ' A row without TxnIDHdr gets a new number from the sequence named PrdType
                     ' followed by "TXN" for the branch, e.g. "BRSTXN" for type BRS.
-                    If Trim(dsTranDet.Tables(0).Rows(drDetRows).Item("TxnIDHdr")) = "" Then
+                    If Trim(dsTranDet.Tables(0).Rows(intRow).Item("TxnIDHdr")) = "" Then
 
-                        dsTranDet.Tables(0).Rows(drDetRows).Item("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
-                        .Item("TxnID") = dsTranDet.Tables(0).Rows(drDetRows).Item("TxnIDHdr")
+                        dsTranDet.Tables(0).Rows(intRow).Item("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
+                        .Item("TxnID") = dsTranDet.Tables(0).Rows(intRow).Item("TxnIDHdr")
 
                     Else
-                        .Item("TxnID") = dsTranDet.Tables(0).Rows(drDetRows).Item("TxnIDHdr")
+                        .Item("TxnID") = dsTranDet.Tables(0).Rows(intRow).Item("TxnIDHdr")
                     End If
-                    .Item("BrId") = dsTranDet.Tables(0).Rows(drDetRows).Item("BrID")
-                    .Item("PrdId") = dsTranDet.Tables(0).Rows(drDetRows).Item("PrdID")
-                    .Item("AcctId") = dsTranDet.Tables(0).Rows(drDetRows).Item("AcctID")
-                    .Item("GlHeadId") = dsTranDet.Tables(0).Rows(drDetRows).Item("GlHeadID")
-                    If dsTranDet.Tables(0).Rows(drDetRows).Item("TxnType") = "Credit" Then
+                    .Item("BrId") = dsTranDet.Tables(0).Rows(intRow).Item("BrID")
+                    .Item("PrdId") = dsTranDet.Tables(0).Rows(intRow).Item("PrdID")
+                    .Item("AcctId") = dsTranDet.Tables(0).Rows(intRow).Item("AcctID")
+                    .Item("GlHeadId") = dsTranDet.Tables(0).Rows(intRow).Item("GlHeadID")
+                    If dsTranDet.Tables(0).Rows(intRow).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprID
-                    .Item("OptnType") = dsAcctOprnID.Tables(0).Rows(0).Item("OptnType")
-                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(drDetRows).Item("OptnTypeID")
-                    .Item("OptnID") = dsAcctOprnID.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intRow).Item("OptnTypeID")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
                     ' Any TxnType other than "Debit" is stored as a credit, with its amount taken
                     ' from CrAmt.
-                    .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(drDetRows).Item("TxnType") = "Debit", "D", "C")
-                    .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(drDetRows).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(drDetRows).Item("DrAmt"), dsTranDet.Tables(0).Rows(drDetRows).Item("CrAmt"))
-                    .Item("TxnCyID") = dsTranDet.Tables(0).Rows(drDetRows).Item("TxnCyID")
-                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(drDetRows).Item("ValueDt")
+                    .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intRow).Item("TxnType") = "Debit", "D", "C")
+                    .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(intRow).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intRow).Item("DrAmt"), dsTranDet.Tables(0).Rows(intRow).Item("CrAmt"))
+                    .Item("TxnCyID") = dsTranDet.Tables(0).Rows(intRow).Item("TxnCyID")
+                    .Item("ValueDt") = dsTranDet.Tables(0).Rows(intRow).Item("ValueDt")
                     .Item("AvailDt") = ""
                     .Item("ProcessingDt") = ""
-                    .Item("Narration") = dsTranDet.Tables(0).Rows(drDetRows).Item("Narration")
+                    .Item("Narration") = dsTranDet.Tables(0).Rows(intRow).Item("Narration")
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
                     ' New vouchers mark every detail row "NI". Other operations keep the grid's
@@ -1033,10 +1033,10 @@ Public Class OM_ServiceTaxTxnCPV
                     If strOPRTN = "NC" Then
                         .Item("GrdRecStatus") = "NI"
                     Else
-                        .Item("GrdRecStatus") = dsTranDet.Tables(0).Rows(drDetRows).Item("GrdRecStatus")
+                        .Item("GrdRecStatus") = dsTranDet.Tables(0).Rows(intRow).Item("GrdRecStatus")
                     End If
                 End With
-            Next drDetRows
+            Next intRow
             dsMiscDet.DataSetName = "NewDataSet"
             dsMiscDet.Tables(0).TableName = "MiscTxndet"
             strMiscDet = objTTDepr.FnXMLInAttrFrmt(dsMiscDet)
@@ -1054,14 +1054,14 @@ Public Class OM_ServiceTaxTxnCPV
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim drHdrRow As DataRow
         Dim drDetlRow As DataRow
-        Dim dsOprID As DataSet
-        Dim dsFILTEROprID As DataSet
-        Dim dsAcctOprnID As DataSet
+        Dim dsCrOprID As DataSet
+        Dim dsDrOprID As DataSet
+        Dim dsBusnsOprtnDet As DataSet
         Dim dsCrOprnID As DataSet
         Dim dsDrOprnID As DataSet
         Dim strPrdType As String
         Dim intCtr As Int32
-        Dim drDetRows As Int32
+        Dim intInsGrpSlNo As Int32
         Dim intTranDetCnt As Int32
         Dim strFldNm As String
         Dim strOprID As String
@@ -1069,26 +1069,26 @@ Public Class OM_ServiceTaxTxnCPV
         Dim strPrdID As String
         Dim strTxnTyp As String
         Dim inCtr As Integer
-        Dim strHdr As String
+        Dim strLdgrXML As String
         Try
             inCtr = 0
             dsDrOprnID = New DataSet
-            dsOprID = New DataSet
+            dsCrOprID = New DataSet
             dsCrOprnID = New DataSet
-            dsFILTEROprID = New DataSet
-            dsAcctOprnID = New DataSet
-            drDetRows = intFinVal
+            dsDrOprID = New DataSet
+            dsBusnsOprtnDet = New DataSet
+            intInsGrpSlNo = intFinVal
             ' BRDID is added to the freshly reset dsOwnDet. A second call without FnInitOwnDetlDS
             ' would try to add it again.
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", Type.GetType("System.String"))
             For intTranDetCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drHdrRow = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drHdrRow)
-                dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID"))
-                dsFILTEROprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID"))
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID"))
                 dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
                 dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 ' inCtr stays 0. Each row is serialised and then removed at the end of the loop,
                 ' so both tables hold one row at a time.
                 With dsOwnHdr.Tables(0).Rows(inCtr)
@@ -1106,7 +1106,7 @@ Public Class OM_ServiceTaxTxnCPV
                     If dsTranDet.Tables(0).Rows(intTranDetCnt).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intTranDetCnt).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprID.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("BOID")
                         End If
@@ -1114,7 +1114,7 @@ Public Class OM_ServiceTaxTxnCPV
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intTranDetCnt).Item("BOID")) = "" Then
-                            .Item("OprID") = dsFILTEROprID.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("BOID")
                         End If
@@ -1177,8 +1177,8 @@ Public Class OM_ServiceTaxTxnCPV
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strHdr = strHdr & "<Ledger>" & "<NewDataSet>"
-                strHdr = strHdr & (clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet"))
+                strLdgrXML = strLdgrXML & "<Ledger>" & "<NewDataSet>"
+                strLdgrXML = strLdgrXML & (clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet"))
                 drDetlRow = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drDetlRow)
                 strPrdID = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID")
@@ -1187,19 +1187,19 @@ Public Class OM_ServiceTaxTxnCPV
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("OptnTypeID")
                 strOprID = dsOwnHdr.Tables(0).Rows(inCtr).Item("OprID")
 
-                dsAcctOprnID = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(inCtr)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsAcctOprnID.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("OptnTypeID")
-                    .Item("OptnName") = dsAcctOprnID.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
                     ' OptnID here is the row's GL head id. The voucher detail instead takes OptnId
                     ' from the operation lookup.
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("GLHeadID")
                     ' FnFetchBusnsOprtnDet returns the option in its first table and the
                     ' settlement option in its second.
-                    .Item("SetlmntID") = dsAcctOprnID.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsAcctOprnID.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intTranDetCnt).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intTranDetCnt).Item("DrAmt"), dsTranDet.Tables(0).Rows(intTranDetCnt).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(intTranDetCnt).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1256,8 +1256,8 @@ Public Class OM_ServiceTaxTxnCPV
 
                     .Item("HdrUnqID") = intTranDetCnt + 1
                     If dsTranDet.Tables(0).Rows(intTranDetCnt).Item("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = drDetRows + 1
-                        drDetRows = drDetRows + 1
+                        .Item("InsGrpSlNo") = intInsGrpSlNo + 1
+                        intInsGrpSlNo = intInsGrpSlNo + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("TxnInsGrpSlNo")
                     End If
@@ -1267,14 +1267,14 @@ Public Class OM_ServiceTaxTxnCPV
                     .Item("TxnType") = IIf(strTxnTyp = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strHdr = strHdr & (clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet"))
-                strHdr = strHdr & "</NewDataSet>" & "</Ledger>"
+                strLdgrXML = strLdgrXML & (clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet"))
+                strLdgrXML = strLdgrXML & "</NewDataSet>" & "</Ledger>"
                 ' Removing the serialised rows keeps index 0 free for the next grid row and leaves
                 ' both tables empty for FnBuildDelXMl.
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next intTranDetCnt
-            FnBuildHdrDS = strHdr
+            FnBuildHdrDS = strLdgrXML
             FnBuildHdrDS = FnBuildHdrDS
         Catch ex As Exception
             Throw
@@ -1288,9 +1288,9 @@ Public Class OM_ServiceTaxTxnCPV
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim drHdrRow As DataRow
         Dim drDetlRow As DataRow
-        Dim dsOprID As DataSet
-        Dim dsFILTEROprID As DataSet
-        Dim dsAcctOprnID As DataSet
+        Dim dsCrOprID As DataSet
+        Dim dsDrOprID As DataSet
+        Dim dsBusnsOprtnDet As DataSet
         Dim dsCrOprnID As DataSet
         Dim dsDrOprnID As DataSet
         Dim dsTxnID As DataSet
@@ -1304,23 +1304,23 @@ Public Class OM_ServiceTaxTxnCPV
         Dim strPrdID As String
         Dim strTxnTyp As String
         Dim inCtr As Integer
-        Dim strHdr As String
+        Dim strLdgrDelXML As String
         Try
             inCtr = 0
             dsTxnID = New DataSet
-            dsFILTEROprID = New DataSet
-            dsOprID = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
             dsCrOprnID = New DataSet
             dsDrOprnID = New DataSet
-            dsAcctOprnID = New DataSet
+            dsBusnsOprtnDet = New DataSet
             For intTranDetCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drHdrRow = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drHdrRow)
-                dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID"))
-                dsFILTEROprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID"))
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID"))
                 dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
                 dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(inCtr)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID")
@@ -1334,14 +1334,14 @@ Public Class OM_ServiceTaxTxnCPV
                     If dsTranDet.Tables(0).Rows(intTranDetCnt).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intTranDetCnt).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprID.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intTranDetCnt).Item("BOID")) = "" Then
-                            .Item("OprID") = dsFILTEROprID.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("BOID")
                         End If
@@ -1365,8 +1365,8 @@ Public Class OM_ServiceTaxTxnCPV
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strHdr = strHdr & "<Ledger>" & "<NewDataSet>"
-                strHdr = strHdr & (clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet"))
+                strLdgrDelXML = strLdgrDelXML & "<Ledger>" & "<NewDataSet>"
+                strLdgrDelXML = strLdgrDelXML & (clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet"))
                 drDetlRow = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drDetlRow)
                 strPrdID = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("PrdID")
@@ -1375,15 +1375,15 @@ Public Class OM_ServiceTaxTxnCPV
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("OptnTypeID")
                 strOprID = dsOwnHdr.Tables(0).Rows(inCtr).Item("OprID")
 
-                dsAcctOprnID = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(inCtr)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsAcctOprnID.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("OptnTypeID")
-                    .Item("OptnName") = dsAcctOprnID.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = dsAcctOprnID.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = dsAcctOprnID.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsAcctOprnID.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intTranDetCnt).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intTranDetCnt).Item("DrAmt"), dsTranDet.Tables(0).Rows(intTranDetCnt).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(intTranDetCnt).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1441,12 +1441,12 @@ Public Class OM_ServiceTaxTxnCPV
                     .Item("Ldgr") = strPrdType
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strHdr = strHdr & (clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet"))
-                strHdr = strHdr & "</NewDataSet>" & "</Ledger>"
+                strLdgrDelXML = strLdgrDelXML & (clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet"))
+                strLdgrDelXML = strLdgrDelXML & "</NewDataSet>" & "</Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next intTranDetCnt
-            FnBuildDelXMl = strHdr
+            FnBuildDelXMl = strLdgrDelXML
             FnBuildDelXMl = FnBuildDelXMl
         Catch ex As Exception
             Throw
@@ -1739,9 +1739,9 @@ Public Class OM_ServiceTaxTxnCPV
                 .Item("CrtdDt") = strLogDt
                 .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
             End With
-            Dim strFasHdrXML As String
-            strFasHdrXML = objTTDepr.FnXMLInAttrFrmt(dsFasDet)
-            Return strFasHdrXML
+            Dim strFASDet As String
+            strFASDet = objTTDepr.FnXMLInAttrFrmt(dsFasDet)
+            Return strFASDet
         Catch ex As Exception
             Throw
         End Try
