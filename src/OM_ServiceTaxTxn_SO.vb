@@ -201,20 +201,20 @@ Public Class OM_ServiceTaxTxn_SO
                     ' FnGetSTDET returns XML whose first table holds the service tax and TDS
                     ' figures copied into the header below.
                     StrReturn = objDAL.FnGetSTDET(strUnqID, strMnuID, BrID, PrdID, AcctId, GLHead, TxnAmount)
-                    Dim ds1 As DataSet
-                    ds1 = objTTDepr.FnXMLToDS(StrReturn(1), "")
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STApp") = ds1.Tables("Table").Rows(0)("STApp")
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STRegNo") = ds1.Tables("Table").Rows(0)("STRegNo")
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STPercent") = ds1.Tables("Table").Rows(0)("STPercent")
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STGrossAmt") = ds1.Tables("Table").Rows(0)("STGrossAmt") ' gross tx amt = TxnAmt + ST - TDS AMt
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STEligiblePercentage") = ds1.Tables("Table").Rows(0)("STEligiblePercentage")
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STAmt") = ds1.Tables("Table").Rows(0)("STAmt") 'ST AMT
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSApp") = ds1.Tables("Table").Rows(0)("TDSApp")
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSPANNo") = ds1.Tables("Table").Rows(0)("TDSPANNo")
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSPercent") = ds1.Tables("Table").Rows(0)("TDSPercent")
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSAmt") = ds1.Tables("Table").Rows(0)("TDSAmt")
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TLimit") = ds1.Tables("Table").Rows(0)("TLimit")
-                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TCumAmt") = ds1.Tables("Table").Rows(0)("TCumAmt")
+                    Dim dsSTDet As DataSet
+                    dsSTDet = objTTDepr.FnXMLToDS(StrReturn(1), "")
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STApp") = dsSTDet.Tables("Table").Rows(0)("STApp")
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STRegNo") = dsSTDet.Tables("Table").Rows(0)("STRegNo")
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STPercent") = dsSTDet.Tables("Table").Rows(0)("STPercent")
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STGrossAmt") = dsSTDet.Tables("Table").Rows(0)("STGrossAmt") ' gross tx amt = TxnAmt + ST - TDS AMt
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STEligiblePercentage") = dsSTDet.Tables("Table").Rows(0)("STEligiblePercentage")
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("STAmt") = dsSTDet.Tables("Table").Rows(0)("STAmt") 'ST AMT
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSApp") = dsSTDet.Tables("Table").Rows(0)("TDSApp")
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSPANNo") = dsSTDet.Tables("Table").Rows(0)("TDSPANNo")
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSPercent") = dsSTDet.Tables("Table").Rows(0)("TDSPercent")
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSAmt") = dsSTDet.Tables("Table").Rows(0)("TDSAmt")
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TLimit") = dsSTDet.Tables("Table").Rows(0)("TLimit")
+                    dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TCumAmt") = dsSTDet.Tables("Table").Rows(0)("TCumAmt")
                     Dim TDSAmt As String
                     TDSAmt = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSAmt")
 
@@ -250,8 +250,8 @@ Public Class OM_ServiceTaxTxn_SO
                     ' empty elements and the block below is skipped.
                     If StrReturn(0) = "-1" Then
 
-                        Dim ds2 As DataSet
-                        ds2 = objTTDepr.FnXMLToDS(StrReturn(1), "")
+                        Dim dsGLHead As DataSet
+                        dsGLHead = objTTDepr.FnXMLToDS(StrReturn(1), "")
                         Dim dt As New DataTable
                         Dim TranDet As New DataTable
                         dt = New DataTable     'grd2TranDet
@@ -264,7 +264,7 @@ Public Class OM_ServiceTaxTxn_SO
                         Dim TranDetDS As New DataSet
 
                         ' A DataTable can belong to only one DataSet, so a copy is added.
-                        TranDet = ds2.Tables(0).Copy()
+                        TranDet = dsGLHead.Tables(0).Copy()
                         TranDetDS.Tables.Add(TranDet)
                         ' These names become the element names of the grid XML.
                         TranDetDS.Tables(0).TableName = "ITEMDET"
@@ -579,29 +579,29 @@ Public Class OM_ServiceTaxTxn_SO
     ''' at the end only when StrReturn(0) is "-1"; otherwise everything is rolled back.
     ''' </summary>
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
-        Dim ds As DataSet
-        Dim dsTran As DataSet
+        Dim dsTranMst As DataSet
+        Dim dsTranDet As DataSet
         Dim StrReturn() As String
-        Dim TxnHdr As String
-        Dim TxnDet As String
+        Dim strMiscHdr As String
+        Dim strMiscDet As String
         Dim Ret As String
-        Dim RtnValue As String
-        Dim TxnHdrFAS As String
-        Dim TxnDetFAS As String
+        Dim strLdgrXML As String
+        Dim strLdgrDelXML As String
+        Dim strDelXML As String
         Dim RtnVal() As String
-        Dim StrReturn2() As String
+        Dim StrMapStatus() As String
         Dim msgCode As String
-        Dim StrRetVal As String
-        Dim RtnVal2 As String
+        Dim strFASHdr As String
+        Dim strFASDet As String
         Try
             strTxnFlg = "N"
-            dsTran = New DataSet
-            ds = New DataSet
+            dsTranDet = New DataSet
+            dsTranMst = New DataSet
             StrReturn = New String(2) {}
             RtnVal = New String(2) {}
-            StrReturn2 = New String(2) {}
-            StrRetVal = ""
-            RtnVal2 = ""
+            StrMapStatus = New String(2) {}
+            strFASHdr = ""
+            strFASDet = ""
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             strTxnId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
@@ -612,70 +612,70 @@ Public Class OM_ServiceTaxTxn_SO
 
             ' The builders read the header as Tables(0) of this copy, so the detail, control,
             ' definition and task tables are removed from it. dsOM keeps them for the reply.
-            ds = dsOM.Copy
-            ' dsTran holds the grid rows. After a successful save, the grid with its generated
+            dsTranMst = dsOM.Copy
+            ' dsTranDet holds the grid rows. After a successful save, the grid with its generated
             ' numbers and TxnIDs is what goes back into TranDet_GrdXml.
-            dsTran = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
-            ds.Tables.Remove("INT_tMiscTxnDet")
-            ds.Tables.Remove("TBLCONTROLDEF")
-            ds.Tables.Remove("TBLCONTROL")
-            ds.Tables.Remove("TBLOMTASK")
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' When FnChkApprv returns "0", the record is stamped as approved by "Auto" and the
                 ' voucher XML is built now. Any other result leaves it awaiting approval with
-                ' SENDTOEDIT "Y" and no voucher XML, so StrRetVal and RtnVal2 reach the ledger
+                ' SENDTOEDIT "Y" and no voucher XML, so strFASHdr and strFASDet reach the ledger
                 ' posting empty.
-                StrReturn2 = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If StrReturn2(0) = "0" Then
-                    FnAssignToDS(ds, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(ds, "LSTAPPRVDDT", strLogDtTime)
+                StrMapStatus = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                If StrMapStatus(0) = "0" Then
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
 
-                    FnAssignToDS(ds, "APPROVE", "Y")
-                    FnAssignToDS(ds, "REJECT", "N")
-                    FnAssignToDS(ds, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
 
                     ' FnInitDSForFAS must come before FnBuildFASRecs, and FnInitFASDS before
                     ' FnBuildFASDet. Each builder appends to the dataset its init call creates.
                     FnInitDSForFAS()
-                    StrRetVal = FnBuildFASRecs(ds, dsTran)
+                    strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
                     ' FnBuildFASDet takes FASTxnID from the header as it arrived, before
                     ' FnBuildMiscTxnHdrDS assigns the new group number further down.
-                    RtnVal2 = FnBuildFASDet(ds, dsTran)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
-                    FnAssignToDS(ds, "LSTAPPRVDBY", "")
-                    FnAssignToDS(ds, "LSTAPPRVDDT", "")
-                    FnAssignToDS(ds, "APPROVE", "N")
-                    FnAssignToDS(ds, "REJECT", "N")
-                    FnAssignToDS(ds, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
 
-                FnAssignToDS(ds, "CRTDBY", strUsrID)
-                FnAssignToDS(ds, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
 
             ElseIf strOPRTN = "MC" Then
 
-                FnAssignToDS(ds, "LSTMODBY", strUsrID)
-                FnAssignToDS(ds, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
 
-                FnAssignToDS(ds, "APPROVE", "N")
-                FnAssignToDS(ds, "REJECT", "N")
-                FnAssignToDS(ds, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
             ElseIf strOPRTN = "A" Then
 
-                FnAssignToDS(ds, "APPROVE", "Y")
-                FnAssignToDS(ds, "REJECT", "N")
-                FnAssignToDS(ds, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
 
-                FnAssignToDS(ds, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(ds, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
 
                 FnInitDSForFAS()
-                StrRetVal = FnBuildFASRecs(ds, dsTran)
+                strFASHdr = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                RtnVal2 = FnBuildFASDet(ds, dsTran)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
             End If
 
@@ -687,9 +687,9 @@ Public Class OM_ServiceTaxTxn_SO
             ' Order matters here. The header builder sets strIGrp. The detail builder sets
             ' intFinVal and puts each row's TxnID into dsMiscDet. FnBuildHdrDS then reads all
             ' three.
-            TxnHdr = FnBuildMiscTxnHdrDS(ds, dsTran)
-            TxnDet = FnBuildMiscTxnDetDS(ds, dsTran)
-            RtnValue = FnBuildHdrDS(ds, dsTran)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
 
@@ -698,7 +698,7 @@ Public Class OM_ServiceTaxTxn_SO
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 ' Tells the Catch block that a transaction is open and has to be rolled back.
                 strTxnFlg = "Y"
-                StrReturn = objDAL.FnInsertMiscTran(strUnqID, TxnHdr, TxnDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                StrReturn = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If StrReturn(0) = "-1" Then
                     ' Rebuilds the key with the new group number. The unauthorised record written
@@ -706,15 +706,15 @@ Public Class OM_ServiceTaxTxn_SO
                     ' came in with the request.
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                     dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") = strIGrp
-                    FnAssignToDS(dsTran, "GrdRecStatus", "U") 'for the purpose of showing the grd fields red
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTran) 'for the purpose of showing the grd fields red
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U") 'for the purpose of showing the grd fields red
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet) 'for the purpose of showing the grd fields red
                     StrErrMsg = StrReturn(1)
                     strMsgs = TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    ' RtnValue carries the ledger XML, and StrRetVal and RtnVal2 carry the voucher
+                    ' strLdgrXML carries the ledger XML, and strFASHdr and strFASDet carry the voucher
                     ' XML. For a record left awaiting approval, the last two are empty.
-                    StrReturn = objILP.FnInsertInstLdgrEntry(strUnqID, RtnValue, "", StrRetVal, RtnVal2, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    StrReturn = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     ' For GC the draft is removed only after the posting succeeds. A failed delete
                     ' appends P027 and leaves StrReturn(0) not equal to "-1", so the whole save
                     ' rolls back.
@@ -741,20 +741,20 @@ Public Class OM_ServiceTaxTxn_SO
                 ' passed as the third argument of the posting. When it is empty, no removal blocks
                 ' are sent.
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
-                    TxnDetFAS = "" : TxnHdrFAS = ""
+                    strDelXML = "" : strLdgrDelXML = ""
                 Else
-                    TxnDetFAS = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
-                    TxnHdrFAS = FnBuildDelXMl(ds, objTTDepr.FnXMLToDS(TxnDetFAS, ""))
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
+                    strLdgrDelXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML, ""))
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                StrReturn = objDAL.FnModifyMiscTran(strUnqID, TxnHdr, TxnDet, TxnDetFAS, strMnuID, strOPRTN, strLang, Xmlstr)
+                StrReturn = objDAL.FnModifyMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If StrReturn(0) = "-1" Then
                     StrErrMsg = StrReturn(1)
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTran) 'for the purpose of showing the grd fields red
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet) 'for the purpose of showing the grd fields red
                     objILP.ScrXmlCaption = XMLCaption
-                    StrReturn = objILP.FnInsertInstLdgrEntry(strUnqID, RtnValue, TxnHdrFAS, StrRetVal, RtnVal2, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    StrReturn = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strLdgrDelXML, strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If StrReturn(0) <> "-1" Then
                         StrErrMsg = StrReturn(1)
                     End If
@@ -771,7 +771,7 @@ Public Class OM_ServiceTaxTxn_SO
                 ' rolls back.
                 RtnVal = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If RtnVal(0) = "-1" Then
-                    StrReturn = objDAL.FnRejectMiscTran(strUnqID, TxnHdr, TxnDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    StrReturn = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = StrReturn(1)
                 End If
 
@@ -779,7 +779,7 @@ Public Class OM_ServiceTaxTxn_SO
             ElseIf strOPRTN = "A" Then
                 strMsgs = ""
 
-                TxnDetFAS = ""
+                strDelXML = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     strTxnFlg = "Y"
@@ -787,12 +787,12 @@ Public Class OM_ServiceTaxTxn_SO
                     ' committed. "3", "4" and "5" are reported and rolled back.
                     StrReturn = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                     If StrReturn(0) = "1" Then
-                        StrReturn = objDAL.FnApproveMiscTran(strUnqID, TxnHdr, TxnDet, TxnDetFAS, strMnuID, strOPRTN, strLang, Xmlstr)
+                        StrReturn = objDAL.FnApproveMiscTran(strUnqID, strMiscHdr, strMiscDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                         If StrReturn(0) = "-1" Then
 
                             StrErrMsg = StrReturn(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            StrReturn = objILP.FnInsertInstLdgrEntry(strUnqID, RtnValue, "", StrRetVal, RtnVal2, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            StrReturn = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASHdr, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If StrReturn(0) = "-1" Then
                             strMsgs = ""
@@ -889,7 +889,7 @@ Public Class OM_ServiceTaxTxn_SO
         Try
             Dim DrMiscHdr As DataRow
             Dim ds1 As New DataSet
-            Dim ds As New DataSet
+            Dim dsKeyFldDet As New DataSet
 
             DrMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
             dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(DrMiscHdr)
@@ -899,7 +899,7 @@ Public Class OM_ServiceTaxTxn_SO
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                ds = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
+                dsKeyFldDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0)("FASTxnID")
             End If
@@ -981,9 +981,9 @@ Public Class OM_ServiceTaxTxn_SO
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim DrMiscDet As DataRow
-            Dim ds1 As New DataSet
-            Dim ds As New DataSet
-            Dim ds2 As New DataSet
+            Dim dsBusnsOprtnDet As New DataSet
+            Dim dsOprID As New DataSet
+            Dim dsDelRows As New DataSet
             Dim i2 As Integer
             Dim i1 As Integer
             Dim IGrpMaxSlNo As Integer = 0
@@ -1006,10 +1006,10 @@ Public Class OM_ServiceTaxTxn_SO
             Next
             i1 = 0
             If Not (Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) = "") Then
-                ds2 = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
-                For i1 = 0 To ds2.Tables(0).Rows.Count - 1
-                    If ds2.Tables(0).Rows(i1).Item("TxnInsGrpSlNo") > IGrpMaxSlNo Then
-                        IGrpMaxSlNo = ds2.Tables(0).Rows(i1).Item("TxnInsGrpSlNo")
+                dsDelRows = objTTDepr.FnXMLToDS("<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>", "")
+                For i1 = 0 To dsDelRows.Tables(0).Rows.Count - 1
+                    If dsDelRows.Tables(0).Rows(i1).Item("TxnInsGrpSlNo") > IGrpMaxSlNo Then
+                        IGrpMaxSlNo = dsDelRows.Tables(0).Rows(i1).Item("TxnInsGrpSlNo")
                     End If
                 Next
             End If
@@ -1029,28 +1029,28 @@ Public Class OM_ServiceTaxTxn_SO
                 If i2 = 0 Then
                     If Not (Trim(dsTranDet.Tables(0).Rows(i2).Item("BOID")) = "") Then
                         OprID = dsTranDet.Tables(0).Rows(i2).Item("BOID")
-                        ds = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdID)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdID)
                     ElseIf dsTranDet.Tables(0).Rows(i2).Item("TxnType") = "Credit" Then
-                        ds = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdID)
-                        OprID = ds.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdID)
+                        OprID = dsOprID.Tables(0).Rows(0)("OprtnId")
                     Else
-                        ds = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", PrdID)
-                        OprID = ds.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", PrdID)
+                        OprID = dsOprID.Tables(0).Rows(0)("OprtnId")
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(i2).Item("TxnType") = "Credit" Then
-                        ds = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdID)
-                        OprID = ds.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", PrdID)
+                        OprID = dsOprID.Tables(0).Rows(0)("OprtnId")
                     Else
-                        ds = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", PrdID)
-                        OprID = ds.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", PrdID)
+                        OprID = dsOprID.Tables(0).Rows(0)("OprtnId")
                     End If
                 End If
 
                 ' Each lookup must return at least one row in each table it is indexed on, or
                 ' these reads throw.
-                PrdType = ds.Tables(1).Rows(0).Item("PrdType")
-                ds1 = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdID, GLHeadID, IIf(TxnType = "Debit", "D", "C"), OprID, strOptnTypeID)
+                PrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdID, GLHeadID, IIf(TxnType = "Debit", "D", "C"), OprID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(i2)
                     If Trim(dsTranDet.Tables(0).Rows(i2).Item("TxnInsGrpSlNo")) = "" Then
@@ -1080,9 +1080,9 @@ Public Class OM_ServiceTaxTxn_SO
                     End If
 
                     .Item("OprID") = OprID
-                    .Item("OptnType") = ds1.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i2).Item("OptnTypeID")
-                    .Item("OptnID") = ds1.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(i2).Item("TxnType") = "Debit", "D", "C")
                     ' Only a TxnType of exactly "Debit" takes DrAmt. Every other value takes
                     ' CrAmt.
@@ -1118,20 +1118,20 @@ Public Class OM_ServiceTaxTxn_SO
 
     ''' <summary>
     ''' Returns one &lt;Ledger&gt;&lt;NewDataSet&gt;header, detail&lt;/NewDataSet&gt;&lt;/Ledger&gt;
-    ''' block per grid row, all concatenated. StrRtn starts as Nothing, which VB concatenation
+    ''' block per grid row, all concatenated. strLdgrXML starts as Nothing, which VB concatenation
     ''' treats as an empty string.
     ''' </summary>
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim StrRtn As String
+        Dim strLdgrXML As String
         Try
             Dim DrHdr As DataRow
             Dim DrDet As DataRow
-            Dim ds1Det As New DataSet
-            Dim ds3 As New DataSet
-            Dim ds4 As New DataSet
-            Dim ds5 As New DataSet
-            Dim ds6 As New DataSet
-            Dim i As Integer
+            Dim dsBusnsOprtnDet As New DataSet
+            Dim dsCrOprID As New DataSet
+            Dim dsDrOprID As New DataSet
+            Dim dsCrOprnID As New DataSet
+            Dim dsDrOprnID As New DataSet
+            Dim intInsGrpSlNo As Integer
             Dim i1 As Integer = 0
             Dim i2 As Integer
             Dim PrdId As String
@@ -1140,7 +1140,7 @@ Public Class OM_ServiceTaxTxn_SO
             Dim PrdTy As String
             Dim HdrOprid As String
 
-            i = intFinVal
+            intInsGrpSlNo = intFinVal
             ' BRDID is added here rather than in FnInitOwnDetlDS. Calling this method twice
             ' without FnInitializesDS in between would add the column a second time and throw
             ' DuplicateNameException.
@@ -1149,11 +1149,11 @@ Public Class OM_ServiceTaxTxn_SO
 
                 DrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(DrHdr)
-                ds3 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i2).Item("PrdID"))
-                ds4 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i2).Item("PrdID"))
-                ds5 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                ds6 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                PrdTy = ds3.Tables(1).Rows(0).Item("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i2).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i2).Item("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                PrdTy = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(i1)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(i2).Item("BrID")
@@ -1172,14 +1172,14 @@ Public Class OM_ServiceTaxTxn_SO
                         ' A BOID on the row overrides the product's default operation ID for that
                         ' direction.
                         If Trim(dsTranDet.Tables(0).Rows(i2).Item("BOID")) = "" Then
-                            .Item("OprID") = ds3.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i2).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(i2).Item("BOID")) = "" Then
-                            .Item("OprID") = ds4.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i2).Item("BOID")
                         End If
@@ -1236,7 +1236,7 @@ Public Class OM_ServiceTaxTxn_SO
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                StrRtn = StrRtn & "<Ledger>" & "<NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML & "<Ledger>" & "<NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 DrDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(DrDet)
@@ -1246,15 +1246,15 @@ Public Class OM_ServiceTaxTxn_SO
                 TxnType = dsTranDet.Tables(0).Rows(i2).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i2).Item("OptnTypeID")
                 HdrOprid = dsOwnHdr.Tables(0).Rows(i1).Item("OprID")
-                ds1Det = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdId, GLHead, IIf(TxnType = "Debit", "D", "C"), HdrOprid, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdId, GLHead, IIf(TxnType = "Debit", "D", "C"), HdrOprid, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(i1)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = ds1Det.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i2).Item("OptnTypeID")
-                    .Item("OptnName") = ds1Det.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(i2).Item("GLHeadID")
-                    .Item("SetlmntID") = ds1Det.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = ds1Det.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(i2).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i2).Item("DrAmt"), dsTranDet.Tables(0).Rows(i2).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(i2).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1285,15 +1285,15 @@ Public Class OM_ServiceTaxTxn_SO
                         If Not (i2 = 0) Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf TxnType = "Credit" Then
-                            .Item("ContraOprtnID") = ds6.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = ds5.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
 
                     ElseIf TxnType = "Credit" Then
-                        .Item("ContraOprtnID") = ds6.Tables(0).Rows(0).Item("OprtnId")
+                        .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        .Item("ContraOprtnID") = ds5.Tables(0).Rows(0).Item("OprtnId")
+                        .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                     .Item("TxnBrID") = ""
                     .Item("TxnPrdID") = ""
@@ -1309,8 +1309,8 @@ Public Class OM_ServiceTaxTxn_SO
                     .Item("HdrUnqID") = i2 + 1
 
                     If dsTranDet.Tables(0).Rows(i2).Item("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = i + 1
-                        i = i + 1
+                        .Item("InsGrpSlNo") = intInsGrpSlNo + 1
+                        intInsGrpSlNo = intInsGrpSlNo + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(i2).Item("TxnInsGrpSlNo")
                     End If
@@ -1322,14 +1322,14 @@ Public Class OM_ServiceTaxTxn_SO
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                StrRtn = StrRtn & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                StrRtn = StrRtn & "</NewDataSet>" & "</Ledger>"
+                strLdgrXML = strLdgrXML & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML & "</NewDataSet>" & "</Ledger>"
                 ' Each block holds exactly one header row and one detail row. Removing them lets
                 ' the next grid row land at index 0 again, which is why i1 never changes.
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return StrRtn
+            Return strLdgrXML
         Catch Ex As Exception
             Throw
 
@@ -1343,15 +1343,15 @@ Public Class OM_ServiceTaxTxn_SO
     ''' FnBuildHdrDS, so it runs after both.
     ''' </summary>
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim StrRtn As String
+        Dim strLdgrDelXML As String
         Try
             Dim DrHdr As DataRow
             Dim DrDet As DataRow
-            Dim ds1Det As New DataSet
-            Dim ds3 As New DataSet
-            Dim ds4 As New DataSet
-            Dim ds5 As New DataSet
-            Dim ds6 As New DataSet
+            Dim dsBusnsOprtnDet As New DataSet
+            Dim dsCrOprID As New DataSet
+            Dim dsDrOprID As New DataSet
+            Dim dsCrOprnID As New DataSet
+            Dim dsDrOprnID As New DataSet
             Dim i As Integer
             Dim i2 As Integer
             Dim PrdId As String
@@ -1366,11 +1366,11 @@ Public Class OM_ServiceTaxTxn_SO
                 DrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(DrHdr)
 
-                ds3 = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i2).Item("PrdID"))
-                ds4 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i2).Item("PrdID"))
-                ds5 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                ds6 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                PrdTy = ds3.Tables(1).Rows(0).Item("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i2).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i2).Item("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                PrdTy = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(i)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(i2).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(i2).Item("PrdID")
@@ -1384,14 +1384,14 @@ Public Class OM_ServiceTaxTxn_SO
                     If dsTranDet.Tables(0).Rows(i2).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(i2).Item("BOID")) = "" Then
-                            .Item("OprID") = ds3.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i2).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(i2).Item("BOID")) = "" Then
-                            .Item("OprID") = ds4.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i2).Item("BOID")
                         End If
@@ -1411,7 +1411,7 @@ Public Class OM_ServiceTaxTxn_SO
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                StrRtn = StrRtn & "<Ledger>" & "<NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "<Ledger>" & "<NewDataSet>" & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 DrDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(DrDet)
@@ -1420,18 +1420,18 @@ Public Class OM_ServiceTaxTxn_SO
                 TxnType = dsTranDet.Tables(0).Rows(i2).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i2).Item("OptnTypeID")
                 HdrOprid = dsOwnHdr.Tables(0).Rows(i).Item("OprID")
-                ds1Det = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdId, GLHead, IIf(TxnType = "Debit", "D", "C"), HdrOprid, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdId, GLHead, IIf(TxnType = "Debit", "D", "C"), HdrOprid, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(i)
 
                     .Item("TxnIDSubSlNo") = 1
 
-                    .Item("OptnType") = ds1Det.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i2).Item("OptnTypeID")
-                    .Item("OptnName") = ds1Det.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = ds1Det.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = ds1Det.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = ds1Det.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(i2).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i2).Item("DrAmt"), dsTranDet.Tables(0).Rows(i2).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(i2).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1442,15 +1442,15 @@ Public Class OM_ServiceTaxTxn_SO
                         If Not (i2 = 0) Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf TxnType = "Credit" Then
-                            .Item("ContraOprtnID") = ds6.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = ds5.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
 
                     ElseIf TxnType = "Credit" Then
-                        .Item("ContraOprtnID") = ds6.Tables(0).Rows(0).Item("OprtnId")
+                        .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        .Item("ContraOprtnID") = ds5.Tables(0).Rows(0).Item("OprtnId")
+                        .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                     .Item("TxnBrID") = ""
                     .Item("TxnPrdID") = ""
@@ -1487,13 +1487,13 @@ Public Class OM_ServiceTaxTxn_SO
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                StrRtn = StrRtn & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                StrRtn = StrRtn & "</NewDataSet>" & "</Ledger>"
+                strLdgrDelXML = strLdgrDelXML & TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrDelXML = strLdgrDelXML & "</NewDataSet>" & "</Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
 
             Next
-            Return StrRtn
+            Return strLdgrDelXML
         Catch Ex As Exception
             Throw
 
@@ -1785,7 +1785,7 @@ Public Class OM_ServiceTaxTxn_SO
             Dim DrFASDet As DataRow
             DrFASDet = dsFasDet.Tables("FASDet").NewRow
             dsFasDet.Tables("FASDet").Rows.Add(DrFASDet)
-            Dim StrMiscHdr As String
+            Dim strFASDet As String
             With dsFasDet.Tables(0).Rows(0)
                 .Item("BrID") = strBrId
                 .Item("BusnDt") = dsTranMst.Tables(0).Rows(0).Item("BusnDt")
@@ -1794,8 +1794,8 @@ Public Class OM_ServiceTaxTxn_SO
                 .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
 
             End With
-            StrMiscHdr = objTTDepr.FnXMLInAttrFrmt(dsFasDet)
-            Return StrMiscHdr
+            strFASDet = objTTDepr.FnXMLInAttrFrmt(dsFasDet)
+            Return strFASDet
         Catch Ex As Exception
             Throw
 
@@ -1837,24 +1837,24 @@ Public Class OM_ServiceTaxTxn_SO
     ''' It relies on the strUnqID already set by FnSetToDB.
     ''' </summary>
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim StrVchNoLst As String
+        Dim strReceiptNo As String
         Dim AnnexXML As String
         Dim ds1 As DataSet
-        Dim ds As DataSet
+        Dim dsRptParams As DataSet
         Dim ds2 As DataSet
         Dim StrQry() As String
-        Dim strval As String
+        Dim strReportURL As String
         Dim OprBrID As String
         Dim StrReturn2() As String
         Dim arrPrm() As String       'PARAM NAME
-        Dim ColnField() As String
+        Dim arrPrmFld() As String
         Dim XML As String
-        Dim ColnParam() As String
+        Dim arrPrmTbl() As String
         Dim StrReturn() As String = New String(2) {}
         StrQry = New String(3) {}
         StrReturn2 = New String(2) {}
-        strval = ""
-        ds = New DataSet
+        strReportURL = ""
+        dsRptParams = New DataSet
         ds1 = New DataSet
         ds2 = New DataSet
         Dim StrReturn3() As String = New String(2) {}
@@ -1871,7 +1871,7 @@ Public Class OM_ServiceTaxTxn_SO
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
 
-            Dim strQuery2 As String = "VchrLst"
+            Dim strRptId As String = "VchrLst"
 
             'Added for Report Control Parameter Creation 
             XML = objTTDepr.FnDSToXML(dsOM)
@@ -1918,44 +1918,44 @@ Public Class OM_ServiceTaxTxn_SO
             If StrReturn(0) = 0 Then
             Else
                 StrReturn(0) = "-1"
-                StrReturn = objReports.FnGetParamByOrder(strUnqID, strQuery2)
+                StrReturn = objReports.FnGetParamByOrder(strUnqID, strRptId)
                 If StrReturn(0) = "-1" Then
 
-                    ds = objTTDepr.FnXMLToDS(StrReturn(1), "")
+                    dsRptParams = objTTDepr.FnXMLToDS(StrReturn(1), "")
                     ' One parameter per row, in the order returned, each formatted as name=value.
-                    ReDim arrPrm(ds.Tables(0).Rows.Count - 1)
-                    ReDim ColnField(ds.Tables(0).Rows.Count - 1)
-                    ReDim ColnParam(ds.Tables(0).Rows.Count - 1)
+                    ReDim arrPrm(dsRptParams.Tables(0).Rows.Count - 1)
+                    ReDim arrPrmFld(dsRptParams.Tables(0).Rows.Count - 1)
+                    ReDim arrPrmTbl(dsRptParams.Tables(0).Rows.Count - 1)
 
-                    intUpper = ds.Tables(0).Rows.Count - 1
+                    intUpper = dsRptParams.Tables(0).Rows.Count - 1
                     For i = 0 To intUpper
-                        arrPrm(i) = ds.Tables(0).Rows(i).Item("ParameterName")
-                        ColnParam(i) = ds.Tables(0).Rows(i).Item("ParamTblName")
-                        ColnField(i) = ds.Tables(0).Rows(i).Item("ParameterField")
+                        arrPrm(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterName")
+                        arrPrmTbl(i) = dsRptParams.Tables(0).Rows(i).Item("ParamTblName")
+                        arrPrmFld(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterField")
                         ' XML is reused to hold the section code. Its earlier content was only
                         ' needed for the validation call above.
-                        XML = ds.Tables(0).Rows(i).Item("ParamSection")
+                        XML = dsRptParams.Tables(0).Rows(i).Item("ParamSection")
                         ' ParamSection picks the source of the value: D reads dsControl, H reads
                         ' ColnEntVar, X uses AnnexXML, and V uses the row's fixed ParamValue.
                         If XML = "D" Then ' Details
-                            arrPrm(i) = arrPrm(i) & "=" & FnGetFldValues(dsControl, ColnParam(i), ColnField(i))
+                            arrPrm(i) = arrPrm(i) & "=" & FnGetFldValues(dsControl, arrPrmTbl(i), arrPrmFld(i))
                         ElseIf XML = "H" Then
-                            arrPrm(i) = arrPrm(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ColnField(i))
+                            arrPrm(i) = arrPrm(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, arrPrmFld(i))
                         ElseIf XML = "X" Then
                             arrPrm(i) = arrPrm(i) & "=" & AnnexXML
                         ElseIf XML = "V" Then
-                            arrPrm(i) = arrPrm(i) + "=" + ds.Tables(0).Rows(i).Item("ParamValue")
+                            arrPrm(i) = arrPrm(i) + "=" + dsRptParams.Tables(0).Rows(i).Item("ParamValue")
                         End If
                     Next
 
                     objTxn.FuncCloseConnection(strUnqID)
-                    strval = objViewReport.ViewReport(strUnqID, strQuery2, strUsrID, arrPrm, Nothing, Nothing)
+                    strReportURL = objViewReport.ViewReport(strUnqID, strRptId, strUsrID, arrPrm, Nothing, Nothing)
 
 
                     StrReturn(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strval
-                    StrVchNoLst = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & StrVchNoLst, "")
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strReportURL
+                    strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     StrReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     StrReturn(0) = "0"
@@ -1998,7 +1998,7 @@ Public Class OM_ServiceTaxTxn_SO
     ''' record, whether or not the saved transaction was found.
     ''' </summary>
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
-        Dim ds As DataSet
+        Dim dsDetls As DataSet
         Dim BusnDt As String
         Dim IBTNo As String
         Dim StrReturn(), RtnValue() As String
@@ -2008,23 +2008,23 @@ Public Class OM_ServiceTaxTxn_SO
         Try
             StrReturn = New String(2) {}
             RtnValue = New String(2) {}
-            ds = New DataSet
-            Dim objDALTxn As DAL.DAL_ServiceTaxTxn_SO = objDAL
+            dsDetls = New DataSet
+            Dim objScrDAL As DAL.DAL_ServiceTaxTxn_SO = objDAL
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")) = "" Then dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") = "0" 'IBTNo defaults to 0
             IBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
             FASTxnID = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
             BusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            RtnValue = objDALTxn.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, FASTxnID, strOpTyID, BusnDt, "0")
+            RtnValue = objScrDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, FASTxnID, strOpTyID, BusnDt, "0")
             If RtnValue(0) = "-1" Then
                 If strOPRTN = "V" Then
-                    ds = objTTDepr.FnXMLToDS(RtnValue(1), "")
-                    ds.Tables(0).TableName = "ITEMDET"
+                    dsDetls = objTTDepr.FnXMLToDS(RtnValue(1), "")
+                    dsDetls.Tables(0).TableName = "ITEMDET"
                     ' FASTxnID and BusnDt are dropped from the grid XML shown for V.
-                    ds.Tables(0).Columns.Remove("FASTxnID")
-                    ds.Tables(0).Columns.Remove("BusnDt")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(ds)
+                    dsDetls.Tables(0).Columns.Remove("FASTxnID")
+                    dsDetls.Tables(0).Columns.Remove("BusnDt")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDetls)
                     strScrMVal = IBTNo & "|" & FASTxnID & "|" & BusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N") 'For Generator Mode UnAuthorize
 
@@ -2374,7 +2374,7 @@ Public Class OM_ServiceTaxTxn_SO
     Private Function FnBuildFASRecs(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim DrFASDet As DataRow
-            Dim StrMiscHdr As String
+            Dim strFASHdr As String
 
             For i As Integer = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 DrFASDet = DsFas.Tables("TransactionDetails").NewRow
@@ -2424,8 +2424,8 @@ Public Class OM_ServiceTaxTxn_SO
                 End With
             Next
 
-            StrMiscHdr = objTTDepr.FnXMLInAttrFrmt(DsFas)
-            Return StrMiscHdr
+            strFASHdr = objTTDepr.FnXMLInAttrFrmt(DsFas)
+            Return strFASHdr
         Catch Ex As Exception
             Throw
 
