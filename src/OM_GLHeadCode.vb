@@ -260,12 +260,12 @@ Public Class OM_GLHeadCode
     Public Function FnInitPage(ByVal XMLStr As String) As String()
         Try
             Dim strstatus(2) As String
-            Dim strHDU As String
+            Dim strTreeXML As String
             dsOM = New DataSet
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", "Enable")
-            strHDU = GetXMlData(XMLStr)
-            dsOM.Tables("TBLCONTROL").Rows(0)("GLHeadDet_TreeData") = strHDU
+            strTreeXML = GetXMlData(XMLStr)
+            dsOM.Tables("TBLCONTROL").Rows(0)("GLHeadDet_TreeData") = strTreeXML
             dsOM.Tables("TBLCONTROL").Rows(0)("OprBrID") = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
             strstatus(0) = "-1"
             strstatus(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -323,13 +323,13 @@ Public Class OM_GLHeadCode
             Dim strStatus(2) As String
             Dim strStatus1(2) As String
             Dim dsFetch As New DataSet
-            Dim objDAL As WELNONO.FAS.DAL.DAL_GLHeadCode = Me.objDAL
+            Dim objScrDAL As WELNONO.FAS.DAL.DAL_GLHeadCode = Me.objDAL
             Dim dr As DataRow
             strConn = objBConfg.GetCnStr
             strUnqID = strUsrID & strMnuID & strLogDt
             objTxn.FuncCreateConnection(strUnqID, strConn)
             strTxnFlg = "Y"
-            strStatus1 = objDAL.FnFetchData(strUnqID, "N", strMnuID)
+            strStatus1 = objScrDAL.FnFetchData(strUnqID, "N", strMnuID)
             If strStatus1(0) = "-1" Then
                 strStatus(0) = "-1"
                 strStatus(1) = strStatus1(1)
@@ -349,14 +349,14 @@ Public Class OM_GLHeadCode
             Dim strStatus1(2) As String
             Dim dsFetch As New DataSet
             Dim dstTbl As New DataTable("FAS_tGLHead")
-            Dim objDAL As WELNONO.FAS.DAL.DAL_GLHeadCode = Me.objDAL
+            Dim objScrDAL As WELNONO.FAS.DAL.DAL_GLHeadCode = Me.objDAL
             Dim dr As DataRow
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strConn = objBConfg.GetCnStr
             strUnqID = strUsrID & strMnuID & strLogDt
             objTxn.FuncCreateConnection(strUnqID, strConn)
             strTxnFlg = "Y"
-            strStatus1 = objDAL.FnFetchData(strUnqID, strOPRTN, strMnuID)
+            strStatus1 = objScrDAL.FnFetchData(strUnqID, strOPRTN, strMnuID)
             If strStatus1(0) = "-1" Then
                 strStatus(0) = "-1"
                 strStatus(1) = strStatus1(1)
@@ -435,7 +435,7 @@ Public Class OM_GLHeadCode
             Dim strStatus(2) As String
             Dim strStatus1(2) As String
             Dim dsHDUFetch As New DataSet
-            Dim objDAL As WELNONO.FAS.DAL.DAL_GLHeadCode = Me.objDAL
+            Dim objScrDAL As WELNONO.FAS.DAL.DAL_GLHeadCode = Me.objDAL
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             If strKeyID <> "" Then
@@ -458,7 +458,7 @@ Public Class OM_GLHeadCode
                         End If
                     Case "H"
                         strScrMVal = strKeyID
-                        strStatus1 = objDAL.FnFetchGLHeadDetl(strUnqID, strOPRTN, strMnuID, "", "T", strScrMVal)
+                        strStatus1 = objScrDAL.FnFetchGLHeadDetl(strUnqID, strOPRTN, strMnuID, "", "T", strScrMVal)
                         If strStatus1(0) = "-1" Then
                             dsHDUFetch = objTTDepr.FnXMLToDS(strStatus1(1))
                             dsOM.Tables(strTName).Rows(0)("GLHeadId") = dsHDUFetch.Tables(0).Rows(0)("GLHeadId")
@@ -502,11 +502,11 @@ Public Class OM_GLHeadCode
             Dim strStatus1(2) As String
             Dim dsHead, dsHDUFetch As New DataSet
             Dim blnViewUpd As Boolean
-            Dim objDAL As WELNONO.FAS.DAL.DAL_GLHeadCode = Me.objDAL
+            Dim objScrDAL As WELNONO.FAS.DAL.DAL_GLHeadCode = Me.objDAL
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
             Dim strGLHead As String = dsOM.Tables(strTName).Rows(0)("GLHeadId")
-            strStatus1 = objDAL.FnFetchGLHeadDetl(strUnqID, strOPRTN, strMnuID, strGLHead, "T", 0)
+            strStatus1 = objScrDAL.FnFetchGLHeadDetl(strUnqID, strOPRTN, strMnuID, strGLHead, "T", 0)
             If strStatus1(0) = "-1" Then
                 dsHDUFetch = objTTDepr.FnXMLToDS(strStatus1(1))
                 dsOM.Tables(strTName).Rows(0)("GLHeadId") = dsHDUFetch.Tables(0).Rows(0)("GLHeadId")
@@ -533,7 +533,7 @@ Public Class OM_GLHeadCode
                         dsOM = objTTDepr.FnXMLToDS(dsHDUFetch.Tables(0).Rows(0)("XmlStr"))
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                     Else
-                        strStatus1 = objDAL.FuncFAS_ViewUpd(strUnqID, strGLHead, CStr(blnViewUpd))
+                        strStatus1 = objScrDAL.FuncFAS_ViewUpd(strUnqID, strGLHead, CStr(blnViewUpd))
                         dsHead = objTTDepr.FnXMLToDS(strStatus1(1))
                         dsOM.Tables("FAS_tGLHead").Rows(0)("GLHeadId") = dsHead.Tables("Table").Rows(0)("GLHeadId")
                         dsOM.Tables("FAS_tGLHead").Rows(0)("HeadName") = dsHead.Tables("Table").Rows(0)("HeadName")
@@ -822,7 +822,7 @@ Public Class OM_GLHeadCode
         Try
             Dim strGLHead, strHeadName, strHeadType, strPostHead, strCrtdBy As String
             Dim StrConfirm As String
-            Dim dsTmpHead, dsHead, dsRtnHead1 As New DataSet
+            Dim dsTmpHead, dsHead, dsUnAuthOM As New DataSet
             Dim strStatus(2) As String
             Dim strStatus1(2) As String
             Dim strStatus2(2) As String
@@ -843,9 +843,9 @@ Public Class OM_GLHeadCode
                 strStatus = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDt)
                 If strStatus(0) = "1" Then
                     dsHead = objTTDepr.FnXMLToDS(strStatus(1))
-                    dsRtnHead1 = objTTDepr.FnXMLToDS(dsHead.Tables(0).Rows(0)(0))
-                    dsOM = dsRtnHead1.Copy
-                    dsTmpHead = dsRtnHead1.Copy
+                    dsUnAuthOM = objTTDepr.FnXMLToDS(dsHead.Tables(0).Rows(0)(0))
+                    dsOM = dsUnAuthOM.Copy
+                    dsTmpHead = dsUnAuthOM.Copy
                     dsTmpHead.Tables.Remove("TBLCONTROLDEF")
                     Dim intCnt As Integer
                     For intCnt = 1 To dsHead.Tables(0).Columns.Count - 1
@@ -920,19 +920,19 @@ Public Class OM_GLHeadCode
     Private Function FnSetDraft(ByVal Xmlstr As String) As String()
         Try
             Dim strStatus(2) As String
-            Dim pStrDraftId As String
+            Dim strDraftID As String
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            Dim dsStrXML As String = objTTDepr.FnDSToXML(dsOM)
+            Dim strDraftXML As String = objTTDepr.FnDSToXML(dsOM)
             strScrMVal = dsOM.Tables(strTName).Rows(0)("GLHeadId")
             strDispFld = dsOM.Tables(strTName).Rows(0)("HeadName")
             objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
             strTxnFlg = "Y"
-            pStrDraftId = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
+            strDraftID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             With objDrafts
-                If pStrDraftId = "" Then
-                    strStatus = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, dsStrXML, strUsrID, strLogDt)
+                If strDraftID = "" Then
+                    strStatus = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strDraftXML, strUsrID, strLogDt)
                 Else
-                    strStatus = .FnUpdateDraft(strUnqID, pStrDraftId, strDispFld, dsStrXML, strUsrID, strLogDt)
+                    strStatus = .FnUpdateDraft(strUnqID, strDraftID, strDispFld, strDraftXML, strUsrID, strLogDt)
                 End If
             End With
             If strStatus(0) = "-1" Then
