@@ -217,7 +217,7 @@ Public Class OM_ReadyForEOD
 
             Dim EntityColln As New Collection
             Dim BaseCols As New Collection
-            Dim BaseColnEntVar(), XPathstr As String
+            Dim BaseColnEntVar(), strListXML As String
 
 
             dsOM = New DataSet
@@ -240,8 +240,8 @@ Public Class OM_ReadyForEOD
             ' The purpose string goes to the data layer unchanged, and the resulting dataset is
             ' returned as XML.
             dsOM = objDALBSy.FnRtnListItem(strUnqID, purpose, BaseCols, EntityColln)
-            XPathstr = objTTDepr.FnDSToXML(dsOM)
-            Return XPathstr
+            strListXML = objTTDepr.FnDSToXML(dsOM)
+            Return strListXML
 
 
         Catch ex As Exception
@@ -284,8 +284,8 @@ Public Class OM_ReadyForEOD
         Try
             Dim intCtr, intSl, intTotal As Integer
             Dim strOPERATION, strBusnsSts, strRMKS, strBRSTS, strWrkBrId, strHoBrId As String
-            Dim strProdCode, StrVrfyStatus As String
-            Dim intVrfyStatus As Integer
+            Dim strProdCode, strNegAcctMsg As String
+            Dim intNegAcctCnt As Integer
             Dim CollKeyFlds(), rowsaff As Integer
             Dim strResult(2), strRes(2) As String
             Dim DsTmp As New DataSet
@@ -306,9 +306,9 @@ Public Class OM_ReadyForEOD
             ' Each returned row is one negative-balance account, so the row count is the number
             ' reported.
             If DsLiqdNegaAcct.Tables(0).Rows.Count > 0 Then
-                intVrfyStatus = DsLiqdNegaAcct.Tables(0).Rows.Count
+                intNegAcctCnt = DsLiqdNegaAcct.Tables(0).Rows.Count
             Else
-                intVrfyStatus = 0
+                intNegAcctCnt = 0
             End If
 
             Dim intChkTxnStatus As Integer
@@ -342,13 +342,13 @@ Public Class OM_ReadyForEOD
             End If
 
 
-            If intVrfyStatus > 0 Then
+            If intNegAcctCnt > 0 Then
 
-                StrVrfyStatus = "Negative balance Account Count is:" + intVrfyStatus.ToString()
-                Dim ParamVal As String = objXMLMsg.FnAssgnMsgParam(StrVrfyStatus, objTTDepr.FNReadResource("P033", strLang, "MSG"))
+                strNegAcctMsg = "Negative balance Account Count is:" + intNegAcctCnt.ToString()
+                Dim ParamVal As String = objXMLMsg.FnAssgnMsgParam(strNegAcctMsg, objTTDepr.FNReadResource("P033", strLang, "MSG"))
                 ' The negative-balance text is built here in English and sent as the P033 message
                 ' parameter, not taken from the resource.
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P033", "PROCESS", StrVrfyStatus, "")
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P033", "PROCESS", strNegAcctMsg, "")
 
 
             End If
@@ -459,7 +459,7 @@ Public Class OM_ReadyForEOD
             ' Marking ready needs every one of these thirteen counts at zero. The pay-order and FD
             ' ledger rows in intPayorderFD are not in this list, so they are reported but never
             ' stop the branch from being marked ready.
-            If intChkTxnStatus = 0 And intChkBrCashierStatus = 0 And intChkBrVaultStatus = 0 And intSAM_sIDHEODValidation = 0 And intSAM_sDEPAcctEODValidn = 0 And intSAM_sDEPDDCVRDValidn = 0 And intDEP_sDDCPostEODValdtn = 0 And intSAM_sChkSundriesAmt = 0 And intSAM_sChlnPrntIDHEOD = 0 And intIIF_IBTTxnStatus = 0 And intFam_DepStatus = 0 And intIIF_WOWCLRStatus = 0 And intVrfyStatus = 0 Then
+            If intChkTxnStatus = 0 And intChkBrCashierStatus = 0 And intChkBrVaultStatus = 0 And intSAM_sIDHEODValidation = 0 And intSAM_sDEPAcctEODValidn = 0 And intSAM_sDEPDDCVRDValidn = 0 And intDEP_sDDCPostEODValdtn = 0 And intSAM_sChkSundriesAmt = 0 And intSAM_sChlnPrntIDHEOD = 0 And intIIF_IBTTxnStatus = 0 And intFam_DepStatus = 0 And intIIF_WOWCLRStatus = 0 And intNegAcctCnt = 0 Then
 
                 If intCCDValue > 0 Then
                     Dim ParamVal As String = objXMLMsg.FnAssgnMsgParam(intCCDValue.ToString(), objTTDepr.FNReadResource("P033", strLang, "MSG"))
