@@ -742,10 +742,10 @@ Public Class OM_BOEntry
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim drddd1, drddd2() As DataRow
-            Dim dtrMiscHdr As DataRow
+            Dim drMiscHdr As DataRow
             Dim dsResult, dsKeyDet As New DataSet
-            dtrMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow()
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(dtrMiscHdr)
+            drMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow()
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drMiscHdr)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
@@ -811,7 +811,7 @@ Public Class OM_BOEntry
         Try
             Dim drddd1, drddd2() As DataRow
             Dim drDet As DataRow
-            Dim dsMiscOprn, dsOprnDS As New DataSet
+            Dim dsOprID, dsBusnsOprtnDet As New DataSet
             Dim strTxnNo, strPrdId, strTrType, strOptnID, strTranType, strOPType, strOprtnID, strFASAmt As String
             Dim i As Integer
             Dim IntrCnt, j, sgnSlNo, intMaxSlNo As Integer
@@ -853,30 +853,30 @@ Public Class OM_BOEntry
                 If IntrCnt = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("BOID")) <> "" Then
                         strOprtnID = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                     Else
                         If dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Credit" Then
-                            dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                            strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                            strOprtnID = dsOprID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                            strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                            strOprtnID = dsOprID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Credit" Then
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                        strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        strOprtnID = dsOprID.Tables(0).Rows(0)("OprtnId")
                     Else
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                        strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                        strOprtnID = dsOprID.Tables(0).Rows(0)("OprtnId")
                     End If
                 End If
                 ' The product type from the lookup picks the TXN sequence used for a new TxnID
                 ' (PrdType & "TXN").
-                strPrdType = dsMiscOprn.Tables(1).Rows(0)("PrdType")
+                strPrdType = dsOprID.Tables(1).Rows(0)("PrdType")
 
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTranType = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTranType = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
 
 
                 With dsMiscDet.Tables(0).Rows(IntrCnt)
@@ -904,9 +904,9 @@ Public Class OM_BOEntry
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprtnID
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(IntrCnt)("OptnTypeID")
-                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0)("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
                     ' Any TxnType other than "Debit" is stored as "C", and its amount is taken
                     ' from CrAmt.
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Debit", "D", "C")
@@ -940,10 +940,10 @@ Public Class OM_BOEntry
     ''' </summary>
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim dtrOwnHdr, dtrOwnDet As DataRow
+            Dim drLdgrHdr, drLdgrDet As DataRow
             Dim strGLNodeID, strGLHeadID, strTrType, strLdgr As String
             Dim strLdgrXML, strTrnDets As String
-            Dim dsOprIDCr, dsOprIDDr, dsOprnCr, dsOprnDr, dsOprnDS As New DataSet
+            Dim dsCrOprID, dsDrOprID, dsCrOprnID, dsDrOprnID, dsBusnsOprtnDet As New DataSet
             Dim IntrCnt, j, intInsGrpSlNo, intRow As Integer
 
             intRow = 0
@@ -955,13 +955,13 @@ Public Class OM_BOEntry
 
 
             For IntrCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
-                dsOprIDCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
-                dsOprIDDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
-                dsOprnCr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsOprnDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strLdgr = dsOprIDCr.Tables(1).Rows(0)("PrdType")
+                drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strLdgr = dsCrOprID.Tables(1).Rows(0)("PrdType")
                 ' intRow stays 0. Each pass adds one row and removes it at the end of the loop,
                 ' so row 0 is always the current line.
                 With dsOwnHdr.Tables(0).Rows(intRow)
@@ -978,7 +978,7 @@ Public Class OM_BOEntry
                     If dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("BOID")) = "" Then
-                            .Item("OprID") = dsOprIDCr.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
                         End If
@@ -986,7 +986,7 @@ Public Class OM_BOEntry
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("BOID")) = "" Then
-                            .Item("OprID") = dsOprIDDr.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
                         End If
@@ -1051,23 +1051,23 @@ Public Class OM_BOEntry
                 strLdgrXML = strLdgrXML & "<Ledger><" & dsOwnHdr.DataSetName & ">"
                 strLdgrXML = strLdgrXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), dsOwnHdr.DataSetName)
 
-                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow()
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
+                drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow()
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
                 Dim prdid As String = dsTranDet.Tables(0).Rows(IntrCnt)("PrdID")
                 Dim glheadid As String = dsTranDet.Tables(0).Rows(IntrCnt)("GLHeadID")
                 Dim strtrntype As String = dsTranDet.Tables(0).Rows(IntrCnt)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(IntrCnt)("OptnTypeID")
                 Dim strOprId As String = dsOwnHdr.Tables(0).Rows(intRow)("OprID")
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, prdid, glheadid, IIf(strtrntype = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, prdid, glheadid, IIf(strtrntype = "Debit", "D", "C"), strOprId, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intRow)
                     ' Each header carries exactly one detail row.
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(IntrCnt)("OptnTypeID")
-                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(IntrCnt)("GLHeadID")
-                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0)("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(IntrCnt)("DrAmt"), dsTranDet.Tables(0).Rows(IntrCnt)("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(IntrCnt)("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1097,18 +1097,18 @@ Public Class OM_BOEntry
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strtrntype = "Credit" Then
-                                .Item("ContraOprtnID") = dsOprnDr.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsOprnCr.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         ' Without a BOID, a credit line's contra is the default debit operation
                         ' and a debit line's contra is the default credit operation.
                         If strtrntype = "Credit" Then
-                            .Item("ContraOprtnID") = dsOprnDr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsOprnCr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1162,23 +1162,23 @@ Public Class OM_BOEntry
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
 
-            Dim dtrOwnHdr, dtrOwnDet As DataRow
+            Dim drLdgrHdr, drLdgrDet As DataRow
             Dim strGLNodeID, strGLHeadID, strTrType, strLdgr As String
             Dim strLdgrDelXML, strTrnDets As String
-            Dim dsOprIDCr, dsOprIDDr, dsOprnCr, dsOprnDr, dsOprnDS, dsOprLst As New DataSet
+            Dim dsCrOprID, dsDrOprID, dsCrOprnID, dsDrOprnID, dsBusnsOprtnDet, dsOprLst As New DataSet
             Dim IntrCnt, j, intRow, sgnSlNo As Integer
 
 
             intRow = 0
 
             For IntrCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
-                dsOprIDCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
-                dsOprIDDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
-                dsOprnCr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsOprnDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strLdgr = dsOprIDCr.Tables(1).Rows(0)("PrdType")
+                drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(IntrCnt)("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strLdgr = dsCrOprID.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intRow)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(IntrCnt)("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(IntrCnt)("PrdID")
@@ -1191,7 +1191,7 @@ Public Class OM_BOEntry
                     If dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("BOID")) = "" Then
-                            .Item("OprID") = dsOprIDCr.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
                         End If
@@ -1199,7 +1199,7 @@ Public Class OM_BOEntry
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(IntrCnt)("BOID")) = "" Then
-                            .Item("OprID") = dsOprIDDr.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(IntrCnt)("BOID")
                         End If
@@ -1228,22 +1228,22 @@ Public Class OM_BOEntry
                 strLdgrDelXML = strLdgrDelXML & "<Ledger><" & dsOwnHdr.DataSetName & ">"
                 strLdgrDelXML = strLdgrDelXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), dsOwnHdr.DataSetName)
 
-                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow()
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
+                drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow()
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
                 Dim prdid As String = dsTranDet.Tables(0).Rows(IntrCnt)("PrdID")
                 Dim glheadid As String = dsTranDet.Tables(0).Rows(IntrCnt)("GLHeadID")
                 Dim strtrntype As String = dsTranDet.Tables(0).Rows(IntrCnt)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(IntrCnt)("OptnTypeID")
                 Dim strOprId As String = dsOwnHdr.Tables(0).Rows(intRow)("OprID")
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, prdid, glheadid, IIf(strtrntype = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, prdid, glheadid, IIf(strtrntype = "Debit", "D", "C"), strOprId, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intRow)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(IntrCnt)("OptnTypeID")
-                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0)("OptnName")
-                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0)("OptnId")
-                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0)("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(IntrCnt)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(IntrCnt)("DrAmt"), dsTranDet.Tables(0).Rows(IntrCnt)("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(IntrCnt)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
@@ -1257,16 +1257,16 @@ Public Class OM_BOEntry
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strtrntype = "Credit" Then
-                                .Item("ContraOprtnID") = dsOprnDr.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsOprnCr.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strtrntype = "Credit" Then
-                            .Item("ContraOprtnID") = dsOprnDr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsOprnCr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""

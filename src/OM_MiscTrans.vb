@@ -831,13 +831,13 @@ Partial Public Class OM_MiscTrans
 
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
-        Dim dtrMiscHdr As DataRow
+        Dim drMiscHdr As DataRow
         Dim dsPrimVal As New DataSet
         Dim dsXml As New DataSet
 
         Try
-            dtrMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(dtrMiscHdr)
+            drMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drMiscHdr)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
 
                 strTxnId = ""
@@ -905,9 +905,9 @@ Partial Public Class OM_MiscTrans
 
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
-        Dim dtrMiscDet As DataRow
-        Dim dsMiscOprn As New DataSet
-        Dim dsOprnDS As New DataSet
+        Dim drMiscDet As DataRow
+        Dim dsOprID As New DataSet
+        Dim dsBusnsOprtnDet As New DataSet
         Dim movNo As Integer
         Dim intMax As Integer
         Dim dsDelRows As New DataSet
@@ -947,8 +947,8 @@ Partial Public Class OM_MiscTrans
             intFinVal = intMax
             For movNo = 0 To (dsTranDet.Tables(0).Rows.Count - 1)
 
-                dtrMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow
-                dsMiscDet.Tables("MiscTxnDet").Rows.Add(dtrMiscDet)
+                drMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow
+                dsMiscDet.Tables("MiscTxnDet").Rows.Add(drMiscDet)
 
 
                 strPrdID = dsTranDet.Tables(0).Rows(movNo).Item("PrdID")
@@ -960,37 +960,37 @@ Partial Public Class OM_MiscTrans
 
                     If Trim(dsTranDet.Tables(0).Rows(movNo).Item("BOID")) <> "" Then
                         strOprtnID = dsTranDet.Tables(0).Rows(movNo).Item("BOID")
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
 
                     ElseIf dsTranDet.Tables(0).Rows(movNo).Item("TxnType") = "Credit" Then
 
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                        strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                        strOprtnID = dsOprID.Tables(0).Rows(0)("OprtnId")
                     Else
 
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                        strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                        strOprtnID = dsOprID.Tables(0).Rows(0)("OprtnId")
 
                     End If
                 Else
 
                     If dsTranDet.Tables(0).Rows(movNo).Item("TxnType") = "Credit" Then
 
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                        strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                        strOprtnID = dsOprID.Tables(0).Rows(0)("OprtnId")
                     Else
 
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                        strOprtnID = dsMiscOprn.Tables(0).Rows(0)("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                        strOprtnID = dsOprID.Tables(0).Rows(0)("OprtnId")
 
                     End If
 
 
                 End If
 
-                strOprtnType = dsMiscOprn.Tables(1).Rows(0)("PrdType")
+                strOprtnType = dsOprID.Tables(1).Rows(0)("PrdType")
 
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(movNo)
 
@@ -1023,9 +1023,9 @@ Partial Public Class OM_MiscTrans
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprtnID
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(movNo).Item("OptnTypeID")
-                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0)("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
 
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(movNo).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(movNo).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(movNo).Item("DrAmt"), dsTranDet.Tables(0).Rows(movNo).Item("CrAmt"))
@@ -1066,8 +1066,8 @@ Partial Public Class OM_MiscTrans
 
         Dim count As Integer
         Dim intRow As Integer
-        Dim dtrOwnHdr As DataRow
-        Dim dtrOwnDet As DataRow
+        Dim drLdgrHdr As DataRow
+        Dim drLdgrDet As DataRow
         Dim dsOPRID As New DataSet
         Dim dsOPRINGRPID As New DataSet
         Dim dsOPRID_Intitiator As New DataSet
@@ -1086,7 +1086,7 @@ Partial Public Class OM_MiscTrans
         intRow = 0
 
         Try
-            Dim dsOprnDS As New DataSet
+            Dim dsBusnsOprtnDet As New DataSet
 
             intInsGrpId = intFinVal
 
@@ -1094,8 +1094,8 @@ Partial Public Class OM_MiscTrans
 
             For count = 0 To (dsTranDet.Tables(0).Rows.Count - 1)
 
-                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
+                drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
 
                 dsOPRID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(count).Item("PrdID"))
                 dsOPRID_Intitiator = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(count).Item("PrdID"))
@@ -1202,8 +1202,8 @@ Partial Public Class OM_MiscTrans
                 strXML = strXML & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
 
-                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
+                drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
 
                 strPrdID = dsTranDet.Tables(0).Rows(count).Item("PrdID")
                 strGLHeadID = dsTranDet.Tables(0).Rows(count).Item("GLHeadID")
@@ -1216,17 +1216,17 @@ Partial Public Class OM_MiscTrans
 
 
 
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intRow)
 
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(count).Item("OptnTypeID")
-                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(count).Item("GLHeadID")
-                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0)("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(count).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(count).Item("DrAmt"), dsTranDet.Tables(0).Rows(count).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(count).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1323,8 +1323,8 @@ Partial Public Class OM_MiscTrans
 
         Dim count As Integer
         Dim intRow As Integer
-        Dim dtrOwnHdr As DataRow
-        Dim dtrOwnDet As DataRow
+        Dim drLdgrHdr As DataRow
+        Dim drLdgrDet As DataRow
         Dim dsOPRID As New DataSet
         Dim dsOPRINGRPID As New DataSet
         Dim dsOPRID_Intitiator As New DataSet
@@ -1343,12 +1343,12 @@ Partial Public Class OM_MiscTrans
 
         Try
             Dim dsBuildHdrXML As New DataSet
-            Dim dsOprnDS As New DataSet
+            Dim dsBusnsOprtnDet As New DataSet
 
             For count = 0 To (dsTranDet.Tables(0).Rows.Count - 1)
 
-                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
+                drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
 
                 dsOPRID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(count).Item("PrdID"))
                 dsOPRID_Intitiator = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(count).Item("PrdID"))
@@ -1404,8 +1404,8 @@ Partial Public Class OM_MiscTrans
                 strXML = strXML & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
 
-                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
+                drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
 
                 strPrdID = dsTranDet.Tables(0).Rows(count).Item("PrdID")
                 strGLHeadID = dsTranDet.Tables(0).Rows(count).Item("GLHeadID")
@@ -1414,17 +1414,17 @@ Partial Public Class OM_MiscTrans
 
                 strOprID = dsOwnHdr.Tables(0).Rows(intRow)("OprID")
 
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intRow)
 
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(count).Item("OptnTypeID")
-                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0)("OptnName")
-                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0)("OptnId")
-                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0)("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(count).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(count).Item("DrAmt"), dsTranDet.Tables(0).Rows(count).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(count).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")

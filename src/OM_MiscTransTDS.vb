@@ -951,12 +951,12 @@ Partial Public Class OM_MiscTransTDS
 
         Try
 
-            Dim dtrMiscHdr As DataRow
+            Dim drMiscHdr As DataRow
             Dim DsTmpParam1 As New DataSet
             Dim dsKeyDet As New DataSet
 
-            dtrMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(dtrMiscHdr)
+            drMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drMiscHdr)
 
             ' NC and GC draw a fresh group id from the "IGRP" sequence of this branch. MC, A and R
             ' reuse the record's FASTxnID, so the group id and FASTxnID stay equal for the life of
@@ -1024,9 +1024,9 @@ Partial Public Class OM_MiscTransTDS
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
 
-            Dim dsOprnDS As New DataSet
+            Dim dsBusnsOprtnDet As New DataSet
             Dim dsOprtn As New DataSet
-            Dim dtrMiscDet As DataRow
+            Dim drMiscDet As DataRow
             Dim strPrdType As String
             Dim i As Integer
             Dim X As Integer
@@ -1059,8 +1059,8 @@ Partial Public Class OM_MiscTransTDS
             ' FnBuildHdrDS starts its own line counter from it.
             intFinVal = intMaxSlNo
             For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                dtrMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow
-                dsMiscDet.Tables("MiscTxnDet").Rows.Add(dtrMiscDet)
+                drMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow
+                dsMiscDet.Tables("MiscTxnDet").Rows.Add(drMiscDet)
                 strProductID = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGlHead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
@@ -1092,7 +1092,7 @@ Partial Public Class OM_MiscTransTDS
                 End If
 
                 strPrdType = dsOprtn.Tables(1).Rows(0).Item("PrdType")
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strProductID, strGlHead, IIf(strTxnType = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strProductID, strGlHead, IIf(strTxnType = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(i)
 
@@ -1128,9 +1128,9 @@ Partial Public Class OM_MiscTransTDS
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprtnID
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i).Item("DrAmt"), dsTranDet.Tables(0).Rows(i).Item("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(i).Item("TxnCyID")
@@ -1164,9 +1164,9 @@ Partial Public Class OM_MiscTransTDS
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
         Try
-            Dim dsOprnDS As DataSet
-            Dim dtrOwnDet As DataRow
-            Dim dtrOwnHdr As DataRow
+            Dim dsBusnsOprtnDet As DataSet
+            Dim drLdgrDet As DataRow
+            Dim drLdgrHdr As DataRow
             Dim strOprID As String
             Dim dsCrOprID As DataSet
             Dim dsDrOprID As DataSet
@@ -1185,7 +1185,7 @@ Partial Public Class OM_MiscTransTDS
             dsCrOprID = New DataSet
             dsCrOprnID = New DataSet
             dsDrOprnID = New DataSet
-            dsOprnDS = New DataSet
+            dsBusnsOprtnDet = New DataSet
             Dim strLdgrXML As String
             Dim strResult As String
 
@@ -1200,15 +1200,15 @@ Partial Public Class OM_MiscTransTDS
             For iValue = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
 
-                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
+                drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
                 dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "TDS Credit")
                 dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
-                With dtrOwnHdr
+                With drLdgrHdr
                     .Item("BrID") = dsTranDet.Tables(0).Rows(iValue).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(iValue).Item("PrdID")
                     .Item("AcctID") = dsTranDet.Tables(0).Rows(iValue).Item("AcctID")
@@ -1308,23 +1308,23 @@ Partial Public Class OM_MiscTransTDS
 
                 strLdgrXML = strLdgrXML + "<Ledger>" + "<NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
-                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
+                drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
                 strPrdID = dsTranDet.Tables(0).Rows(iValue).Item("PrdID")
                 strGlHeadDet = dsTranDet.Tables(0).Rows(iValue).Item("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(iValue).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(iValue).Item("OptnTypeID")
-                strOprID = dtrOwnHdr.Item("OprID")
+                strOprID = drLdgrHdr.Item("OprID")
 
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadDet, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
-                With dtrOwnDet
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadDet, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                With drLdgrDet
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(iValue).Item("OptnTypeID")
-                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(iValue).Item("GLHeadID")
-                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(iValue).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(iValue).Item("DrAmt"), dsTranDet.Tables(0).Rows(iValue).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(iValue).Item("TxnID")
 
@@ -1424,9 +1424,9 @@ Partial Public Class OM_MiscTransTDS
 
         Try
 
-            Dim dsOprnDS As DataSet
-            Dim dtrOwnDet As DataRow
-            Dim dtrOwnHdr As DataRow
+            Dim dsBusnsOprtnDet As DataSet
+            Dim drLdgrDet As DataRow
+            Dim drLdgrHdr As DataRow
             Dim strOprID As String
             Dim dsTemp As DataSet
             Dim dsCrOprID As DataSet
@@ -1446,13 +1446,13 @@ Partial Public Class OM_MiscTransTDS
             dsCrOprID = New DataSet
             dsCrOprnID = New DataSet
             dsDrOprnID = New DataSet
-            dsOprnDS = New DataSet
+            dsBusnsOprtnDet = New DataSet
             Dim strLdgrDelXML As String
             Dim strResult As String
 
             For iValue As Integer = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
+                drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(iValue).Item("PrdID"))
                 dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "TDS Credit")
@@ -1460,7 +1460,7 @@ Partial Public Class OM_MiscTransTDS
                 strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
 
-                With dtrOwnHdr
+                With drLdgrHdr
                     .Item("BrID") = dsTranDet.Tables(0).Rows(iValue).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(iValue).Item("PrdID")
                     .Item("AcctID") = dsTranDet.Tables(0).Rows(iValue).Item("AcctID")
@@ -1505,24 +1505,24 @@ Partial Public Class OM_MiscTransTDS
 
                 strLdgrDelXML = strLdgrDelXML + "<Ledger>" + "<NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
-                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
+                drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
                 strPrdID = dsTranDet.Tables(0).Rows(iValue).Item("PrdID")
                 strGlHeadDet = dsTranDet.Tables(0).Rows(iValue).Item("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(iValue).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(iValue).Item("OptnTypeID")
-                strOprID = dtrOwnHdr.Item("OprID")
+                strOprID = drLdgrHdr.Item("OprID")
 
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadDet, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
-                With dtrOwnDet
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadDet, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                With drLdgrDet
 
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(iValue).Item("OptnTypeID")
-                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(iValue).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(iValue).Item("DrAmt"), dsTranDet.Tables(0).Rows(iValue).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(iValue).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")

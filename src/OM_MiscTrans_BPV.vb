@@ -1178,8 +1178,8 @@ Public Class OM_MiscTrans_BPV
                 Dim strPrdType As String
                 Dim dsDrOprID As New DataSet
                 Dim dsCrOprID As New DataSet
-                Dim dsCrOprn As New DataSet
-                Dim dsDrOprn As New DataSet
+                Dim dsCrOprnID As New DataSet
+                Dim dsDrOprnID As New DataSet
                 Dim ds As New DataSet
 
 
@@ -1201,8 +1201,8 @@ Public Class OM_MiscTrans_BPV
                     ' default OprID and ContraOprtnID read row 0.
                     dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRow).Item("PrdID"))
                     dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow).Item("PrdID"))
-                    dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                    dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                    dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                    dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                     strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
@@ -1350,17 +1350,17 @@ Public Class OM_MiscTrans_BPV
                                 .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                             Else
                                 If strTxnType = "Credit" Then
-                                    .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
+                                    .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                                 Else
-                                    .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                                    .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                                 End If
 
                             End If
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
 
@@ -1446,14 +1446,14 @@ Public Class OM_MiscTrans_BPV
             Dim ds As DataSet
             Dim dsCrOprID As DataSet
             Dim dsDrOprID As DataSet
-            Dim dsCrOprn As DataSet
-            Dim dsDrOprn As DataSet
+            Dim dsCrOprnID As DataSet
+            Dim dsDrOprnID As DataSet
             intMiscLdgr = 0
             dsMiscDel = New DataSet
             dsDrOprID = New DataSet
             dsCrOprID = New DataSet
-            dsCrOprn = New DataSet
-            dsDrOprn = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
             ds = New DataSet
 
             For intRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -1461,8 +1461,8 @@ Public Class OM_MiscTrans_BPV
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drDelLdgr)
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRow).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow).Item("PrdID"))
-                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intMiscLdgr)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intRow).Item("BrID")
@@ -1539,16 +1539,16 @@ Public Class OM_MiscTrans_BPV
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""

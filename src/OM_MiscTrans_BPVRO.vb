@@ -948,12 +948,12 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim strTxnType As String
         Dim strPrdType As String
         Dim dsOprnId As DataSet
-        Dim dsOprtnDet As DataSet
+        Dim dsBusnsOprtnDet As DataSet
         Dim dsDelRows As DataSet
         Dim intCount, intRow As Integer
         Dim intMaxInsGRPSlNo As Integer
         Try
-            dsOprtnDet = New DataSet
+            dsBusnsOprtnDet = New DataSet
             dsOprnId = New DataSet
             dsDelRows = New DataSet
             intMaxInsGRPSlNo = 0
@@ -1018,7 +1018,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                 strPrdType = dsOprnId.Tables(1).Rows(0).Item("PrdType")
                 ' Option details are looked up by product, GL head, D or C, operation and option
                 ' type. The first row of the first table must exist or the indexer throws.
-                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(intCount)
                     'Authorised when such record be added then get max+1 else retain
                     If Trim(dsTranDet.Tables(0).Rows(intCount).Item("TxnInsGrpSlNo")) = "" Then
@@ -1047,9 +1047,9 @@ Partial Public Class OM_MiscTrans_BPVRO
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprID
-                    .Item("OptnType") = dsOprtnDet.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCount).Item("OptnTypeID")
-                    .Item("OptnID") = dsOprtnDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
                     ' Any TxnType other than "Debit" is treated as a credit, both for the D/C flag
                     ' and for taking CrAmt as the amount.
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intCount).Item("TxnType") = "Debit", "D", "C")
@@ -1096,7 +1096,7 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim strLdgr As String
         Dim strPrdID As String
         Dim strGlId As String
-        Dim dsCrOprn, dsCrOprID, dsDrOprID, dsSubLdgr, dsDrOprn As DataSet
+        Dim dsCrOprnID, dsCrOprID, dsDrOprID, dsSubLdgr, dsDrOprnID As DataSet
         Dim intSetNo As Integer
         Dim intMaxNo As Integer
         Try
@@ -1104,8 +1104,8 @@ Partial Public Class OM_MiscTrans_BPVRO
             dsSubLdgr = New DataSet
             dsCrOprID = New DataSet
             dsDrOprID = New DataSet
-            dsCrOprn = New DataSet
-            dsDrOprn = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
             intMaxNo = intFinVal
             ' Created col
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", Type.GetType("System.String"))
@@ -1119,10 +1119,10 @@ Partial Public Class OM_MiscTrans_BPVRO
                 ' MISCTRANDR one.
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
-                ' dsCrOprn holds the MISCTRANCR operation and dsDrOprn the MISCTRANDR operation.
+                ' dsCrOprnID holds the MISCTRANCR operation and dsDrOprnID the MISCTRANDR operation.
                 ' They supply the contra operation on the detail row.
-                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strLdgr = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 ' Only row 0 is ever filled. Each pass adds one row, serialises it and removes it
@@ -1264,16 +1264,16 @@ Partial Public Class OM_MiscTrans_BPVRO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1336,15 +1336,15 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim strLdgr As String
         Dim strPrdID As String
         Dim strGlId As String
-        Dim dsCrOprn, dsCrOprID, dsDrOprID, dsSubLdgr, dsDrOprn As DataSet
+        Dim dsCrOprnID, dsCrOprID, dsDrOprID, dsSubLdgr, dsDrOprnID As DataSet
         Dim intSetNo As Integer
         Try
             intSetNo = 0
             dsSubLdgr = New DataSet
             dsCrOprID = New DataSet
             dsDrOprID = New DataSet
-            dsCrOprn = New DataSet
-            dsDrOprn = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
             For intCount = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 'Parent A/c Hdr DS
                 drNewRow = dsOwnHdr.Tables("HeaderLdgr").NewRow()
@@ -1352,8 +1352,8 @@ Partial Public Class OM_MiscTrans_BPVRO
 
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCount).Item("PrdID"))
-                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strLdgr = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intSetNo)
@@ -1427,16 +1427,16 @@ Partial Public Class OM_MiscTrans_BPVRO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""

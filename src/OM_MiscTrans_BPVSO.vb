@@ -1012,7 +1012,7 @@ Public Class OM_MiscTrans_BPVSO
         Try
             Dim DrHdr, DrDet As DataRow
             Dim strLdgrXML As String
-            Dim DsPrd, dsCrOprn, dsDrOprn, dsCr, dsDr, dsBusnsDtls As New DataSet
+            Dim DsPrd, dsCrOprnID, dsDrOprnID, dsCr, dsDr, dsBusnsDtls As New DataSet
             Dim intRow, lnHdr, intInsSlNo As Integer
             Dim StrAcct, StrOptn, strOprId, strTyp, strPrd As String
             lnHdr = 0
@@ -1031,8 +1031,8 @@ Public Class OM_MiscTrans_BPVSO
 
                 dsCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
                 dsDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
-                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 Dim StrPrdTyp, StrPrdID, strGLHead, StrParName, StrOprIDS, strTxnType As String
 
                 ' The product type comes from the credit-side lookup for the line's PrdID and
@@ -1174,16 +1174,16 @@ Public Class OM_MiscTrans_BPVSO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTyp = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1247,7 +1247,7 @@ Public Class OM_MiscTrans_BPVSO
             Dim DrHdr, DrDet As DataRow
             Dim strLdgrDelXML, strTxnType, strTxnIdHdr As String
             Dim dsCr, dsTmpDt, dsDr As New DataSet
-            Dim DsPrd, dsCrOprn, dsDrOprn, dsBusnsDtls As New DataSet
+            Dim DsPrd, dsCrOprnID, dsDrOprnID, dsBusnsDtls As New DataSet
             Dim intRow, lnHdr, intInsSlNo As Integer
             Dim StrAcct, StrOptn As String
             lnHdr = 0
@@ -1262,8 +1262,8 @@ Public Class OM_MiscTrans_BPVSO
 
                 dsCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
                 dsDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
-                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 Dim StrPrdTyp, StrPrdID, strGLHead, StrParName, StrOprIDS As String
 
                 StrPrdTyp = dsCr.Tables(1).Rows(0)("PrdType")
@@ -1346,16 +1346,16 @@ Public Class OM_MiscTrans_BPVSO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTyp = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""

@@ -683,7 +683,7 @@ Public Class OM_MiscTrans_BRV
 
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim dsOprtnDet, dsOprID As New DataSet
+            Dim dsBusnsOprtnDet, dsOprID As New DataSet
             Dim dsDelRows As New DataSet
             Dim intInsGrpSlNo As Int32
             Dim cnt, j As Integer
@@ -737,7 +737,7 @@ Public Class OM_MiscTrans_BRV
                     End If
                 End If
                 strPrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
-                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHead, IIf(strTxntype = "Debit", "D", "C"), strOPRID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHead, IIf(strTxntype = "Debit", "D", "C"), strOPRID, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(j)
                     If Trim(dsTranDet.Tables(0).Rows(j).Item("TxnInsGrpSlNo")) = "" Then
                         .Item("TxnInsGrpSlNo") = intInsGrpSlNo + 1
@@ -759,9 +759,9 @@ Public Class OM_MiscTrans_BRV
                     .Item("GlHeadId") = dsTranDet.Tables(0).Rows(j).Item("GlHeadID")
                     If dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Credit" Then .Item("OprType") = "MISCTRANCR" Else .Item("OprType") = "MISCTRANDR"
                     .Item("OprID") = strOPRID
-                    .Item("OptnType") = dsOprtnDet.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
-                    .Item("OptnID") = dsOprtnDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(j).Item("DrAmt"), dsTranDet.Tables(0).Rows(j).Item("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(j).Item("TxnCyID")
@@ -788,7 +788,7 @@ Public Class OM_MiscTrans_BRV
     End Function
 
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim OprIdDR, OprIdCr, dsCrOprn, dsDrOprn, dsOprtnDet As DataSet
+        Dim OprIdDR, OprIdCr, dsCrOprnID, dsDrOprnID, dsBusnsOprtnDet As DataSet
         Dim strLdgrXML As String
         Dim drLdgrHdr As DataRow
         Dim strPrdType, strPrdID, strGlhead, dtlTxnTyp As String
@@ -800,9 +800,9 @@ Public Class OM_MiscTrans_BRV
             intLdgrRow = 0
             OprIdDR = New DataSet
             OprIdCr = New DataSet
-            dsCrOprn = New DataSet
-            dsDrOprn = New DataSet
-            dsOprtnDet = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
+            dsBusnsOprtnDet = New DataSet
             InsGrpSlno = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
             For cnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -810,8 +810,8 @@ Public Class OM_MiscTrans_BRV
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
                 OprIdCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(cnt).Item("PrdID"))
                 OprIdDR = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(cnt).Item("PrdID"))
-                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = OprIdCr.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intLdgrRow)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(cnt).Item("BrID")
@@ -888,15 +888,15 @@ Public Class OM_MiscTrans_BRV
                 dtlTxnTyp = dsTranDet.Tables(0).Rows(cnt).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(cnt).Item("OptnTypeID")
                 OprID = dsOwnHdr.Tables(0).Rows(intLdgrRow).Item("OprID")
-                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlhead, IIf(dtlTxnTyp = "Debit", "D", "C"), OprID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlhead, IIf(dtlTxnTyp = "Debit", "D", "C"), OprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intLdgrRow)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprtnDet.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(cnt).Item("OptnTypeID")
-                    .Item("OptnName") = dsOprtnDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(cnt).Item("GLHeadID")
-                    .Item("SetlmntID") = dsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(cnt).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(cnt).Item("DrAmt"), dsTranDet.Tables(0).Rows(cnt).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(cnt).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -919,10 +919,10 @@ Public Class OM_MiscTrans_BRV
                         If Not cnt = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                            If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
-                        If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                        If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                     .Item("TxnBrID") = ""
                     .Item("TxnPrdID") = ""
@@ -965,7 +965,7 @@ Public Class OM_MiscTrans_BRV
     End Function
 
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim FasTxnid, OprIdDR, OprIdCr, dsCrOprn, dsDrOprn, dsOprtnDet As DataSet
+        Dim FasTxnid, OprIdDR, OprIdCr, dsCrOprnID, dsDrOprnID, dsBusnsOprtnDet As DataSet
         Dim strLdgrDelXML As String
         Dim drLdgrHdr As DataRow
         Dim strPrdType, strPrdID, strGlhead, dtlTxnTyp As String
@@ -977,16 +977,16 @@ Public Class OM_MiscTrans_BRV
             FasTxnid = New DataSet
             OprIdDR = New DataSet
             OprIdCr = New DataSet
-            dsCrOprn = New DataSet
-            dsDrOprn = New DataSet
-            dsOprtnDet = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
+            dsBusnsOprtnDet = New DataSet
             For cnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
                 OprIdCr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(cnt).Item("PrdID"))
                 OprIdDR = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(cnt).Item("PrdID"))
-                dsCrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = OprIdCr.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intLdgrRow)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(cnt).Item("BrID")
@@ -1028,15 +1028,15 @@ Public Class OM_MiscTrans_BRV
                 dtlTxnTyp = dsTranDet.Tables(0).Rows(cnt).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(cnt).Item("OptnTypeID")
                 OprID = dsOwnHdr.Tables(0).Rows(intLdgrRow).Item("OprID")
-                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlhead, IIf(dtlTxnTyp = "Debit", "D", "C"), OprID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlhead, IIf(dtlTxnTyp = "Debit", "D", "C"), OprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intLdgrRow)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprtnDet.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(cnt).Item("OptnTypeID")
-                    .Item("OptnName") = dsOprtnDet.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = dsOprtnDet.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = dsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(cnt).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(cnt).Item("DrAmt"), dsTranDet.Tables(0).Rows(cnt).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(cnt).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1046,10 +1046,10 @@ Public Class OM_MiscTrans_BRV
                         If Not cnt = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                            If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
-                        If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprn.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprn.Tables(0).Rows(0).Item("OprtnId")
+                        If dtlTxnTyp = "Credit" Then .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId") Else .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                     .Item("TxnBrID") = ""
                     .Item("TxnPrdID") = ""

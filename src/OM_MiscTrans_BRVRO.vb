@@ -1360,10 +1360,10 @@ Partial Public Class OM_MiscTrans_BRVRO
         Dim strTxnType As String
         Dim strQueryStr As String
         Dim intHdrSlNo As Integer
-        Dim dsCrOprnGrp As DataSet
-        Dim dsDrOprnGrp As DataSet
-        Dim dsPrdCrOprId As DataSet
-        Dim dsPrdDrOprId As DataSet
+        Dim dsCrOprnID As DataSet
+        Dim dsDrOprnID As DataSet
+        Dim dsCrOprID As DataSet
+        Dim dsDrOprID As DataSet
         Dim dsBusnsOprtnDet As DataSet
         Dim intCtr As Integer
         Dim strPrdType As String
@@ -1374,10 +1374,10 @@ Partial Public Class OM_MiscTrans_BRVRO
         'resets the field values in case of Insert to Preserve the field values for Modify & Delete
         Try
             intHdrSlNo = 0
-            dsCrOprnGrp = New DataSet
-            dsPrdCrOprId = New DataSet
-            dsDrOprnGrp = New DataSet
-            dsPrdDrOprId = New DataSet
+            dsCrOprnID = New DataSet
+            dsCrOprID = New DataSet
+            dsDrOprnID = New DataSet
+            dsDrOprID = New DataSet
             dsBusnsOprtnDet = New DataSet
 
             intCtr = intFinVal
@@ -1395,11 +1395,11 @@ Partial Public Class OM_MiscTrans_BRVRO
                 ' Both product operation IDs and both general ones are looked up for every leg.
                 ' The product type below depends on the MISCTRANCR product fetch returning a
                 ' second table.
-                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
-                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0)("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intHdrSlNo)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intRowIdx)("BrID")
@@ -1417,14 +1417,14 @@ Partial Public Class OM_MiscTrans_BRVRO
                     If dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intRowIdx)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intRowIdx)("BOID")
                         End If
@@ -1555,17 +1555,17 @@ Partial Public Class OM_MiscTrans_BRVRO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = (dsDrOprnGrp.Tables(0).Rows(0)("OprtnId"))
+                                .Item("ContraOprtnID") = (dsDrOprnID.Tables(0).Rows(0)("OprtnId"))
                             Else
-                                .Item("ContraOprtnID") = (dsCrOprnGrp.Tables(0).Rows(0)("OprtnId"))
+                                .Item("ContraOprtnID") = (dsCrOprnID.Tables(0).Rows(0)("OprtnId"))
                             End If
                         End If
 
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = (dsDrOprnGrp.Tables(0).Rows(0)("OprtnId"))
+                            .Item("ContraOprtnID") = (dsDrOprnID.Tables(0).Rows(0)("OprtnId"))
                         Else
-                            .Item("ContraOprtnID") = (dsCrOprnGrp.Tables(0).Rows(0)("OprtnId"))
+                            .Item("ContraOprtnID") = (dsCrOprnID.Tables(0).Rows(0)("OprtnId"))
                         End If
                     End If
 
@@ -1632,10 +1632,10 @@ Partial Public Class OM_MiscTrans_BRVRO
         Dim strTxnType As String
         Dim strQueryStr As String
         Dim intHdrSlNo As Integer
-        Dim dsCrOprnGrp As DataSet
-        Dim dsDrOprnGrp As DataSet
-        Dim dsPrdCrOprId As DataSet
-        Dim dsPrdDrOprId As DataSet
+        Dim dsCrOprnID As DataSet
+        Dim dsDrOprnID As DataSet
+        Dim dsCrOprID As DataSet
+        Dim dsDrOprID As DataSet
         Dim dsBusnsOprtnDet As DataSet
         Dim dsTranOprnType As DataSet
         Dim strPrdType As String
@@ -1648,10 +1648,10 @@ Partial Public Class OM_MiscTrans_BRVRO
 
         Try 'Try-3
             intHdrSlNo = 0
-            dsCrOprnGrp = New DataSet
-            dsPrdCrOprId = New DataSet
-            dsDrOprnGrp = New DataSet
-            dsPrdDrOprId = New DataSet
+            dsCrOprnID = New DataSet
+            dsCrOprID = New DataSet
+            dsDrOprnID = New DataSet
+            dsDrOprID = New DataSet
             dsBusnsOprtnDet = New DataSet
             dsTranOprnType = New DataSet
 
@@ -1662,11 +1662,11 @@ Partial Public Class OM_MiscTrans_BRVRO
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dr)
 
 
-                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
-                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRowIdx)("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intHdrSlNo)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intRowIdx)("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(intRowIdx)("PrdID")
@@ -1686,14 +1686,14 @@ Partial Public Class OM_MiscTrans_BRVRO
                     If dsTranDet.Tables(0).Rows(intRowIdx)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intRowIdx)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intRowIdx)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intRowIdx)("BOID")
                         End If
@@ -1750,17 +1750,17 @@ Partial Public Class OM_MiscTrans_BRVRO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = (dsDrOprnGrp.Tables(0).Rows(0)("OprtnId"))
+                                .Item("ContraOprtnID") = (dsDrOprnID.Tables(0).Rows(0)("OprtnId"))
                             Else
-                                .Item("ContraOprtnID") = (dsCrOprnGrp.Tables(0).Rows(0)("OprtnId"))
+                                .Item("ContraOprtnID") = (dsCrOprnID.Tables(0).Rows(0)("OprtnId"))
                             End If
                         End If
 
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = (dsDrOprnGrp.Tables(0).Rows(0)("OprtnId"))
+                            .Item("ContraOprtnID") = (dsDrOprnID.Tables(0).Rows(0)("OprtnId"))
                         Else
-                            .Item("ContraOprtnID") = (dsCrOprnGrp.Tables(0).Rows(0)("OprtnId"))
+                            .Item("ContraOprtnID") = (dsCrOprnID.Tables(0).Rows(0)("OprtnId"))
                         End If
                     End If
 

@@ -895,8 +895,8 @@ Public Class OM_MiscTrans_BRVSO
         Dim intUnqIDCounter As Integer
         Dim dsBusnsOprtnDet As DataSet
         Dim dsSrc As DataSet
-        Dim dsPrdCrOprId As DataSet
-        Dim dsCrOprnGrp As DataSet
+        Dim dsCrOprID As DataSet
+        Dim dsCrOprnID As DataSet
         Dim strPrdID As String
         Dim strAcctID As String
         Dim strOptnID As String
@@ -905,23 +905,23 @@ Public Class OM_MiscTrans_BRVSO
         Dim strTxnType As String
         Try
             intUnqIDCounter = 0
-            Dim dsDrOprnGrp As New DataSet
-            Dim dsPrdDrOprId As New DataSet
-            dsPrdDrOprId = New DataSet
-            dsDrOprnGrp = New DataSet
-            dsPrdCrOprId = New DataSet
-            dsCrOprnGrp = New DataSet
+            Dim dsDrOprnID As New DataSet
+            Dim dsDrOprID As New DataSet
+            dsDrOprID = New DataSet
+            dsDrOprnID = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprnID = New DataSet
 
             intInsGrpSlNo = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
             For intCounter = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 itmRw = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(itmRw)
-                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
-                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0)("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intUnqIDCounter)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCounter)("BrID")
@@ -937,14 +937,14 @@ Public Class OM_MiscTrans_BRVSO
                     If dsTranDet.Tables(0).Rows(intCounter)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If (Trim(dsTranDet.Tables(0).Rows(intCounter)("BOID")) = "") Then
-                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCounter)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If (Trim(dsTranDet.Tables(0).Rows(intCounter)("BOID")) = "") Then
-                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCounter)("BOID")
                         End If
@@ -1040,16 +1040,16 @@ Public Class OM_MiscTrans_BRVSO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1101,8 +1101,8 @@ Public Class OM_MiscTrans_BRVSO
         Dim intUnqIDCounter As Integer
         Dim dsBusnsOprtnDet As DataSet
         Dim dsSrc As DataSet
-        Dim dsPrdCrOprId As DataSet
-        Dim dsCrOprnGrp As DataSet
+        Dim dsCrOprID As DataSet
+        Dim dsCrOprnID As DataSet
         Dim strPrdID As String
         Dim strAcctID As String
         Dim strOptnID As String
@@ -1111,21 +1111,21 @@ Public Class OM_MiscTrans_BRVSO
         Dim strTxnType As String
         Try
             intUnqIDCounter = 0
-            Dim dsDrOprnGrp As New DataSet
-            Dim dsPrdDrOprId As New DataSet
-            dsPrdDrOprId = New DataSet
-            dsDrOprnGrp = New DataSet
-            dsPrdCrOprId = New DataSet
-            dsCrOprnGrp = New DataSet
+            Dim dsDrOprnID As New DataSet
+            Dim dsDrOprID As New DataSet
+            dsDrOprID = New DataSet
+            dsDrOprnID = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprnID = New DataSet
             dsBusnsOprtnDet = New DataSet
             For intCounter = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 itmRw = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(itmRw)
-                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
-                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCounter)("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsCrOprID.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intUnqIDCounter)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCounter)("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(intCounter)("PrdID")
@@ -1138,14 +1138,14 @@ Public Class OM_MiscTrans_BRVSO
                     If dsTranDet.Tables(0).Rows(intCounter)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If (Trim(dsTranDet.Tables(0).Rows(intCounter)("BOID")) = "") Then
-                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCounter)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If (Trim(dsTranDet.Tables(0).Rows(intCounter)("BOID")) = "") Then
-                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCounter)("BOID")
                         End If
@@ -1193,16 +1193,16 @@ Public Class OM_MiscTrans_BRVSO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1540,7 +1540,7 @@ Public Class OM_MiscTrans_BRVSO
         Dim ParamTables() As String
         Dim ParamFields() As String
         Dim ParamSection() As String
-        Dim strReportURL As String
+        Dim strRptURL As String
         Dim strParamvalue() As String
 
         Dim strValidationRtnDS() As String = New String(2) {}
@@ -1629,9 +1629,9 @@ Public Class OM_MiscTrans_BRVSO
                         End If
                     Next
                     objTxn.FuncCloseConnection(strUnqID)
-                    strReportURL = objViewReport.ViewReport(strUnqID, componentID, strUsrID, ArrParams, Nothing, Nothing)
+                    strRptURL = objViewReport.ViewReport(strUnqID, componentID, strUsrID, ArrParams, Nothing, Nothing)
                     strValidationMsg(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strReportURL
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strRptURL
                     strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " + strReceiptNo, "")
                     strValidationMsg(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

@@ -954,7 +954,7 @@ Public Class OM_MiscTrans_BRV_bulk
 
             Dim drHeadLdgr, dr As DataRow
             Dim GrpId, PrdId, AcId, OptnType, OptnId, OprId, SetlmntId As String, rowCnt, VchNo As Integer
-            Dim dsBusnsOprtnDet, dsCrOprnGrp, dsDrOprnGrp, dsPrdDrOprId, dsDD, dsPrdCrOprId, dsTemplate As DataSet
+            Dim dsBusnsOprtnDet, dsCrOprnID, dsDrOprnID, dsDrOprID, dsDD, dsCrOprID, dsTemplate As DataSet
             Dim TxnId, SlNo As Integer
             Dim DetRow As Integer
             Dim rtnStr As String
@@ -967,10 +967,10 @@ Public Class OM_MiscTrans_BRV_bulk
             Dim TransactionDate As String
             Dim OptnTypeID As String
             rowCnt = 0
-            dsPrdDrOprId = New DataSet
-            dsPrdCrOprId = New DataSet
-            dsCrOprnGrp = New DataSet
-            dsDrOprnGrp = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
             dsBusnsOprtnDet = New DataSet
             SlNo = intFinVal
 
@@ -982,11 +982,11 @@ Public Class OM_MiscTrans_BRV_bulk
 
 
                 'Code to Create Operator and Operation
-                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
-                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                PrdType = dsPrdCrOprId.Tables(1).Rows(0).Item("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                PrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(rowCnt)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(DetRow)("BrID")
@@ -1002,14 +1002,14 @@ Public Class OM_MiscTrans_BRV_bulk
                     If dsTranDet.Tables(0).Rows(DetRow)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(DetRow)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(DetRow)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(DetRow)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(DetRow)("BOID")
                         End If
@@ -1114,17 +1114,17 @@ Public Class OM_MiscTrans_BRV_bulk
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If TxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             End If
 
                         End If
                     Else
                         If TxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
 
                     End If
@@ -1178,7 +1178,7 @@ Public Class OM_MiscTrans_BRV_bulk
 
             Dim drHeadLdgr, dr As DataRow
             Dim GrpId, PrdId, AcId, OptnType, OptnId, OprId, SetlmntId As String, rowCnt, VchNo As Integer
-            Dim dsBusnsOprtnDet, dsCrOprnGrp, dsDrOprnGrp, dsPrdDrOprId, dsDD, dsPrdCrOprId, dsTemplate As DataSet
+            Dim dsBusnsOprtnDet, dsCrOprnID, dsDrOprnID, dsDrOprID, dsDD, dsCrOprID, dsTemplate As DataSet
             Dim TxnId, SlNo As Integer
             Dim DetRow As Integer
             Dim rtnStr As String
@@ -1187,10 +1187,10 @@ Public Class OM_MiscTrans_BRV_bulk
 
             Dim dsMst As New DataSet
             rowCnt = 0
-            dsPrdDrOprId = New DataSet
-            dsPrdCrOprId = New DataSet
-            dsCrOprnGrp = New DataSet
-            dsDrOprnGrp = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
             dsBusnsOprtnDet = New DataSet
             For DetRow = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
@@ -1199,11 +1199,11 @@ Public Class OM_MiscTrans_BRV_bulk
 
 
                 'Code to Create Operator and Operation
-                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
-                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                PrdType = dsPrdCrOprId.Tables(1).Rows(0).Item("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(DetRow)("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                PrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(rowCnt)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(DetRow)("BrID")
@@ -1218,14 +1218,14 @@ Public Class OM_MiscTrans_BRV_bulk
                     If dsTranDet.Tables(0).Rows(DetRow)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(DetRow)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(DetRow)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(DetRow)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(DetRow)("BOID")
                         End If
@@ -1281,17 +1281,17 @@ Public Class OM_MiscTrans_BRV_bulk
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If TxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             End If
 
                         End If
                     Else
                         If TxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
 
                     End If
@@ -1782,13 +1782,13 @@ Public Class OM_MiscTrans_BRV_bulk
 
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Try
-            Dim dsGrdRows As DataSet
+            Dim dsItemDet As DataSet
             Dim rtnds(2), arr(2), stat As String
             Dim objScrDAL As DAL_MiscTrans_BRV_bulk
             Dim strBusnDt, strFASTxnID, Instr, strBranchID, IBTNo As String
             Dim dsFilteredDs, dsGLSelect, GLHeadDs As DataSet
             objScrDAL = objDAL
-            dsGrdRows = New DataSet
+            dsItemDet = New DataSet
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
 
@@ -1801,12 +1801,12 @@ Public Class OM_MiscTrans_BRV_bulk
 
             If rtnds(0) = "-1" Then
                 If strOPRTN = "V" Then
-                    dsGrdRows = objTTDepr.FnXMLToDS(rtnds(1), "")
-                    dsGrdRows.Tables(0).TableName = "ITEMDET"
-                    dsGrdRows.Tables(0).Columns.Remove("FASTxnID")
-                    dsGrdRows.Tables(0).Columns.Remove("BusnDt")
+                    dsItemDet = objTTDepr.FnXMLToDS(rtnds(1), "")
+                    dsItemDet.Tables(0).TableName = "ITEMDET"
+                    dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                    dsItemDet.Tables(0).Columns.Remove("BusnDt")
 
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrdRows)
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
 
                     strScrMVal = IBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")

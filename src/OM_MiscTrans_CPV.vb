@@ -726,12 +726,12 @@ Public Class OM_MiscTrans_CPV
 
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim rowDetRow As DataRow
-        Dim dsTmpBusOpd, dsDelRows, dsOprID As DataSet
+        Dim dsBusnsOprtnDet, dsDelRows, dsOprID As DataSet
         Dim intCtr, intSubIDCount, intLstSubID, intNewDataCount, intNewDataIns As Integer
         Dim strPrdId, strGlHead, strXMLDet, strAcctID, strOprtnID, strSIngleDRCR, strOprTyp As String
         Dim strPrdType As String
         Try
-            dsTmpBusOpd = New DataSet
+            dsBusnsOprtnDet = New DataSet
             dsOprID = New DataSet
             dsDelRows = New DataSet
             intSubIDCount = 0
@@ -785,7 +785,7 @@ Public Class OM_MiscTrans_CPV
 
                 strPrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
 
-                dsTmpBusOpd = objDAL.FnFetchBusnsOprtnDet(strUnqID, _
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, _
                                                       strPrdId, strGlHead, IIf(strOprTyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(intNewDataCount)
@@ -812,9 +812,9 @@ Public Class OM_MiscTrans_CPV
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprtnID
-                    .Item("OptnType") = dsTmpBusOpd.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intNewDataCount).Item("OptnTypeID")
-                    .Item("OptnID") = dsTmpBusOpd.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(intNewDataCount).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(intNewDataCount).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intNewDataCount).Item("DrAmt"), dsTranDet.Tables(0).Rows(intNewDataCount).Item("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(intNewDataCount).Item("TxnCyID")
@@ -844,14 +844,14 @@ Public Class OM_MiscTrans_CPV
         Dim rowOwnHdr, rowOwnDet As DataRow
         Dim intCtrHdr, intCtrAd, intLoop, intLstInsGrp As Integer
         Dim strGlHead, strPrdID, strATyp, strPrdType, strOprtnID As String
-        Dim dsTmpMst, dsCrOprID, dsCrOprnGrp, dsTmpBusOpd, dsDrOprnGrp, dsTmpLC, dsDrOprID As DataSet
+        Dim dsTmpMst, dsCrOprID, dsCrOprnID, dsBusnsOprtnDet, dsDrOprnID, dsTmpLC, dsDrOprID As DataSet
         Dim strLdgrXML As String
         Try
             intCtrHdr = 0
             dsDrOprID = New DataSet
             dsCrOprID = New DataSet
             dsTmpMst = New DataSet
-            dsTmpBusOpd = New DataSet
+            dsBusnsOprtnDet = New DataSet
             dsTmpLC = New DataSet
             intLstInsGrp = intFinVal
 
@@ -863,8 +863,8 @@ Public Class OM_MiscTrans_CPV
 
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCtrHdr)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("BrID")
@@ -954,15 +954,15 @@ Public Class OM_MiscTrans_CPV
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intCtrAd).Item("OptnTypeID")
                 strOprtnID = CStr(dsOwnHdr.Tables(0).Rows(intCtrHdr).Item("OprID"))
                 ' REM Hdr OprtnID
-                dsTmpBusOpd = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHead, IIf(strATyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHead, IIf(strATyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intCtrHdr)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsTmpBusOpd.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("OptnTypeID")
-                    .Item("OptnName") = dsTmpBusOpd.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("GLHeadID") 'setlID
-                    .Item("SetlmntID") = dsTmpBusOpd.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsTmpBusOpd.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intCtrAd).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intCtrAd).Item("DrAmt"), dsTranDet.Tables(0).Rows(intCtrAd).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(intCtrAd).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -985,15 +985,15 @@ Public Class OM_MiscTrans_CPV
                         If Not intCtrAd = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf strATyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
                         If strATyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1041,16 +1041,16 @@ Public Class OM_MiscTrans_CPV
         Dim rowOwnHdr, rowOwnDet As DataRow
         Dim intCtrHdr, intCtrAd, intLoop, intLstInsGrp As Integer
         Dim strGlHead, strPrdID, strATyp, strPrdType, strOprtnID As String
-        Dim dsTmpMst, dsCrOprID, dsCrOprnGrp, dsTmpBusOpd, dsDrOprnGrp, dsTmpLC, dsDrOprID As DataSet
+        Dim dsTmpMst, dsCrOprID, dsCrOprnID, dsBusnsOprtnDet, dsDrOprnID, dsTmpLC, dsDrOprID As DataSet
         Dim strLdgrDelXML As String
         Try
             intCtrHdr = 0
             dsCrOprID = New DataSet
-            dsCrOprnGrp = New DataSet
-            dsDrOprnGrp = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
             dsDrOprID = New DataSet
             dsTmpMst = New DataSet
-            dsTmpBusOpd = New DataSet
+            dsBusnsOprtnDet = New DataSet
             dsTmpLC = New DataSet
 
             For intCtrAd = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -1059,8 +1059,8 @@ Public Class OM_MiscTrans_CPV
 
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtrAd).Item("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCtrHdr)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("BrID")
@@ -1117,16 +1117,16 @@ Public Class OM_MiscTrans_CPV
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intCtrAd).Item("OptnTypeID")
                 strOprtnID = CStr(dsOwnHdr.Tables(0).Rows(intCtrHdr).Item("OprID"))
                 ' REM Hdr OprtnID
-                dsTmpBusOpd = objDAL.FnFetchBusnsOprtnDet(strUnqID, _
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, _
                     strPrdID, strGlHead, IIf(strATyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intCtrHdr)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsTmpBusOpd.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("OptnTypeID")
-                    .Item("OptnName") = dsTmpBusOpd.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = dsTmpBusOpd.Tables(0).Rows(0).Item("OptnId") 'setlID
-                    .Item("SetlmntID") = dsTmpBusOpd.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsTmpBusOpd.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId") 'setlID
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intCtrAd).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intCtrAd).Item("DrAmt"), dsTranDet.Tables(0).Rows(intCtrAd).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(intCtrAd).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1137,15 +1137,15 @@ Public Class OM_MiscTrans_CPV
                         If Not intCtrAd = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf strATyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
                         If strATyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1481,8 +1481,8 @@ Public Class OM_MiscTrans_CPV
         Dim RtnArr(2), RtnArr1(3), RtnArr2(2) As String
         Dim strUnqNo, strReceiptNo, strParamSection, strRptTxnId, strRptBrId As String
         Dim rptURL As String = ""
-        Dim dsParamDefs, dsTempMstr, dsCntlText As DataSet
-        dsParamDefs = New DataSet
+        Dim dsRptParams, dsTempMstr, dsCntlText As DataSet
+        dsRptParams = New DataSet
         dsTempMstr = New DataSet
         dsCntlText = New DataSet
         Dim ArrRtn() As String = New String(2) {}
@@ -1546,15 +1546,15 @@ Public Class OM_MiscTrans_CPV
                 RtnArr = objReports.FnGetParamByOrder(strUnqID, strRptName)
 
                 If RtnArr(0) = "-1" Then
-                    dsParamDefs = objTTDepr.FnXMLToDS(RtnArr(1), "")
-                    Dim ParamName(dsParamDefs.Tables(0).Rows.Count - 1), ParamField(dsParamDefs.Tables(0).Rows.Count - 1) As String
-                    Dim ParamTable(dsParamDefs.Tables(0).Rows.Count - 1) As String
-                    For i As Integer = 0 To dsParamDefs.Tables(0).Rows.Count - 1
+                    dsRptParams = objTTDepr.FnXMLToDS(RtnArr(1), "")
+                    Dim ParamName(dsRptParams.Tables(0).Rows.Count - 1), ParamField(dsRptParams.Tables(0).Rows.Count - 1) As String
+                    Dim ParamTable(dsRptParams.Tables(0).Rows.Count - 1) As String
+                    For i As Integer = 0 To dsRptParams.Tables(0).Rows.Count - 1
 
-                        ParamName(i) = dsParamDefs.Tables(0).Rows(i).Item("ParameterName")
-                        ParamTable(i) = dsParamDefs.Tables(0).Rows(i).Item("ParamTblName")
-                        ParamField(i) = dsParamDefs.Tables(0).Rows(i).Item("ParameterField")
-                        strParamSection = dsParamDefs.Tables(0).Rows(i).Item("ParamSection")
+                        ParamName(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterName")
+                        ParamTable(i) = dsRptParams.Tables(0).Rows(i).Item("ParamTblName")
+                        ParamField(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterField")
+                        strParamSection = dsRptParams.Tables(0).Rows(i).Item("ParamSection")
 
                         If strParamSection = "D" Then
                             ParamName(i) = ParamName(i) & "=" & FnGetFldValues(dsParams, ParamTable(i), ParamField(i))
@@ -1564,7 +1564,7 @@ Public Class OM_MiscTrans_CPV
                             strRptTxnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                             ParamName(i) = ParamName(i) & "=" & strRptTxnId
                         ElseIf strParamSection = "V" Then 'Value Conetent from Database
-                            ParamName(i) = ParamName(i) + "=" + dsParamDefs.Tables(0).Rows(i).Item("ParamValue")
+                            ParamName(i) = ParamName(i) + "=" + dsRptParams.Tables(0).Rows(i).Item("ParamValue")
                         End If
 
                     Next

@@ -1204,7 +1204,7 @@ Public Class OM_MiscTrans_CPVSO
         Dim DrLdgrHdr, DrLdgrDet As DataRow
         Dim intLstInsGrp As Integer, j As Integer
         Dim strLdgrXML, strRecomHdr, strRecomDet, strOprtnId, strTxnType, strPrdID, strGLHead, strPrdType, strDateDiff As String
-        Dim oprtnlID, dsBusnsDet, dsCrOprID, dsDrOprID, dsCrOprnGrp, dsDrOprnGrp As DataSet
+        Dim oprtnlID, dsBusnsDet, dsCrOprID, dsDrOprID, dsCrOprnID, dsDrOprnID As DataSet
 
         Dim intJ As Integer = 0
 
@@ -1212,8 +1212,8 @@ Public Class OM_MiscTrans_CPVSO
             dsBusnsDet = New DataSet
             dsCrOprID = New DataSet
             dsDrOprID = New DataSet
-            dsCrOprnGrp = New DataSet
-            dsDrOprnGrp = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
             intLstInsGrp = intFinVal
             dsOwnDet.Tables.Item("DetailLdgr").Columns.Add("BRDID", GetType(System.String))
             For j = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -1226,8 +1226,8 @@ Public Class OM_MiscTrans_CPVSO
                 ' as its own. PrdType is always taken from the credit lookup.
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intJ)
@@ -1379,16 +1379,16 @@ Public Class OM_MiscTrans_CPVSO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
@@ -1450,7 +1450,7 @@ Public Class OM_MiscTrans_CPVSO
         Dim DrLdgrHdr, DrLdgrDet As DataRow
         Dim X As Integer, j As Integer
         Dim strLdgrDelXML, strRecomHdr, strRecomDet, strOprtnId, strTxnType, strPrdID, strGLHead, strPrdType, strDateDiff As String
-        Dim oprtnlID, dsBusnsDet, dsCrOprID, dsDrOprID, dsCrOprnGrp, dsDrOprnGrp As DataSet
+        Dim oprtnlID, dsBusnsDet, dsCrOprID, dsDrOprID, dsCrOprnID, dsDrOprnID As DataSet
 
         Dim intJ As Integer = 0
 
@@ -1459,8 +1459,8 @@ Public Class OM_MiscTrans_CPVSO
             dsBusnsDet = New DataSet
             dsCrOprID = New DataSet
             dsDrOprID = New DataSet
-            dsCrOprnGrp = New DataSet
-            dsDrOprnGrp = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
 
             For j = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
@@ -1469,8 +1469,8 @@ Public Class OM_MiscTrans_CPVSO
 
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intJ)
@@ -1553,16 +1553,16 @@ Public Class OM_MiscTrans_CPVSO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
@@ -1923,7 +1923,7 @@ Public Class OM_MiscTrans_CPVSO
     ''' Uses the strUnqID set by the calling entry point; it is not rebuilt here.
     ''' </summary>
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim dsParamDefs, dsRecType, dsMstViw As New DataSet
+        Dim dsRptParams, dsRecType, dsMstViw As New DataSet
         Dim drMstViw As DataRow
         Dim strVchrID, strBodyAuth, strBrID, strFromdt, strVchrType As String
         Dim strTskID, strtOPRTN, strDateFormat As String
@@ -1996,15 +1996,15 @@ Public Class OM_MiscTrans_CPVSO
                 ArrStrTemp = objReports.FnGetParamByOrder(strUnqID, strReportName)
 
                 If ArrStrTemp(0) = "-1" Then
-                    dsParamDefs = objTTDepr.FnXMLToDS(ArrStrTemp(1), "")
-                    ArrParam = New String(dsParamDefs.Tables(0).Rows.Count - 1) {}
-                    ArrParamFldName = New String(dsParamDefs.Tables(0).Rows.Count - 1) {}
-                    ArrParamTblName = New String(dsParamDefs.Tables(0).Rows.Count - 1) {}
-                    For i As Integer = 0 To dsParamDefs.Tables(0).Rows.Count - 1
-                        ArrParam(i) = dsParamDefs.Tables(0).Rows(i).Item("ParameterName")
-                        ArrParamTblName(i) = dsParamDefs.Tables(0).Rows(i).Item("ParamTblName")
-                        ArrParamFldName(i) = dsParamDefs.Tables(0).Rows(i).Item("ParameterField")
-                        strParam = dsParamDefs.Tables(0).Rows(i).Item("ParamSection")
+                    dsRptParams = objTTDepr.FnXMLToDS(ArrStrTemp(1), "")
+                    ArrParam = New String(dsRptParams.Tables(0).Rows.Count - 1) {}
+                    ArrParamFldName = New String(dsRptParams.Tables(0).Rows.Count - 1) {}
+                    ArrParamTblName = New String(dsRptParams.Tables(0).Rows.Count - 1) {}
+                    For i As Integer = 0 To dsRptParams.Tables(0).Rows.Count - 1
+                        ArrParam(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterName")
+                        ArrParamTblName(i) = dsRptParams.Tables(0).Rows(i).Item("ParamTblName")
+                        ArrParamFldName(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterField")
+                        strParam = dsRptParams.Tables(0).Rows(i).Item("ParamSection")
                         ' Each report parameter becomes "Name=Value". D takes the value from dsParams
                         ' by table and field, H from the session entity collection, and V from
                         ' ParamValue. Example: a D parameter P1 mapped to TBLCONTROL.FromNo with
@@ -2016,7 +2016,7 @@ Public Class OM_MiscTrans_CPVSO
                         ElseIf strParam = "X" Then
                             ArrParam(i) = ArrParam(i) & "=" & strReturn
                         ElseIf strParam = "V" Then
-                            ArrParam(i) = ArrParam(i) + "=" + dsParamDefs.Tables(0).Rows(i).Item("ParamValue")
+                            ArrParam(i) = ArrParam(i) + "=" + dsRptParams.Tables(0).Rows(i).Item("ParamValue")
                         End If
                     Next
                     ' The connection is closed before ViewReport, and Finally closes it again.

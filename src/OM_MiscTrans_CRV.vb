@@ -878,7 +878,7 @@ Public Class OM_MiscTrans_CRV
     End Function
 
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim drnew1, drnew As DataRow, ds, dsCrOprID, dsDrOprnGrp, dsDrOprID, dsCrOprnGrp As DataSet
+        Dim drnew1, drnew As DataRow, ds, dsCrOprID, dsDrOprnID, dsDrOprID, dsCrOprnID As DataSet
         Dim intCtr, intPos, intLstInsGrp As Integer, strPrdID, strGLHead, strTxnTyp, strOprtnID As String
         Dim strPrdType As String
         Dim strLdgrXML As String
@@ -886,8 +886,8 @@ Public Class OM_MiscTrans_CRV
             intPos = 0                  'when no records present
             dsDrOprID = New DataSet
             dsCrOprID = New DataSet
-            dsCrOprnGrp = New DataSet
-            dsDrOprnGrp = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
             ds = New DataSet
             intLstInsGrp = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
@@ -897,9 +897,9 @@ Public Class OM_MiscTrans_CRV
 
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
 
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strPrdType = CStr(dsCrOprID.Tables(1).Rows(0).Item("PrdType"))
 
@@ -1020,15 +1020,15 @@ Public Class OM_MiscTrans_CRV
                         If intCtr <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf strTxnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
                         If strTxnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1070,7 +1070,7 @@ Public Class OM_MiscTrans_CRV
     End Function
 
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim drnew1, drnew As DataRow, ds, dsCrOprID, dsDrOprnGrp, dsDrOprID, dsCrOprnGrp, dsOprnDet As DataSet
+        Dim drnew1, drnew As DataRow, ds, dsCrOprID, dsDrOprnID, dsDrOprID, dsCrOprnID, dsOprnDet As DataSet
         Dim intCtr, intPos As Integer, strPrdID, strGLHead, strTxnTyp, strOprtnID As String
         Dim strPrdType As String
         Dim strLdgrDelXML As String
@@ -1078,9 +1078,9 @@ Public Class OM_MiscTrans_CRV
             intPos = 0                  'when no records present
             dsCrOprID = New DataSet
             dsOprnDet = New DataSet
-            dsCrOprnGrp = New DataSet
+            dsCrOprnID = New DataSet
             dsDrOprID = New DataSet
-            dsDrOprnGrp = New DataSet
+            dsDrOprnID = New DataSet
             ds = New DataSet
             For intCtr = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drnew = dsOwnHdr.Tables("HeaderLdgr").NewRow()
@@ -1088,9 +1088,9 @@ Public Class OM_MiscTrans_CRV
 
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID")))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
 
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strPrdType = CStr(dsCrOprID.Tables(1).Rows(0).Item("PrdType"))
 
@@ -1165,15 +1165,15 @@ Public Class OM_MiscTrans_CRV
                         If intCtr <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         ElseIf strTxnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
                         If strTxnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0).Item("OprtnId")
                         End If
 
                     End If
@@ -1475,7 +1475,7 @@ Public Class OM_MiscTrans_CRV
 #End Region
 #Region "Print"
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean) As Object
-        Dim dsParamDefs, dsAcctDt, dsAcctLvl As New DataSet, iCtr As Integer
+        Dim dsRptParams, dsAcctDt, dsAcctLvl As New DataSet, iCtr As Integer
         Dim strMsgReturn(2) As String, arrQue(3) As String, strReceiptNo As String
         Dim strArrXml(2) As String
         Dim strRptURL As String, strBrID As String, strRepID As String, strParam As String, strParamSec As String, strXMLData As String
@@ -1533,13 +1533,13 @@ Public Class OM_MiscTrans_CRV
             strMsgReturn(0) = "-1"
             strMsgReturn = objReports.FnGetParamByOrder(strUnqID, strRepID)
             If strMsgReturn(0) = "-1" Then
-                dsParamDefs = objTTDepr.FnXMLToDS(strMsgReturn(1))
-                Dim arrParamName(dsParamDefs.Tables(0).Rows.Count - 1) As String, arrParamTbl(dsParamDefs.Tables(0).Rows.Count - 1) As String, arrParamFld(dsParamDefs.Tables(0).Rows.Count - 1) As String
-                For iCtr = 0 To dsParamDefs.Tables(0).Rows.Count - 1
-                    arrParamName(iCtr) = CStr(dsParamDefs.Tables(0).Rows(iCtr).Item("ParameterName"))
-                    arrParamTbl(iCtr) = CStr(dsParamDefs.Tables(0).Rows(iCtr).Item("ParamTblName"))
-                    arrParamFld(iCtr) = CStr(dsParamDefs.Tables(0).Rows(iCtr).Item("ParameterField"))
-                    strParamSec = CStr(dsParamDefs.Tables(0).Rows(iCtr).Item("ParamSection"))
+                dsRptParams = objTTDepr.FnXMLToDS(strMsgReturn(1))
+                Dim arrParamName(dsRptParams.Tables(0).Rows.Count - 1) As String, arrParamTbl(dsRptParams.Tables(0).Rows.Count - 1) As String, arrParamFld(dsRptParams.Tables(0).Rows.Count - 1) As String
+                For iCtr = 0 To dsRptParams.Tables(0).Rows.Count - 1
+                    arrParamName(iCtr) = CStr(dsRptParams.Tables(0).Rows(iCtr).Item("ParameterName"))
+                    arrParamTbl(iCtr) = CStr(dsRptParams.Tables(0).Rows(iCtr).Item("ParamTblName"))
+                    arrParamFld(iCtr) = CStr(dsRptParams.Tables(0).Rows(iCtr).Item("ParameterField"))
+                    strParamSec = CStr(dsRptParams.Tables(0).Rows(iCtr).Item("ParamSection"))
                     If strParamSec = "D" Then
                         arrParamName(iCtr) = arrParamName(iCtr) & "=" & FnGetFldValues(dsParams, arrParamTbl(iCtr), arrParamFld(iCtr))
 
@@ -1548,7 +1548,7 @@ Public Class OM_MiscTrans_CRV
                     ElseIf strParamSec = "X" Then
                         arrParamName(iCtr) = arrParamName(iCtr) & "=" & strXMLData
                     ElseIf strParamSec = "V" Then
-                        arrParamName(iCtr) = arrParamName(iCtr) + "=" + dsParamDefs.Tables(0).Rows(iCtr).Item("ParamValue")
+                        arrParamName(iCtr) = arrParamName(iCtr) + "=" + dsRptParams.Tables(0).Rows(iCtr).Item("ParamValue")
                     End If
 
                 Next

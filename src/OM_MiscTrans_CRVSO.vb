@@ -740,7 +740,7 @@ Public Class OM_MiscTrans_CRVSO
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim drNewRow As DataRow
-            Dim dsDelRows, dsOprID, dsBusOprtnDet As New DataSet
+            Dim dsDelRows, dsOprID, dsBusnsOprtnDet As New DataSet
             Dim strMiscDet, strPrdId, strGLHeadId, strTxnType, strOprId, strPrdType As String
             Dim inti As Integer
             Dim inti1 As Integer
@@ -794,7 +794,7 @@ Public Class OM_MiscTrans_CRVSO
                 End If
 
                 strPrdType = dsOprID.Tables(1).Rows(0)("PrdType")
-                dsBusOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(inti1)
                     If Trim(dsTranDet.Tables(0).Rows(inti1)("TxnInsGrpSlNo")) = "" Then
@@ -820,9 +820,9 @@ Public Class OM_MiscTrans_CRVSO
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprId
-                    .Item("OptnType") = dsBusOprtnDet.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(inti1)("OptnTypeID")
-                    .Item("OptnID") = dsBusOprtnDet.Tables(0).Rows(0)("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(inti1)("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(inti1)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(inti1)("DrAmt"), dsTranDet.Tables(0).Rows(inti1)("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(inti1)("TxnCyID")
@@ -854,8 +854,8 @@ Public Class OM_MiscTrans_CRVSO
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim drNewRow, drNewRow1 As DataRow
-            Dim dsBusOprtnDet, dsCrOprID, dsDrOprID As New DataSet
-            Dim dsCrOprnGrp, dsDrOprnGrp As New DataSet
+            Dim dsBusnsOprtnDet, dsCrOprID, dsDrOprID As New DataSet
+            Dim dsCrOprnID, dsDrOprnID As New DataSet
             Dim intCntDr As Integer
             Dim strPrdId, strGLHeadId, strTxnType, strPrdType As String
             Dim strLdgrXML As String
@@ -874,8 +874,8 @@ Public Class OM_MiscTrans_CRVSO
 
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtr)("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtr)("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsCrOprID.Tables(1).Rows(0)("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intCntDr)
@@ -969,16 +969,16 @@ Public Class OM_MiscTrans_CRVSO
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intCtr)("OptnTypeID")
                 strOprId = dsOwnHdr.Tables(0).Rows(intCntDr)("OprID")
 
-                dsBusOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intCntDr)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsBusOprtnDet.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCtr)("OptnTypeID")
-                    .Item("OptnName") = dsBusOprtnDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(intCtr)("GLHeadID")
-                    .Item("SetlmntID") = dsBusOprtnDet.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsBusOprtnDet.Tables(1).Rows(0)("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intCtr)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intCtr)("DrAmt"), dsTranDet.Tables(0).Rows(intCtr)("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(intCtr)("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1002,16 +1002,16 @@ Public Class OM_MiscTrans_CRVSO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
 
@@ -1064,8 +1064,8 @@ Public Class OM_MiscTrans_CRVSO
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
             Dim drNewRow, drNewRow1 As DataRow
-            Dim dsBusOprtnDet, dsCrOprID, dsDrOprID As New DataSet
-            Dim dsCrOprnGrp, dsDrOprnGrp As New DataSet
+            Dim dsBusnsOprtnDet, dsCrOprID, dsDrOprID As New DataSet
+            Dim dsCrOprnID, dsDrOprnID As New DataSet
             Dim intCntDr As Integer
             Dim strPrdId, strGLHeadId, strTxnType, strPrdType As String
             Dim strLdgrDelXML As String
@@ -1079,8 +1079,8 @@ Public Class OM_MiscTrans_CRVSO
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drNewRow)
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtr)("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtr)("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsCrOprID.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCntDr)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCtr)("BrID")
@@ -1134,16 +1134,16 @@ Public Class OM_MiscTrans_CRVSO
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intCtr)("OptnTypeID")
                 strOprId = dsOwnHdr.Tables(0).Rows(intCntDr)("OprID")
 
-                dsBusOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intCntDr)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsBusOprtnDet.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intCtr)("OptnTypeID")
-                    .Item("OptnName") = dsBusOprtnDet.Tables(0).Rows(0)("OptnName")
-                    .Item("OptnID") = dsBusOprtnDet.Tables(0).Rows(0)("OptnId")
-                    .Item("SetlmntID") = dsBusOprtnDet.Tables(1).Rows(0)("SetlmntId")
-                    .Item("SetlmntOptnName") = dsBusOprtnDet.Tables(1).Rows(0)("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0)("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0)("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(intCtr)("TxnType") = "Debit", dsTranDet.Tables(0).Rows(intCtr)("DrAmt"), dsTranDet.Tables(0).Rows(intCtr)("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(intCtr)("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0)("FASTxnID")
@@ -1155,16 +1155,16 @@ Public Class OM_MiscTrans_CRVSO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
 
                     End If
@@ -1522,7 +1522,7 @@ Public Class OM_MiscTrans_CRVSO
         Dim strReportName As String
         Dim strReceiptNo, strURL As String
         Dim aryret(3), aryRslt(2), aryRefNos(2) As String
-        Dim DsView1, dsParamDefs, dsVchrSelLst As New DataSet()
+        Dim DsView1, dsRptParams, dsVchrSelLst As New DataSet()
         Dim ParameterFields(), ParToColnName(), ParToTblName() As String
         Dim intParam As Integer
         Dim strParamXML, Branchid, strOfflineReportPath As String
@@ -1594,16 +1594,16 @@ Public Class OM_MiscTrans_CRVSO
                 aryRslt(0) = "-1"
                 aryRslt = objReports.FnGetParamByOrder(strUnqID, strReportName)
                 If aryRslt(0) = "-1" Then
-                    dsParamDefs = objTTDepr.FnXMLToDS(aryRslt(1), "")
-                    ReDim ParameterFields(dsParamDefs.Tables(0).Rows.Count - 1)
-                    ReDim ParToColnName(dsParamDefs.Tables(0).Rows.Count - 1)
-                    ReDim ParToTblName(dsParamDefs.Tables(0).Rows.Count - 1)
+                    dsRptParams = objTTDepr.FnXMLToDS(aryRslt(1), "")
+                    ReDim ParameterFields(dsRptParams.Tables(0).Rows.Count - 1)
+                    ReDim ParToColnName(dsRptParams.Tables(0).Rows.Count - 1)
+                    ReDim ParToTblName(dsRptParams.Tables(0).Rows.Count - 1)
 
-                    For intParam = 0 To dsParamDefs.Tables(0).Rows.Count - 1
-                        ParameterFields(intParam) = dsParamDefs.Tables(0).Rows(intParam)("ParameterName")
-                        ParToTblName(intParam) = dsParamDefs.Tables(0).Rows(intParam)("ParamTblName")
-                        ParToColnName(intParam) = dsParamDefs.Tables(0).Rows(intParam)("ParameterField")
-                        strXmlDs = dsParamDefs.Tables(0).Rows(intParam)("ParamSection")
+                    For intParam = 0 To dsRptParams.Tables(0).Rows.Count - 1
+                        ParameterFields(intParam) = dsRptParams.Tables(0).Rows(intParam)("ParameterName")
+                        ParToTblName(intParam) = dsRptParams.Tables(0).Rows(intParam)("ParamTblName")
+                        ParToColnName(intParam) = dsRptParams.Tables(0).Rows(intParam)("ParameterField")
+                        strXmlDs = dsRptParams.Tables(0).Rows(intParam)("ParamSection")
 
                         If strXmlDs = "D" Then
                             ParameterFields(intParam) = ParameterFields(intParam) & "=" & FnGetFldValues(dsVchrSelLst, ParToTblName(intParam), ParToColnName(intParam))
@@ -1612,7 +1612,7 @@ Public Class OM_MiscTrans_CRVSO
                         ElseIf strXmlDs = "X" Then
                             ParameterFields(intParam) = ParameterFields(intParam) & "=" & strParamXML
                         ElseIf strXmlDs = "V" Then
-                            ParameterFields(intParam) = ParameterFields(intParam) & "=" + (dsParamDefs.Tables(0).Rows(intParam)("ParamValue"))
+                            ParameterFields(intParam) = ParameterFields(intParam) & "=" + (dsRptParams.Tables(0).Rows(intParam)("ParamValue"))
                         End If
                     Next
 

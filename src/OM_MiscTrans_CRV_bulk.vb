@@ -1154,10 +1154,10 @@ Public Class OM_MiscTrans_CRV_bulk
             Dim dsBusnsOprtnDet As New DataSet
             Dim drOwnlHdr As DataRow
             Dim drOwnlDet As DataRow
-            Dim dsPrdCrOprId As New DataSet
-            Dim dsPrdDrOprId As New DataSet
-            Dim dsCrOprnGrp As New DataSet
-            Dim dsDrOprnGrp As New DataSet
+            Dim dsCrOprID As New DataSet
+            Dim dsDrOprID As New DataSet
+            Dim dsCrOprnID As New DataSet
+            Dim dsDrOprnID As New DataSet
             Dim strPrdID As String
             Dim strGLHeadID As String
             ' intLastSlNo starts at the highest serial found by FnBuildMiscTxnDetDS. This method
@@ -1178,11 +1178,11 @@ Public Class OM_MiscTrans_CRV_bulk
 
                 ' Four lookups run per line. The ledger type always comes from the credit lookup,
                 ' whatever the line's side.
-                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
-                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strLdgr = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strLdgr = dsCrOprID.Tables(1).Rows(0)("PrdType")
 
                 ' Rows(0) is reused on every pass: the row is added, filled, serialised, and
                 ' removed at the end of the loop. Each fragment therefore holds exactly one header
@@ -1206,7 +1206,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     If dsTranDet.Tables(0).Rows(loopvar)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(loopvar)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(loopvar)("BOID")
                         End If
@@ -1214,7 +1214,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(loopvar)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(loopvar)("BOID")
                         End If
@@ -1331,16 +1331,16 @@ Public Class OM_MiscTrans_CRV_bulk
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
 
@@ -1405,10 +1405,10 @@ Public Class OM_MiscTrans_CRV_bulk
             Dim drOwnlHdr As DataRow
             Dim drOwnlDet As DataRow
             Dim dCpy As New DataSet
-            Dim dsPrdCrOprId As New DataSet
-            Dim dsPrdDrOprId As New DataSet
-            Dim dsCrOprnGrp As New DataSet
-            Dim dsDrOprnGrp As New DataSet
+            Dim dsCrOprID As New DataSet
+            Dim dsDrOprID As New DataSet
+            Dim dsCrOprnID As New DataSet
+            Dim dsDrOprnID As New DataSet
             Dim strPrdID As String
             Dim strGLHeadID As String
             Dim strOprID As String
@@ -1421,11 +1421,11 @@ Public Class OM_MiscTrans_CRV_bulk
                 drOwnlHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drOwnlHdr)
 
-                dsPrdCrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
-                dsPrdDrOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strLdgr = dsPrdCrOprId.Tables(1).Rows(0)("PrdType")
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(loopvar)("PrdID"))
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strLdgr = dsCrOprID.Tables(1).Rows(0)("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(0)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(loopvar)("BrID")
@@ -1439,7 +1439,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     If dsTranDet.Tables(0).Rows(loopvar)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(loopvar)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdCrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(loopvar)("BOID")
                         End If
@@ -1447,7 +1447,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(loopvar)("BOID")) = "" Then
-                            .Item("OprID") = dsPrdDrOprId.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(loopvar)("BOID")
                         End If
@@ -1501,16 +1501,16 @@ Public Class OM_MiscTrans_CRV_bulk
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
 

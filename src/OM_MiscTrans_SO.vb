@@ -758,14 +758,14 @@ Partial Public Class OM_MiscTrans_SO
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim dsTemp1, dsKeyDet As DataSet
         Dim strMiscHdr As String
-        Dim dtrMiscHdr As DataRow
+        Dim drMiscHdr As DataRow
 
         Try
             dsTemp1 = New DataSet
             dsKeyDet = New DataSet
 
-            dtrMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(dtrMiscHdr)
+            drMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drMiscHdr)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then '--New, '--Redoing
                 strTxnId = ""
@@ -831,16 +831,16 @@ Partial Public Class OM_MiscTrans_SO
         End Try
     End Function
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim dtrMiscDet As DataRow
+        Dim drMiscDet As DataRow
         Dim strMiscDet As String
-        Dim dsMiscOprn, dsOprnDS As DataSet
+        Dim dsOprID, dsBusnsOprtnDet As DataSet
         Dim dsDelRows As DataSet
         Dim i, intMax, k As Integer
         Dim strGLHead, strPrdId, strOprtnID, strTxnTyp, strTType, strPrdType As String
 
         Try
-            dsMiscOprn = New DataSet
-            dsOprnDS = New DataSet
+            dsOprID = New DataSet
+            dsBusnsOprtnDet = New DataSet
             dsDelRows = New DataSet
             intMax = 0
 
@@ -864,8 +864,8 @@ Partial Public Class OM_MiscTrans_SO
             End If
             intFinVal = intMax
             For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                dtrMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow
-                dsMiscDet.Tables("MiscTxnDet").Rows.Add(dtrMiscDet)
+                drMiscDet = dsMiscDet.Tables("MiscTxnDet").NewRow
+                dsMiscDet.Tables("MiscTxnDet").Rows.Add(drMiscDet)
 
                 strPrdId = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
@@ -875,39 +875,39 @@ Partial Public Class OM_MiscTrans_SO
                 If i = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(0).Item("BOID")) <> "" Then   '--For CompundEntry
                         strOprtnID = dsTranDet.Tables(0).Rows(0).Item("BOID")
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
 
                     Else
                         If dsTranDet.Tables(0).Rows(0).Item("TxnType") = "Credit" Then
-                            dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                             '----------------------------------------
-                            strOprtnID = dsMiscOprn.Tables(0).Rows(0).Item("OprtnId")
+                            strOprtnID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
 
                         Else
-                            dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
                             '----------------------------------------
-                            strOprtnID = dsMiscOprn.Tables(0).Rows(0).Item("OprtnId")
+                            strOprtnID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
                 Else
                     If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                         '----------------------------------------
-                        strOprtnID = dsMiscOprn.Tables(0).Rows(0).Item("OprtnId")
+                        strOprtnID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
 
                     Else
-                        dsMiscOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
                         '----------------------------------------
-                        strOprtnID = dsMiscOprn.Tables(0).Rows(0).Item("OprtnId")
+                        strOprtnID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
 
                     End If
                 End If
 
 
-                strPrdType = dsMiscOprn.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dsOprID.Tables(1).Rows(0).Item("PrdType")
 
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
                     IIf(strTxnTyp = "Debit", "D", "C"), strOprtnID, strOptnTypeID)
                 '-------------------------------------
                 With dsMiscDet.Tables(0).Rows(i)
@@ -934,9 +934,9 @@ Partial Public Class OM_MiscTrans_SO
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprtnID
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i).Item("DrAmt"), dsTranDet.Tables(0).Rows(i).Item("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(i).Item("TxnCyID")
@@ -969,13 +969,13 @@ Partial Public Class OM_MiscTrans_SO
     End Function
 
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
-        Dim dtrOwnHdr As DataRow
-        Dim dtrOwnDet As DataRow
+        Dim drLdgrHdr As DataRow
+        Dim drLdgrDet As DataRow
         Dim strLdgrXML As String
         Dim dsDrOprnID, dsCrOprnID, dsDrOprID As DataSet
         Dim i, intRow, FinInsGrpSlNo As Integer
         Dim strResult, strGLHead, strPrdId, strTxnTyp, strOprID, strprdtype As String
-        Dim dsCrOprID, dsOprnDS As DataSet
+        Dim dsCrOprID, dsBusnsOprtnDet As DataSet
 
         Try
             intRow = 0
@@ -983,14 +983,14 @@ Partial Public Class OM_MiscTrans_SO
             dsCrOprID = New DataSet
             dsCrOprnID = New DataSet
             dsDrOprnID = New DataSet
-            dsOprnDS = New DataSet
+            dsBusnsOprtnDet = New DataSet
 
             FinInsGrpSlNo = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
 
             For j As Integer = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
+                drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
 
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(j).Item("PrdID"))
@@ -1085,25 +1085,25 @@ Partial Public Class OM_MiscTrans_SO
                 strLdgrXML = strLdgrXML & "<Ledger>" & "<NewDataSet>" & _
                     WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 '-----------------------------------------------------
-                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
+                drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
 
                 strPrdId = dsTranDet.Tables(0).Rows(j).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
                 strTxnTyp = dsTranDet.Tables(0).Rows(j).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
                 strOprID = dsOwnHdr.Tables(0).Rows(intRow).Item("OprID")
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
                             IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intRow)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
-                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
-                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(j).Item("DrAmt"), dsTranDet.Tables(0).Rows(j).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(j).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
@@ -1188,14 +1188,14 @@ Partial Public Class OM_MiscTrans_SO
 
     Private Function FnBuildDelXMl(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
-        Dim dtrOwnHdr As DataRow
-        Dim dtrOwnDet As DataRow
+        Dim drLdgrHdr As DataRow
+        Dim drLdgrDet As DataRow
         Dim dsTempOwnHdr As DataSet
         Dim strLdgrDelXML As String
         Dim dsDrOprnID, dsCrOprnID, dsDrOprID As DataSet
         Dim i, intRow, FinInsGrpSlNo As Integer
         Dim strResult, strGLHead, strPrdId, strTxnTyp, strOprID, strPrdType As String
-        Dim dsCrOprID, dsOprnDS As DataSet
+        Dim dsCrOprID, dsBusnsOprtnDet As DataSet
 
         Try
             intRow = 0
@@ -1204,11 +1204,11 @@ Partial Public Class OM_MiscTrans_SO
             dsCrOprID = New DataSet
             dsCrOprnID = New DataSet
             dsDrOprnID = New DataSet
-            dsOprnDS = New DataSet
+            dsBusnsOprtnDet = New DataSet
 
             For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
-                dtrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
-                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dtrOwnHdr)
+                drLdgrHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow
+                dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drLdgrHdr)
 
                 dsCrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
                 dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
@@ -1261,25 +1261,25 @@ Partial Public Class OM_MiscTrans_SO
                 strLdgrDelXML = strLdgrDelXML & "<Ledger>" & "<NewDataSet>" & _
                     WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 '-----------------------------------------------------
-                dtrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
-                dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrOwnDet)
+                drLdgrDet = dsOwnDet.Tables("DetailLdgr").NewRow
+                dsOwnDet.Tables("DetailLdgr").Rows.Add(drLdgrDet)
 
                 strPrdId = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
                 strTxnTyp = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
                 strOprID = dsOwnHdr.Tables(0).Rows(intRow).Item("OprID")
-                dsOprnDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
+                dsBusnsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, _
                             IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intRow)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsOprnDS.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-                    .Item("OptnName") = dsOprnDS.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = dsOprnDS.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsOprnDS.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsBusnsOprtnDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtnDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(i).Item("DrAmt"), dsTranDet.Tables(0).Rows(i).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1604,7 +1604,7 @@ Partial Public Class OM_MiscTrans_SO
         Dim orgid As String = ""
         Dim dsEnt As New DataSet
         Dim strBrId As String
-        Dim dsRptParam As New DataSet
+        Dim dsRptParams As New DataSet
         Dim dsRes As New DataSet
         Dim strArrParam() As String
         Dim strArrParamFld() As String
@@ -1673,20 +1673,20 @@ Partial Public Class OM_MiscTrans_SO
 
                 '-- Parsing of parameters
                 If strArrOutPutTemp(0) = "-1" Then
-                    dsRptParam = objTTDepr.FnXMLToDS(strArrOutPutTemp(1), "")
+                    dsRptParams = objTTDepr.FnXMLToDS(strArrOutPutTemp(1), "")
 
 
-                    ReDim strArrParam(dsRptParam.Tables(0).Rows.Count - 1)
-                    ReDim strArrParamFld(dsRptParam.Tables(0).Rows.Count - 1)
-                    ReDim strArrParamTbl(dsRptParam.Tables(0).Rows.Count - 1)
+                    ReDim strArrParam(dsRptParams.Tables(0).Rows.Count - 1)
+                    ReDim strArrParamFld(dsRptParams.Tables(0).Rows.Count - 1)
+                    ReDim strArrParamTbl(dsRptParams.Tables(0).Rows.Count - 1)
 
-                    For i As Integer = 0 To dsRptParam.Tables(0).Rows.Count - 1
+                    For i As Integer = 0 To dsRptParams.Tables(0).Rows.Count - 1
 
-                        strArrParam(i) = dsRptParam.Tables(0).Rows(i).Item("ParameterName")
-                        strArrParamTbl(i) = dsRptParam.Tables(0).Rows(i).Item("ParamTblName")
-                        strArrParamFld(i) = dsRptParam.Tables(0).Rows(i).Item("ParameterField")
+                        strArrParam(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterName")
+                        strArrParamTbl(i) = dsRptParams.Tables(0).Rows(i).Item("ParamTblName")
+                        strArrParamFld(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterField")
 
-                        RprtParam = dsRptParam.Tables(0).Rows(i).Item("ParamSection")
+                        RprtParam = dsRptParams.Tables(0).Rows(i).Item("ParamSection")
 
                         If RprtParam = "D" Then
                             strArrParam(i) = strArrParam(i) & "=" & FnGetFldValues(dsPrint2, strArrParamTbl(i), strArrParamFld(i))
@@ -1697,7 +1697,7 @@ Partial Public Class OM_MiscTrans_SO
                         ElseIf RprtParam = "V" Then
 
 
-                            strArrParam(i) = strArrParam(i) & "=" & dsRptParam.Tables(0).Rows(i).Item("ParamValue")
+                            strArrParam(i) = strArrParam(i) & "=" & dsRptParams.Tables(0).Rows(i).Item("ParamValue")
                         End If
                     Next
 

@@ -841,15 +841,15 @@ Partial Public Class OM_MiscTrans_bulk
         Dim drOwnDRow As DataRow
         Dim intCount As Integer
         Dim intCntr As Integer
-        Dim dsOptnTbl, dsCreOprTbl, dsDebOprTbl, dsCrOprnGrp, dsDrOprnGrp As DataSet
+        Dim dsOptnTbl, dsCreOprTbl, dsDebOprTbl, dsCrOprnID, dsDrOprnID As DataSet
         Dim strLdgrXML, strPrdID, strGLHeadID, strTxnType, strPrdType, strOprID As String
         Dim intLastSlNo As Integer
         Try
             intCntr = 0
             dsDebOprTbl = New DataSet
             dsCreOprTbl = New DataSet
-            dsCrOprnGrp = New DataSet
-            dsDrOprnGrp = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
             dsOptnTbl = New DataSet
 
             intLastSlNo = intFinVal
@@ -863,8 +863,8 @@ Partial Public Class OM_MiscTrans_bulk
                 dsCreOprTbl = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCount)("PrdID"))
                 dsDebOprTbl = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCount)("PrdID"))
 
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strPrdType = dsCreOprTbl.Tables(1).Rows(0)("PrdType")
 
@@ -983,16 +983,16 @@ Partial Public Class OM_MiscTrans_bulk
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1040,15 +1040,15 @@ Partial Public Class OM_MiscTrans_bulk
         Dim intCount As Integer
         Dim intCntr As Integer
         Dim strPrdType As String
-        Dim dsCreOprTbl, dsDebOprTbl, dsCrOprnGrp, dsDrOprnGrp As DataSet
+        Dim dsCreOprTbl, dsDebOprTbl, dsCrOprnID, dsDrOprnID As DataSet
         Dim strLdgrDelXML, strPrdID, strGLHeadID, strTxnType, strOprID As String
         Dim dsOptnTbl As DataSet
         Try
             intCntr = 0
             dsDebOprTbl = New DataSet
             dsCreOprTbl = New DataSet
-            dsCrOprnGrp = New DataSet
-            dsDrOprnGrp = New DataSet
+            dsCrOprnID = New DataSet
+            dsDrOprnID = New DataSet
             dsOptnTbl = New DataSet
             For intCount = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
@@ -1058,8 +1058,8 @@ Partial Public Class OM_MiscTrans_bulk
                 dsCreOprTbl = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCount)("PrdID"))
                 dsDebOprTbl = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCount)("PrdID"))
 
-                dsCrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDrOprnGrp = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsCrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsDrOprnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strPrdType = dsCreOprTbl.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCntr)
@@ -1131,16 +1131,16 @@ Partial Public Class OM_MiscTrans_bulk
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsDrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsDrOprnID.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsCrOprnGrp.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsCrOprnID.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1551,13 +1551,13 @@ Partial Public Class OM_MiscTrans_bulk
     End Function
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Dim arrValues, arrValues1 As String()
-        Dim dsGrdRows As DataSet
+        Dim dsItemDet As DataSet
         Try
 
             'initialise
             ReDim arrValues(2)
             ReDim arrValues1(2)
-            dsGrdRows = New DataSet
+            dsItemDet = New DataSet
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")) = "" Then
@@ -1570,11 +1570,11 @@ Partial Public Class OM_MiscTrans_bulk
             arrValues1 = objDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFasTxnId, Nothing, strBusnDt, "0")
             If arrValues1(0) = "-1" Then
                 If strOPRTN = "V" Then
-                    dsGrdRows = objTTDepr.FnXMLToDS(arrValues1(1), "")
-                    dsGrdRows.Tables(0).TableName = "ITEMDET"
-                    dsGrdRows.Tables(0).Columns.Remove("FASTxnID")
-                    dsGrdRows.Tables(0).Columns.Remove("BusnDt")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrdRows)
+                    dsItemDet = objTTDepr.FnXMLToDS(arrValues1(1), "")
+                    dsItemDet.Tables(0).TableName = "ITEMDET"
+                    dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                    dsItemDet.Tables(0).Columns.Remove("BusnDt")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
                     strScrMVal = strIBTNo & "|" & strFasTxnId & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     arrValues1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

@@ -698,7 +698,7 @@ Public Class OM_ServiceTaxTxn
 	Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 		Try
 			Dim dsAutoNo As New DataSet
-			Dim dsKeyFldDet As New DataSet
+			Dim dsKeyDet As New DataSet
 			Dim strComGrpID As String
 			Dim Hdrdr As DataRow
 			Hdrdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
@@ -707,7 +707,7 @@ Public Class OM_ServiceTaxTxn
 				strTxnId = ""
 				strIGrp = FnSetAutoNum("IGRP", strBrId)
 			ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-				dsKeyFldDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
+				dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0).Item("FASTxnID"))
 				strTxnId = ""
 				strIGrp = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
 			End If
@@ -1565,7 +1565,7 @@ Public Class OM_ServiceTaxTxn
 		Dim LdgrDat3 As DataSet
 		Dim dsview As DataSet
 		Dim dsTranMst1 As DataSet
-		Dim strReportURL As String
+		Dim strRptURL As String
 		Dim arrstrNew(3) As String
 		Dim arrstrTranInst(2) As String
 		Dim dsOld As New DataSet
@@ -1654,9 +1654,9 @@ Public Class OM_ServiceTaxTxn
 					Next i
 
 					objTxn.FuncCloseConnection(strUnqID)
-					strReportURL = objViewReport.ViewReport(strUnqID, strRptId, strUsrID, strRepParamArr, Nothing, Nothing)
+					strRptURL = objViewReport.ViewReport(strUnqID, strRptId, strUsrID, strRepParamArr, Nothing, Nothing)
 					arrstrNew(0) = "-1"
-					dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strReportURL
+					dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strRptURL
 					strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
 					StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo & "", "")
 					arrstrNew(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

@@ -889,7 +889,7 @@ Public Class OM_ServiceTaxTxn_SO
         Try
             Dim DrMiscHdr As DataRow
             Dim ds1 As New DataSet
-            Dim dsKeyFldDet As New DataSet
+            Dim dsKeyDet As New DataSet
 
             DrMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
             dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(DrMiscHdr)
@@ -899,7 +899,7 @@ Public Class OM_ServiceTaxTxn_SO
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                dsKeyFldDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0)("FASTxnID")
             End If
@@ -1843,7 +1843,7 @@ Public Class OM_ServiceTaxTxn_SO
         Dim dsRptParams As DataSet
         Dim ds2 As DataSet
         Dim StrQry() As String
-        Dim strReportURL As String
+        Dim strRptURL As String
         Dim OprBrID As String
         Dim StrReturn2() As String
         Dim arrPrm() As String       'PARAM NAME
@@ -1853,7 +1853,7 @@ Public Class OM_ServiceTaxTxn_SO
         Dim StrReturn() As String = New String(2) {}
         StrQry = New String(3) {}
         StrReturn2 = New String(2) {}
-        strReportURL = ""
+        strRptURL = ""
         dsRptParams = New DataSet
         ds1 = New DataSet
         ds2 = New DataSet
@@ -1949,11 +1949,11 @@ Public Class OM_ServiceTaxTxn_SO
                     Next
 
                     objTxn.FuncCloseConnection(strUnqID)
-                    strReportURL = objViewReport.ViewReport(strUnqID, strRptId, strUsrID, arrPrm, Nothing, Nothing)
+                    strRptURL = objViewReport.ViewReport(strUnqID, strRptId, strUsrID, arrPrm, Nothing, Nothing)
 
 
                     StrReturn(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strReportURL
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strRptURL
                     strReceiptNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNo, "")
                     StrReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
