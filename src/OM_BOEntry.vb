@@ -1684,7 +1684,7 @@ Public Class OM_BOEntry
                     Dim strPrmfield(dsChkPrm.Tables(0).Rows.Count - 1) As String
                     Dim strTblname(dsChkPrm.Tables(0).Rows.Count - 1) As String
                     ' Report parameters come in the stored order. D takes a field from the control
-                    ' data, H an entity value, X strEUniqueID and V the stored literal, each as
+                    ' data, H an entity value, X the voucher number and V the stored literal, each as
                     ' name=value.
                     For i = 0 To dsChkPrm.Tables(0).Rows.Count - 1
                         strPrmname(i) = dsChkPrm.Tables(0).Rows(i)("ParameterName")
@@ -1697,7 +1697,7 @@ Public Class OM_BOEntry
                         ElseIf strXML = "H" Then
                             strPrmname(i) = strPrmname(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strPrmfield(i))
                         ElseIf strXML = "X" Then
-                            strPrmname(i) = strPrmname(i) & "=" & strEUniqueID
+                            strPrmname(i) = strPrmname(i) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf strXML = "V" Then
                             strPrmname(i) = strPrmname(i) + "=" + dsChkPrm.Tables(0).Rows(i)("ParamValue")
                         End If

@@ -1970,14 +1970,14 @@ Partial Public Class OM_MiscTransTDS
                         ArrStrParamFld(i) = dsTmp.Tables(0).Rows(i).Item("ParameterField")
                         strPrintVal = dsTmp.Tables(0).Rows(i).Item("ParamSection")
                         ' ParamSection selects the source of each parameter. "D" reads a field of
-                        ' dsTranPrm, "H" an entity value, "X" strValStr, and "V" the stored
+                        ' dsTranPrm, "H" an entity value, "X" the voucher number, and "V" the stored
                         ' ParamValue. The result has the form "Name=Value".
                         If strPrintVal = "D" Then
                             ArrStrParameterName(i) = ArrStrParameterName(i) + "=" + FnGetFldValues(dsTranPrm, ArrStrParamTbl(i), ArrStrParamFld(i))
                         ElseIf strPrintVal = "H" Then
                             ArrStrParameterName(i) = ArrStrParameterName(i) + "=" + objBSyGen.FnRtnEntColValue(ColnEntVar, ArrStrParamFld(i))
                         ElseIf strPrintVal = "X" Then
-                            ArrStrParameterName(i) = ArrStrParameterName(i) + "=" + strValStr
+                            ArrStrParameterName(i) = ArrStrParameterName(i) + "=" + dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf strPrintVal = "V" Then
                             ArrStrParameterName(i) = ArrStrParameterName(i) + "=" + dsTmp.Tables(0).Rows(i).Item("ParamValue")
                         End If

@@ -1972,8 +1972,8 @@ Public Class OM_MiscTrans_BPV
                         fielName(i) = dsRptParams.Tables(0).Rows(i).Item("ParameterField")
                         Xml = dsRptParams.Tables(0).Rows(i).Item("ParamSection")
                         ' ParamSection picks where each value comes from. "D" reads a field of the
-                        ' criteria table, "H" an entity variable, "X" strURL (still "" here,
-                        ' because the report is built afterwards) and "V" the fixed ParamValue.
+                        ' criteria table, "H" an entity variable, "X" the voucher number and "V" the
+                        ' fixed ParamValue.
                         ' Any other section leaves only the bare parameter name; the others
                         ' produce "Name=value".
                         If Xml = "D" Then
@@ -1981,7 +1981,7 @@ Public Class OM_MiscTrans_BPV
                         ElseIf Xml = "H" Then
                             ParamName(i) = ParamName(i) & "=" & (objBSyGen.FnRtnEntColValue(ColnEntVar, fielName(i)))
                         ElseIf Xml = "X" Then
-                            ParamName(i) = ParamName(i) & "=" & strURL
+                            ParamName(i) = ParamName(i) & "=" & strReceiptNo
                         ElseIf Xml = "V" Then
                             ParamName(i) = ParamName(i) + "=" + dsRptParams.Tables(0).Rows(i).Item("ParamValue")
                         End If

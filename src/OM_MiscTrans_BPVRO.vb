@@ -1864,7 +1864,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                         ElseIf strParamMapp = "H" Then
                             strParamname(intFind) = strParamname(intFind) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParamFieldName(intFind))
                         ElseIf strParamMapp = "X" Then
-                            strParamname(intFind) = strParamname(intFind) & "=" & strVoucherNo
+                            strParamname(intFind) = strParamname(intFind) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf strParamMapp = "V" Then
                             strParamname(intFind) = strParamname(intFind) + "=" + dsparamOrder.Tables(0).Rows(intFind).Item("ParamValue")
                         End If

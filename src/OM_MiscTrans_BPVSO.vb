@@ -1802,7 +1802,7 @@ Public Class OM_MiscTrans_BPVSO
                         ElseIf strOprtn = "H" Then
                             arrNm(intParam) = arrNm(intParam) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, arrParams(intParam))
                         ElseIf strOprtn = "X" Then
-                            arrNm(intParam) = arrNm(intParam) & "=" & strContent
+                            arrNm(intParam) = arrNm(intParam) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf strOprtn = "V" Then
                             arrNm(intParam) = arrNm(intParam) + "=" + dsRptParams.Tables(0).Rows(intParam)("ParamValue")
                         End If

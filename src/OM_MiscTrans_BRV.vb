@@ -1399,7 +1399,7 @@ Public Class OM_MiscTrans_BRV
                         ElseIf strParamSection = "H" Then
                             arrParamVal(r) = arrParamVal(r) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, fldnm(r))
                         ElseIf strParamSection = "X" Then
-                            arrParamVal(r) = arrParamVal(r) & "=" & SegIntroid
+                            arrParamVal(r) = arrParamVal(r) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf strParamSection = "V" Then
                             arrParamVal(r) = arrParamVal(r) + "=" + dsRptParams.Tables(0).Rows(r).Item("ParamValue")
                         End If

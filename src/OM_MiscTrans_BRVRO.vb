@@ -2278,7 +2278,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                         ElseIf strAppXmlStr = "X" Then
 
-                            strParamStr(intCount) = strParamStr(intCount) & "=" & strComntClas
+                            strParamStr(intCount) = strParamStr(intCount) & "=" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
 
                         ElseIf strAppXmlStr = "V" Then
 

@@ -1623,7 +1623,7 @@ Public Class OM_MiscTrans_BRVSO
                         ElseIf paraDetail = "H" Then
                             ArrParams(intIndex) = ArrParams(intIndex) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParamFields(intIndex))
                         ElseIf paraDetail = "X" Then
-                            ArrParams(intIndex) = ArrParams(intIndex) & "=" & strKeyValue
+                            ArrParams(intIndex) = ArrParams(intIndex) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf paraDetail = "V" Then
                             ArrParams(intIndex) = ArrParams(intIndex) + "=" + dsReport.Tables(0).Rows(intIndex).Item("ParamValue")
                         End If

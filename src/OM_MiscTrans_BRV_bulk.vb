@@ -1735,7 +1735,7 @@ Public Class OM_MiscTrans_BRV_bulk
                             ParamArry(i) = ParamArry(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, Fieldnames(i))
 
                         ElseIf TempStr = "X" Then
-                            ParamArry(i) = ParamArry(i) & "=" & ValueDt
+                            ParamArry(i) = ParamArry(i) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf TempStr = "V" Then
                             ParamArry(i) = ParamArry(i) + "=" + dsReport.Tables(0).Rows(i).Item("ParamValue")
                         End If

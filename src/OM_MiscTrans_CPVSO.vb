@@ -2014,7 +2014,7 @@ Public Class OM_MiscTrans_CPVSO
                         ElseIf strParam = "H" Then
                             ArrParam(i) = ArrParam(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ArrParamFldName(i))
                         ElseIf strParam = "X" Then
-                            ArrParam(i) = ArrParam(i) & "=" & strReturn
+                            ArrParam(i) = ArrParam(i) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf strParam = "V" Then
                             ArrParam(i) = ArrParam(i) + "=" + dsRptParams.Tables(0).Rows(i).Item("ParamValue")
                         End If

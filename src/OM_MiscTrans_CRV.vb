@@ -1546,7 +1546,7 @@ Public Class OM_MiscTrans_CRV
                     ElseIf strParamSec = "H" Then
                         arrParamName(iCtr) = arrParamName(iCtr) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, arrParamFld(iCtr))
                     ElseIf strParamSec = "X" Then
-                        arrParamName(iCtr) = arrParamName(iCtr) & "=" & strXMLData
+                        arrParamName(iCtr) = arrParamName(iCtr) & "=" & strReceiptNo
                     ElseIf strParamSec = "V" Then
                         arrParamName(iCtr) = arrParamName(iCtr) + "=" + dsRptParams.Tables(0).Rows(iCtr).Item("ParamValue")
                     End If

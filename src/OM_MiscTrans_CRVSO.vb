@@ -1610,7 +1610,7 @@ Public Class OM_MiscTrans_CRVSO
                         ElseIf strXmlDs = "H" Then
                             ParameterFields(intParam) = ParameterFields(intParam) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParToColnName(intParam))
                         ElseIf strXmlDs = "X" Then
-                            ParameterFields(intParam) = ParameterFields(intParam) & "=" & strParamXML
+                            ParameterFields(intParam) = ParameterFields(intParam) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf strXmlDs = "V" Then
                             ParameterFields(intParam) = ParameterFields(intParam) & "=" + (dsRptParams.Tables(0).Rows(intParam)("ParamValue"))
                         End If

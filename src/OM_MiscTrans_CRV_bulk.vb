@@ -1931,7 +1931,7 @@ Public Class OM_MiscTrans_CRV_bulk
                         strArrParamTblName(index) = Ds.Tables(0).Rows(index)("ParamTblName")
                         strArrParamField(index) = Ds.Tables(0).Rows(index)("ParameterField")
                         ' Parameter sections: "D" reads a field from the control data, "H" an
-                        ' entity value, "V" the stored ParamValue, and "X" the validation message.
+                        ' entity value, "V" the stored ParamValue, and "X" the voucher number.
                         ' Each name becomes "name=value".
                         strType = Ds.Tables(0).Rows(index)("ParamSection")
                         If strType = "D" Then
@@ -1939,7 +1939,7 @@ Public Class OM_MiscTrans_CRV_bulk
                         ElseIf strType = "H" Then
                             strArrParamName(index) += "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strArrParamField(index))
                         ElseIf strType = "X" Then
-                            strArrParamName(index) += "=" & valdtnMessage
+                            strArrParamName(index) += "=" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                         ElseIf strType = "V" Then
                             strArrParamName(index) = strArrParamName(index) + "=" + Ds.Tables(0).Rows(index)("ParamValue")
                         End If

@@ -1693,7 +1693,7 @@ Partial Public Class OM_MiscTrans_SO
                         ElseIf RprtParam = "H" Then
                             strArrParam(i) = strArrParam(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strArrParamFld(i))
                         ElseIf RprtParam = "X" Then
-                            strArrParam(i) = strArrParam(i) & "=" & p
+                            strArrParam(i) = strArrParam(i) & "=" & strReceiptNo
                         ElseIf RprtParam = "V" Then
 
 

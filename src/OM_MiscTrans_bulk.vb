@@ -1509,7 +1509,7 @@ Partial Public Class OM_MiscTrans_bulk
                         ElseIf strDSXML = "H" Then
                             strParamVals(intCount) = strParamVals(intCount) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParamFlds(intCount))
                         ElseIf strDSXML = "X" Then
-                            strParamVals(intCount) = strParamVals(intCount) & "=" & strXmlParam
+                            strParamVals(intCount) = strParamVals(intCount) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf strDSXML = "V" Then
                             strParamVals(intCount) = strParamVals(intCount) + "=" + dsParam.Tables(0).Rows(intCount).Item("ParamValue")
                         End If

@@ -1647,7 +1647,7 @@ Public Class OM_ServiceTaxTxn
 						ElseIf StrInput = "H" Then
 							strRepParamArr(i) = strRepParamArr(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strRepFldArr(i))
 						ElseIf StrInput = "X" Then
-							strRepParamArr(i) = strRepParamArr(i) & "=" & strimg
+							strRepParamArr(i) = strRepParamArr(i) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
 						ElseIf StrInput = "V" Then
 							strRepParamArr(i) = strRepParamArr(i) + "=" + dsRptParams.Tables(0).Rows(i).Item("ParamValue")
 						End If

@@ -1863,7 +1863,7 @@ Public Class OM_ServiceTaxTxnCPV
                             ParamName(inRowCnt) = ParamName(inRowCnt) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strParamFieldNm(inRowCnt))
 
                         ElseIf strReportDS = "X" Then
-                            ParamName(inRowCnt) = ParamName(inRowCnt) & "=" & strValue
+                            ParamName(inRowCnt) = ParamName(inRowCnt) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
 
                         ElseIf strReportDS = "V" Then
 

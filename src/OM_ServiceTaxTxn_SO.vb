@@ -1936,13 +1936,13 @@ Public Class OM_ServiceTaxTxn_SO
                         ' needed for the validation call above.
                         XML = dsRptParams.Tables(0).Rows(i).Item("ParamSection")
                         ' ParamSection picks the source of the value: D reads dsControl, H reads
-                        ' ColnEntVar, X uses AnnexXML, and V uses the row's fixed ParamValue.
+                        ' ColnEntVar, X uses the voucher number, and V uses the row's fixed ParamValue.
                         If XML = "D" Then ' Details
                             arrPrm(i) = arrPrm(i) & "=" & FnGetFldValues(dsControl, arrPrmTbl(i), arrPrmFld(i))
                         ElseIf XML = "H" Then
                             arrPrm(i) = arrPrm(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, arrPrmFld(i))
                         ElseIf XML = "X" Then
-                            arrPrm(i) = arrPrm(i) & "=" & AnnexXML
+                            arrPrm(i) = arrPrm(i) & "=" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                         ElseIf XML = "V" Then
                             arrPrm(i) = arrPrm(i) + "=" + dsRptParams.Tables(0).Rows(i).Item("ParamValue")
                         End If
