@@ -1174,7 +1174,7 @@ Public Class OM_MiscTrans_CPVSO
                     ' NC rows are all marked NI. Other operations keep the grid's own status,
                     ' which FnBuildHdrDS maps for MC (MI or NI becomes I, anything else becomes
                     ' U).
-                    If strTxnType = "NC" Then
+                    If strOPRTN = "NC" Then
                         .Item("GrdRecStatus") = "NI"
 
                     Else
@@ -1261,7 +1261,7 @@ Public Class OM_MiscTrans_CPVSO
 
                     .Item("BusnsDt") = dsTranMst.Tables(0).Rows(0).Item("BusnDt")
                     .Item("IsRvrsl") = dsTranMst.Tables(0).Rows(0).Item("IsRvrsl")
-                    If strTxnType = "NC" Or strTxnType = "GC" Then
+                    If strOPRTN = "NC" Or strOPRTN = "GC" Then
                         .Item("GrdRecStatus") = "I"
                         .Item("CrtdDt") = dsTranMst.Tables(0).Rows(0).Item("CrtdDt")
                         .Item("CrtdBy") = dsTranMst.Tables(0).Rows(0).Item("CrtdBy")
@@ -1271,7 +1271,7 @@ Public Class OM_MiscTrans_CPVSO
                         .Item("Reject") = dsTranMst.Tables(0).Rows(0).Item("Reject")
                         .Item("SendToEdit") = dsTranMst.Tables(0).Rows(0).Item("SendToEdit")
 
-                    ElseIf strTxnType = "MC" Then
+                    ElseIf strOPRTN = "MC" Then
                         If dsTranDet.Tables(0).Rows(j).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(j).Item("GrdRecStatus") = "NI" Then
                             .Item("GrdRecStatus") = "I"
                             .Item("CrtdDt") = dsTranMst.Tables(0).Rows(0).Item("LstModDt")
@@ -1288,7 +1288,7 @@ Public Class OM_MiscTrans_CPVSO
                         .Item("LstModBy") = dsTranMst.Tables(0).Rows(0).Item("LstModBy")
                         .Item("Approve") = dsTranMst.Tables(0).Rows(0).Item("Approve")
                         .Item("SendToEdit") = dsTranMst.Tables(0).Rows(0).Item("SendToEdit")
-                    ElseIf strTxnType = "A" Then
+                    ElseIf strOPRTN = "A" Then
                         .Item("Approve") = dsTranMst.Tables(0).Rows(0).Item("Approve")
                         .Item("Reject") = dsTranMst.Tables(0).Rows(0).Item("Reject")
                         .Item("SendToEdit") = dsTranMst.Tables(0).Rows(0).Item("SendToEdit")
@@ -1350,10 +1350,10 @@ Public Class OM_MiscTrans_CPVSO
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(j).Item("DrAmt"), dsTranDet.Tables(0).Rows(j).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(j).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
-                    If strTxnType = "NC" Or strTxnType = "GC" Then
+                    If strOPRTN = "NC" Or strOPRTN = "GC" Then
                         .Item("GrdRecStatus") = "I"
 
-                    ElseIf strTxnType = "MC" Then
+                    ElseIf strOPRTN = "MC" Then
                         If dsTranDet.Tables(0).Rows(j).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(j).Item("GrdRecStatus") = "NI" Then
                             .Item("GrdRecStatus") = "I"
                         Else

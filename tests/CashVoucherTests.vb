@@ -40,6 +40,8 @@ Public Class CashVoucherTests
         Assert.Equal("-1 P023 1", arrRtn(0) & " " & Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))
         Assert.Equal(strScr, Sql("SELECT MnuId FROM TTUnAuth WHERE ScrMVal = @p0", strKey))
         Assert.Equal(3L, Count("SELECT COUNT(*) FROM INT_tInstLdgr WHERE FASTxnID = '1'"))
+        ' Each ledger entry carries its maker.
+        Assert.Equal("MAKER1", Sql("SELECT GROUP_CONCAT(DISTINCT COALESCE(CrtdBy, '-')) FROM INT_tInstLdgr WHERE FASTxnID = '1'"))
         Assert.Equal(0L, Count("SELECT COUNT(*) FROM FAS_tGLPosting"))
         arrRtn = Confirm(strScr, strScr & "A")
         Assert.Equal("P023 2", Codes(arrRtn(1)) & " " & Pick(arrRtn(1), "//INT_tMiscTxnHdr/FASTxnID"))
