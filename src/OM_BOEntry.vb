@@ -1616,7 +1616,6 @@ Public Class OM_BOEntry
         Dim ProcessCode As String
         Dim Result() As String = New String(2) {}
         Dim dsChkPrm As New DataSet
-        Dim strEUniqueID As String
         Dim strReceiptNo As String
         Dim strPrnBrId As String
 

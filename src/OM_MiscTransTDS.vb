@@ -1886,7 +1886,6 @@ Partial Public Class OM_MiscTransTDS
         Dim ArrStrParamFld() As String
         Dim strAcctBrId As String
         Dim strReceiptNo As String
-        Dim strValStr As String
 
         dsTmp = New DataSet
         ds = New DataSet

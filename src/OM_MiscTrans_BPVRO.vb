@@ -1772,7 +1772,6 @@ Partial Public Class OM_MiscTrans_BPVRO
     'to display the report
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Dim strReceiptNo As String
-        Dim strVoucherNo As String
         Dim strScrXML As String
         Dim dsparamOrder As DataSet
         Dim strParamname() As String

@@ -1721,7 +1721,7 @@ Public Class OM_MiscTrans_BPVSO
         Dim ds As New DataSet
         Dim strValue, strRepName, arrFileds, arrParams(), arrParamsTbl() As String
         Dim strbr(2) As String
-        Dim strXmlDS, strOprtn, strContent As String
+        Dim strXmlDS, strOprtn As String
         Dim dsVchr As New DataSet
         Dim dsRptParams As New DataSet
         Dim StrArrPrnt(2), outArray(2), strBrnCd As String

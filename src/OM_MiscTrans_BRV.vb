@@ -1331,7 +1331,7 @@ Public Class OM_MiscTrans_BRV
 
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Dim ArrRtn(2) As String
-        Dim strErr(3), strErrType(2), strReceiptNo, SegIntroid, strURL, strBrId, strScrXML, strParamSection As String
+        Dim strErr(3), strErrType(2), strReceiptNo, strURL, strBrId, strScrXML, strParamSection As String
         strURL = ""
         Dim dsRptParams, newds, CrdDs As New DataSet
         Try

@@ -2172,7 +2172,6 @@ Partial Public Class OM_MiscTrans_BRVRO
         Dim strParamStr() As String
         Dim strParamFldStr() As String
         Dim strParamTblName() As String
-        Dim strComntClas As String
         Dim strRtnMsg(2) As String
         Dim strValidateRec(2) As String
         Dim strBrId As String

@@ -1551,7 +1551,6 @@ Public Class OM_MiscTrans_BRVSO
 
 
 
-        Dim strKeyValue As String
         Dim dsOverRide As New DataSet
 
         strReportName = ""

@@ -1645,7 +1645,7 @@ Public Class OM_MiscTrans_BRV_bulk
         Dim strTxnId, strIfCUmPosting, strStatFlg As String
         Dim intConfiguration As Boolean
         Dim Rrtns(2) As String
-        Dim strFn, TempStr, ValueDt, Pref, PrefVal, StrTxnType, OprtngBrID As String
+        Dim strFn, TempStr, Pref, PrefVal, StrTxnType, OprtngBrID As String
         Dim BackDatePref, TranDate As String
         Dim Msgs As String
         Dim RetArr(2) As String

@@ -1930,7 +1930,7 @@ Public Class OM_MiscTrans_CPVSO
         Dim strPDFFileName, strReceiptNo, strVchampont1, vchnumber, strampt As String
         Dim StrFileName As String = ""
         Dim arrAmount() As Integer
-        Dim ArrStrTemp(2), arrVchrNo(3), arrViewDet(2), strVal(2), strTemp, ArrParam(), ArrParamName, strReportName, ArrParamFldName(), ArrParamTblName(), strParam, strReturn As String
+        Dim ArrStrTemp(2), arrVchrNo(3), arrViewDet(2), strVal(2), strTemp, ArrParam(), ArrParamName, strReportName, ArrParamFldName(), ArrParamTblName(), strParam As String
         Try
             'Reading values from current XML string
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsOM, StrErrMsg, XMLSchema)

@@ -1478,7 +1478,7 @@ Public Class OM_MiscTrans_CRV
         Dim dsRptParams, dsAcctDt, dsAcctLvl As New DataSet, iCtr As Integer
         Dim strMsgReturn(2) As String, arrQue(3) As String, strReceiptNo As String
         Dim strArrXml(2) As String
-        Dim strRptURL As String, strBrID As String, strRepID As String, strParam As String, strParamSec As String, strXMLData As String
+        Dim strRptURL As String, strBrID As String, strRepID As String, strParam As String, strParamSec As String
         Dim strRes(2) As String
         strRptURL = ""
 

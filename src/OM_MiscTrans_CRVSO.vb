@@ -1525,7 +1525,7 @@ Public Class OM_MiscTrans_CRVSO
         Dim DsView1, dsRptParams, dsVchrSelLst As New DataSet()
         Dim ParameterFields(), ParToColnName(), ParToTblName() As String
         Dim intParam As Integer
-        Dim strParamXML, Branchid, strOfflineReportPath As String
+        Dim Branchid, strOfflineReportPath As String
         Dim strFileName, strProjectPath As String
         Dim strXmlDs As String
         Dim aryUnAuthRslt(2) As String

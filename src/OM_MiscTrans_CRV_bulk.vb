@@ -1853,7 +1853,6 @@ Public Class OM_MiscTrans_CRV_bulk
         DsOC = New DataSet
         dsParam = New DataSet
         Dim strArrsts() As String = New String(2) {}
-        Dim valdtnMessage As String
 
         Try
 

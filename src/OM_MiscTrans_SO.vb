@@ -1611,7 +1611,6 @@ Partial Public Class OM_MiscTrans_SO
         Dim strArrParamTbl() As String
         Dim RprtParam As String
         Dim strArrOutPutTemp(2) As String
-        Dim p As String
 
         Try
 

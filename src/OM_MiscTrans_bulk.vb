@@ -1433,7 +1433,6 @@ Partial Public Class OM_MiscTrans_bulk
     End Function
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Dim strReceiptNo As String
-        Dim strXmlParam As String
         Dim strDSXML As String
         Dim strReportId As String
         Dim strResult As String

@@ -1576,7 +1576,6 @@ Public Class OM_ServiceTaxTxn
 		Dim strRepFldArr() As String
 		Dim strRepTblArr() As String
 		Dim strArrFetchApprDet(2) As String
-		Dim strimg As String
 		Dim strExpMsg As String
 
 		Try

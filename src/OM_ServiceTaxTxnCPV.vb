@@ -1786,7 +1786,7 @@ Public Class OM_ServiceTaxTxnCPV
         Dim dsParam, dsDocNum As New DataSet
         Dim VchrNoLiv As String
         Dim ParamName(), strParamFieldNm(), strFillColVal(), ParamTableName() As String
-        Dim strParamSectionVal, strStatus, strValue As String
+        Dim strParamSectionVal, strStatus As String
         Dim strParamValue(2) As String
         Try
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -1800,7 +1800,6 @@ Public Class OM_ServiceTaxTxnCPV
             strIfsc = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId")
             strConn = objBConfg.GetCnStr()
             objTxn.FuncCreateConnection(strUnqID, strConn)
-            Dim VchType As String
             Dim strReportName As String = "VchrLst"
             Dim strReportDS As String
             strReportDS = objTTDepr.FnDSToXML(dsOM)

@@ -1838,7 +1838,6 @@ Public Class OM_ServiceTaxTxn_SO
     ''' </summary>
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Dim strReceiptNo As String
-        Dim AnnexXML As String
         Dim ds1 As DataSet
         Dim dsRptParams As DataSet
         Dim ds2 As DataSet
