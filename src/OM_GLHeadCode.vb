@@ -382,12 +382,11 @@ Public Class OM_GLHeadCode
                     drTopLwl = dsHeadCode.Tables(0).Select("TopLevel=HeadCode")
                     drAllHdCd = dsHeadCode.Tables(1).Select("TopLevel<>HeadCode")
                     For i = 0 To drTopLwl.Length - 1
-                        strXML = strXML & "<branch id='" & drTopLwl(i)("HeadCode") & "' value='" & drTopLwl(i)("value") & "' TopLevel='" & drTopLwl(i)("TopLevel") & "' HasLowLevel='" & drTopLwl(i)("HasLowLevel") & "' HeadType='" & drTopLwl(i)("HeadType") & "' HeadCatg='" & drTopLwl(i)("HeadCatg") & "' PostedHead='" & drTopLwl(i)("PostedHead") & "'>"
-                        strXML = strXML & "<branchText>" & drTopLwl(i)("branchText") & "</branchText>"
+                        strXML = strXML & "<branch id='" & FnXMLText(drTopLwl(i)("HeadCode")) & "' value='" & FnXMLText(drTopLwl(i)("value")) & "' TopLevel='" & FnXMLText(drTopLwl(i)("TopLevel")) & "' HasLowLevel='" & FnXMLText(drTopLwl(i)("HasLowLevel")) & "' HeadType='" & FnXMLText(drTopLwl(i)("HeadType")) & "' HeadCatg='" & FnXMLText(drTopLwl(i)("HeadCatg")) & "' PostedHead='" & FnXMLText(drTopLwl(i)("PostedHead")) & "'>"
+                        strXML = strXML & "<branchText>" & FnXMLText(drTopLwl(i)("branchText")) & "</branchText>"
                         FuncAppendChildNodes(drTopLwl(i)("HeadCode"))
                     Next
                     strXML = strXML & "</tree>"
-                    strXML = Replace(strXML, "&", "")
 
                 End If
             End If
@@ -405,19 +404,19 @@ Public Class OM_GLHeadCode
                 For j = 0 To drParentHdCd.Length - 1
                     drLeafChild = dsHeadCode.Tables(1).Select("TopLevel='" & drParentHdCd(j)("HeadCode") & "'")
                     If drLeafChild.Length > 0 Then
-                        strXML = strXML & "<branch id='" & drParentHdCd(j)("HeadCode") & "' value='" & drParentHdCd(j)("value") & "' HasLowLevel='" & drParentHdCd(j)("HasLowLevel") & "' HeadType='" & drParentHdCd(j)("HeadType") & "' HeadCatg='" & drParentHdCd(j)("HeadCatg") & "' PostedHead='" & drParentHdCd(j)("PostedHead") & "'>"
-                        strXML = strXML & "<branchText>" & drParentHdCd(j)("branchText") & "</branchText>"
+                        strXML = strXML & "<branch id='" & FnXMLText(drParentHdCd(j)("HeadCode")) & "' value='" & FnXMLText(drParentHdCd(j)("value")) & "' HasLowLevel='" & FnXMLText(drParentHdCd(j)("HasLowLevel")) & "' HeadType='" & FnXMLText(drParentHdCd(j)("HeadType")) & "' HeadCatg='" & FnXMLText(drParentHdCd(j)("HeadCatg")) & "' PostedHead='" & FnXMLText(drParentHdCd(j)("PostedHead")) & "'>"
+                        strXML = strXML & "<branchText>" & FnXMLText(drParentHdCd(j)("branchText")) & "</branchText>"
                         FuncAppendChildNodes(drParentHdCd(j)("HeadCode"))
                     Else
                         strXML = strXML & "<leaf>"
-                        strXML = strXML & "<leafText>" & drParentHdCd(j)("branchText") & "</leafText>"
-                        strXML = strXML & "<HeadCode>" & drParentHdCd(j)("HeadCode") & "</HeadCode>"
-                        strXML = strXML & "<link>" & drParentHdCd(j)("value") & "</link>"
-                        strXML = strXML & "<TopLevel>" & drParentHdCd(j)("TopLevel") & "</TopLevel>"
-                        strXML = strXML & "<HasLowLevel>" & drParentHdCd(j)("HasLowLevel") & "</HasLowLevel>"
-                        strXML = strXML & "<HeadType>" & drParentHdCd(j)("HeadType") & "</HeadType>"
-                        strXML = strXML & "<HeadCatg>" & drParentHdCd(j)("HeadCatg") & "</HeadCatg>"
-                        strXML = strXML & "<PostedHead>" & drParentHdCd(j)("PostedHead") & "</PostedHead>"
+                        strXML = strXML & "<leafText>" & FnXMLText(drParentHdCd(j)("branchText")) & "</leafText>"
+                        strXML = strXML & "<HeadCode>" & FnXMLText(drParentHdCd(j)("HeadCode")) & "</HeadCode>"
+                        strXML = strXML & "<link>" & FnXMLText(drParentHdCd(j)("value")) & "</link>"
+                        strXML = strXML & "<TopLevel>" & FnXMLText(drParentHdCd(j)("TopLevel")) & "</TopLevel>"
+                        strXML = strXML & "<HasLowLevel>" & FnXMLText(drParentHdCd(j)("HasLowLevel")) & "</HasLowLevel>"
+                        strXML = strXML & "<HeadType>" & FnXMLText(drParentHdCd(j)("HeadType")) & "</HeadType>"
+                        strXML = strXML & "<HeadCatg>" & FnXMLText(drParentHdCd(j)("HeadCatg")) & "</HeadCatg>"
+                        strXML = strXML & "<PostedHead>" & FnXMLText(drParentHdCd(j)("PostedHead")) & "</PostedHead>"
                         strXML = strXML & "</leaf>"
                     End If
                 Next
@@ -429,6 +428,10 @@ Public Class OM_GLHeadCode
         Catch ex As Exception
             Throw
         End Try
+    End Function
+    ' A value of the tree as XML text, with & < > ' and " escaped.
+    Private Function FnXMLText(ByVal objVal As Object) As String
+        Return System.Security.SecurityElement.Escape(objVal & "")
     End Function
     Private Function FnFetchHDU(ByVal XMLstr As String) As String()
         Try
@@ -523,7 +526,7 @@ Public Class OM_GLHeadCode
                 dsOM.Tables("FAS_tGLCatgMst").Rows(0)("CatgName") = dsHDUFetch.Tables(0).Rows(0)("CatgName")
                 dsOM.Tables("FAS_tGLCatgMst").Rows(0)("BALCATGID") = dsHDUFetch.Tables(0).Rows(0)("BALCATGID")
                 dsOM.Tables("FAS_tGLCatgMst").Rows(0)("BALCatgName") = dsHDUFetch.Tables(0).Rows(0)("BALCatgName")
-                objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, "Y", "N", "N")
+                objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
             Else
                 If strOPRTN = "M" And strStatus1(0) = "0" Then
                     strScrMVal = strGLHead

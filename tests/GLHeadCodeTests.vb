@@ -16,13 +16,14 @@ Public Class GLHeadCodeTests
         Dim arrRtn() As String = Run("FnInitPage", "N", "MAKER1")
         Assert.Equal("-1", arrRtn(0))
         Assert.Contains("<HeadName>Cash in Hand</HeadName>", Pick(arrRtn(1), "//TBLCONTROL/GLHeadDet_TreeData"))
-        Run("FnSetToDB", "NC", "MAKER1")
+        Run("FnSetToDB", "NC", "MAKER1", "HeadName", "R&D <Lab>")
         Assert.DoesNotContain("<GLHeadId>4200</GLHeadId>", Pick(Run("FnInitPage", "N", "MAKER1")(1), "//TBLCONTROL/GLHeadDet_TreeData"))
-        Run("FnSetToDB", "A", "CHECKER1")
+        Run("FnSetToDB", "A", "CHECKER1", "HeadName", "R&D <Lab>")
         Assert.Contains("<GLHeadId>4200</GLHeadId>", Pick(Run("FnInitPage", "N", "MAKER1")(1), "//TBLCONTROL/GLHeadDet_TreeData"))
         Dim strTree As String = CStr(CallScreen("OM_GLHeadCode", "FnNewFetch", "", "MAKER1", "GLHEAD", "1"))
         Assert.Contains("<branch id='1100' value='1100'", strTree)
         Assert.Contains("<leaf><leafText>Cash in Hand</leafText><HeadCode>1110</HeadCode>", strTree)
+        Assert.Equal("R&D <Lab>", Pick(strTree, "//leaf[HeadCode='4200']/leafText"))
     End Sub
 
     <Fact>
